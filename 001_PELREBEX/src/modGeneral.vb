@@ -1,0 +1,37 @@
+Imports System.Text
+
+Module modGeneral
+
+    Public Function TranslateSpeechTopic(v_strTopic As String) As String
+
+        If v_strTopic.ToUpper = "HOME HEALTHCARE AND HOSPICE" Or v_strTopic.ToUpper = "GASTROENTEROLOGY" Or v_strTopic.ToUpper = "OBSTETRICS AND GYNECOLOGY" Or v_strTopic.ToUpper = "ONCOLOGY" Then 'for speech translate
+            Return "General Medicine"
+        ElseIf v_strTopic.ToUpper = "NEUROSURGERY" Then
+            Return "Surgery"
+        Else
+            Return v_strTopic
+        End If
+    End Function
+
+
+    Public Function GenReplace(ByVal v_strSearch As String, ByVal v_strOldValue As String, ByVal v_strNewValue As String) As String
+        ' VB treats Nothing as "", so null input also returns empty.
+        If v_strSearch = "" Then Return ""
+        ' An empty old value would match at every position without advancing, looping forever.
+        If String.IsNullOrEmpty(v_strOldValue) Then Return v_strSearch
+        Dim SB As New StringBuilder
+        Dim intCount As Integer = 0
+        Do While True
+            Dim intPos As Integer = v_strSearch.IndexOf(v_strOldValue, intCount, StringComparison.OrdinalIgnoreCase)
+            If intPos < 0 Then Exit Do
+            SB.Append(v_strSearch, intCount, intPos - intCount)
+            SB.Append(v_strNewValue)
+            intCount = intPos + v_strOldValue.Length
+        Loop
+        ' Mid is 1-based; a match ending the string leaves an empty tail.
+        SB.Append(Mid(v_strSearch, intCount + 1))
+        Return SB.ToString
+    End Function
+
+
+End Module

@@ -1,0 +1,1 @@
+static class ListsApi { public static void Map(WebApplication app) { } }

@@ -1,0 +1,1 @@
+static class SettingsApi { public static void Map(WebApplication app) { } }

@@ -1,0 +1,1 @@
+static class ShortcutApi { public static void Map(WebApplication app) { } }

@@ -1914,9 +1914,9 @@ Public Class clsBatchDictation
         ' no time-zone conversion. The ':' in a custom format is the current culture's time
         ' separator, so the output can differ by culture. Escape replaces the five XML special
         ' characters with entities.
-        Dim strStartDate As String = Security.SecurityElement.Escape(Format(v_datStartDate, "MM-dd-yyyy HH:mm:ss"))
-        Dim strEndDate As String = Security.SecurityElement.Escape(Format(v_datEndDate, "MM-dd-yyyy HH:mm:ss"))
-        Dim strItemType As String = Security.SecurityElement.Escape(v_strItemType)
+        Dim strStartDate As String = System.Security.SecurityElement.Escape(Format(v_datStartDate, "MM-dd-yyyy HH:mm:ss"))
+        Dim strEndDate As String = System.Security.SecurityElement.Escape(Format(v_datEndDate, "MM-dd-yyyy HH:mm:ss"))
+        Dim strItemType As String = System.Security.SecurityElement.Escape(v_strItemType)
 
         'Processing loop
         While bytConnectionAttemptCounter <= m_bytInternetConnectionRetryAttempts
@@ -1928,9 +1928,9 @@ Public Class clsBatchDictation
                 If Not String.IsNullOrEmpty(v_strItemType) Then
                     ' "&itemType=" is added only when an item type is given, and
                     ' "&status=corrected" only when v_blnCorrected is True.
-                    httpRequest = CType(WebRequest.Create(m_strServerURL & "/SCVmcServices/rest/organizations/" & Security.SecurityElement.Escape(v_strOrganizationID) & "/transactions?startDate=" & strStartDate & "&endDate=" & strEndDate & "&itemType=" & strItemType & IIf(v_blnCorrected, "&status=corrected", "")), HttpWebRequest)
+                    httpRequest = CType(WebRequest.Create(m_strServerURL & "/SCVmcServices/rest/organizations/" & System.Security.SecurityElement.Escape(v_strOrganizationID) & "/transactions?startDate=" & strStartDate & "&endDate=" & strEndDate & "&itemType=" & strItemType & IIf(v_blnCorrected, "&status=corrected", "")), HttpWebRequest)
                 Else
-                    httpRequest = CType(WebRequest.Create(m_strServerURL & "/SCVmcServices/rest/organizations/" & Security.SecurityElement.Escape(v_strOrganizationID) & "/transactions?startDate=" & strStartDate & "&endDate=" & strEndDate & IIf(v_blnCorrected, "&status=corrected", "")), HttpWebRequest)
+                    httpRequest = CType(WebRequest.Create(m_strServerURL & "/SCVmcServices/rest/organizations/" & System.Security.SecurityElement.Escape(v_strOrganizationID) & "/transactions?startDate=" & strStartDate & "&endDate=" & strEndDate & IIf(v_blnCorrected, "&status=corrected", "")), HttpWebRequest)
                 End If
                 httpRequest.Method = WebRequestMethods.Http.Get
                 httpRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))

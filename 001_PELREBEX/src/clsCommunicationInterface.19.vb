@@ -4,8 +4,8 @@ Imports System.Text.RegularExpressions
 
 
 Partial Public Class clsCommunicationInterface
-    Private Property m_clsRealTimeDictationInstanceOne As clsRealTimeDictation
-    Private Property m_clsRealTimeDictationInstanceTwo As clsRealTimeDictation
+    'Private Property m_clsRealTimeDictationInstanceOne As clsRealTimeDictation
+    'Private Property m_clsRealTimeDictationInstanceTwo As clsRealTimeDictation
 
     Private Function FastRealTimeDictationPullIncrementalTranscript(ByVal v_strTranscribedText As String, ByVal v_blnFinalText As Boolean) As TranscribedText
         Dim strAppendedText As String = ""

@@ -322,7 +322,7 @@ Partial Public Class clsCommunicationInterface
                     lstrWebResponseContent = lobjReader.ReadToEnd
                     m_clsMXLogging.UpdateActivityLog(922376, "Getting json settings from stream.", MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Debug_3, MXLOGGING.clsLogging.LOG_TYPE.Technical)
                     Dim lobjSettings As New JsonSerializerSettings
-                    lobjSettings.Formatting = Formatting.None
+                    lobjSettings.Formatting = Newtonsoft.Json.Formatting.None
                     ' Every value must convert with CDate or CLng under the current culture. A
                     ' failure lands in the general catch and returns False without a retry,
                     ' keeping any fields already assigned in the loop. A body of "null" fails the

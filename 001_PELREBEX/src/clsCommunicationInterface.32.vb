@@ -58,7 +58,7 @@ Partial Public Class clsCommunicationInterface
                     tncWebRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
                 Else
                     Dim base64String As Byte() = ASCII.GetBytes(m_strUserID & ":" & m_strPassword)
-                    tncWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(base64String))
+                    tncWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(base64String))
                 End If
 
                 tncWebRequest.ContentType = "application/x-www-form-urlencoded"
@@ -519,7 +519,7 @@ Partial Public Class clsCommunicationInterface
                     tncWebRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
                 Else
                     Dim base64String As Byte() = ASCII.GetBytes(m_strUserID & ":" & m_strPassword)
-                    tncWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(base64String))
+                    tncWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(base64String))
                 End If
 
                 tncWebRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000)

@@ -544,7 +544,7 @@ Partial Public Class clsCommunicationInterface
             m_clsMXLogging.UpdateActivityLog(921065, "Getting json settings from stream.", 3, 4)
 
             Dim JsonSettings As JsonSerializerSettings = New JsonSerializerSettings()
-            JsonSettings.Formatting = Formatting.None
+            JsonSettings.Formatting = Newtonsoft.Json.Formatting.None
 
             ' Parsing the body twice gives two separate dictionaries, so edits to the working
             ' settings never change the original copy kept beside it.

@@ -56,7 +56,7 @@ Partial Public Class clsFastDictationWebSocket
 
     Public Property NonVocalCommandPositions As New List(Of clsFastDictationWebSocket.NonVocalCommandPosition)
 
-    Public Property SendingAudioInProcess As Boolean
+    'Public Property SendingAudioInProcess As Boolean
 
     Private m_queComboBoxUpdateDurationQueue As New Queue(Of VoiceCommandPosition)
 

@@ -785,7 +785,7 @@ Partial Public Class clsFastDictationWebSocket
                 ' Voice commands take precedence, so when they are set, mid-dictation commands are
                 ' not built. Each command text is also its id, and every command gets weight 10.
                 Dim commandItemList As New List(Of clsWebSocketMessage.clsCommands)
-                For Each command In m_lstVoiceCommandWebsocketList
+                For Each command As String In m_lstVoiceCommandWebsocketList
                     Dim voiceCommand As New clsWebSocketMessage.clsCommands
                     voiceCommand.commandId = command
                     voiceCommand.commandPhrase = Normalize(command)

@@ -240,7 +240,7 @@ Partial Public Class clsFastDictationWebSocket
                                         intAddMarkerCount = CShort(intAddMarkerCount + 1)
                                         Dim continueFlag As Boolean = False
                                         SyncLock m_lstMidDictationCommands
-                                            Dim legalEntities = From s In m_lstMidDictationCommands Where s.SegmentAndCommandID = _clsWebSocketMessage.SegmentAndCommandID Order By (s.AudioOffset) Select s
+                                            Dim legalEntities = (From s In m_lstMidDictationCommands Where s.SegmentAndCommandID = _clsWebSocketMessage.SegmentAndCommandID Order By (s.AudioOffset) Select s).ToList
                                             If legalEntities.Count > 0 Then
                                                 ' No recognized words in this segment, so whatever
                                                 ' text came without markers is replaced by the
@@ -438,7 +438,7 @@ Partial Public Class clsFastDictationWebSocket
                                         intAddMarkerCount = CShort(intAddMarkerCount + 1)
                                         Dim continueFlag As Boolean = False
                                         SyncLock m_lstMidDictationCommands
-                                            Dim legalEntities = From s In m_lstMidDictationCommands Order By s.AudioOffset Select s
+                                            Dim legalEntities = (From s In m_lstMidDictationCommands Order By s.AudioOffset Select s).ToList
                                             If legalEntities.Count > 0 Then
                                                 If legalEntities.Item(0).AudioOffset <= _clsWebSocketMessage.data.includedTime Then
                                                     ' With no markers, the text becomes the ID alone,

@@ -18,7 +18,7 @@ Partial Public Class clsFastDictationWebSocket
 
     Private m_blnLastSegmentEndedWithNumberFollowedByCommand As Boolean
 
-    Public Property VoiceCommandPositions As List(Of VoiceCommandPosition)
+    'Public Property VoiceCommandPositions As List(Of VoiceCommandPosition)
 
     Private WithEvents m_wbsWebSocket As WebSocket
 
@@ -36,7 +36,7 @@ Partial Public Class clsFastDictationWebSocket
         m_dtDiscardTime = Nothing
     End Sub
 
-    Public Property NonVocalCommandPositions As List(Of NonVocalCommandPosition)
+    'Public Property NonVocalCommandPositions As List(Of NonVocalCommandPosition)
 
     ''' <summary>
     ''' Sums DurationMS over all positions and returns 0 for an empty list. NonVocalCommandPositions

@@ -492,6 +492,7 @@ Partial Public Class clsCommunicationInterface
                 ' The refresh stamps and the Local copies below are set only after a full
                 ' successful load. A failed or partial load leaves them unchanged.
                 LastShortcutRefreshTime = Now.ToUniversalTime
+                m_clsShortcutsAndFolders.LastShortcutRefreshTime = LastShortcutRefreshTime
                 ' Milliseconds since the Unix epoch in UTC. For example, 1970-01-01 00:00:01 UTC
                 ' gives 1000.
                 LastShortcutRefreshTimems = CLng((System.DateTime.UtcNow() - New DateTime(1970, 1, 1)).TotalMilliseconds)

@@ -705,7 +705,7 @@ Partial Public Class clsFastDictationWebSocket
             If blnNoAudioFound = True Then
                 Dim t As New Threading.Thread(
                       Sub()
-                          RaiseEvent ProcessFastDictationError(1013, "No Audio From Audio Device")
+                          ProcessFastDictationError(1013, "No Audio From Audio Device")
                       End Sub)
 
                 t.Start()

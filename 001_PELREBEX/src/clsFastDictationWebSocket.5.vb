@@ -723,8 +723,8 @@ Partial Public Class clsFastDictationWebSocket
                                         m_clsMXLogging.UpdateActivityLog(922257, "Last Marker Time:=" & _clsWebSocketMessage.data.markers.Item(_clsWebSocketMessage.data.markers.Count - 1).audioStart & ", Adjusted:=" & GetAdjustedAudioStart(_clsWebSocketMessage.data.markers.Item(_clsWebSocketMessage.data.markers.Count - 1).audioStart) & ", AudioProcessedTime:=" & m_dtAudioProcessedTime.ToString("yyyy-MM-dd HH:mm:ss.fff"), 5, 4)
                                     End If
                                 Else
-                                    Dim dtWordMarkerStartTime As DateTime
-                                    Dim dtWordMarkerEndTime As DateTime
+                                    'Dim dtWordMarkerStartTime As DateTime
+                                    'Dim dtWordMarkerEndTime As DateTime
                                     Dim strFinalCommandID As String = ""
                                     Dim intFinalVoiceCommandID As Integer = 0
                                     ' The GetIndicatorsDisplayedEvent handler sets this ByRef
@@ -817,7 +817,7 @@ Partial Public Class clsFastDictationWebSocket
                                     Dim strSelectThroughTextToRaise As String = String.Empty
                                     Dim intPastTextToRemoveTotal As Short = 0
                                     Dim dblFullAudioLength As Decimal = 0
-                                    Dim dtLastUtterancePositionEndTime As DateTime = Nothing
+                                    dtLastUtterancePositionEndTime = Nothing
                                     Dim intCommandLengthInWords As Integer = 0
                                     Dim dtCommandAudioStartTime As DateTime = Nothing
                                     Dim dtLastMarkerEndTime As DateTime = Nothing

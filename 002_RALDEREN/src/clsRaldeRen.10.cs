@@ -1,11 +1,11 @@
-using RALDEREN.CoreAudio;
+using NAudio.CoreAudioApi;
 using RALDEREN.Opus.Oggfile;
-using RALDEREN.Opus.OpusWrapper;
+using Concentus.Structs; using Concentus.Enums;
 using RALDEREN.Opus.WebmFile;
 using RALDEREN.Policy;
 using RALDEREN.Vorbis;
-using RALDEREN.Wave;
-using RALDEREN.Wave.SampleProviders;
+using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
 using MXLOGGING;
 using System;
 using System.Collections.Generic;
@@ -56,12 +56,12 @@ namespace RALDEREN
                 {
                     // The buffer goes to the encoder as is, so it must already be one channel of
                     // 16-bit PCM at 16 kHz, the form EncodeWebmFile prepares.
-                    OpusEncoder encoder = OpusEncoder.Create(16000, 1, Opus.OpusWrapper.Application.Voip);
+                    OpusEncoder encoder = new OpusEncoder(16000, 1, OpusApplication.OPUS_APPLICATION_VOIP);
                     // Under VBR 24,000 bit/s is an average: about 3,000 bytes per second, so a
                     // minute of speech comes to roughly 180 KB.
                     encoder.Bitrate = 24000;
-                    encoder.MaxBandwidth = Bandwidth.SuperWideBand;
-                    encoder.VBR = true;
+                    encoder.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                    encoder.UseVBR = true;
 
                     OpusWebmWriteStream outputStream = new OpusWebmWriteStream(encoder, fs, 16000);
                     outputStream.WriteSamples(v_bytBuffer, 0, v_bytBuffer.Length);
@@ -142,10 +142,10 @@ namespace RALDEREN
                 // creates no new file.
                 using (FileStream fs = new FileStream(webmFileName, FileMode.Create))
                 {
-                    OpusEncoder encoder = OpusEncoder.Create(16000, 1, Opus.OpusWrapper.Application.Voip);
+                    OpusEncoder encoder = new OpusEncoder(16000, 1, OpusApplication.OPUS_APPLICATION_VOIP);
                     encoder.Bitrate = 24000;
-                    encoder.MaxBandwidth = Bandwidth.SuperWideBand;
-                    encoder.VBR = true;
+                    encoder.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                    encoder.UseVBR = true;
 
 
                     OpusWebmWriteStream outputStream = new OpusWebmWriteStream(encoder, fs, 16000);

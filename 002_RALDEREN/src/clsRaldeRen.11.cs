@@ -2,14 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using RALDEREN.Wave;
-using RALDEREN.CoreAudio;
+using NAudio; using NAudio.Wave;
+using NAudio.CoreAudioApi;
 using System.IO;
 using System.Timers;
-using RALDEREN.Wave.SampleProviders;
+using NAudio.Wave.SampleProviders;
 using System.Windows.Forms;
 using System.Threading;
-using RALDEREN.Utils;
+using NAudio.Utils;
 using System.Security.Cryptography;
 
 namespace RALDEREN

@@ -1,12 +1,12 @@
 using System;
 using System.Collections.Generic;
 using System.Text;
-using RALDEREN.Wave;
+using NAudio.Wave;
 using System.Threading;
-using RALDEREN.Wave.WaveOutputs;
-using RALDEREN.Wave.Compression;
+using NAudio.Wave;
+using NAudio.Wave.Compression;
 using System.IO;
-using RALDEREN.Wave.WaveStreams;
+using NAudio.Wave;
 using RALDEREN.Vorbis;
 using System.Drawing;
 using RALDEREN.Opus;

@@ -4,15 +4,15 @@ using System.Drawing;
 using System.IO;
 using System.Text.RegularExpressions;
 using System.Threading;
-using RALDEREN.CoreAudio;
+using NAudio.CoreAudioApi;
 using RALDEREN.Opus.Oggfile;
-using RALDEREN.Opus.OpusWrapper;
+using Concentus.Structs; using Concentus.Enums;
 using RALDEREN.Opus.WebmFile;
-using RALDEREN.Utils;
+using NAudio.Utils;
 using RALDEREN.Vorbis;
 using RALDEREN.Vorbis.OggVorbis;
-using RALDEREN.Wave;
-using RALDEREN.Wave.WaveStreams;
+using NAudio.Wave;
+using NAudio.Wave;
 using MXLOGGING;
 
 namespace RALDEREN

@@ -1,6 +1,6 @@
-using RALDEREN.Wave;
-using RALDEREN.Wave.SampleProviders;
-using RALDEREN.Utils;
+using NAudio; using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
+using NAudio.Utils;
 using RALDEREN.Vorbis;
 using RALDEREN.Opus.Oggfile;
 using RALDEREN.Opus.WebmFile;
@@ -291,7 +291,7 @@ namespace RALDEREN
                             MemoryStream standardMem = new MemoryStream();
                             // IgnoreDisposeStream keeps standardMem open when the writer is
                             // disposed, so its bytes can still be written to disk afterwards.
-                            WaveFileWriter standardWriter = new WaveFileWriter(new RALDEREN.Utils.IgnoreDisposeStream(standardMem), this.m_waveIn.WaveFormat);
+                            WaveFileWriter standardWriter = new WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(standardMem), this.m_waveIn.WaveFormat);
 
                             m_memWavStream.CopyTo(standardWriter);
 

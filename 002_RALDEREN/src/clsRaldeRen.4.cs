@@ -7,16 +7,16 @@ using System.Threading;
 
 using System.Windows.Forms;
 
-using RALDEREN.Opus.OpusWrapper;
+using Concentus.Structs; using Concentus.Enums;
 using RALDEREN.Opus.Oggfile;
 using RALDEREN.Opus.WebmFile;
 
-using RALDEREN.Utils;
+using NAudio.Utils;
 
 using RALDEREN.SoundTouch;
 
-using RALDEREN.Wave;
-using RALDEREN.Wave.SampleProviders;
+using NAudio; using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
 
 using RALDEREN.Vorbis;
 
@@ -343,7 +343,7 @@ m_rawSource.Seek(dblFFWRDSec);
                     // IgnoreDisposeStream lets wavOutStream survive the closing of this writer.
                     WaveFileWriter writer = new WaveFileWriter(new IgnoreDisposeStream(wavOutStream), new WaveFormat(16000, 16, 1));
 
-                    OpusOggReadStream oggInStream = new OpusOggReadStream(OpusDecoder.Create(16000, 1), m_memOGGStream);
+                    OpusOggReadStream oggInStream = new OpusOggReadStream(new OpusDecoder(16000, 1), m_memOGGStream);
 
                     while (oggInStream.HasNextPacket)
                     {
@@ -424,7 +424,7 @@ m_rawSource.Seek(dblFFWRDSec);
                         MemoryStream wavOutStream = new MemoryStream();
                         WaveFileWriter writer = new WaveFileWriter(new IgnoreDisposeStream(wavOutStream), new WaveFormat(16000, 16, 1));
 
-                        OpusDecoder oDecoder2 = OpusDecoder.Create(16000, 1);
+                        OpusDecoder oDecoder2 = new OpusDecoder(16000, 1);
 
                         m_memOGGStream.Position = 0;
                         OpusWebmReadStream oggInStream = new OpusWebmReadStream(oDecoder2, m_memOGGStream);

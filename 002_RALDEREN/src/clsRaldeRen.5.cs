@@ -3,11 +3,11 @@ using System.IO;
 using RALDEREN.Lame;
 using RALDEREN.Opus.Oggfile;
 using RALDEREN.Opus.WebmFile;
-using RALDEREN.Wave.SampleProviders;
-using RALDEREN.Opus.OpusWrapper;
-using RALDEREN.Utils;
+using NAudio.Wave.SampleProviders;
+using Concentus.Structs; using Concentus.Enums;
+using NAudio.Utils;
 using MXLOGGING;
-using RALDEREN.Wave.Compression;
+using NAudio.Wave.Compression;
 
 using RALDEREN.Vorbis;
 using RALDEREN.Vorbis.OggVorbis;
@@ -23,8 +23,8 @@ namespace RALDEREN
         /// </summary>
         private bool LoadMp3Wav(string v_strInputFileName)
         {
-            RALDEREN.Wave.Mp3FileReader mp3Reader = null;
-            RALDEREN.Wave.WaveStream converted = null;
+            NAudio.Wave.Mp3FileReader mp3Reader = null;
+            NAudio.Wave.WaveStream converted = null;
             MemoryStream memMP3EncodedData = null;
             byte[] bytMp3Buffer = null;
 
@@ -34,7 +34,7 @@ namespace RALDEREN
             {                
                 using (MemoryStream memInBuff = new MemoryStream(System.IO.File.ReadAllBytes(v_strInputFileName)))
                 {
-                    using (RALDEREN.Wave.StreamMediaFoundationReader readerInput = new RALDEREN.Wave.StreamMediaFoundationReader(memInBuff))
+                    using (NAudio.Wave.StreamMediaFoundationReader readerInput = new NAudio.Wave.StreamMediaFoundationReader(memInBuff))
                     {
                         // The decoded length comes from the reader, and the whole output is read
                         // in a single call.
@@ -45,7 +45,7 @@ namespace RALDEREN
                         memMP3EncodedData = new MemoryStream();
                         // IgnoreDisposeStream keeps m_memWavStream open when m_memWriter is
                         // disposed.
-                        m_memWriter = new RALDEREN.Wave.WaveFileWriter(new RALDEREN.Utils.IgnoreDisposeStream(m_memWavStream), readerInput.WaveFormat);
+                        m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), readerInput.WaveFormat);
                         memMP3EncodedData.Write(bytMp3Buffer, 0, bytMp3Buffer.Length);
 
                         //It takes some wav format info from the beginning of the mp3 file, which we need to take out
@@ -54,15 +54,15 @@ namespace RALDEREN
                         memMP3EncodedData.CopyTo(m_memWriter);
                         memMP3EncodedData.Flush();
 
-                        m_rawSource = new RALDEREN.Wave.RawSourceWaveStream(m_memWavStream, readerInput.WaveFormat);
+                        m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, readerInput.WaveFormat);
 
                         return true;
                     }
                 }
             }
-            catch (RALDEREN.Wave.MmException ex)
+            catch (NAudio.MmException ex)
             {
-                if (ex.Result == RALDEREN.Wave.MmResult.NoDriver)
+                if (ex.Result == NAudio.MmResult.NoDriver)
                 {
                     Globals.clsMxLogging.UpdateActivityLog(940683, "There is no driver for the conversion available", Globals.cnsLevelWeight1, 4);
                     return false;
@@ -105,25 +105,25 @@ namespace RALDEREN
         /// </summary>
         public bool LoadTrueSpeech(string v_strInputFileName)
         {
-            RALDEREN.Wave.WaveStream mss = null;
-            RALDEREN.Wave.WaveStream converted = null;
+            NAudio.Wave.WaveStream mss = null;
+            NAudio.Wave.WaveStream converted = null;
             byte[] bytTSBuffer;
             // The output format is fixed here rather than taken from the decoded stream.
-            RALDEREN.Wave.WaveFormat outFormat = new RALDEREN.Wave.WaveFormat(8000, 16, 1);
+            NAudio.Wave.WaveFormat outFormat = new NAudio.Wave.WaveFormat(8000, 16, 1);
 
             Globals.clsMxLogging.UpdateActivityLog(940444, "Enter", Globals.cnsLevelWeight0);
             
             try
             {
-                mss = new RALDEREN.Wave.WaveFileReader(v_strInputFileName);
-                converted = RALDEREN.Wave.WaveFormatConversionStream.CreatePcmStream(mss);
+                mss = new NAudio.Wave.WaveFileReader(v_strInputFileName);
+                converted = NAudio.Wave.WaveFormatConversionStream.CreatePcmStream(mss);
 
                 bytTSBuffer = new byte[converted.Length];
                 converted.Position = 0;
                 converted.Read(bytTSBuffer, 0, bytTSBuffer.Length);
 
                 MemoryStream tsTestData = new MemoryStream();
-                m_memWriter = new RALDEREN.Wave.WaveFileWriter(new RALDEREN.Utils.IgnoreDisposeStream(m_memWavStream), outFormat);
+                m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), outFormat);
 
                 tsTestData.Write(bytTSBuffer, 0, bytTSBuffer.Length);
 
@@ -133,13 +133,13 @@ namespace RALDEREN
                 tsTestData.CopyTo(m_memWriter);
                 tsTestData.Flush();
 
-                m_rawSource = new RALDEREN.Wave.RawSourceWaveStream(m_memWavStream, outFormat);
+                m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, outFormat);
                 
                 return true;
             }
-            catch (RALDEREN.Wave.MmException ex)
+            catch (NAudio.MmException ex)
             {
-                if (ex.Result == RALDEREN.Wave.MmResult.NoDriver)
+                if (ex.Result == NAudio.MmResult.NoDriver)
                 {
                     Globals.clsMxLogging.UpdateActivityLog(940442, "There is no driver for the TrueSpeech conversion available", Globals.cnsLevelWeight1, 4);
                     return false;
@@ -201,9 +201,9 @@ namespace RALDEREN
             {
                 // Only the header is read here. The reader is closed before the file is opened
                 // again for resampling.
-                using (RALDEREN.Wave.WaveFileReader incoming = new RALDEREN.Wave.WaveFileReader(v_strInputFileName))
+                using (NAudio.Wave.WaveFileReader incoming = new NAudio.Wave.WaveFileReader(v_strInputFileName))
                 {
-                    if (incoming.WaveFormat.Encoding != RALDEREN.Wave.WaveFormatEncoding.Pcm)
+                    if (incoming.WaveFormat.Encoding != NAudio.Wave.WaveFormatEncoding.Pcm)
                     {
                         blnFormatWav = false;
                     }
@@ -230,11 +230,11 @@ namespace RALDEREN
                     {
                         //Convert it to 8 bit 8k
                         Globals.clsMxLogging.UpdateActivityLog(940238, "ReSample file", Globals.cnsLevelWeight0);
-                        using (RALDEREN.Wave.AudioFileReader incomingFile = new RALDEREN.Wave.AudioFileReader(v_strInputFileName, false))
+                        using (NAudio.Wave.AudioFileReader incomingFile = new NAudio.Wave.AudioFileReader(v_strInputFileName, false))
                         {
-                            SampleToWaveProvider8 swp = new SampleToWaveProvider8(new RALDEREN.Wave.SampleProviders.WdlResamplingSampleProvider(incomingFile, 8000));
+                            SampleToWaveProvider8 swp = new SampleToWaveProvider8(new NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(incomingFile, 8000));
 
-                            using (RALDEREN.Wave.WaveFileWriter waveWriter = new RALDEREN.Wave.WaveFileWriter(strTempFilename, swp.WaveFormat))
+                            using (NAudio.Wave.WaveFileWriter waveWriter = new NAudio.Wave.WaveFileWriter(strTempFilename, swp.WaveFormat))
                             {
                                 // The buffer holds one second of output, so each Read returns at
                                 // most that much: 8000 bytes at 8 kHz 8-bit mono. A Read of 0 ends
@@ -261,11 +261,11 @@ namespace RALDEREN
                     if (intSampleRate != 16000)
                     {
                         Globals.clsMxLogging.UpdateActivityLog(940197, "ReSample file", Globals.cnsLevelWeight0);
-                        using (RALDEREN.Wave.AudioFileReader incomingFile = new RALDEREN.Wave.AudioFileReader(v_strInputFileName, false))
+                        using (NAudio.Wave.AudioFileReader incomingFile = new NAudio.Wave.AudioFileReader(v_strInputFileName, false))
                         {
-                            SampleToWaveProvider16 swp = new SampleToWaveProvider16(new   RALDEREN.Wave.SampleProviders.WdlResamplingSampleProvider(incomingFile, 16000));
+                            SampleToWaveProvider16 swp = new SampleToWaveProvider16(new   NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(incomingFile, 16000));
 
-                            using (RALDEREN.Wave.WaveFileWriter waveWriter = new RALDEREN.Wave.WaveFileWriter(strTempFilename, swp.WaveFormat))
+                            using (NAudio.Wave.WaveFileWriter waveWriter = new NAudio.Wave.WaveFileWriter(strTempFilename, swp.WaveFormat))
                             {
                                 // One second at 16 kHz 16-bit mono is 32000 bytes.
                                 byte[] bytWAVBuffer = new byte[swp.WaveFormat.AverageBytesPerSecond];
@@ -383,7 +383,7 @@ namespace RALDEREN
 
             try
             {
-                AcmStream cvtStream = new AcmStream(new RALDEREN.Wave.WaveFormat(8000, 16, 1), new RALDEREN.Wave.WaveFormat(16000, 16, 1));
+                AcmStream cvtStream = new AcmStream(new NAudio.Wave.WaveFormat(8000, 16, 1), new NAudio.Wave.WaveFormat(16000, 16, 1));
 
                 // The input must fit in SourceBuffer. A longer one makes BlockCopy throw, and the
                 // method then returns null.
@@ -409,13 +409,13 @@ namespace RALDEREN
         /// <summary>
         /// Returns Unknown when the file cannot be opened or read as WAV.
         /// </summary>
-        public RALDEREN.Wave.WaveFormatEncoding GetWaveInfo(string v_strInputFileName)
+        public NAudio.Wave.WaveFormatEncoding GetWaveInfo(string v_strInputFileName)
         {
-            RALDEREN.Wave.WaveFormatEncoding ret = RALDEREN.Wave.WaveFormatEncoding.Unknown;
+            NAudio.Wave.WaveFormatEncoding ret = NAudio.Wave.WaveFormatEncoding.Unknown;
 
             try
             {
-                using (RALDEREN.Wave.WaveFileReader input = new RALDEREN.Wave.WaveFileReader(v_strInputFileName))
+                using (NAudio.Wave.WaveFileReader input = new NAudio.Wave.WaveFileReader(v_strInputFileName))
                 {
                     ret = input.WaveFormat.Encoding;
                 }
@@ -434,19 +434,19 @@ namespace RALDEREN
         {
             try
             {
-                using (RALDEREN.Wave.WaveFileReader input = new RALDEREN.Wave.WaveFileReader(strInputFileName))
+                using (NAudio.Wave.WaveFileReader input = new NAudio.Wave.WaveFileReader(strInputFileName))
                 {
                     // CreatePcmStream asks ACM for a PCM format for the input. NoDriver means no
                     // codec for the input format is installed.
-                    using (RALDEREN.Wave.WaveStream converted = RALDEREN.Wave.WaveFormatConversionStream.CreatePcmStream(input))
+                    using (NAudio.Wave.WaveStream converted = NAudio.Wave.WaveFormatConversionStream.CreatePcmStream(input))
                     {
-                        RALDEREN.Wave.WaveFileWriter.CreateWaveFile(strOutputFileName, converted);
+                        NAudio.Wave.WaveFileWriter.CreateWaveFile(strOutputFileName, converted);
                     }
                 }
             }
-            catch (RALDEREN.Wave.MmException ex)
+            catch (NAudio.MmException ex)
             {
-                if (ex.Result == RALDEREN.Wave.MmResult.NoDriver)
+                if (ex.Result == NAudio.MmResult.NoDriver)
                 {
                     Globals.clsMxLogging.UpdateActivityLog(940386, "There is no driver for the CELP conversion available", Globals.cnsLevelWeight1, 4);
                     return false;
@@ -470,7 +470,7 @@ namespace RALDEREN
 
             try
             {
-                using (RALDEREN.Wave.AudioFileReader input = new RALDEREN.Wave.AudioFileReader(strInputFileName, false))
+                using (NAudio.Wave.AudioFileReader input = new NAudio.Wave.AudioFileReader(strInputFileName, false))
                 {
                     using (RALDEREN.Lame.LameMP3FileWriter output = new RALDEREN.Lame.LameMP3FileWriter(strOutputFileName, input.WaveFormat, _bitRate, null))
                     {
@@ -498,9 +498,9 @@ namespace RALDEREN
                 // The whole file is loaded into memory before Media Foundation decodes it.
                 using (MemoryStream memInBuff = new MemoryStream(System.IO.File.ReadAllBytes(strInputFileName)))
                 {
-                    using (RALDEREN.Wave.StreamMediaFoundationReader readerInput = new RALDEREN.Wave.StreamMediaFoundationReader(memInBuff))
+                    using (NAudio.Wave.StreamMediaFoundationReader readerInput = new NAudio.Wave.StreamMediaFoundationReader(memInBuff))
                     {
-                        RALDEREN.Wave.WaveFileWriter.CreateWaveFile(strOutputFileName, readerInput);
+                        NAudio.Wave.WaveFileWriter.CreateWaveFile(strOutputFileName, readerInput);
                     }
                 }
             }
@@ -529,8 +529,8 @@ namespace RALDEREN
 
                 if (m_blnBoost)
                 {
-                    m_bufferedWaveProvider = new RALDEREN.Wave.BufferedWaveProvider(new RALDEREN.Wave.WaveFormat());
-                    m_volumeWaveProvider16 = new RALDEREN.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                    m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new NAudio.Wave.WaveFormat());
+                    m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                     m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                 }
 
@@ -591,7 +591,7 @@ namespace RALDEREN
                             // The remnant gets its own WAV header in m_memWriter's format.
                             // IgnoreDisposeStream keeps m_memRemnantStream open when this writer
                             // is disposed.
-                            m_memRemWriter = new RALDEREN.Wave.WaveFileWriter(new RALDEREN.Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
+                            m_memRemWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
                             m_memRemWriter.Write(bytWAV, 0, bytWAV.Length);
 
                             // Truncating at Position drops the tail now held in
@@ -719,8 +719,8 @@ namespace RALDEREN
 
                 if (m_blnBoost)
                 {
-                    m_bufferedWaveProvider = new RALDEREN.Wave.BufferedWaveProvider(m_waveIn.WaveFormat);
-                    m_volumeWaveProvider16 = new RALDEREN.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                    m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(m_waveIn.WaveFormat);
+                    m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                     m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                 }
 
@@ -807,10 +807,10 @@ namespace RALDEREN
                             // This sets up Opus for 16 kHz mono in VoIP mode at 24 kbps with VBR.
                             // Bandwidth is capped at super-wideband, though a 16 kHz input holds
                             // nothing above 8 kHz.
-                            m_OpusWebmEncode = OpusEncoder.Create(16000, 1, Application.Voip);
+                            m_OpusWebmEncode = new OpusEncoder(16000, 1, OpusApplication.OPUS_APPLICATION_VOIP);
                             m_OpusWebmEncode.Bitrate = 24000;
-                            m_OpusWebmEncode.MaxBandwidth = Bandwidth.SuperWideBand;
-                            m_OpusWebmEncode.VBR = true;
+                            m_OpusWebmEncode.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                            m_OpusWebmEncode.UseVBR = true;
                             m_WebmOpusOut = new OpusWebmWriteStream(m_OpusWebmEncode, m_memOGGStream, 16000);
 
                         }
@@ -863,8 +863,8 @@ namespace RALDEREN
 
                 if (m_blnBoost)
                 {
-                    m_bufferedWaveProvider = new RALDEREN.Wave.BufferedWaveProvider(m_waveIn.WaveFormat);
-                    m_volumeWaveProvider16 = new RALDEREN.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                    m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(m_waveIn.WaveFormat);
+                    m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                     m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                 }
 
@@ -877,7 +877,7 @@ namespace RALDEREN
                         m_memWavStream = new MemoryStream();
                     }
 
-                    m_memWriter = new RALDEREN.Wave.WaveFileWriter(new RALDEREN.Utils.IgnoreDisposeStream(m_memWavStream), m_waveIn.WaveFormat);
+                    m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), m_waveIn.WaveFormat);
                 } 
                
 
@@ -961,7 +961,7 @@ namespace RALDEREN
                     System.Array.Copy(bytOrig, m_lngInsPos, bytWAV, 0, (int)bytOrig.Length - m_lngInsPos);
 
                     m_memRemnantStream = new MemoryStream();
-                    m_memRemWriter = new RALDEREN.Wave.WaveFileWriter(new RALDEREN.Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
+                    m_memRemWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
                     m_memRemWriter.Write(bytWAV, 0, bytWAV.Length);
 
                     m_memWavStream.SetLength(m_lngInsPos);
@@ -976,10 +976,10 @@ namespace RALDEREN
                     // this recording.
                     m_blnUseExpertOGG = false;
 
-                    m_stOpusEncode = OpusEncoder.Create(16000, 1, Application.Voip);
+                    m_stOpusEncode = new OpusEncoder(16000, 1, OpusApplication.OPUS_APPLICATION_VOIP);
                     m_stOpusEncode.Bitrate = 24000;
-                    m_stOpusEncode.MaxBandwidth = Bandwidth.SuperWideBand;
-                    m_stOpusEncode.VBR = true;
+                    m_stOpusEncode.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                    m_stOpusEncode.UseVBR = true;
 
                     OpusTags sTags = new OpusTags();
 
@@ -992,10 +992,10 @@ namespace RALDEREN
                 else if(m_blnUseWebmAudio) 
                 {
                     m_blnUseExpertOGG = false;
-                    m_OpusWebmEncode = OpusEncoder.Create(16000, 1, Application.Voip);
+                    m_OpusWebmEncode = new OpusEncoder(16000, 1, OpusApplication.OPUS_APPLICATION_VOIP);
                     m_OpusWebmEncode.Bitrate = 24000;
-                    m_OpusWebmEncode.MaxBandwidth = Bandwidth.SuperWideBand;
-                    m_OpusWebmEncode.VBR = true;
+                    m_OpusWebmEncode.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                    m_OpusWebmEncode.UseVBR = true;
                     m_WebmOpusOut = new OpusWebmWriteStream(m_OpusWebmEncode, m_memOGGStream, 16000);
                 }
                 else                                     

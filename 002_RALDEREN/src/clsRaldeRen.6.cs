@@ -1,5 +1,5 @@
-using RALDEREN.Wave;
-using RALDEREN.Wave.SampleProviders;
+using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
 using System;
 using System.Diagnostics;
 using System.IO;
@@ -7,7 +7,7 @@ using System.Linq;
 using System.Threading;
 using System.Timers;
 using static RALDEREN.clsRaldeRen;
-using WaveFormat = RALDEREN.Wave.WaveFormat;
+using WaveFormat = NAudio.Wave.WaveFormat;
 
 namespace RALDEREN
 {
@@ -29,7 +29,7 @@ namespace RALDEREN
 
                 try
                 {
-                    m_waveInDevice = CoreAudio.WasapiCapture.GetDefaultCaptureDevice();
+                    m_waveInDevice = NAudio.CoreAudioApi.WasapiCapture.GetDefaultCaptureDevice();
                     Globals.clsMxLogging.UpdateActivityLog(MXLOGGING.LoggingEventID.RALDEREN_OPEN_WIN_DEVICE, "Opening Wave in Device - " + m_waveInDevice.DeviceFriendlyName.ToString(), (short)MXLOGGING.logDebugInfoLevel.LEVEL_MIN_KEY);
 
                     // Setup OnVolumeChange Event handler

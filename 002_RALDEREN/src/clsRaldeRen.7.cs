@@ -3,15 +3,15 @@ using System.Linq;
 using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
-using RALDEREN.CoreAudio;
+using NAudio.CoreAudioApi;
 using RALDEREN.Utility;
-using RALDEREN.Wave;
-using RALDEREN.Wave.SampleProviders;
+using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
 using System.Text.RegularExpressions;
 using RALDEREN.Opus.Oggfile;
 using RALDEREN.Opus.WebmFile;
-using RALDEREN.Opus.OpusWrapper;
-using RALDEREN.Utils;
+using Concentus.Structs; using Concentus.Enums;
+using NAudio.Utils;
 using RALDEREN.Vorbis;
 using static RALDEREN.Globals;
 using RALDEREN.Opus;
@@ -646,7 +646,7 @@ namespace RALDEREN
 
                 using (var fileStream = new FileStream(strFileName, FileMode.Open))
 				{
-					var stream = new OpusOggReadStream(OpusDecoder.Create(16000, 1), fileStream);
+					var stream = new OpusOggReadStream(new OpusDecoder(16000, 1), fileStream);
 					while (stream.HasNextPacket)
 					{
 						byte[] packet = stream.DecodeNextPacket();
@@ -739,7 +739,7 @@ namespace RALDEREN
 
                 using (var fileStream = new MemoryStream(File.ReadAllBytes(strFileName)))
                 {
-                    var stream = new OpusWebmReadStream(OpusDecoder.Create(16000, 1), fileStream);
+                    var stream = new OpusWebmReadStream(new OpusDecoder(16000, 1), fileStream);
                     while (stream.HasNextPacket)
                     {
                         byte[] packet = stream.DecodeNextPacket();

@@ -1,7 +1,7 @@
 namespace RALDEREN
 {
-    using RALDEREN.Utils;
-    using RALDEREN.Wave;
+    using NAudio.Utils;
+    using NAudio.Wave;
     using System;
     using System.Collections.Generic;
     using System.Diagnostics;
@@ -167,13 +167,13 @@ namespace RALDEREN
                         // writer be disposed without closing m_memWavStream.
                         if (m_memWriter == null)
                         {
-                            m_memWriter = new Wave.WaveFileWriter(new Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat());
+                            m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat());
                         }
                         if (m_rawSource == null)
                         {
                             // The raw source reads from the same m_memWavStream that the writer
                             // fills.
-                            m_rawSource = new Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                            m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
                         }
 
                         if (!InDictation)
@@ -183,8 +183,8 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new Wave.BufferedWaveProvider(new WaveFormat());
-                            m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
 
@@ -245,8 +245,8 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new Wave.BufferedWaveProvider(new WaveFormat());
-                            m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
 
@@ -299,18 +299,18 @@ namespace RALDEREN
                                 // Remote shortcuts use the uLaw format for both the boost buffer
                                 // and the writer. Local shortcuts use the default format and
                                 // create no writer here, so m_memWriter stays whatever it was.
-                                m_bufferedWaveProvider = new Wave.BufferedWaveProvider(Globals.uLawFormat);
-                                m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                                m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(Globals.uLawFormat);
+                                m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                                 m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                             }
-                            m_memWriter = new Wave.WaveFileWriter(new Utils.IgnoreDisposeStream(m_memULawStream), Globals.uLawFormat);
+                            m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memULawStream), Globals.uLawFormat);
                         }
                         else
                         {
                             if (m_blnBoost)
                             {
-                                m_bufferedWaveProvider = new Wave.BufferedWaveProvider(new WaveFormat());
-                                m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                                m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                                m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                                 m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                             }
                         }
@@ -370,8 +370,8 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new Wave.BufferedWaveProvider(new WaveFormat());
-                            m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
 
@@ -436,7 +436,7 @@ namespace RALDEREN
                         VolumeAggregator.NotificationCount = 16000 / 10; // 16000/10 = 100 msec's
                         m_tmrTuningCheck = new System.Timers.Timer();
                         m_tmrTuningLength = new System.Timers.Timer();
-                        m_memWriter = new Wave.WaveFileWriter(new Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat());
+                        m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat());
                         // The level check runs every 5 seconds. A separate 30 second timer bounds
                         // the overall tuning length.
                         m_tmrTuningCheck.Interval = 5000;
@@ -459,7 +459,7 @@ namespace RALDEREN
 
                         if (m_rawSource == null)
                         {
-                            m_rawSource = new Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                            m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
                         }
 
                         // Set to be in a Tuning Mode
@@ -470,8 +470,8 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new Wave.BufferedWaveProvider(new WaveFormat());
-                            m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
 
@@ -569,7 +569,7 @@ namespace RALDEREN
                 m_memRemnantStream = new MemoryStream();
                 // The remnant writer reuses the main writer's format, so the saved tail keeps the
                 // format of the recording.
-                m_memRemWriter = new Wave.WaveFileWriter(new Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
+                m_memRemWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
                 m_memRemWriter.Write(memRemBuffer, 0, memRemBuffer.Length);
 
                 // (5) trim the rest of the main stream from the position to the end of the stream.
@@ -609,7 +609,7 @@ namespace RALDEREN
                 // because we dont want the stream to go away.
                 if (m_rawSource == null)
                 {
-                    m_rawSource = new Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
                 }
 
                 // The raw source is rewound before its underlying stream is emptied.
@@ -652,12 +652,12 @@ namespace RALDEREN
                     // not reapplied.
                     if (m_bufferedWaveProvider == null)
                     {
-                        m_bufferedWaveProvider = new Wave.BufferedWaveProvider(new WaveFormat());
+                        m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
                     }
 
                     if (m_volumeWaveProvider16 == null)
                     {
-                        m_volumeWaveProvider16 = new Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
+                        m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                         m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                     }
                 }
@@ -978,7 +978,7 @@ namespace RALDEREN
                                             // Stream.CopyTo reads from the wav stream's current
                                             // Position to its end. The bytes pass through a new
                                             // writer so the output gets its own wave header.
-                                            WaveFileWriter memTempWrt = new WaveFileWriter(new Utils.IgnoreDisposeStream(memTemp), new WaveFormat());
+                                            WaveFileWriter memTempWrt = new WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(memTemp), new WaveFormat());
                                             m_memWavStream.CopyTo(memTempWrt);
                                             memTemp.Position = 0;
                                             memTempWrt.Flush();

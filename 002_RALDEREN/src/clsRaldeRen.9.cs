@@ -4,12 +4,12 @@ using System;
 using System.IO;
 using System.Text.RegularExpressions;
 
-using RALDEREN.Wave;
-using RALDEREN.Wave.Compression;
-using RALDEREN.Wave.SampleProviders;
+using NAudio.Wave;
+using NAudio.Wave.Compression;
+using NAudio.Wave.SampleProviders;
 using RALDEREN.Vorbis;
 using RALDEREN.Vorbis.OggVorbis;
-using RALDEREN.Opus.OpusWrapper;
+using Concentus.Structs; using Concentus.Enums;
 using RALDEREN.Opus.Oggfile;
 
 #endregion
@@ -991,13 +991,13 @@ namespace RALDEREN
 
                 using (FileStream fileStream = new FileStream(strTempFileName, FileMode.Create))
                 {
-                    OpusEncoder encoder = OpusEncoder.Create(16000,
+                    OpusEncoder encoder = new OpusEncoder(16000,
                                                           1,
-                                                          Application.Voip);
+                                                          OpusApplication.OPUS_APPLICATION_VOIP);
                     // Voice settings: 24 kbit/s variable bitrate, capped at super-wideband.
                     encoder.Bitrate = 24000;
-                    encoder.MaxBandwidth = Bandwidth.SuperWideBand;
-                    encoder.VBR = true;
+                    encoder.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                    encoder.UseVBR = true;
 
                     var opusTags = new OpusTags();
                     opusTags.Fields[opusTags.Comment] = "RALDEREN";
@@ -1062,12 +1062,12 @@ namespace RALDEREN
 
                 using (FileStream fileStream = new FileStream(strTempFileName, FileMode.Create))
                 {
-                    OpusEncoder encoder = OpusEncoder.Create(16000,
+                    OpusEncoder encoder = new OpusEncoder(16000,
                                                           1,
-                                                          Application.Voip);
+                                                          OpusApplication.OPUS_APPLICATION_VOIP);
                     encoder.Bitrate = 24000;
-                    encoder.MaxBandwidth = Bandwidth.SuperWideBand;
-                    encoder.VBR = true;
+                    encoder.MaxBandwidth = OpusBandwidth.OPUS_BANDWIDTH_SUPERWIDEBAND;
+                    encoder.UseVBR = true;
 
                     var opusTags = new OpusTags();
                     opusTags.Fields[opusTags.Comment] = "RALDEREN";

@@ -2,10 +2,10 @@
 using System;
 using System.IO;
 using Globals;
-using RALDEREN.Wave;
-using RALDEREN.Wave.SampleProviders;
-using RALDEREN.CoreAudio;
-using RALDEREN.Utils;
+using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
+using NAudio.CoreAudioApi;
+using NAudio.Utils;
 using MXWINDOWSCORE;
 using System.Threading;
 using System.Timers;
@@ -114,12 +114,12 @@ namespace RALDEREN
                 // initialize new device
                 if (m_enuDeviceEnumerator == null)
                 {
-                    m_enuDeviceEnumerator = new CoreAudio.MMDeviceEnumerator();
+                    m_enuDeviceEnumerator = new NAudio.CoreAudioApi.MMDeviceEnumerator();
                 }
                 else
                 {
                     m_enuDeviceEnumerator.Dispose();
-                    m_enuDeviceEnumerator = new CoreAudio.MMDeviceEnumerator();
+                    m_enuDeviceEnumerator = new NAudio.CoreAudioApi.MMDeviceEnumerator();
                 }
 
                 ChangeDefaultInputDevice(intSelectedItemIndex);
@@ -549,12 +549,12 @@ namespace RALDEREN
             {
                 if (m_enuDeviceEnumerator == null)
                 {
-                    m_enuDeviceEnumerator = new CoreAudio.MMDeviceEnumerator();
+                    m_enuDeviceEnumerator = new NAudio.CoreAudioApi.MMDeviceEnumerator();
                 }
                 else
                 {
                     m_enuDeviceEnumerator.Dispose();
-                    m_enuDeviceEnumerator = new CoreAudio.MMDeviceEnumerator();
+                    m_enuDeviceEnumerator = new NAudio.CoreAudioApi.MMDeviceEnumerator();
                 }
                 DeviceItem d;
                 MMDevice wvoutdev = m_enuDeviceEnumerator.GetDevice(m_lstOutputDevices[intSelectedItemIndex].Device.ID);

@@ -5,6 +5,7 @@ using System.Text.Json.Nodes;
 static class AccountApi
 {
     const string V = "/SCVmcServices";
+    public static readonly List<(string User, DateTime When)> Recoveries = new();
     static readonly string[] roleNames = { "dictation", "admin", "customeradmin", "transcriber", "shortcutdesigner", "readonly", "matching" };
 
     static JsonObject Credential(User u) => new()
@@ -70,7 +71,8 @@ static class AccountApi
             var u = f.TryGetValue("username", out var n) ? Store.User(n)
                   : f.TryGetValue("email", out var e) ? Store.S.Users.FirstOrDefault(x => string.Equals(x.Email, e, StringComparison.OrdinalIgnoreCase)) : null;
             if (u == null) return Results.Text("account not found", statusCode: 403);
-            lock (Store.Lock) u.PasswordChangeRequired = true;
+            // Where the service would mail a reset link, the stand-in keeps the request and logs it.
+            lock (Store.Lock) Recoveries.Add((u.Id, DateTime.UtcNow));
             Console.WriteLine($"password recovery requested for {u.Id} ({u.Email})");
             return Results.Text("Success");
         });
@@ -81,7 +83,7 @@ static class AccountApi
             if (err != null) return err;
             var t = Store.User(user);
             if (t == null) return Results.NotFound();
-            if (!(a.Id == Store.S.AdminUser.ToLowerInvariant() || Auth.MayAccount(a, t.Id, true)) || a.Id == t.Id) return Results.StatusCode(403);
+            if (!Auth.MayAccount(a, t.Id, true) || a.Id == t.Id) return Results.StatusCode(403);
             var f = await Web.Form(c);
             lock (Store.Lock) { t.Enabled = !f.TryGetValue("enabled", out var v) || v.ToLowerInvariant() == "true"; if (t.Enabled) t.Locked = false; }
             return Results.Text("Success");

@@ -27,7 +27,7 @@ public class DictationJob
     public string Pending = "";         // hypothesis for the speech not yet committed
     public bool AudioDone, Done;
     public string Error;                // set when the job failed (e.g. the audio was refused)
-    public double AudioSeconds;
+    public double AudioSeconds, Boundary;   // Boundary: the client asked for the text up to this second to be committed
     public string SubstitutedText, CorrectedText, CorrectionStatus = "new", CorrectionExternalId;
     public event Action Changed;
     readonly MemoryStream audio = new();
@@ -85,8 +85,9 @@ public class DictationJob
         lock (this)
         {
             AudioSeconds = seconds;
-            // An utterance is over once the audio runs on a second past it (or the audio is complete).
-            while (committed < utterances.Count && (complete || utterances[committed].End < seconds - 1.0))
+            // An utterance is over once the audio runs on a second past it (or the audio is complete, or the client asked
+            // for a boundary after it).
+            while (committed < utterances.Count && (complete || utterances[committed].End < seconds - 1.0 || utterances[committed].End <= Boundary))
                 Commit(utterances[committed++]);
             Pending = string.Join(" ", utterances.Skip(committed).Select(u => u.Text).Where(t => t != ""));
         }

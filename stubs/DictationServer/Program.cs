@@ -8,7 +8,11 @@
 //                "Bearer user:apikey") names an enabled, unlocked account; else the 401/403 IResult to return.
 //                Auth.Password(user, pw) / Auth.ApiKey(user, key) -> User or null (for WebSocket JSON credentials).
 //   Web          Web.Base(ctx) = absolute base URL ("https://localhost") for location headers;
-//                Web.Text(ctx) / Web.Bytes(ctx) / Web.Form(ctx) read the request body; Web.Created(ctx, path) = 201 + location.
+//                Web.Text(ctx) / Web.Bytes(ctx) / Web.Form(ctx) / Web.JsonBody(ctx) read the request body;
+//                Web.Created(ctx, path[, body]) = 201 + absolute location.
+// Routes outside /SCVmcServices mapped here: POST /SCFileserver/text, GET /SCFileserver/text/{id}, POST /scgrammar/{engine},
+// GET /scgrammar/{engine}/{id} (ListsApi; stored in Store.Files, so Store.FileAt(grammarUrl) gives the grammar).
+// Files: AccountApi (section 1), SettingsApi (2, 10, 11 log upload, 14), ShortcutApi (3), ListsApi (4, 5, 12 grammar, 13).
 using System.Collections.Concurrent;
 using System.Text;
 using System.Text.Json;
@@ -73,8 +77,6 @@ public class Org
 public class Settings
 {
     public string Version { get; set; } = "14.0.0";
-    public string AdminUser { get; set; }
-    public string AdminPassword { get; set; }
     public Org Organizations { get; set; }
     public List<User> Users { get; set; } = new();
     public Dictionary<string, Dictionary<string, string>> AccountProperties { get; set; } = new();

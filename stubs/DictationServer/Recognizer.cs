@@ -33,6 +33,20 @@ public static class Recognizer
         finally { File.Delete(input); }
     }
 
+    // The audio as MP3 (how the dictation history hands out audio), or null when it cannot be decoded.
+    public static byte[] ToMp3(byte[] audio, string format)
+    {
+        var pcm = ToPcm(audio, format);
+        if (pcm == null) return null;
+        var input = Path.GetTempFileName();
+        try
+        {
+            File.WriteAllBytes(input, pcm);
+            return Run("ffmpeg", $"-nostdin -loglevel quiet -f s16le -ar 16000 -ac 1 -i {input} -f mp3 pipe:1", out _);
+        }
+        finally { File.Delete(input); }
+    }
+
     public static double Seconds(byte[] pcm) => pcm == null ? 0 : pcm.Length / 32000.0;
 
     // Dictation: pocketsphinx with its US English language model; one Utterance per stretch of speech it finds.
@@ -46,20 +60,16 @@ public static class Recognizer
         return text;
     }
 
-    // Grammar-constrained recognition: which of the phrases was said. Phrases with words outside the recognizer's
-    // dictionary cannot be decoded against and are left out. Returns null when nothing fits.
-    public static Utterance Grammar(byte[] pcm, IEnumerable<string> phrases)
+    // Grammar-constrained recognition against a JSGF grammar: the words said, or null when nothing fits.
+    public static Utterance GrammarDecode(byte[] pcm, string jsgf)
     {
-        var usable = phrases.Select(Words).Where(p => p != "" && p.Split(' ').All(Known)).Distinct().ToList();
-        if (usable.Count == 0 || pcm == null) return null;
+        if (pcm == null || string.IsNullOrEmpty(jsgf)) return null;
         var gram = Path.GetTempFileName();
         try
         {
-            File.WriteAllText(gram, "#JSGF V1.0;\ngrammar items;\npublic <item> = " + string.Join(" | ", usable) + ";\n");
+            File.WriteAllText(gram, jsgf);
             var hit = Decode(pcm, $"-jsgf {gram}").Where(u => u.Words.Count > 0).ToList();
-            if (hit.Count == 0) return null;
-            var all = new Utterance { Words = hit.SelectMany(u => u.Words).ToList(), Start = hit[0].Start, End = hit[^1].End };
-            return all;
+            return hit.Count == 0 ? null : new Utterance { Words = hit.SelectMany(u => u.Words).ToList(), Start = hit[0].Start, End = hit[^1].End };
         }
         finally { File.Delete(gram); }
     }

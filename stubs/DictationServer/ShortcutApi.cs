@@ -170,7 +170,7 @@ static class ShortcutApi
                     return Fail(412, "a shortcut with this spoken form already exists");
                 var id = Store.NextId();
                 s["id"] = id; s["ownerType"] = o.Type; s["ownerId"] = o.Id; s["ownerName"] = o.Name;
-                s["uriPath"] = $"{V}/rest/shortcuts/{id}";
+                s["uriPath"] = $"{c.Request.Path}/{id}";
                 foreach (var k in new[] { "spokenForm", "writtenForm", "quickTypeName", "description", "internalNotes", "applicationParameters" }) s[k] ??= "";
                 s.Remove("readyonly"); s.Remove("favorite");
                 if (s["alternatives"] is not JsonArray) s["alternatives"] = new JsonArray();

@@ -1,0 +1,184 @@
+// Stand-in for the dictation service's shortcut matching (PROTOCOL section 12): grammar upload, raw shortcut audio, and the
+// matching service, which decodes the audio against the uploaded SRGS grammar with the recognizer.
+using System.Collections.Concurrent;
+using System.Security;
+using System.Text.RegularExpressions;
+using System.Xml;
+using System.Xml.Linq;
+
+static class DictationMatching
+{
+    // The latest grammar each user uploaded (a wireless microphone's recognition uses it).
+    public static readonly ConcurrentDictionary<string, string> LastGrammar = new();
+
+    public static void Map(WebApplication app)
+    {
+        app.MapPost("/scgrammar/{type}", async (HttpContext c, string type) =>
+        {
+            if (Auth.Check(c, out var u) is { } no) return no;
+            var xml = await Web.Text(c);
+            try { Grammar.Parse(xml); } catch (Exception e) { return Results.Text("grammar not accepted: " + e.Message, "text/plain", statusCode: 400); }
+            var path = Store.AddFile("/scgrammar/" + type, "text/xml", System.Text.Encoding.UTF8.GetBytes(xml));
+            LastGrammar[u.Id] = path;
+            return Web.Created(c, path);
+        });
+        app.MapGet("/scgrammar/{type}/{id}", (HttpContext c, string type, string id) =>
+            Auth.Check(c, out _) ?? (Store.FileAt($"/scgrammar/{type}/{id}") is { } f ? Results.Bytes(f.Data, f.ContentType) : Results.Text("grammar not found", "text/plain", statusCode: 404)));
+
+        // Raw audio described by X-Audio-* headers; more is appended through /suffix.
+        app.MapPost("/SCFileserver/audio/packageFromRawBytes", async (HttpContext c) =>
+        {
+            if (Auth.Check(c, out _) is { } no) return no;
+            var h = c.Request.Headers;
+            var type = h["X-Audio-Encoding"].ToString().ToUpperInvariant() switch
+            {
+                "ULAW" => "audio/basic",
+                "PCM" or "PCM_SIGNED" when h["X-Audio-Sample-Size"] == "16" && h["X-Audio-Sample-Rate"].ToString().StartsWith("16000") => "audio/L16;rate=16000",
+                _ => null,
+            };
+            if (type == null) return Results.Text("unsupported X-Audio-Encoding / sample format", "text/plain", statusCode: 400);
+            return Web.Created(c, DictationAudio.Add(type, await Web.Bytes(c)));
+        });
+        app.MapPost("/SCFileserver/audio/{id}/suffix", async (HttpContext c, string id) =>
+        {
+            if (Auth.Check(c, out _) is { } no) return no;
+            var path = "/SCFileserver/audio/" + id;
+            if (Store.FileAt(path) == null) return Results.Text($"audio {id} not found", "text/plain", statusCode: 404);
+            DictationAudio.Append(path, await Web.Bytes(c));
+            return Results.Text("", "text/plain");
+        });
+
+        app.MapPost("/matchingwebservice/form", async (HttpContext c) =>
+        {
+            if (Auth.Check(c, out _) is { } no) return no;
+            var f = await Web.Form(c);
+            var audio = Store.FileAt(f.GetValueOrDefault("audio-url"));
+            var grammar = Store.FileAt(f.GetValueOrDefault("grammar-url"));
+            if (audio == null) return Results.Text("audio not found", "text/plain", statusCode: 400);
+            if (grammar == null) return Results.Text("grammar not found", "text/plain", statusCode: 400);
+            int.TryParse(f.GetValueOrDefault("confidence-threshold", "0"), out var threshold);
+            var m = Match(audio, System.Text.Encoding.UTF8.GetString(grammar.Data));
+            c.Response.Headers["X-nvoq-command-id"] = Guid.NewGuid().ToString();
+            var url = SecurityElement.Escape(f["grammar-url"]);
+            var xml = m == null || m.Confidence < threshold
+                ? $"<?xml version=\"1.0\"?><result><interpretation confidence=\"{m?.Confidence ?? 0}\"><input><nomatch/></input></interpretation></result>"
+                : $"<?xml version=\"1.0\"?><result grammar=\"{url}\"><interpretation grammar=\"{url}\" confidence=\"{m.Confidence}\">"
+                  + $"<slot name=\"{m.Slot}\">{SecurityElement.Escape(m.Item)}</slot>"
+                  + (m.Slot == "itg" ? $"<data>{SecurityElement.Escape(m.Words)}</data>" : "")
+                  + $"<input mode=\"speech\">{SecurityElement.Escape(m.Slot == "SWI_literal" ? m.Item : m.Words)}</input></interpretation></result>";
+            return Results.Text(xml, "application/xml");
+        });
+    }
+
+    public record Result(string Item, string Slot, string Words, int Confidence);
+
+    // Decodes the audio against the grammar; the grammar item the words fit, with a confidence 0-100 (half the
+    // recognizer's own word confidence, half how many of the item's words free dictation also heard), or null.
+    public static Result Match(StoredFile audio, string grammarXml)
+    {
+        var pcm = Recognizer.ToPcm(audio.Data, DictationAudio.Format(audio.ContentType));
+        if (pcm == null) return null;
+        var g = Grammar.Parse(grammarXml);
+        var said = Recognizer.GrammarDecode(pcm, g.Jsgf);
+        if (said == null || said.Words.Count == 0) return null;
+        var words = said.Text;
+        var item = g.Items.FirstOrDefault(i => i.Pattern.IsMatch(words + " "));
+        if (item == null) return null;
+        var heard = Recognizer.Recognize(pcm).SelectMany(u => u.Words).Select(w => w.Word).ToHashSet();
+        var overlap = said.Words.Count(w => heard.Contains(w.Word)) / (double)said.Words.Count;
+        var conf = (int)Math.Round(50 * said.Words.Average(w => w.Confidence) + 50 * overlap);
+        return new Result(item.Text, item.Slot, words, conf);
+    }
+
+    // An SRGS grammar as the client writes it: its top alternatives, each with a regex over the recognized words, and the
+    // whole grammar in JSGF for the recognizer. Alternatives with words the recognizer does not know are left out.
+    public class Grammar
+    {
+        public record Item(string Text, string Slot, Regex Pattern);
+        public List<Item> Items = new();
+        public string Jsgf;
+
+        public static Grammar Parse(string xml)
+        {
+            var doc = XDocument.Load(XmlReader.Create(new StringReader(xml), new XmlReaderSettings { DtdProcessing = DtdProcessing.Ignore, XmlResolver = null }));
+            var ns = doc.Root.Name.Namespace;
+            var rules = doc.Root.Elements(ns + "rule").ToDictionary(r => (string)r.Attribute("id"));
+            var top = rules[(string)doc.Root.Attribute("root")];
+            // ROOT may only wrap a reference to the rule holding the alternatives.
+            while (top.Element(ns + "one-of") == null && top.Descendants(ns + "ruleref").FirstOrDefault() is { } rr && rules.TryGetValue(((string)rr.Attribute("uri")).TrimStart('#'), out var next))
+                top = next;
+            var g = new Grammar();
+            var jsgf = new Dictionary<string, string>();
+            string Rule(string id, int depth)
+            {
+                if (jsgf.TryGetValue(id, out var done)) return done == null ? null : $"<{Id(id)}>";
+                jsgf[id] = null;
+                var body = rules.TryGetValue(id, out var r) && depth < 10 ? Expand(r, depth) : null;
+                jsgf[id] = body;
+                return body == null ? null : $"<{Id(id)}>";
+            }
+            string Expand(XElement e, int depth)
+            {
+                var parts = new List<string>();
+                foreach (var n in e.Nodes())
+                {
+                    string p = null;
+                    if (n is XText t) { var w = Recognizer.Words(t.Value); if (w == "") continue; p = w.Split(' ').All(Recognizer.Known) ? w : null; }
+                    else if (n is XElement x && x.Name == ns + "tag") continue;
+                    else if (n is XElement o && o.Name == ns + "one-of")
+                    {
+                        var alts = o.Elements(ns + "item").Select(i => Expand(i, depth)).Where(a => a != null).ToList();
+                        p = alts.Count == 0 ? null : "(" + string.Join(" | ", alts) + ")";
+                    }
+                    else if (n is XElement i && i.Name == ns + "item")
+                    {
+                        var inner = Expand(i, depth);
+                        var rep = (string)i.Attribute("repeat") ?? "";
+                        p = inner == null ? (rep.StartsWith("0") ? "" : null) : rep == "" || rep == "1" ? "(" + inner + ")" : rep.StartsWith("0") ? "[" + inner + "]" : "(" + inner + ")+";
+                        if (p == "") continue;
+                    }
+                    else if (n is XElement rf && rf.Name == ns + "ruleref") p = Rule(((string)rf.Attribute("uri") ?? "").TrimStart('#'), depth + 1);
+                    else continue;
+                    if (p == null) return null;
+                    parts.Add(p);
+                }
+                return parts.Count == 0 ? "<NULL>" : string.Join(" ", parts);
+            }
+            var alternatives = new List<string>();
+            foreach (var item in top.Element(ns + "one-of")?.Elements(ns + "item") ?? Enumerable.Empty<XElement>())
+            {
+                var exp = Expand(item, 0);
+                if (exp == null) continue;
+                alternatives.Add(exp);
+                var tags = string.Concat(item.Descendants(ns + "tag").Select(t => t.Value));
+                var slot = tags.Contains("itg") ? "itg" : item.Descendants(ns + "ruleref").Any() || tags.Contains("cmd") ? "cmd" : "SWI_literal";
+                var text = string.Join(" ", item.DescendantNodes().OfType<XText>().Where(t => t.Parent.Name != ns + "tag").Select(t => t.Value.Trim()).Where(t => t != ""));
+                g.Items.Add(new Item(text, slot, new Regex("^" + ToRegex(exp, jsgf) + "$")));
+            }
+            if (alternatives.Count > 0)
+                g.Jsgf = "#JSGF V1.0;\ngrammar items;\npublic <items> = " + string.Join(" | ", alternatives.Select(a => "(" + a + ")")) + ";\n"
+                    + string.Concat(jsgf.Where(r => r.Value != null).Select(r => $"<{Id(r.Key)}> = {r.Value};\n"));
+            return g;
+        }
+
+        static string Id(string ruleId) => Regex.Replace(ruleId, "[^A-Za-z0-9_]", "_");
+
+        // The JSGF expansion as a regex over "word word ... " (every word followed by a space).
+        static string ToRegex(string exp, Dictionary<string, string> rules, int depth = 0)
+        {
+            var sb = new System.Text.StringBuilder();
+            foreach (Match t in Regex.Matches(exp, @"<[^>]+>|[()\[\]|+]|[^\s()\[\]|+<>]+"))
+            {
+                var s = t.Value;
+                if (s == "<NULL>") continue;
+                if (s.StartsWith("<"))
+                {
+                    var id = rules.Keys.FirstOrDefault(k => "<" + Id(k) + ">" == s);
+                    sb.Append(depth < 10 && id != null ? "(?:" + ToRegex(rules[id], rules, depth + 1) + ")" : "(?!)");
+                }
+                else sb.Append(s switch { "(" => "(?:", ")" => ")", "[" => "(?:", "]" => ")?", "|" => "|", "+" => "+", _ => Regex.Escape(s) + " " });
+            }
+            return sb.ToString();
+        }
+    }
+}

@@ -12,6 +12,7 @@ if [ -n "$missing" ]; then
 fi
 
 export MONO_IOMAP=all
+bash stubs/DictationServer/setup.sh   # the dictation service stand-in: certificate, build, start
 dotnet build DictationClient.sln -v q -nologo
 log=$(mktemp)
 status=0

@@ -51,7 +51,7 @@ Partial Public Class clsCommunicationInterface
                     ' An empty read with the device stopped marks the main instance as finished.
                     ' The FinishedChunkingAudio check makes this run once per instance, and the
                     ' ElseIf closes at most one instance per call.
-                    If m_clsRaldeRen.DeviceAudioState = (Globals.AudioState.Stopped) Then
+                    If m_clsRaldeRen.DeviceAudioState = (RALDEREN.Globals.AudioState.Stopped) Then
                         m_clsRaldeRen.ChunkingDone = True
                         m_clsMXLogging.UpdateActivityLog(921143, "No audio bytes returned, Audio is in Stopped State", 5)
 

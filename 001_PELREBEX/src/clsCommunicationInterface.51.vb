@@ -103,6 +103,8 @@ Partial Public Class clsCommunicationInterface
             Else
                 Throw
             End If
+        Catch objException As Exception
+            m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921271, astrEventDescription:="Error reading incremental text for wireless dictation. " & objException.Message, ashtLevel:=1, aexException:=objException, ashtHistoryDisplayID:=4)
         End Try
         Return objTranscribedText
     End Function

@@ -827,7 +827,7 @@ m_memWavStream = new MemoryStream();
                 {
                     WaveFormatEncoding encodingType = GetWaveInfo(v_strInFileName);
 Globals.clsMxLogging.UpdateActivityLog(940299, "Load WAV file", 3, 4);
-                    if (encodingType == WaveFormatEncoding.WAVE_FORMAT_PHILIPS_CELP)
+                    if (encodingType == (WaveFormatEncoding)0x0120)
                     {
                         blnFileLoaded = LoadPhilipsCelp(v_strInFileName);
                         strPcmFilename = v_strInFileName;

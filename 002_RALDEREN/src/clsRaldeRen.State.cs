@@ -22,8 +22,9 @@ namespace RALDEREN
     {
         #region Fields
 
-        private const double AGCBASECHECK = 10000;        // ms of audio between automatic gain checks
+        private double AGCBASECHECK = 20;                 // seconds of audio between automatic gain checks
         private const double UPPERRMS = 2700;             // RMS above which a tuned level counts as too loud
+        private Queue<int> qNonVocalQueue = new Queue<int>();   // command cues waiting to be mixed into the audio
 
         private Globals.DictationType m_CurrRecType = Globals.DictationType.Standard;
         private Globals.AudioState m_stPrevious = Globals.AudioState.Idle;
@@ -46,15 +47,15 @@ namespace RALDEREN
 
         private MemoryStream m_memWavStream;
         private MemoryStream m_memOGGStream = new MemoryStream();
-        private MemoryStream m_memTmpOGGStream;
+        private MemoryStream m_memTmpOGGStream = new MemoryStream();
         private MemoryStream m_memULawStream;
         private MemoryStream m_memRemnantStream;
         private MemoryStream m_memLstnStream;
         private MemoryStream m_memLastLocalShortcut = new MemoryStream();
-        private SpeechStream m_memAlwyLstnStrm;
-        private SpeechStream m_memCmdStrm;
-        private SpeechStream m_memCmboBxStrm;
-        private SpeechStream m_memSpellingStrm;
+        private SpeechStream m_memAlwyLstnStrm = new SpeechStream(100000);
+        private SpeechStream m_memCmdStrm = new SpeechStream(100000);
+        private SpeechStream m_memCmboBxStrm = new SpeechStream(100000);
+        private SpeechStream m_memSpellingStrm = new SpeechStream(100000);
         private WaveFileWriter m_memWriter;
         private WaveFileWriter m_memRemWriter;
         private WaveFileWriter m_memLstnWriter;

@@ -2,7 +2,7 @@
 using System;
 using System.IO;
 using Globals;
-using NAudio.Wave;
+using NAudio; using NAudio.Wave;
 using NAudio.Wave.SampleProviders;
 using NAudio.CoreAudioApi;
 using NAudio.Utils;

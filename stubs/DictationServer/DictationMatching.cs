@@ -1,6 +1,5 @@
-// Stand-in for the dictation service's shortcut matching (PROTOCOL section 12): grammar upload, raw shortcut audio, and the
-// matching service, which decodes the audio against the uploaded SRGS grammar with the recognizer.
-using System.Collections.Concurrent;
+// Stand-in for the dictation service's shortcut matching (PROTOCOL section 12): raw shortcut audio and the matching service,
+// which decodes the audio against the uploaded SRGS grammar with the recognizer.
 using System.Security;
 using System.Text.RegularExpressions;
 using System.Xml;
@@ -8,23 +7,13 @@ using System.Xml.Linq;
 
 static class DictationMatching
 {
-    // The latest grammar each user uploaded (a wireless microphone's recognition uses it).
-    public static readonly ConcurrentDictionary<string, string> LastGrammar = new();
+    // The grammar a wireless microphone's recognition uses: the one named, else the newest uploaded (ListsApi stores uploads).
+    public static string GrammarAt(string url) =>
+        url is { Length: > 0 } ? DictationAudio.Path(url)
+        : Store.Files.Keys.Where(k => k.StartsWith("/scgrammar/")).OrderBy(k => int.TryParse(k.Split('/').Last(), out var n) ? n : 0).LastOrDefault();
 
     public static void Map(WebApplication app)
     {
-        app.MapPost("/scgrammar/{type}", async (HttpContext c, string type) =>
-        {
-            if (Auth.Check(c, out var u) is { } no) return no;
-            var xml = await Web.Text(c);
-            try { Grammar.Parse(xml); } catch (Exception e) { return Results.Text("grammar not accepted: " + e.Message, "text/plain", statusCode: 400); }
-            var path = Store.AddFile("/scgrammar/" + type, "text/xml", System.Text.Encoding.UTF8.GetBytes(xml));
-            LastGrammar[u.Id] = path;
-            return Web.Created(c, path);
-        });
-        app.MapGet("/scgrammar/{type}/{id}", (HttpContext c, string type, string id) =>
-            Auth.Check(c, out _) ?? (Store.FileAt($"/scgrammar/{type}/{id}") is { } f ? Results.Bytes(f.Data, f.ContentType) : Results.Text("grammar not found", "text/plain", statusCode: 404)));
-
         // Raw audio described by X-Audio-* headers; more is appended through /suffix.
         app.MapPost("/SCFileserver/audio/packageFromRawBytes", async (HttpContext c) =>
         {
@@ -63,7 +52,7 @@ static class DictationMatching
             var xml = m == null || m.Confidence < threshold
                 ? $"<?xml version=\"1.0\"?><result><interpretation confidence=\"{m?.Confidence ?? 0}\"><input><nomatch/></input></interpretation></result>"
                 : $"<?xml version=\"1.0\"?><result grammar=\"{url}\"><interpretation grammar=\"{url}\" confidence=\"{m.Confidence}\">"
-                  + $"<slot name=\"{m.Slot}\">{SecurityElement.Escape(m.Item)}</slot>"
+                  + $"<slot name=\"{m.Slot}\">{SecurityElement.Escape(m.Slot == "SWI_literal" ? m.Item : m.Words)}</slot>"
                   + (m.Slot == "itg" ? $"<data>{SecurityElement.Escape(m.Words)}</data>" : "")
                   + $"<input mode=\"speech\">{SecurityElement.Escape(m.Slot == "SWI_literal" ? m.Item : m.Words)}</input></interpretation></result>";
             return Results.Text(xml, "application/xml");
@@ -72,29 +61,35 @@ static class DictationMatching
 
     public record Result(string Item, string Slot, string Words, int Confidence);
 
-    // Decodes the audio against the grammar; the grammar item the words fit, with a confidence 0-100 (half the
-    // recognizer's own word confidence, half how many of the item's words free dictation also heard), or null.
+    // The grammar item said in the audio, with a confidence 0-100, or null. Literal items are spotted as keywords (which
+    // rejects speech that is not one of them; confidence from the recognizer). Otherwise (other items, or 8 kHz audio,
+    // which the 16 kHz model spots poorly) the audio is decoded against the whole grammar; a fit that stretches or squeezes
+    // a word beyond speaking rate (0.04-0.22 s a phone) is no match, and the confidence is 60 plus 40 times the share of
+    // the words free dictation also heard.
     public static Result Match(StoredFile audio, string grammarXml)
     {
-        var pcm = Recognizer.ToPcm(audio.Data, DictationAudio.Format(audio.ContentType));
+        var format = DictationAudio.Format(audio.ContentType);
+        var pcm = Recognizer.ToPcm(audio.Data, format);
         if (pcm == null) return null;
         var g = Grammar.Parse(grammarXml);
+        var spotted = Recognizer.Spot(pcm, g.Items.Where(i => i.Literal).Select(i => i.Text)).OrderByDescending(s => s.End - s.Start).FirstOrDefault();
+        if (spotted.Phrase != null && g.Items.FirstOrDefault(i => i.Literal && Recognizer.Words(i.Text) == spotted.Phrase) is { } hit)
+            return new Result(hit.Text, hit.Slot, spotted.Phrase, (int)Math.Round(100 * spotted.Confidence));
+        if (format != "ulaw" && g.Items.All(i => i.Literal)) return null;
         var said = Recognizer.GrammarDecode(pcm, g.Jsgf);
         if (said == null || said.Words.Count == 0) return null;
         var words = said.Text;
         var item = g.Items.FirstOrDefault(i => i.Pattern.IsMatch(words + " "));
-        if (item == null) return null;
+        if (item == null || (item.Literal && format != "ulaw") || said.Words.Any(w => (w.End - w.Start) / Math.Max(1, Recognizer.PhoneCount(w.Word)) is < 0.04 or > 0.22)) return null;
         var heard = Recognizer.Recognize(pcm).SelectMany(u => u.Words).Select(w => w.Word).ToHashSet();
-        var overlap = said.Words.Count(w => heard.Contains(w.Word)) / (double)said.Words.Count;
-        var conf = (int)Math.Round(50 * said.Words.Average(w => w.Confidence) + 50 * overlap);
-        return new Result(item.Text, item.Slot, words, conf);
+        return new Result(item.Text, item.Slot, words, (int)Math.Round(60 + 40.0 * said.Words.Count(w => heard.Contains(w.Word)) / said.Words.Count));
     }
 
     // An SRGS grammar as the client writes it: its top alternatives, each with a regex over the recognized words, and the
     // whole grammar in JSGF for the recognizer. Alternatives with words the recognizer does not know are left out.
     public class Grammar
     {
-        public record Item(string Text, string Slot, Regex Pattern);
+        public record Item(string Text, string Slot, Regex Pattern, bool Literal);
         public List<Item> Items = new();
         public string Jsgf;
 
@@ -153,7 +148,7 @@ static class DictationMatching
                 var tags = string.Concat(item.Descendants(ns + "tag").Select(t => t.Value));
                 var slot = tags.Contains("itg") ? "itg" : item.Descendants(ns + "ruleref").Any() || tags.Contains("cmd") ? "cmd" : "SWI_literal";
                 var text = string.Join(" ", item.DescendantNodes().OfType<XText>().Where(t => t.Parent.Name != ns + "tag").Select(t => t.Value.Trim()).Where(t => t != ""));
-                g.Items.Add(new Item(text, slot, new Regex("^" + ToRegex(exp, jsgf) + "$")));
+                g.Items.Add(new Item(text, slot, new Regex("^" + ToRegex(exp, jsgf) + "$"), slot == "SWI_literal" && Regex.IsMatch(exp, @"^\(?[^()\[\]|<>+]+\)?$")));
             }
             if (alternatives.Count > 0)
                 g.Jsgf = "#JSGF V1.0;\ngrammar items;\npublic <items> = " + string.Join(" | ", alternatives.Select(a => "(" + a + ")")) + ";\n"

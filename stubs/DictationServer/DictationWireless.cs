@@ -160,15 +160,15 @@ static class DictationWireless
                 return Results.Json(new { audioUrl = url });
             });
         });
-        // Shortcut recognized on the microphone (fast shortcuts): the body's audio is matched against the grammar the
-        // account last uploaded, and a recoResult event carries the spoken form and confidence.
+        // Shortcut recognized on the microphone (fast shortcuts): the body's audio is matched against a grammar (?grammar=<url>,
+        // else the newest uploaded), and a recoResult event carries the spoken form and confidence.
         app.MapPost(M + "/recognition", async (HttpContext c, string id) =>
         {
             var body = await Web.Bytes(c);
             return Device(c, id, d =>
             {
-                if (!DictationMatching.LastGrammar.TryGetValue(d.User.Id, out var g)) return Results.Text("no grammar uploaded", "text/plain", statusCode: 409);
-                var m = DictationMatching.Match(new StoredFile(c.Request.ContentType ?? "audio/ogg", body), System.Text.Encoding.UTF8.GetString(Store.FileAt(g).Data));
+                if (Store.FileAt(DictationMatching.GrammarAt(c.Request.Query["grammar"])) is not { } g) return Results.Text("no grammar uploaded", "text/plain", statusCode: 409);
+                var m = DictationMatching.Match(new StoredFile(c.Request.ContentType ?? "audio/ogg", body), System.Text.Encoding.UTF8.GetString(g.Data));
                 if (m != null) Queue(d, "recoResult", "recoResult", null, null, state: $"recoResult={{\"spokenForm\":\"{m.Item}\",\"confidence\":{m.Confidence}}}");
                 return Results.Json(new { spokenForm = m?.Item, confidence = m?.Confidence ?? 0 });
             });

@@ -7,6 +7,8 @@
 //   Auth         Auth.Check(ctx, out User u) -> null when the Authorization header (Basic base64(user:pw) or
 //                "Bearer user:apikey") names an enabled, unlocked account; else the 401/403 IResult to return.
 //                Auth.Password(user, pw) / Auth.ApiKey(user, key) -> User or null (for WebSocket JSON credentials).
+//                Auth.MayAccount(u, account, write[, shortcuts]) / Auth.MayOrg(u, orgId, write[, shortcuts]): the admin
+//                roles from settings.json (an org-scoped role covers that org and all below it); Auth.Refused(status, exception).
 //   Web          Web.Base(ctx) = absolute base URL ("https://localhost") for location headers;
 //                Web.Text(ctx) / Web.Bytes(ctx) / Web.Form(ctx) / Web.JsonBody(ctx) read the request body;
 //                Web.Created(ctx, path[, body]) = 201 + absolute location.

@@ -15,7 +15,7 @@ public class Utterance
 public static class Recognizer
 {
     const string Model = "/usr/share/pocketsphinx/model/en-us";
-    static HashSet<string> dictionary;
+    static Dictionary<string, int> dictionary;
 
     // Decodes audio of the given format ("ogg", "webm", "wav", "ulaw", "pcm"; anything else is probed) to 16 kHz mono
     // 16-bit PCM. Returns null when ffmpeg finds no audio in it (refused or, for a stream still arriving, too short yet).
@@ -74,6 +74,32 @@ public static class Recognizer
         finally { File.Delete(gram); }
     }
 
+    // Keyword spotting: where the phrases were said, each with the recognizer's confidence (0-1); phrases with words the
+    // recognizer does not know are left out.
+    public static List<(string Phrase, double Start, double End, double Confidence)> Spot(byte[] pcm, IEnumerable<string> phrases)
+    {
+        var list = new List<(string, double, double, double)>();
+        var usable = phrases.Select(Words).Where(p => p != "" && p.Split(' ').All(Known)).Distinct().ToList();
+        if (pcm == null || pcm.Length < 3200 || usable.Count == 0) return list;
+        string wav = Path.GetTempFileName(), kws = Path.GetTempFileName();
+        try
+        {
+            File.WriteAllBytes(wav, pcm);
+            File.WriteAllLines(kws, usable.Select(p => p + " /1e-20/"));
+            var output = Encoding.UTF8.GetString(Run("pocketsphinx_continuous", $"-infile {wav} -kws {kws} -time yes -logfn /dev/null", out _));
+            foreach (var line in output.Split('\n'))
+            {
+                var f = line.Trim().Split(' ', StringSplitOptions.RemoveEmptyEntries);
+                if (f.Length < 4) continue;
+                var n = f[^3..].Select(x => double.TryParse(x, NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : double.NaN).ToArray();
+                if (n.Any(double.IsNaN)) continue;
+                list.Add((string.Join(" ", f[..^3]), n[0], n[1], n[2]));
+            }
+        }
+        finally { File.Delete(wav); File.Delete(kws); }
+        return list;
+    }
+
     // Lower-case words only, as the recognizer spells them ("Open Chart!" -> "open chart").
     public static string Words(string text)
     {
@@ -82,11 +108,14 @@ public static class Recognizer
         return string.Join(" ", sb.ToString().Split(' ', StringSplitOptions.RemoveEmptyEntries));
     }
 
-    public static bool Known(string word)
+    public static bool Known(string word) => PhoneCount(word) > 0;
+
+    // How many phones the recognizer's dictionary gives the word (0 if it does not know it).
+    public static int PhoneCount(string word)
     {
-        if (dictionary == null)
-            dictionary = File.ReadLines($"{Model}/cmudict-en-us.dict").Select(l => l.Split(' ')[0]).Where(w => !w.Contains('(')).ToHashSet();
-        return dictionary.Contains(word);
+        dictionary ??= File.ReadLines($"{Model}/cmudict-en-us.dict").Select(l => l.Split(' ', StringSplitOptions.RemoveEmptyEntries))
+            .Where(f => f.Length > 1 && !f[0].Contains('(')).GroupBy(f => f[0]).ToDictionary(g => g.Key, g => g.First().Length - 1);
+        return dictionary.TryGetValue(word, out var n) ? n : 0;
     }
 
     static List<Utterance> Decode(byte[] pcm, string options)

@@ -192,9 +192,9 @@ Partial Public Class clsCommunicationInterface
         Dim shtConnectionRetryAttempts As Byte = 0 'track how many times we have retried this operation
         While Not shtConnectionRetryAttempts > m_bytInternetConnectionRetryAttempts
             Try
-                ' Example: "C:\logs\a.log" yields "a.log". A path with no backslash gives
+                ' Example: "C:\logs\a.log" yields "a.log". A path with no directory separator gives
                 ' LastIndexOf -1, so the whole string is used.
-                strLogFilename = v_strLogFileNameAndPath.Substring(v_strLogFileNameAndPath.LastIndexOf("\") + 1, v_strLogFileNameAndPath.Length - (v_strLogFileNameAndPath.LastIndexOf("\") + 1))
+                strLogFilename = v_strLogFileNameAndPath.Substring(v_strLogFileNameAndPath.LastIndexOf(Path.DirectorySeparatorChar) + 1, v_strLogFileNameAndPath.Length - (v_strLogFileNameAndPath.LastIndexOf(Path.DirectorySeparatorChar) + 1))
 
                 ' The resource name is the escaped user ID, a colon, and then the file name.
                 request = DirectCast(WebRequest.Create(m_strServerURL & "/SCVmcServices/rest/accounts/" & Uri.EscapeDataString(m_strUserID) & "/logs/" & Uri.EscapeDataString(m_strUserID) & ":" & strLogFilename), HttpWebRequest)

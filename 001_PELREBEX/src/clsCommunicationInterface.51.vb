@@ -9,7 +9,8 @@ Partial Public Class clsCommunicationInterface
 
     ''' <summary>
     ''' The shortcut types ShortcutAdd takes, numbered as clsShortcutsAndFolders.ShortcutTypeShort
-    ''' numbers them. Correction and NameAddressList are local kinds of keyboard shortcut.
+    ''' numbers them. Correction and NameAddressList are local kinds of keyboard shortcut. Workflow is
+    ''' the one workflow code (10) that ShortcutAdd's list of workflow codes leaves out.
     ''' </summary>
     Public Enum ShortcutTypes As Short
         HTML = 0
@@ -20,7 +21,7 @@ Partial Public Class clsCommunicationInterface
         NameAddressList = 5
         OpenFile = 6
         OpenWeb = 7
-        Workflow = 8
+        Workflow = 10
     End Enum
 
     ''' <summary>

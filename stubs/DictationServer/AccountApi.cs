@@ -34,6 +34,7 @@ static class AccountApi
 
     public static void Map(WebApplication app)
     {
+        var initial = Store.S.Users.ToDictionary(u => u.Id, u => u.Password);
         app.MapGet(V + "/login", (HttpContext c) =>
         {
             var err = Auth.Check(c, out var u);
@@ -71,8 +72,9 @@ static class AccountApi
             var u = f.TryGetValue("username", out var n) ? Store.User(n)
                   : f.TryGetValue("email", out var e) ? Store.S.Users.FirstOrDefault(x => string.Equals(x.Email, e, StringComparison.OrdinalIgnoreCase)) : null;
             if (u == null) return Results.Text("account not found", statusCode: 403);
-            // Where the service would mail a reset link, the stand-in keeps the request and logs it.
-            lock (Store.Lock) Recoveries.Add((u.Id, DateTime.UtcNow));
+            // Where the service would mail a reset link, the stand-in keeps the request, logs it and puts the
+            // account back to its password in settings.json (history cleared), as an administrator's reset would.
+            lock (Store.Lock) { Recoveries.Add((u.Id, DateTime.UtcNow)); u.Password = initial[u.Id]; u.OldPasswords.Clear(); }
             Console.WriteLine($"password recovery requested for {u.Id} ({u.Email})");
             return Results.Text("Success");
         });
@@ -85,7 +87,7 @@ static class AccountApi
             if (t == null) return Results.NotFound();
             if (!Auth.MayAccount(a, t.Id, true) || a.Id == t.Id) return Results.StatusCode(403);
             var f = await Web.Form(c);
-            lock (Store.Lock) { t.Enabled = !f.TryGetValue("enabled", out var v) || v.ToLowerInvariant() == "true"; if (t.Enabled) t.Locked = false; }
+            lock (Store.Lock) { t.Enabled = !f.TryGetValue("enabled", out var v) || v.ToLowerInvariant() == "true"; if (t.Enabled) { t.Locked = false; t.FailedLogins = 0; } }
             return Results.Text("Success");
         });
 

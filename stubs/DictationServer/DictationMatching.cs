@@ -62,10 +62,11 @@ static class DictationMatching
     public record Result(string Item, string Slot, string Words, int Confidence);
 
     // The grammar item said in the audio, with a confidence 0-100, or null. Literal items are spotted as keywords (which
-    // rejects speech that is not one of them; confidence from the recognizer). Otherwise (other items, or 8 kHz audio,
-    // which the 16 kHz model spots poorly) the audio is decoded against the whole grammar; a fit that stretches or squeezes
-    // a word beyond speaking rate (0.04-0.22 s a phone) is no match, and the confidence is 60 plus 40 times the share of
-    // the words free dictation also heard.
+    // rejects speech that is not one of them; confidence from the recognizer). Otherwise (other items, coded or 8 kHz
+    // audio, which the 16 kHz model spots poorly) the audio is decoded against the whole grammar: a fit that stretches or
+    // squeezes a word beyond speaking rate (0.04-0.22 s a phone) is no match, so is one sharing no word with free
+    // dictation (except for 8 kHz mu-law, where free dictation is too poor); the confidence is 60 plus 40 times the share
+    // of the words free dictation also heard.
     public static Result Match(StoredFile audio, string grammarXml)
     {
         var format = DictationAudio.Format(audio.ContentType);
@@ -75,14 +76,14 @@ static class DictationMatching
         var spotted = Recognizer.Spot(pcm, g.Items.Where(i => i.Literal).Select(i => i.Text)).OrderByDescending(s => s.End - s.Start).FirstOrDefault();
         if (spotted.Phrase != null && g.Items.FirstOrDefault(i => i.Literal && Recognizer.Words(i.Text) == spotted.Phrase) is { } hit)
             return new Result(hit.Text, hit.Slot, spotted.Phrase, (int)Math.Round(100 * spotted.Confidence));
-        if (format != "ulaw" && g.Items.All(i => i.Literal)) return null;
         var said = Recognizer.GrammarDecode(pcm, g.Jsgf);
         if (said == null || said.Words.Count == 0) return null;
         var words = said.Text;
         var item = g.Items.FirstOrDefault(i => i.Pattern.IsMatch(words + " "));
-        if (item == null || (item.Literal && format != "ulaw") || said.Words.Any(w => (w.End - w.Start) / Math.Max(1, Recognizer.PhoneCount(w.Word)) is < 0.04 or > 0.22)) return null;
+        if (item == null || said.Words.Any(w => (w.End - w.Start) / Math.Max(1, Recognizer.PhoneCount(w.Word)) is < 0.04 or > 0.22)) return null;
         var heard = Recognizer.Recognize(pcm).SelectMany(u => u.Words).Select(w => w.Word).ToHashSet();
-        return new Result(item.Text, item.Slot, words, (int)Math.Round(60 + 40.0 * said.Words.Count(w => heard.Contains(w.Word)) / said.Words.Count));
+        var overlap = said.Words.Count(w => heard.Contains(w.Word)) / (double)said.Words.Count;
+        return overlap == 0 && format != "ulaw" ? null : new Result(item.Text, item.Slot, words, (int)Math.Round(60 + 40 * overlap));
     }
 
     // An SRGS grammar as the client writes it: its top alternatives, each with a regex over the recognized words, and the

@@ -1,6 +1,9 @@
 // Stand-in for the dictation service's per-account lists: substitutions (PROTOCOL section 4), vocabulary (5),
 // sentence models and the text file server (13), and grammar upload (12; matching audio is in DictationApi).
+// Organization entries are seeded from settings.json ("substitutions", "vocabulary", "sentenceModels"), as an admin
+// would have made them. Substitute(user, text) applies an account's substitutions to recognized text, as the service does.
 using System.Text.Json.Nodes;
+using System.Text.RegularExpressions;
 
 static class ListsApi
 {
@@ -68,19 +71,57 @@ static class ListsApi
         }
     }
 
-    static IResult List(HttpContext c, string user, List<JsonObject> list, string readOnlyField)
+    // show=above adds the organizations' entries; the vocabulary is always asked for without show and always has them.
+    static IResult List(HttpContext c, string user, List<JsonObject> list, string readOnlyField, bool above = false)
     {
         var t = Account(c, user, false, out var err);
         if (t == null) return err;
         lock (Store.Lock)
-            return Results.Json(Visible(list, t, c.Request.Query["show"] == "above").Select(e =>
+            return Results.Json(Visible(list, t, above || c.Request.Query["show"] == "above").Select(e =>
             {
                 var v = (JsonObject)e.DeepClone(); v[readOnlyField] = Str(e["ownerType"]) != "user"; return v;
             }).ToList());
     }
 
+    // The account's enabled substitutions applied to recognized text: literal ones (longest spoken form first, whole
+    // words, any case), then Regex ones (.NET pattern and replacement), then Regex Plus ones whose written form is an
+    // expression of quoted strings, + and match.group(n)[.toUpperCase()|.toLowerCase()]. Formatting scripts (fn-) are
+    // left to the client.
+    public static string Substitute(User t, string text)
+    {
+        List<JsonObject> subs;
+        lock (Store.Lock) subs = Visible(Substitutions, t, true).Where(e => e["enabled"]?.GetValue<bool>() != false).Select(e => (JsonObject)e.DeepClone()).ToList();
+        string S(JsonObject e, string k) => Str(e[k]) ?? "";
+        foreach (var e in subs.Where(e => S(e, "type") == "Literal" && S(e, "spoken").Trim() != "").OrderByDescending(e => S(e, "spoken").Length))
+            text = Regex.Replace(text, @"\b" + string.Join(@"\s+", S(e, "spoken").Split(' ', StringSplitOptions.RemoveEmptyEntries).Select(Regex.Escape)) + @"\b",
+                _ => S(e, "written"), RegexOptions.IgnoreCase);
+        foreach (var e in subs.Where(e => S(e, "type") == "Regex"))
+            try { text = Regex.Replace(text, S(e, "spoken"), S(e, "written"), RegexOptions.IgnoreCase); } catch (ArgumentException) { }
+        foreach (var e in subs.Where(e => S(e, "type") == "Regex Plus" && !S(e, "description").StartsWith("fn-", StringComparison.OrdinalIgnoreCase)
+                     && !Regex.IsMatch(S(e, "written"), @"^(//|')fn-", RegexOptions.IgnoreCase)))
+            try
+            {
+                text = Regex.Replace(text, S(e, "spoken"), m => string.Concat(Regex.Matches(S(e, "written"), @"""((?:[^""\\]|\\.)*)""|match\.group\((\d+)\)(\.to(Upper|Lower)Case\(\))?")
+                    .Select(p => p.Groups[1].Success ? Regex.Unescape(p.Groups[1].Value)
+                        : p.Groups[4].Value == "Upper" ? m.Groups[int.Parse(p.Groups[2].Value)].Value.ToUpperInvariant()
+                        : p.Groups[4].Value == "Lower" ? m.Groups[int.Parse(p.Groups[2].Value)].Value.ToLowerInvariant() : m.Groups[int.Parse(p.Groups[2].Value)].Value)),
+                    RegexOptions.IgnoreCase);
+            }
+            catch (ArgumentException) { }
+        return text;
+    }
+
     public static void Map(WebApplication app)
     {
+        var seed = JsonNode.Parse(File.ReadAllText(Path.Combine(app.Environment.ContentRootPath, "settings.json")));
+        foreach (var (list, key) in new[] { (Substitutions, "substitutions"), (Vocabulary, "vocabulary"), (SentenceModels, "sentenceModels") })
+            foreach (var e in (seed[key] as JsonArray ?? new()).OfType<JsonObject>())
+            {
+                var x = (JsonObject)e.DeepClone();
+                x["id"] ??= Store.NextId().ToString();
+                list.Add(x);
+            }
+
         // 4. Substitutions
         app.MapGet(V + "/rest/accounts/{user}/substitutions", (HttpContext c, string user) => List(c, user, Substitutions, "readonly"));
         app.MapPost(V + "/rest/accounts/{user}/substitutions", (HttpContext c, string user) => Change(c, user, Substitutions, "spoken", e =>
@@ -89,14 +130,14 @@ static class ListsApi
         }));
 
         // 5. Vocabulary
-        app.MapGet(V + "/rest/accounts/{user}/vocabulary", (HttpContext c, string user) => List(c, user, Vocabulary, "readOnly"));
+        app.MapGet(V + "/rest/accounts/{user}/vocabulary", (HttpContext c, string user) => List(c, user, Vocabulary, "readOnly", true));
         app.MapPost(V + "/rest/accounts/{user}/vocabulary", (HttpContext c, string user) => Change(c, user, Vocabulary, "written", e =>
         {
             e["written"] ??= ""; e["soundsLike"] ??= "";
         }));
 
         // 12/13. Text documents and grammars: stored as posted, answered with 201 and their absolute location.
-        app.MapPost("/SCFileserver/text", async (HttpContext c) => await Upload(c, "/SCFileserver/text", "text/plain"));
+        app.MapPost("/SCFileserver/text", async Task<IResult> (HttpContext c) => await Upload(c, "/SCFileserver/text", "text/plain"));
         app.MapPost("/scgrammar/{engine}", async (HttpContext c, string engine) => await Upload(c, "/scgrammar/" + engine, "text/xml"));
         app.MapGet("/SCFileserver/text/{id}", Download);
         app.MapGet("/scgrammar/{engine}/{id}", Download);

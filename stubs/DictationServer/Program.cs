@@ -62,6 +62,8 @@ public class User
     public bool PasswordExpired { get; set; }
     public bool PasswordChangeRequired { get; set; }
     public bool ApiKeyExpired { get; set; }
+    public int MaxFailedLogins { get; set; }   // 0: never locked out by failed sign-ins
+    public int FailedLogins { get; set; }
     public Dictionary<string, string> Roles { get; set; } = new();
     public List<string> OldPasswords { get; set; } = new();
     public string Role(string name) => Roles.TryGetValue(name, out var v) ? v ?? "" : "";
@@ -176,12 +178,17 @@ public static class Auth
         var k = Store.User(name);
         u = null;
         if (k == null) return Refused(401, "LoginException");
-        if (Verify(c) == null) return Refused(401, "FailedLoginException");
+        if (Verify(c) == null)
+        {
+            lock (Store.Lock) if (k.MaxFailedLogins > 0 && ++k.FailedLogins >= k.MaxFailedLogins) k.Locked = true;
+            return Refused(401, "FailedLoginException");
+        }
         if (bearer && k.ApiKeyExpired) return Refused(401, "ApiKeyExpiredException");
         if (!k.Enabled) return Refused(403, "AccountDisabledException", Strength(k.Password));
         if (k.Locked) return Refused(403, "AccountLockoutException", Strength(k.Password));
         if (k.PasswordExpired) return Refused(403, "PasswordExpiredException", Strength(k.Password));
         if (k.PasswordChangeRequired) return Refused(403, "PasswordChangeRequiredException", Strength(k.Password));
+        k.FailedLogins = 0;
         u = k;
         return null;
     }

@@ -50,7 +50,7 @@ static class SettingsApi
             var err = Auth.Check(c, out var u);
             if (err != null) return err;
             var t = Store.User(user);
-            if (t == null) return Results.NotFound();
+            if (t == null) return Results.Text("unknown account", statusCode: 400);
             if (!Auth.MayAccount(u, t.Id, false)) return Results.StatusCode(403);
             if (c.Request.Query["lastLogin"].ToString().ToLowerInvariant() == "true")
                 lock (Store.Lock) Store.AccountProps(t.Id)["lastLogin"] = DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss.fff");
@@ -61,7 +61,7 @@ static class SettingsApi
             var err = Auth.Check(c, out var u);
             if (err != null) return Task.FromResult(err);
             var t = Store.User(user);
-            if (t == null) return Task.FromResult(Results.NotFound());
+            if (t == null) return Task.FromResult(Results.Text("unknown account", statusCode: 400));
             if (!Auth.MayAccount(u, t.Id, true)) return Task.FromResult(Results.StatusCode(403));
             return Save(c, Store.AccountProps(t.Id), true);
         });

@@ -48,6 +48,7 @@ Public Class clsBatchDictation
     Private m_blnErrorOccuredProcessingJob As Boolean = False
     Private m_datSubmissionDateTime As DateTime
     Private m_strDemographics As String = ""
+    Public ReturnTextOnEvent As Boolean
     ''' <summary>
     ''' A value above 0 keeps the local files as .bak copies after a job, and 0 or less deletes
     ''' them. Beyond that test the number is not used here.

@@ -75,7 +75,7 @@ Partial Public Class clsCommunicationInterface
             End If
 
             'Start a standard dictation job.
-            l_clsBatchDictation = New clsBatchDictation(m_clsMXLogging, v_strJobID, v_strDictationFileNameAndPath, m_bytInternetConnectionRetryAttempts, m_shtWebRequestTimeoutSeconds, m_intInternetConnectionRetryIntervalMilliseconds, m_strServerURL, m_strTopic, m_strUserID, m_strPassword, m_strDictationDemographics, m_strBearerToken, "", v_strDemographics, m_shtSaveSentStandardDictationDays)
+            l_clsBatchDictation = New clsBatchDictation(m_clsMXLogging, v_strJobID, v_strDictationFileNameAndPath, m_bytInternetConnectionRetryAttempts, m_shtWebRequestTimeoutSeconds, m_intInternetConnectionRetryIntervalMilliseconds, m_strServerURL, m_strTopic, m_strUserID, m_strPassword, m_strDictationDemographics, m_strBearerToken, "", v_strDemographics, m_shtSaveSentStandardDictationDays) With {.ReturnTextOnEvent = v_blnReturnTextOnEvent}
             AddHandler l_clsBatchDictation.BatchDictationCompletedInternal, AddressOf BatchDictationCompletedEventInstance
             AddHandler l_clsBatchDictation.BatchDictationOnErrorInternal, AddressOf BatchDictationOnErrorEventInstance
             AddHandler l_clsBatchDictation.BatchDictationUnauthorizedExceptionInternal, AddressOf BatchDictationUnauthorizedException
@@ -117,7 +117,7 @@ Partial Public Class clsCommunicationInterface
 
             While m_queBatchJobQueue.Count > 0
                 l_clsBatchDictation = m_queBatchJobQueue.Dequeue
-                l_clsBatchDictation.BatchDictationStart(False, "")
+                l_clsBatchDictation.BatchDictationStart(l_clsBatchDictation.ReturnTextOnEvent, "")
                 ' There is no timeout; the worker waits as long as ProcessingJob stays True,
                 ' checking every 50 ms.
                 While l_clsBatchDictation.ProcessingJob

@@ -181,7 +181,7 @@ Partial Public Class clsCommunicationInterface
         Try
             m_clsMXLogging.UpdateActivityLog(920723, "Enter", TraceEventType.Verbose, 4)
             Dim objBatchDictation As New clsBatchDictation(m_clsMXLogging,
-                                                           "VocabularyPhonetics",
+                                                           "VocabularyPhonetics,",
                                                            v_strAudioFileNameAndPath,
                                                            m_bytInternetConnectionRetryAttempts,
                                                            m_shtWebRequestTimeoutSeconds,

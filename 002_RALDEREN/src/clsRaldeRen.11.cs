@@ -992,7 +992,7 @@ namespace RALDEREN
                 {
                     // m_memWavStream must already exist. Otherwise the exception is swallowed and
                     // nothing is reset.
-                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
                 }
 
                 if (m_rawSource.Position == 0)

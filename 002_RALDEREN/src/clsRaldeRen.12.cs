@@ -158,7 +158,7 @@ namespace RALDEREN
                         {
                             if (m_bufferedWaveProvider == null)
                             {
-                                m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat());
+                                m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             }
 
                             if (m_volumeWaveProvider16 == null)
@@ -245,7 +245,7 @@ namespace RALDEREN
                         }
                         else
                         {
-                            lengthofBuffer = TimeSpan.FromSeconds((double)e.Buffer.Length / (double)new WaveFormat().AverageBytesPerSecond);
+                            lengthofBuffer = TimeSpan.FromSeconds((double)e.Buffer.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond);
                         }
                         TimeSpan ttRem = new TimeSpan();
                         TimeSpan ttMain = new TimeSpan();
@@ -361,7 +361,7 @@ namespace RALDEREN
                         {
                             if (m_bufferedWaveProvider == null)
                             {
-                                m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat());
+                                m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             }
 
                             if (m_volumeWaveProvider16 == null)
@@ -494,7 +494,7 @@ namespace RALDEREN
                         {
                             if (m_bufferedWaveProvider == null)
                             {
-                                m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat());
+                                m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             }
 
                             if (m_volumeWaveProvider16 == null)
@@ -695,7 +695,7 @@ namespace RALDEREN
                     {
                         if (m_bufferedWaveProvider == null)
                         {
-                            m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat());
+                            m_bufferedWaveProvider = new BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                         }
 
                         if (m_volumeWaveProvider16 == null)
@@ -788,7 +788,7 @@ namespace RALDEREN
                         CalcTotalRMS(m_memWavStream.GetBuffer());
                         // dblAmtMilliSeconds holds seconds, since TotalSeconds is used. For
                         // example, a stream twice the format's byte rate gives 2.
-                        dblAmtMilliSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat().AverageBytesPerSecond).TotalSeconds;
+                        dblAmtMilliSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
                         
                         // The first counted recording seeds both counters. After that,
                         // m_dblAGCcounter grows only when this stream is longer than the last
@@ -920,7 +920,7 @@ namespace RALDEREN
                     if (m_memWavStream != null)
                     {
                         CalcTotalRMS(m_memWavStream.GetBuffer());
-                        dblAmtMilliSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat().AverageBytesPerSecond).TotalSeconds;
+                        dblAmtMilliSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
 
                         // Same AGC counting as the Standard stop: the first length seeds both
                         // counters, and later lengths count only when they exceed the previous one

@@ -487,7 +487,7 @@ namespace RALDEREN
                             m_memWavStream.Position = 0L;
                             m_memWavStream.SetLength(0L);
                         }
-                        m_memWriter = new WaveFileWriter(new IgnoreDisposeStream(m_memWavStream), new WaveFormat());
+                        m_memWriter = new WaveFileWriter(new IgnoreDisposeStream(m_memWavStream), new WaveFormat(16000, 16, 1));
                         break;
                     default:
                         break;

@@ -768,7 +768,7 @@ namespace RALDEREN
                 // default NAudio WaveFormat reads the bytes as 44.1 kHz 16-bit stereo, 176400
                 // bytes per second.
                 if (m_rawSource == null)
-                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
             }
             catch (Exception ex)
             {
@@ -943,7 +943,7 @@ namespace RALDEREN
                 Globals.clsMxLogging.UpdateActivityLog(940076, "Enter. Rewind amount: " + intRewindSec.ToString(), (short)3, 4);
 
                 if (m_rawSource == null)
-                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
 
                 // At the start nothing moves: false is returned and the state set to Stopped.
                 if (m_rawSource.Position == 0)
@@ -1016,7 +1016,7 @@ namespace RALDEREN
             {
                 Globals.clsMxLogging.UpdateActivityLog(940082, "Enter. FFWRD amount: " + intFFWRDSec.ToString(), (short)3, 4);
                 if (this.m_rawSource == null)
-                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
 
                 // At the end FastForward returns true, while Rewind at the start returns false.
                 // Both set the state to Stopped, but only this one clears WindDirection.
@@ -1086,7 +1086,7 @@ namespace RALDEREN
                 Globals.clsMxLogging.UpdateActivityLog(940076, "Enter. Rewind amount: " + dblRewindSec.ToString(), (short)3, 4);
 
                 if (m_rawSource == null)
-                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
 
                 if (m_rawSource.Position == 0)
                 {

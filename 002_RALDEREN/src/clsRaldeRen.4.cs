@@ -55,7 +55,7 @@ Globals.clsMxLogging.UpdateActivityLog(940082, "Enter. FFWRD amount: " + dblFFWR
                 // Created on demand over m_memWavStream when no load has set it up.
                 if (m_rawSource == null)
                 {
-m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat());
+m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
                 }
 
                 // Setting Stopped at the end also ends the DoFastForward loop, because that loop
@@ -519,7 +519,7 @@ m_rawSource.Seek(dblFFWRDSec);
                     // positioned at its end.
                     if (m_memWavStream.Length > 0)
                     {
-                        f1 = new WaveFormat();
+                        f1 = new WaveFormat(16000, 16, 1);
                         memWavRecording = new MemoryStream();
                         m_memWavStream.Position = 0;
                         m_memWavStream.CopyTo(memWavRecording);
@@ -817,7 +817,7 @@ m_memWavStream = new MemoryStream();
                 // Save filename to output file
                 m_strOutFilename = v_strInFileName;
 
-                WaveFormat f1 = new WaveFormat();
+                WaveFormat f1 = new WaveFormat(16000, 16, 1);
 
                 // Only .wav and .swv match regardless of case. The other extensions match in lower
                 // case only, and anything else is logged as invalid. Within this branch, the
@@ -914,7 +914,7 @@ m_rawSource.SetPosition(m_rawSource.Length);
             Globals.clsMxLogging.UpdateActivityLog(940228, "Enter", 3, 4);
             try
             {
-                WaveFormat f1 = new WaveFormat();
+                WaveFormat f1 = new WaveFormat(16000, 16, 1);
 
                 // ReloadFile handles only .wav and .ogg. It expects m_memWavStream to exist
                 // already and does not call InitializePlayer.
@@ -956,7 +956,7 @@ m_rawSource.SetPosition(m_rawSource.Length);
         private bool LoadWaveFile(string v_strInFileName)
         {
             WaveStream tmpWav = null;
-            WaveFormat f1 = new WaveFormat();
+            WaveFormat f1 = new WaveFormat(16000, 16, 1);
 
             Globals.clsMxLogging.UpdateActivityLog(940195, "Enter", 3, 4);
 
@@ -1098,7 +1098,7 @@ m_rawSource.SetPosition(m_rawSource.Length);
             WaveStream tmpWav = null;
             WaveStream tmpPcmWav = null;
             byte[] inData;
-            WaveFormat f1 = new WaveFormat();
+            WaveFormat f1 = new WaveFormat(16000, 16, 1);
 
 
              Globals.clsMxLogging.UpdateActivityLog(940418, "Enter", 3, 4);

@@ -529,7 +529,7 @@ namespace RALDEREN
 
                 if (m_blnBoost)
                 {
-                    m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new NAudio.Wave.WaveFormat());
+                    m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new NAudio.Wave.WaveFormat(16000, 16, 1));
                     m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                     m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                 }

@@ -48,7 +48,7 @@ namespace RALDEREN
                 if (m_waveIn == null)
                 {
                     m_waveIn = new WaveInEvent();
-                    m_waveIn.WaveFormat = new WaveFormat();
+                    m_waveIn.WaveFormat = new WaveFormat(16000, 16, 1);
                     m_waveIn.DeviceNumber = m_intInpElementNum;
 
                     // One volume aggregate per tenth of a second of samples, for example 1,600

@@ -580,7 +580,7 @@ namespace RALDEREN
 				//We want to return from start to the position
 				byte[] bFullList = new byte[m_memWavStream.Length];
 				//Get the array out
-				WaveFormat myformat = new WaveFormat();
+				WaveFormat myformat = new WaveFormat(16000, 16, 1);
 				int numbytes = (int)((intAudioPosition / 1000.0) * myformat.AverageBytesPerSecond);
 				byte[] byReturnList = new byte[numbytes];
 

@@ -167,13 +167,13 @@ namespace RALDEREN
                         // writer be disposed without closing m_memWavStream.
                         if (m_memWriter == null)
                         {
-                            m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat());
+                            m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat(16000, 16, 1));
                         }
                         if (m_rawSource == null)
                         {
                             // The raw source reads from the same m_memWavStream that the writer
                             // fills.
-                            m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                            m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
                         }
 
                         if (!InDictation)
@@ -183,7 +183,7 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
@@ -245,7 +245,7 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
@@ -259,7 +259,7 @@ namespace RALDEREN
                         // Unlike Standard, real-time gets a new writer on every start. The writer
                         // begins at the wav stream's current position, and that stream is not
                         // cleared here.
-                        m_memWriter = new WaveFileWriter(new IgnoreDisposeStream(m_memWavStream), new WaveFormat());
+                        m_memWriter = new WaveFileWriter(new IgnoreDisposeStream(m_memWavStream), new WaveFormat(16000, 16, 1));
 
                         m_blnSoundDetected = false;
                         m_blnStartofBuffer = false;
@@ -309,7 +309,7 @@ namespace RALDEREN
                         {
                             if (m_blnBoost)
                             {
-                                m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                                m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                                 m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                                 m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                             }
@@ -370,7 +370,7 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
@@ -436,7 +436,7 @@ namespace RALDEREN
                         VolumeAggregator.NotificationCount = 16000 / 10; // 16000/10 = 100 msec's
                         m_tmrTuningCheck = new System.Timers.Timer();
                         m_tmrTuningLength = new System.Timers.Timer();
-                        m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat());
+                        m_memWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memWavStream), new WaveFormat(16000, 16, 1));
                         // The level check runs every 5 seconds. A separate 30 second timer bounds
                         // the overall tuning length.
                         m_tmrTuningCheck.Interval = 5000;
@@ -459,7 +459,7 @@ namespace RALDEREN
 
                         if (m_rawSource == null)
                         {
-                            m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                            m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
                         }
 
                         // Set to be in a Tuning Mode
@@ -470,7 +470,7 @@ namespace RALDEREN
 
                         if (m_blnBoost)
                         {
-                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                            m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                             m_volumeWaveProvider16 = new NAudio.Wave.VolumeWaveProvider16(m_bufferedWaveProvider);
                             m_volumeWaveProvider16.Volume = m_fltBoostLevel;
                         }
@@ -609,7 +609,7 @@ namespace RALDEREN
                 // because we dont want the stream to go away.
                 if (m_rawSource == null)
                 {
-                    m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat());
+                    m_rawSource = new NAudio.Wave.RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
                 }
 
                 // The raw source is rewound before its underlying stream is emptied.
@@ -652,7 +652,7 @@ namespace RALDEREN
                     // not reapplied.
                     if (m_bufferedWaveProvider == null)
                     {
-                        m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat());
+                        m_bufferedWaveProvider = new NAudio.Wave.BufferedWaveProvider(new WaveFormat(16000, 16, 1));
                     }
 
                     if (m_volumeWaveProvider16 == null)
@@ -708,7 +708,7 @@ namespace RALDEREN
                         // Recorded seconds equal byte length divided by AverageBytesPerSecond. For
                         // example, 480000 bytes at 32000 bytes per second is 15 seconds.
                         total = TimeSpan.FromSeconds((double)m_memWavStream.Length /
-                            (double)(new WaveFormat()).AverageBytesPerSecond).TotalSeconds;
+                            (double)(new WaveFormat(16000, 16, 1)).AverageBytesPerSecond).TotalSeconds;
                         // AGC bookkeeping. The first stop after a reset adds the whole recorded
                         // length. Later stops add it again only if the recording grew by more than
                         // AGCBASECHECK seconds since the last counted stop. The full total is
@@ -758,7 +758,7 @@ namespace RALDEREN
                                 {
                                     CalcTotalRMS(m_memWavStream.GetBuffer());
                                     total = TimeSpan.FromSeconds((double)m_memWavStream.Length /
-                                        (double)(new WaveFormat()).AverageBytesPerSecond).TotalSeconds;
+                                        (double)(new WaveFormat(16000, 16, 1)).AverageBytesPerSecond).TotalSeconds;
                                     if (m_dblPrvAGCcounter == 0)
                                     {
                                         m_dblAGCcounter = m_dblAGCcounter + total;
@@ -978,7 +978,7 @@ namespace RALDEREN
                                             // Stream.CopyTo reads from the wav stream's current
                                             // Position to its end. The bytes pass through a new
                                             // writer so the output gets its own wave header.
-                                            WaveFileWriter memTempWrt = new WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(memTemp), new WaveFormat());
+                                            WaveFileWriter memTempWrt = new WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(memTemp), new WaveFormat(16000, 16, 1));
                                             m_memWavStream.CopyTo(memTempWrt);
                                             memTemp.Position = 0;
                                             memTempWrt.Flush();

@@ -377,7 +377,7 @@ namespace RALDEREN
                                     Path.Combine(
                                         Globals.strStandardModeDictationPath,
                                         m_strOutFilename),
-                                    new WaveFormat());
+                                    new WaveFormat(16000, 16, 1));
                                 }
                             }
                             catch (Exception excepErr)
@@ -409,7 +409,7 @@ namespace RALDEREN
                     }
                     else
                     {
-                        intThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / new WaveFormat().AverageBytesPerSecond);
+                        intThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / new WaveFormat(16000, 16, 1).AverageBytesPerSecond);
                     }
 
 
@@ -493,7 +493,7 @@ namespace RALDEREN
                                     Path.Combine(
                                         Globals.strStandardModeDictationPath,
                                         m_strOutFilename),
-                                    new WaveFormat());
+                                    new WaveFormat(16000, 16, 1));
                             m_waveWriter.Write(argsWave.Buffer, 0, argsWave.BytesRecorded);
                             m_waveWriter.Flush();
                         }

@@ -164,7 +164,7 @@ namespace RALDEREN
         private long m_lngInsPos;
         private long m_lngLastDecodePosition;
         private long m_lngLastPagePosition;
-        private long m_lngPosition = -1;
+        private long m_lngPosition;
         private long m_lngSampleCount;
 
         #endregion
@@ -250,7 +250,7 @@ namespace RALDEREN
         public bool StopPressed { get; set; }
         public double PositionChangeFrequency { get; set; } = 100;
         public double RecordLevelChangeFrequency { get; set; } = 100;
-        public SampleAggregator VolumeAggregator { get; set; }
+        private SampleAggregator VolumeAggregator { get; set; }
 
         public bool IsCitrixAudio
         {
@@ -331,6 +331,20 @@ namespace RALDEREN
         {
             get { return m_blnChunkingDone; }
             set { m_blnChunkingDone = value; }
+        }
+
+        /// <summary>Expert recordings are kept as Ogg Opus.</summary>
+        public bool UseOPUS
+        {
+            get { return m_blnUseOPUS; }
+            set { m_blnUseOPUS = value; }
+        }
+
+        /// <summary>Recordings are kept as WebM Opus.</summary>
+        public bool UseWebmAudio
+        {
+            get { return m_blnUseWebmAudio; }
+            set { m_blnUseWebmAudio = value; }
         }
 
         #endregion

@@ -277,7 +277,7 @@ namespace RALDEREN
                 // A separate test device is opened and closed on m_intInpElementNum, so m_waveIn's
                 // own session is not touched.
                 WaveInEvent m_waveInTest = new WaveInEvent();
-                m_waveInTest.WaveFormat = new WaveFormat();
+                m_waveInTest.WaveFormat = new WaveFormat(16000, 16, 1);
                 m_waveInTest.DeviceNumber = m_intInpElementNum;
                 m_waveInTest.OpenWaveInDevice();
                 m_waveInTest.CloseWaveInDevice();

@@ -117,9 +117,6 @@ namespace RALDEREN.Opus.Oggfile
         /// <summary>True once the page flagged as the last one has been read.</summary>
         internal bool EndOfStream { get; private set; }
 
-        /// <summary>True when the queued packets include the stream's final one.</summary>
-        internal bool AtLastPage => EndOfStream && m_packets.Count <= 1;
-
         internal bool HasPacket
         {
             get

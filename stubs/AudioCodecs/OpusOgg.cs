@@ -50,6 +50,7 @@ namespace RALDEREN.Opus.Oggfile
         private readonly int m_preSkip;
         private long m_granule;
         private long m_samplesIn;
+        private long m_packetsOut;
 
         public OpusOggWriteStream(IOpusEncoder encoder, Stream outputStream, OpusTags fileTags = null, int inputSampleRate = 48000)
         {
@@ -59,7 +60,6 @@ namespace RALDEREN.Opus.Oggfile
             m_frameSize = inputSampleRate / 50 * encoder.NumChannels;
             m_frame = new short[m_frameSize];
             m_preSkip = encoder.Lookahead * 48000 / encoder.SampleRate;
-            m_granule = m_preSkip;
 
             byte[] head = new byte[19];
             Encoding.ASCII.GetBytes("OpusHead").CopyTo(head, 0);
@@ -96,7 +96,10 @@ namespace RALDEREN.Opus.Oggfile
         public void Finish()
         {
             if (IsFinalized) return;
-            if (m_frameFill > 0)
+            // Silence after the end lets the decoder's delay (pre-skip) bring the last samples out.
+            int perChannel = m_frameSize / m_encoder.NumChannels;
+            long needed = m_samplesIn / m_encoder.NumChannels + m_encoder.Lookahead;
+            while ((long)m_packetsOut * perChannel < needed)
             {
                 Array.Clear(m_frame, m_frameFill, m_frameSize - m_frameFill);
                 m_frameFill = m_frameSize;
@@ -121,6 +124,7 @@ namespace RALDEREN.Opus.Oggfile
             foreach (byte[] p in m_pagePackets) lacing += OggPages.Segments(p.Length);
             if (lacing + OggPages.Segments(len) > 255) WritePage(0);
             m_pagePackets.Add(packet);
+            m_packetsOut++;
             m_granule += perChannel * 48000 / m_inputRate;
             if (m_pagePackets.Count >= PacketsPerPage) WritePage(0);
         }

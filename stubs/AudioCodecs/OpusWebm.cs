@@ -12,7 +12,7 @@ namespace RALDEREN.Opus.WebmFile
     /// clusters start with unknown sizes so the bytes can be streamed as written; on a seekable
     /// stream the sizes and the duration are filled in when a cluster closes and on Finish.
     /// </summary>
-    public class OpusWebmWriteStream : IDisposable
+    public class OpusWebmWriteStream
     {
         private const int PacketsPerCluster = 50;
         private readonly IOpusEncoder m_encoder;
@@ -85,12 +85,16 @@ namespace RALDEREN.Opus.WebmFile
         public void Finish()
         {
             if (IsFinalized) return;
-            if (m_frameFill > 0)
+            // Silence after the end lets the decoder's delay (codec delay) bring the last samples
+            // out; the last block says how much of it to drop.
+            int perChannel = m_frameSize / m_encoder.NumChannels;
+            long needed = m_samplesIn / m_encoder.NumChannels + m_encoder.Lookahead;
+            long frames = (needed + perChannel - 1) / perChannel;
+            while (m_packetsOut < frames)
             {
-                int padding = (m_frameSize - m_frameFill) / m_encoder.NumChannels;
                 Array.Clear(m_frame, m_frameFill, m_frameSize - m_frameFill);
                 m_frameFill = m_frameSize;
-                EncodeFrame((long)padding * 1000000000L / m_inputRate);
+                EncodeFrame(m_packetsOut + 1 == frames ? (frames * perChannel - needed) * 1000000000L / m_inputRate : 0);
             }
             CloseCluster();
             if (m_output.CanSeek)
@@ -107,10 +111,6 @@ namespace RALDEREN.Opus.WebmFile
             }
             m_output.Flush();
             IsFinalized = true;
-        }
-
-        public void Dispose()
-        {
         }
 
         private void EncodeFrame(long discardPaddingNs)
@@ -161,7 +161,7 @@ namespace RALDEREN.Opus.WebmFile
         }
     }
 
-    /// <summary>Decodes the Opus blocks of a WebM stream to 16-bit PCM, trimming codec delay and discard padding.</summary>
+    /// <summary>Decodes the Opus blocks of a WebM stream to 16-bit PCM, trimming pre-skip and discard padding.</summary>
     public class OpusWebmReadStream : IDisposable
     {
         private readonly IOpusDecoder m_decoder;
@@ -238,11 +238,10 @@ namespace RALDEREN.Opus.WebmFile
                     if (size > 0 && size < 8 && (data[start] & 0x80) != 0) v -= 1L << (int)(8 * size);
                     pendingPadding = v;
                 }
-                else if (id == 0x56AA)
+                else if (id == 0x63A2 && size >= 19)
                 {
-                    long ns = 0;
-                    for (int i = 0; i < size; i++) ns = (ns << 8) | data[start + i];
-                    m_skip = ns * m_decoder.SampleRate / 1000000000L;
+                    // OpusHead: its pre-skip (48 kHz samples) is what decoders drop at the start.
+                    m_skip = (data[start + 10] | data[start + 11] << 8) * m_decoder.SampleRate / 48000;
                 }
             }
             FlushBlock(ref pendingBlock, ref pendingPadding);

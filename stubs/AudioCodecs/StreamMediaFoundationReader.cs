@@ -1,4 +1,4 @@
-// Stands in for NAudio.Wasapi's StreamMediaFoundationReader (Windows Media Foundation): MP3 through NLayer and WAV through NAudio.Core, as 16-bit PCM.
+// Stands in for NAudio.Wasapi's StreamMediaFoundationReader (Windows Media Foundation): MP3 (alone or in WAV) through NLayer and WAV through NAudio.Core, as 16-bit PCM.
 using System.IO;
 using System.Runtime.InteropServices;
 
@@ -16,7 +16,20 @@ namespace NAudio.Wave
             int n = stream.Read(head, 0, 4);
             stream.Position = 0;
             if (n == 4 && head[0] == 'R' && head[1] == 'I' && head[2] == 'F' && head[3] == 'F')
-                m_reader = WaveFormatConversionStream.CreatePcmStream(new WaveFileReader(stream));
+            {
+                WaveFileReader wav = new WaveFileReader(stream);
+                if (wav.WaveFormat.Encoding == WaveFormatEncoding.MpegLayer3)
+                {
+                    // MP3 frames in a WAV file
+                    MemoryStream frames = new MemoryStream();
+                    byte[] block = new byte[wav.WaveFormat.BlockAlign * 16];
+                    for (int read; (read = wav.Read(block, 0, block.Length)) > 0; ) frames.Write(block, 0, read);
+                    frames.Position = 0;
+                    m_reader = new Mp3FileReader(frames);
+                }
+                else
+                    m_reader = WaveFormatConversionStream.CreatePcmStream(wav);
+            }
             else if (n >= 3 && ((head[0] == 'I' && head[1] == 'D' && head[2] == '3') || (head[0] == 0xFF && (head[1] & 0xE0) == 0xE0)))
                 m_reader = new Mp3FileReader(stream);
             else

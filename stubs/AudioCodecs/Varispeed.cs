@@ -1,5 +1,6 @@
-// Stands in for the maker's RALDEREN.SoundTouch (playback speed): SoundTouchProfile and VarispeedSampleProvider, here a plain resampling varispeed.
+// Stands in for the maker's RALDEREN.SoundTouch (playback speed): SoundTouchProfile and VarispeedSampleProvider, changing tempo by overlap-add (WSOLA).
 using System;
+using System.Collections.Generic;
 using NAudio.Wave;
 
 namespace RALDEREN.SoundTouch
@@ -17,23 +18,35 @@ namespace RALDEREN.SoundTouch
     }
 
     /// <summary>
-    /// Plays its source faster or slower by PlaybackRate (2 plays a minute in 30 s), stepping
-    /// through the source frames with linear interpolation; Volume scales the output.
+    /// Plays its source faster or slower by PlaybackRate (2 plays a minute in 30 s) at the same
+    /// pitch: 40 ms pieces of the source are laid end to end with 10 ms cross-fades, each piece
+    /// taken where it best continues the last one (within 15 ms of where the rate puts it).
+    /// Volume scales the output.
     /// </summary>
     public class VarispeedSampleProvider : ISampleProvider, IDisposable
     {
         private readonly ISampleProvider m_source;
         private readonly int m_channels;
-        private float[] m_in;
-        private int m_inFrames;
-        private double m_pos;
-        private bool m_sourceDone;
+        private readonly int m_piece;
+        private readonly int m_overlap;
+        private readonly int m_seek;
+        private readonly float[] m_readBuffer;
+        private readonly List<float> m_in = new List<float>();
+        private readonly Queue<float> m_out = new Queue<float>();
+        private float[] m_tail;
+        private double m_inPos;
+        private long m_inEnd = -1;
+        private long m_inDropped;
 
         public VarispeedSampleProvider(ISampleProvider sourceProvider, int readDurationMilliseconds, SoundTouchProfile soundTouchProfile)
         {
             m_source = sourceProvider;
             m_channels = sourceProvider.WaveFormat.Channels;
-            m_in = new float[Math.Max(1, sourceProvider.WaveFormat.SampleRate * readDurationMilliseconds / 1000) * m_channels];
+            int rate = sourceProvider.WaveFormat.SampleRate;
+            m_piece = rate * 40 / 1000;
+            m_overlap = rate * 10 / 1000;
+            m_seek = rate * 15 / 1000;
+            m_readBuffer = new float[Math.Max(1, rate * readDurationMilliseconds / 1000) * m_channels];
         }
 
         public float PlaybackRate { get; set; } = 1.0f;
@@ -44,37 +57,89 @@ namespace RALDEREN.SoundTouch
 
         public int Read(float[] buffer, int offset, int count)
         {
-            int written = 0;
-            double rate = Math.Max(0.1, Math.Min(PlaybackRate, 10.0));
-            while (written + m_channels <= count)
-            {
-                int i = (int)m_pos;
-                if (i + 1 >= m_inFrames && !Fill()) break;
-                i = (int)m_pos;
-                float frac = (float)(m_pos - i);
-                for (int c = 0; c < m_channels; c++)
-                {
-                    float a = m_in[i * m_channels + c];
-                    float b = i + 1 < m_inFrames ? m_in[(i + 1) * m_channels + c] : a;
-                    buffer[offset + written++] = (a + (b - a) * frac) * Volume;
-                }
-                m_pos += rate;
-            }
-            return written;
+            while (m_out.Count < count && NextPiece()) { }
+            int n = Math.Min(count, m_out.Count);
+            for (int i = 0; i < n; i++) buffer[offset + i] = m_out.Dequeue() * Volume;
+            return n;
         }
 
-        /// <summary>Keeps the frame under the read position and reads more source behind it.</summary>
-        private bool Fill()
+        /// <summary>Adds one piece to the output; false once the source is used up.</summary>
+        private bool NextPiece()
         {
-            if (m_sourceDone) return (int)m_pos < m_inFrames;
-            int keep = Math.Max(0, m_inFrames - (int)m_pos);
-            Array.Copy(m_in, (m_inFrames - keep) * m_channels, m_in, 0, keep * m_channels);
-            m_pos -= m_inFrames - keep;
-            m_inFrames = keep;
-            int read = m_source.Read(m_in, keep * m_channels, m_in.Length - keep * m_channels);
-            if (read <= 0) m_sourceDone = true;
-            m_inFrames += Math.Max(read, 0) / m_channels;
-            return (int)m_pos < m_inFrames;
+            long start = (long)m_inPos;
+            if (m_inEnd >= 0 && start >= m_inEnd)
+            {
+                if (m_tail == null) return false;
+                foreach (float f in m_tail) m_out.Enqueue(f);
+                m_tail = null;
+                return true;
+            }
+            if (!Have(start + m_seek + m_piece)) return NextPiece();
+
+            int best = 0;
+            if (m_tail != null)
+            {
+                double bestScore = double.MinValue;
+                for (int k = 0; k < m_seek; k++)
+                {
+                    double dot = 0, energy = 1e-9;
+                    for (int i = 0; i < m_overlap * m_channels; i++)
+                    {
+                        float x = In(start + k, i);
+                        dot += m_tail[i] * x;
+                        energy += x * x;
+                    }
+                    double score = dot / Math.Sqrt(energy);
+                    if (score > bestScore) { bestScore = score; best = k; }
+                }
+            }
+            long from = start + best;
+            for (int i = 0; i < m_overlap * m_channels; i++)
+            {
+                float fade = (float)(i / m_channels) / m_overlap;
+                m_out.Enqueue(m_tail == null ? In(from, i) : m_tail[i] * (1 - fade) + In(from, i) * fade);
+            }
+            for (int i = m_overlap * m_channels; i < (m_piece - m_overlap) * m_channels; i++) m_out.Enqueue(In(from, i));
+            m_tail = new float[m_overlap * m_channels];
+            for (int i = 0; i < m_tail.Length; i++) m_tail[i] = In(from + m_piece - m_overlap, i);
+
+            m_inPos += (m_piece - m_overlap) * Math.Max(0.25, Math.Min(PlaybackRate, 4.0));
+            Drop((long)m_inPos);
+            return true;
+        }
+
+        private float In(long frame, int i)
+        {
+            return m_in[(int)((frame - m_inDropped) * m_channels) + i];
+        }
+
+        /// <summary>Reads the source until frame 'end' is held; past its end silence is added.</summary>
+        private bool Have(long end)
+        {
+            while (m_inDropped + m_in.Count / m_channels < end)
+            {
+                int read = m_inEnd < 0 ? m_source.Read(m_readBuffer, 0, m_readBuffer.Length) : 0;
+                if (read > 0)
+                {
+                    for (int i = 0; i < read; i++) m_in.Add(m_readBuffer[i]);
+                    continue;
+                }
+                if (m_inEnd < 0)
+                {
+                    m_inEnd = m_inDropped + m_in.Count / m_channels;
+                    return false;
+                }
+                m_in.AddRange(new float[(end - m_inDropped) * m_channels - m_in.Count]);
+            }
+            return true;
+        }
+
+        private void Drop(long frame)
+        {
+            int frames = (int)(frame - m_inDropped);
+            if (frames <= 0) return;
+            m_in.RemoveRange(0, Math.Min(frames * m_channels, m_in.Count));
+            m_inDropped = frame;
         }
 
         public void Dispose()

@@ -1,7 +1,6 @@
 // Stands in for the maker's Ogg Vorbis encoder wrapper (RALDEREN.Vorbis.OggVorbis / .Enc): OggVorbisEncoderSetup, AudioEncoderState, VorbisBitrates over OggVorbisEncoder 1.2.2.
 using System.IO;
 using OggVorbisEncoder;
-using RALDEREN.Opus.Oggfile;
 using RALDEREN.Vorbis.Enc;
 
 namespace RALDEREN.Vorbis.Enc
@@ -62,8 +61,6 @@ namespace RALDEREN.Vorbis.OggVorbis
         private readonly OggStream m_ogg;
         private readonly Stream m_output;
         private readonly int m_channels;
-        private readonly int m_longBlock;
-        private long m_samples;
 
         internal AudioEncoderState(VorbisInfo info, OggStream ogg, Stream output)
         {
@@ -71,7 +68,12 @@ namespace RALDEREN.Vorbis.OggVorbis
             m_ogg = ogg;
             m_output = output;
             m_channels = info.Channels;
-            m_longBlock = info.CodecSetup.BlockSizes[1];
+            // OggVorbisEncoder leaves the first half long block out of what decoders give back: it
+            // is fed silence, so the stream starts with the first sample written.
+            int lead = info.CodecSetup.BlockSizes[1] / 2;
+            float[][] silence = new float[m_channels][];
+            for (int c = 0; c < m_channels; c++) silence[c] = new float[lead];
+            m_processing.WriteData(silence, lead, 0);
         }
 
         /// <summary>Encodes samples laid out [channel, sample], -1 to 1; full pages go to the stream.</summary>
@@ -85,7 +87,6 @@ namespace RALDEREN.Vorbis.OggVorbis
                 for (int i = 0; i < length; i++) buffer[c][i] = samples[c, i];
             }
             m_processing.WriteData(buffer, length, 0);
-            m_samples += length;
             Pump(false);
         }
 
@@ -98,11 +99,6 @@ namespace RALDEREN.Vorbis.OggVorbis
         /// <summary>Encodes the tail and writes the last page.</summary>
         public void Finish()
         {
-            // A long block of silence makes sure the last samples are encoded; the last page's
-            // granule then trims the stream to the samples written.
-            float[][] silence = new float[m_channels][];
-            for (int c = 0; c < m_channels; c++) silence[c] = new float[m_longBlock];
-            m_processing.WriteData(silence, m_longBlock, 0);
             m_processing.WriteEndOfStream();
             Pump(true);
         }
@@ -122,26 +118,9 @@ namespace RALDEREN.Vorbis.OggVorbis
         {
             while (m_ogg.PageOut(out OggPage page, force))
             {
-                if ((page.Header[5] & 4) != 0) SetLastGranule(page);
                 m_output.Write(page.Header, 0, page.Header.Length);
                 m_output.Write(page.Body, 0, page.Body.Length);
             }
-        }
-
-        /// <summary>
-        /// OggVorbisEncoder ends the last page short of the samples written: the page is given the
-        /// real count, and its CRC again.
-        /// </summary>
-        private void SetLastGranule(OggPage page)
-        {
-            byte[] h = page.Header;
-            for (int i = 0; i < 8; i++) h[6 + i] = (byte)(m_samples >> (8 * i));
-            for (int i = 22; i < 26; i++) h[i] = 0;
-            byte[] whole = new byte[h.Length + page.Body.Length];
-            h.CopyTo(whole, 0);
-            page.Body.CopyTo(whole, h.Length);
-            uint crc = OggPages.Crc(whole, 0, whole.Length);
-            for (int i = 0; i < 4; i++) h[22 + i] = (byte)(crc >> (8 * i));
         }
     }
 }

@@ -8,15 +8,17 @@ static class DictationApi
 {
     const string D = "/SCDictation/rest/dictations/{id}", Observers = "/SCDictation/rest/nvoq/observers", T = "/SCVmcServices/rest/transactions/{id}";
     static readonly Dictionary<string, string> observers = new();   // observer id -> dictation id
+    static readonly System.Collections.Concurrent.ConcurrentDictionary<string, bool> shortUploads = new();
 
     public static void Map(WebApplication app)
     {
         // Section 6: audio upload and read-back.
         app.MapPost("/SCFileserver/audio", async (HttpContext c) =>
         {
-            if (Auth.Check(c, out _) is { } no) return no;
+            if (Auth.Check(c, out var u) is { } no) return no;
             var data = await Web.Bytes(c);
             if (data.Length == 0) return Results.Text("no audio in the request", "text/plain", statusCode: 400);
+            if (shortUploads.TryRemove(u.Id, out _)) data = data[..^1];
             return Web.Created(c, DictationAudio.Add(c.Request.ContentType ?? "audio/ogg", data));
         });
         app.MapGet("/SCFileserver/audio/{id}", (HttpContext c, string id) =>
@@ -25,6 +27,9 @@ static class DictationApi
             var f = Store.FileAt("/SCFileserver/audio/" + id);
             return f == null ? Results.Text($"audio {id} not found", "text/plain", statusCode: 404) : Results.Bytes(f.Data, f.ContentType);
         });
+        // Stand-in control for tests (no service call): the account's next upload is kept one byte short, as a broken
+        // connection would leave it.
+        app.MapPost("/stub/fileserver/{user}/shortupload", (string user) => { shortUploads[user.ToLowerInvariant()] = true; return Results.Text("ok"); });
 
         // Section 6 (batch) and 9 (wireless, streaming from a microphone's audio): a dictation of stored audio.
         app.MapPost("/SCDictation/rest/sandcherry/factory/dictations", async (HttpContext c) =>
@@ -101,7 +106,7 @@ static class DictationApi
         app.MapGet(D + "/stableText", (HttpContext c, string id) =>
             Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Range(c, j, () => j.StableText) : NotFound(id)));
         app.MapGet(D + "/substitutedText", (HttpContext c, string id) =>
-            Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Results.Text(j.SubstitutedText ?? j.Text, "text/plain") : NotFound(id)));
+            Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Results.Text(j.SubstitutedText ?? ListsApi.Substitute(j.User, j.Text), "text/plain") : NotFound(id)));
         app.MapGet(D + "/stats", (HttpContext c, string id) =>
             Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Results.Text(Properties(Stats(j)), "application/xml") : NotFound(id)));
         app.MapGet(D + "/stats/{key}", (HttpContext c, string id, string key) =>
@@ -118,15 +123,9 @@ static class DictationApi
             Auth.Check(c, out var u) ?? History(c, j => Auth.MayAccount(u, j.User.Id, false)));
         app.MapGet("/SCVmcServices/rest/organizations/{org}/transactions", (HttpContext c, string org) =>
             Auth.Check(c, out var u) ?? (Auth.MayOrg(u, org, false) ? History(c, j => Store.UserOrgs(j.User).Contains(org)) : Results.Text("not allowed", "text/plain", statusCode: 403)));
-        app.MapGet(T + "/audio", (HttpContext c, string id) =>
-        {
-            if (Auth.Check(c, out var u) is { } no) return no;
-            if (Seen(u, id) is not { } j) return NotFound(id);
-            var mp3 = Recognizer.ToMp3(j.Audio(), j.Format);
-            return mp3 == null ? Results.Text("the audio could not be decoded", "text/plain", statusCode: 422) : Results.Bytes(mp3, "audio/mpeg");
-        });
+        app.MapGet(T + "/audio", (HttpContext c, string id) => Auth.Check(c, out var u) ?? (Seen(u, id) is { } j ? Results.Bytes(j.Audio(), "audio/" + j.Format) : NotFound(id)));
         app.MapGet(T + "/text", (HttpContext c, string id) => Auth.Check(c, out var u) ?? (Seen(u, id) is { } j ? Results.Text(j.Text, "text/plain") : NotFound(id)));
-        app.MapGet(T + "/substitutedText", (HttpContext c, string id) => Auth.Check(c, out var u) ?? (Seen(u, id) is { } j ? Results.Text(j.SubstitutedText ?? j.Text, "text/plain") : NotFound(id)));
+        app.MapGet(T + "/substitutedText", (HttpContext c, string id) => Auth.Check(c, out var u) ?? (Seen(u, id) is { } j ? Results.Text(j.SubstitutedText ?? ListsApi.Substitute(j.User, j.Text), "text/plain") : NotFound(id)));
         app.MapGet(T + "/correctedText", (HttpContext c, string id) => Auth.Check(c, out var u) ?? (Seen(u, id) is { CorrectedText: not null } j ? Results.Text(j.CorrectedText, "text/plain") : NotFound(id)));
         app.MapPost(T + "/correction", async (HttpContext c, string id) =>
         {

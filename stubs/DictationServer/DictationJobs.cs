@@ -29,7 +29,6 @@ public class DictationJob
     public string Error;                // set when the job failed (e.g. the audio was refused)
     public double AudioSeconds, Boundary;   // Boundary: the client asked for the text up to this second to be committed
     public string SubstitutedText, CorrectedText, CorrectionStatus = "new", CorrectionExternalId;
-    public event Action Changed;
     readonly MemoryStream audio = new();
     int committed;
 
@@ -69,8 +68,7 @@ public class DictationJob
                         lock (this) { Stable.Add(new Segment { Text = phones, End = Recognizer.Seconds(pcm) }); AudioSeconds = Recognizer.Seconds(pcm); }
                     }
                     else Apply(Recognizer.Recognize(pcm), Recognizer.Seconds(pcm), complete);
-                    if (complete) { lock (this) Done = true; Changed?.Invoke(); break; }
-                    Changed?.Invoke();
+                    if (complete) { lock (this) Done = true; break; }
                 }
             }
             catch (Exception e) { Console.WriteLine($"dictation {Id}: {e.Message}"); Fail(e.Message); break; }
@@ -78,7 +76,7 @@ public class DictationJob
         }
     }
 
-    public void Fail(string why) { lock (this) { Error = why; Pending = ""; Done = true; } Changed?.Invoke(); }
+    public void Fail(string why) { lock (this) { Error = why; Pending = ""; Done = true; } }
 
     void Apply(List<Utterance> utterances, double seconds, bool complete)
     {

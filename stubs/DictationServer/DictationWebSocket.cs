@@ -9,19 +9,22 @@ static class DictationWebSocket
 {
     const double SilenceSeconds = 15;   // audio with no speech in it for this long ends a dictation with TOO_MUCH_SILENCE
 
+    // Frequent keep-alive frames: the client's WebSocket over Mono's TLS stream gets a frame out only once one comes in.
+    static readonly WebSocketAcceptContext Accept = new() { KeepAliveInterval = TimeSpan.FromMilliseconds(100) };
+
     public static void Map(WebApplication app)
     {
         app.Map("/wsapi/v2/dictation/topics/{topic}", async (HttpContext c, string topic) =>
         {
             if (!c.WebSockets.IsWebSocketRequest) return Results.Text("WebSocket expected", "text/plain", statusCode: 400);
-            using var ws = await c.WebSockets.AcceptWebSocketAsync();
+            using var ws = await c.WebSockets.AcceptWebSocketAsync(Accept);
             await new Session(ws, topic, null).Run();
             return Results.Empty;
         });
         app.Map("/wsapi/v2/wsrouter/{key}", async (HttpContext c, string key) =>
         {
             if (!c.WebSockets.IsWebSocketRequest) return Results.Text("WebSocket expected", "text/plain", statusCode: 400);
-            using var ws = await c.WebSockets.AcceptWebSocketAsync();
+            using var ws = await c.WebSockets.AcceptWebSocketAsync(Accept);
             await new Session(ws, null, key).Run();
             return Results.Empty;
         });
@@ -80,7 +83,7 @@ static class DictationWebSocket
                     else if (method == "CANCEL") { job.Fail("cancelled"); break; }
                 }
             }
-            catch (Exception e) when (e is WebSocketException or JsonException or OperationCanceledException) { Console.WriteLine("websocket: " + e.Message); }
+            catch (Exception e) { Console.WriteLine("websocket: " + e.Message); }
             closed = true;
             if (job != null && !job.Done) job.Fail("connection closed");
             if (sender != null) await sender;

@@ -143,7 +143,8 @@ static class DictationWireless
             if (d.Current is not { } mic) return Results.Text("no dictation started", "text/plain", statusCode: 409);
             DictationAudio.Complete(mic.AudioPath);
             Queue(d, "dictation", "key-released", mic.AudioPath, null);
-            Queue(d, "dictation", "audio-complete", mic.AudioPath, null);
+            // A dictation the client runs over HTTP is told that its audio is complete; over the WebSocket the service ends it.
+            if (d.Feature("preferredCommProtocol") != "websocket") Queue(d, "dictation", "audio-complete", mic.AudioPath, null);
             d.Current = null;
             return Results.Json(new { audioUrl = mic.AudioPath, bytes = Store.FileAt(mic.AudioPath).Data.Length });
         }));
@@ -165,10 +166,11 @@ static class DictationWireless
         app.MapPost(M + "/recognition", async (HttpContext c, string id) =>
         {
             var body = await Web.Bytes(c);
+            if (Auth.Check(c, out _) is { } no) return no;
+            if (Store.FileAt(DictationMatching.GrammarAt(c.Request.Query["grammar"])) is not { } g) return Results.Text("no grammar uploaded", "text/plain", statusCode: 409);
+            var m = DictationMatching.Match(new StoredFile(c.Request.ContentType ?? "audio/ogg", body), System.Text.Encoding.UTF8.GetString(g.Data));
             return Device(c, id, d =>
             {
-                if (Store.FileAt(DictationMatching.GrammarAt(c.Request.Query["grammar"])) is not { } g) return Results.Text("no grammar uploaded", "text/plain", statusCode: 409);
-                var m = DictationMatching.Match(new StoredFile(c.Request.ContentType ?? "audio/ogg", body), System.Text.Encoding.UTF8.GetString(g.Data));
                 if (m != null) Queue(d, "recoResult", "recoResult", null, null, state: $"recoResult={{\"spokenForm\":\"{m.Item}\",\"confidence\":{m.Confidence}}}");
                 return Results.Json(new { spokenForm = m?.Item, confidence = m?.Confidence ?? 0 });
             });
@@ -181,6 +183,8 @@ static class DictationWireless
         });
         // What the client uploaded for this destination (select-and-say text).
         app.MapGet(M + "/text", (HttpContext c, string id) => Device(c, id, d => Results.Json(d.Uploads.ToList())));
+        // The shortcut usage the account's client posted (e.g. for a voiceless shortcut the microphone sent).
+        app.MapGet(M + "/usage", (HttpContext c, string id) => Device(c, id, d => { lock (Store.Lock) return Results.Json(ShortcutApi.Usage.Where(r => (string)r["recordedBy"] == d.User.Id).ToList()); }));
     }
 
     static IResult Device(HttpContext c, string id, Func<Destination, IResult> act)

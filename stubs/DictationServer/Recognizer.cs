@@ -33,20 +33,6 @@ public static class Recognizer
         finally { File.Delete(input); }
     }
 
-    // The audio as MP3 (how the dictation history hands out audio), or null when it cannot be decoded.
-    public static byte[] ToMp3(byte[] audio, string format)
-    {
-        var pcm = ToPcm(audio, format);
-        if (pcm == null) return null;
-        var input = Path.GetTempFileName();
-        try
-        {
-            File.WriteAllBytes(input, pcm);
-            return Run("ffmpeg", $"-nostdin -loglevel quiet -f s16le -ar 16000 -ac 1 -i {input} -f mp3 pipe:1", out _);
-        }
-        finally { File.Delete(input); }
-    }
-
     public static double Seconds(byte[] pcm) => pcm == null ? 0 : pcm.Length / 32000.0;
 
     // Dictation: pocketsphinx with its US English language model; one Utterance per stretch of speech it finds.

@@ -44,8 +44,10 @@ Public Class SettingsTests
     <Fact>
     Public Sub SaveOnlyChangedSettingsAndDelete()
         Dim strRun = Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim clsFirst = Load(SignIn(User, Password))
         Dim clsSecond = Load(SignIn(User, Password))
+        clsSecond.UpdateSetting("h6Other", "first " & strRun)
+        Save(clsSecond)
+        Dim clsFirst = Load(SignIn(User, Password))
         ' Keys and values with XML's special characters arrive as written.
         Dim strKey = "h6 <key> & ""quoted"""
         Dim strValue = "<b>" & strRun & "</b> & 'more'"

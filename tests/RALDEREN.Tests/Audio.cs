@@ -17,7 +17,7 @@ namespace RALDEREN.Tests
             string raw = Path.Combine(Dir, name + "_speech.wav");
             string wav = Path.Combine(Dir, name + ".wav");
             Run("espeak-ng", "-w \"" + raw + "\" \"Please dictate the next field of the report.\"");
-            Run("ffmpeg", "-y -loglevel error -i \"" + raw + "\" -ar " + rate + " -ac 1 -c:a " + codec + " \"" + wav + "\"");
+            Run("ffmpeg", "-nostdin -y -loglevel error -i \"" + raw + "\" -ar " + rate + " -ac 1 -c:a " + codec + " \"" + wav + "\"");
             return wav;
         }
 
@@ -34,7 +34,7 @@ namespace RALDEREN.Tests
 
         public static string Run(string program, string arguments)
         {
-            ProcessStartInfo psi = new ProcessStartInfo(program, arguments) { UseShellExecute = false, RedirectStandardOutput = true };
+            ProcessStartInfo psi = new ProcessStartInfo(program, arguments) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardInput = true };
             using (Process p = Process.Start(psi))
             {
                 string output = p.StandardOutput.ReadToEnd();

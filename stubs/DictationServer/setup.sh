@@ -33,8 +33,9 @@ if [ ! -f "$CERT/localhost.pfx" ]; then
     -passout pass: -out "$CERT/localhost.pfx"
 fi
 # Trust the authority: system store, then Mono's store.
-if ! cmp -s "$CERT/ca.crt" /usr/local/share/ca-certificates/dictation-standin-ca.crt; then
-  cp "$CERT/ca.crt" /usr/local/share/ca-certificates/dictation-standin-ca.crt
+TRUSTED=/usr/local/share/ca-certificates/dictation-standin-ca-$(sha1sum "$CERT/ca.crt" | cut -c1-12).crt
+if [ ! -f "$TRUSTED" ]; then
+  cp "$CERT/ca.crt" "$TRUSTED"
   update-ca-certificates
   command -v cert-sync >/dev/null && cert-sync /etc/ssl/certs/ca-certificates.crt
 fi

@@ -237,6 +237,7 @@ Partial Public Class clsCommunicationInterface
                             End If
                         ElseIf objWirelessMicrophoneEvent.strEventClass = "dictation" And objWirelessMicrophoneEvent.strEvent = "observer-key" Then
                             'start the dictation
+                            m_strWirelessMicrophoneCurrentDictationLocation = ""
                             Dim thrDictateExecuteObserver As System.Threading.Thread = New Threading.Thread(Sub() WirelessMicrophoneDictationExecute(objWirelessMicrophoneEvent.strReferencedItem, objWirelessMicrophoneEvent.strID, objWirelessMicrophoneEvent.strEventData))
                             ' An observer key passes the event data as the observer key, which is
                             ' what selects the websocket path in

@@ -22,7 +22,7 @@ command -v dotnet >/dev/null || { echo "setup.sh: the .NET SDK 10 (dotnet) is re
 # A local certificate authority and a certificate for localhost signed by it.
 mkdir -p "$CERT"
 if [ ! -f "$CERT/localhost.pfx" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Dictation stand-in local CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Dictation stand-in local CA $(date +%s%N)" \
     -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" \
     -keyout "$CERT/ca.key" -out "$CERT/ca.crt"
   openssl req -newkey rsa:2048 -nodes -subj "/CN=localhost" -keyout "$CERT/localhost.key" -out "$CERT/localhost.csr"

@@ -48,7 +48,10 @@ namespace MXLOGGING
                 aexException == null ? "" : (aexException.GetType().Name + ": " + aexException.Message).Replace("\r", " ").Replace("\n", " "));
             lock (s_objLock)
             {
-                File.AppendAllText(m_strLogFile, strLine + Environment.NewLine);
+                using (var objWriter = new StreamWriter(new FileStream(m_strLogFile, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)))
+                {
+                    objWriter.WriteLine(strLine);
+                }
             }
         }
 

@@ -4,7 +4,8 @@ Imports MXLOGGING
 ''' <summary>
 ''' The PELREBEX example: signs in to the dictation service through clsCommunicationInterface, loads the
 ''' account's settings, substitutions and shortcuts, and prints them.
-''' Usage: PELREBEX.Example.exe [user] [password] [base URL]   (defaults: dictuser Dictate#2024 https://localhost)
+''' Usage: PELREBEX.Example.exe [user] [password] [base URL] [audio.wav]   (defaults: dictuser Dictate#2024 https://localhost;
+''' with a 16 kHz mono WAV file the program also dictates it and prints the text)
 ''' </summary>
 Module Program
 
@@ -91,7 +92,31 @@ Module Program
             Console.Error.WriteLine("Loading the shortcuts failed.")
         End If
 
-        ' Dictation of an audio file named on the command line comes here.
+        ' Batch dictation of the audio file named on the command line (16 kHz mono 16-bit WAV): encoded to Ogg and
+        ' encrypted as a dictation program leaves it, sent, and the recognized text printed.
+        If args.Length > 3 Then
+            Dim strAudio = Path.Combine(strWorkDir, "dictation.wav")
+            File.Copy(args(3), strAudio, True)
+            Dim clsCrypto As New clsFileEncryptorDecryptor(clsLog)
+            If Not New RALDEREN.clsRaldeRen(clsLog).EncodeOGGFile(strAudio) OrElse Not clsCrypto.Initialize() OrElse
+               Not clsCrypto.EncryptOrDecryptFile(Path.ChangeExtension(strAudio, ".ogg"), clsFileEncryptorDecryptor.CryptoAction.ActionEncrypt) Then
+                Console.Error.WriteLine("The audio file could not be encoded; see the log in " & strWorkDir)
+                Return 1
+            End If
+            clsClient.Topic = "General Medicine"
+            clsClient.SetDictationDemographics(New Dictionary(Of String, String))
+            evtDone.Reset()
+            AddHandler clsClient.BatchDictationCompleted, Sub(b, strText, id)
+                                                              Console.WriteLine("Dictation {0}: {1}", id, strText)
+                                                              evtDone.Set()
+                                                          End Sub
+            AddHandler clsClient.BatchDictationOnError, Sub(b, ex, id)
+                                                            Console.Error.WriteLine("Dictation {0} failed: {1}", id, ex.Message)
+                                                            evtDone.Set()
+                                                        End Sub
+            clsClient.StartBatchDictation(Path.ChangeExtension(strAudio, ".ogg") & ".encrypted", "Example,1", True, "")
+            If Not evtDone.WaitOne(300000) Then Console.Error.WriteLine("The dictation did not finish.")
+        End If
 
         clsClient.DeInitialize()
         Return 0

@@ -102,9 +102,9 @@ static class DictationApi
         app.MapGet(D + "/done", (HttpContext c, string id) =>
             Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Results.Text(j.Done ? "true" : "false", "text/plain") : NotFound(id)));
         app.MapGet(D + "/text", (HttpContext c, string id) =>
-            Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Range(c, j, () => j.Text) : NotFound(id)));
+            Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Range(c, j, () => j.ShownText) : NotFound(id)));
         app.MapGet(D + "/stableText", (HttpContext c, string id) =>
-            Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Range(c, j, () => j.StableText) : NotFound(id)));
+            Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Range(c, j, () => j.ShownStableText) : NotFound(id)));
         app.MapGet(D + "/substitutedText", (HttpContext c, string id) =>
             Auth.Check(c, out var u) ?? (Own(u, id) is { } j ? Results.Text(j.SubstitutedText ?? ListsApi.Substitute(j.User, j.Text), "text/plain") : NotFound(id)));
         app.MapGet(D + "/stats", (HttpContext c, string id) =>

@@ -35,6 +35,10 @@ public class DictationJob
     public string StableText { get { lock (this) return string.Concat(Stable.Select(s => s.Text)); } }
     public string Text { get { lock (this) { var s = string.Concat(Stable.Select(x => x.Text)); return Pending == "" ? s : s + (s == "" ? "" : " ") + Pending; } } }
     public int WordCount { get { lock (this) return Stable.Sum(s => s.Words.Count); } }
+    // Committed text as real-time and fast dictation hand it out: with the account's substitutions (ListsApi.Substitute).
+    public string Shown(Segment s) => Kind is "realtime" or "fast" ? ListsApi.Substitute(User, s.Text) : s.Text;
+    public string ShownStableText { get { lock (this) return string.Concat(Stable.Select(Shown)); } }
+    public string ShownText { get { lock (this) { var s = ShownStableText; return Pending == "" ? s : s + (s == "" ? "" : " ") + Pending; } } }
 
     public void AddAudio(byte[] data) { lock (audio) audio.Write(data, 0, data.Length); }
     public byte[] Audio()

@@ -154,7 +154,7 @@ static class DictationWebSocket
                             ["commandData"] = new JsonObject { ["word"] = cmd.Phrase, ["id"] = cmd.Id, ["audio_offset"] = Math.Round((decimal)cmd.Start, 2), ["audio_length"] = Math.Round((decimal)cmd.Length, 2) },
                         });
                     var last = done && i == fresh.Count - 1;
-                    if (stable) await Text("STABLETEXT", s.Text, last, s);
+                    if (stable) await Text("STABLETEXT", job.Shown(s), last, s);
                 }
                 if (hypothesis && !done)
                 {

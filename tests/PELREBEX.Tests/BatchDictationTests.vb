@@ -102,7 +102,8 @@ Public Class BatchDictationTests
         Assert.True(evtDone.WaitOne(60000), "BatchDictationOnErrorUserNotification was not raised twice")
         Assert.Equal({"H9 Empty,1|h9 demo", "H9 NoComma|"}, lstNotified.OrderBy(Function(n) n))
         Assert.Equal({"H9 Empty,1|True|WebException|The remote server returned an error: (400) Bad Request.", "H9 NoComma|False|IndexOutOfRangeException|Index was outside the bounds of the array."}, lstErrors.OrderBy(Function(n) n))
-        Assert.True({strEmpty, strNoComma}.All(Function(f) File.Exists(f) AndAlso File.Exists(f.Replace(".ogg.encrypted", ".fail"))))
+        ' The marker is written just after the notification is raised.
+        Assert.True(SpinWait.SpinUntil(Function() {strEmpty, strNoComma}.All(Function(f) File.Exists(f) AndAlso File.Exists(f.Replace(".ogg.encrypted", ".fail"))), 10000))
     End Sub
 
     ' A recovered pair (data file + audio file) of the signed-in user is sent with the stored job id, topic and

@@ -1,15 +1,15 @@
-// Stands in for NAudio.WinMM's AcmStream (Windows ACM, not to be had here): 16-bit PCM rate conversion through NAudio.Core's WDL resampler.
+// Stands in for NAudio.WinMM's AcmStream (Windows ACM, not to be had here): 16-bit PCM rate conversion.
 using System;
-using System.IO;
 using NAudio.Wave;
-using NAudio.Wave.SampleProviders;
 
 namespace NAudio.Wave.Compression
 {
     /// <summary>
     /// Converts one buffer at a time between 16-bit PCM formats of the same channel count. Like an
     /// ACM stream, SourceBuffer holds one second of the source format; other formats are refused
-    /// as ACM refuses a conversion no codec offers.
+    /// as ACM refuses a conversion no codec offers. Each buffer is converted on its own (callers make a new stream per
+    /// buffer) by a windowed-sinc filter centred on each output sample, so there is no start-up delay to lose and
+    /// consecutive buffers join up.
     /// </summary>
     public class AcmStream : IDisposable
     {
@@ -36,17 +36,24 @@ namespace NAudio.Wave.Compression
         public int Convert(int bytesToConvert, out int sourceBytesConverted)
         {
             sourceBytesConverted = bytesToConvert - bytesToConvert % m_sourceFormat.BlockAlign;
-            IWaveProvider source = new RawSourceWaveStream(new MemoryStream(SourceBuffer, 0, sourceBytesConverted), m_sourceFormat);
-            IWaveProvider converted = m_sourceFormat.SampleRate == m_destFormat.SampleRate ? source
-                : new SampleToWaveProvider16(new WdlResamplingSampleProvider(source.ToSampleProvider(), m_destFormat.SampleRate));
-            int total = 0;
-            while (total < DestBuffer.Length)
-            {
-                int n = converted.Read(DestBuffer, total, DestBuffer.Length - total);
-                if (n <= 0) break;
-                total += n;
-            }
-            return total;
+            int channels = m_sourceFormat.Channels, frames = sourceBytesConverted / m_sourceFormat.BlockAlign;
+            int outFrames = (int)((long)frames * m_destFormat.SampleRate / m_sourceFormat.SampleRate);
+            double step = (double)m_sourceFormat.SampleRate / m_destFormat.SampleRate, cutoff = Math.Min(1, 1 / step), reach = 8 / cutoff;
+            for (int k = 0; k < outFrames; k++)
+                for (int c = 0; c < channels; c++)
+                {
+                    // Low-pass at the lower Nyquist frequency (Hann-windowed sinc); the edge sample stands in beyond the buffer.
+                    double t = k * step, sum = 0;
+                    for (int j = (int)Math.Ceiling(t - reach); j <= t + reach; j++)
+                    {
+                        double x = (j - t) * cutoff, w = x == 0 ? 1 : Math.Sin(Math.PI * x) / (Math.PI * x) * (0.5 + 0.5 * Math.Cos(Math.PI * (j - t) / reach));
+                        sum += cutoff * w * BitConverter.ToInt16(SourceBuffer, (Math.Min(Math.Max(j, 0), frames - 1) * channels + c) * 2);
+                    }
+                    short s = (short)Math.Max(short.MinValue, Math.Min(short.MaxValue, Math.Round(sum)));
+                    DestBuffer[(k * channels + c) * 2] = (byte)s;
+                    DestBuffer[(k * channels + c) * 2 + 1] = (byte)(s >> 8);
+                }
+            return outFrames * m_destFormat.BlockAlign;
         }
 
         public void Dispose()

@@ -61,29 +61,58 @@ static class DictationMatching
 
     public record Result(string Item, string Slot, string Words, int Confidence);
 
-    // The grammar item said in the audio, with a confidence 0-100, or null. Literal items are spotted as keywords (which
-    // rejects speech that is not one of them; confidence from the recognizer). Otherwise (other items, coded or 8 kHz
-    // audio, which the 16 kHz model spots poorly) the audio is decoded against the whole grammar: a fit that stretches or
-    // squeezes a word beyond speaking rate (0.04-0.22 s a phone) is no match, so is one sharing no word with free
-    // dictation (except for 8 kHz mu-law, where free dictation is too poor); the confidence is 60 plus 40 times the share
-    // of the words free dictation also heard.
+    // The grammar item said in the audio, with a confidence 0-100, or null. Free dictation and the phone loop hear the
+    // sounds; each literal item, and the path a decode against the whole grammar takes (for items built from rules), is
+    // scored by how well its pronunciation fits them (Dice over the phones shared in order, mean of the two); the best
+    // fit wins from 0.5 up. 8 kHz mu-law is widened to 16 kHz by saying each sample twice: the images this leaves above
+    // 4 kHz let the 16 kHz model hear it far better than smoothly resampled audio does.
     public static Result Match(StoredFile audio, string grammarXml)
     {
         var format = DictationAudio.Format(audio.ContentType);
-        var pcm = Recognizer.ToPcm(audio.Data, format);
-        if (pcm == null) return null;
+        var pcm = format == "ulaw" ? Held(audio.Data) : Recognizer.ToPcm(audio.Data, format);
+        var words = Phones(string.Join(" ", Recognizer.Recognize(pcm).SelectMany(u => u.Words).Select(w => w.Word)));
+        var phones = Recognizer.Phones(pcm).Split(' ', StringSplitOptions.RemoveEmptyEntries);
         var g = Grammar.Parse(grammarXml);
-        var spotted = Recognizer.Spot(pcm, g.Items.Where(i => i.Literal).Select(i => i.Text)).OrderByDescending(s => s.End - s.Start).FirstOrDefault();
-        if (spotted.Phrase != null && g.Items.FirstOrDefault(i => i.Literal && Recognizer.Words(i.Text) == spotted.Phrase) is { } hit)
-            return new Result(hit.Text, hit.Slot, spotted.Phrase, (int)Math.Round(100 * spotted.Confidence));
-        var said = Recognizer.GrammarDecode(pcm, g.Jsgf);
-        if (said == null || said.Words.Count == 0) return null;
-        var words = said.Text;
-        var item = g.Items.FirstOrDefault(i => i.Pattern.IsMatch(words + " "));
-        if (item == null || said.Words.Any(w => (w.End - w.Start) / Math.Max(1, Recognizer.PhoneCount(w.Word)) is < 0.04 or > 0.22)) return null;
-        var heard = Recognizer.Recognize(pcm).SelectMany(u => u.Words).Select(w => w.Word).ToHashSet();
-        var overlap = said.Words.Count(w => heard.Contains(w.Word)) / (double)said.Words.Count;
-        return overlap == 0 && format != "ulaw" ? null : new Result(item.Text, item.Slot, words, (int)Math.Round(60 + 40 * overlap));
+        var candidates = g.Items.Where(i => i.Literal).Select(i => (Item: i, Words: Recognizer.Words(i.Text))).ToList();
+        var said = string.Join(" ", Recognizer.GrammarDecode(pcm, g.Jsgf)?.Words.Select(w => w.Word).Where(w => w != "(NULL)") ?? []);
+        if (said != "" && g.Items.FirstOrDefault(i => i.Pattern.IsMatch(said + " ")) is { } decoded) candidates.Add((decoded, said));
+        var best = candidates.Select(c => (c.Item, c.Words, Fit: (Fit(words, Phones(c.Words)) + Fit(phones, Phones(c.Words))) / 2))
+            .OrderByDescending(c => c.Fit).FirstOrDefault();
+        return best.Item == null || best.Fit < 0.5 ? null : new Result(best.Item.Text, best.Item.Slot, best.Words, (int)Math.Round(100 * best.Fit));
+    }
+
+    // G.711 mu-law to 16-bit PCM, each sample twice (8 to 16 kHz).
+    static byte[] Held(byte[] ulaw)
+    {
+        var pcm = new byte[(ulaw?.Length ?? 0) * 4];
+        for (int i = 0; i < pcm.Length / 4; i++)
+        {
+            int u = ~ulaw[i] & 0xFF, t = (((u & 0x0F) << 3) + 0x84) << ((u & 0x70) >> 4);
+            var s = (short)((u & 0x80) != 0 ? 0x84 - t : t - 0x84);
+            pcm[4 * i] = pcm[4 * i + 2] = (byte)s;
+            pcm[4 * i + 1] = pcm[4 * i + 3] = (byte)(s >> 8);
+        }
+        return pcm;
+    }
+
+    static Dictionary<string, string[]> pronunciations;
+
+    // The words' phones as the recognizer's dictionary gives them (its first pronunciation; unknown words have none).
+    static string[] Phones(string words)
+    {
+        pronunciations ??= File.ReadLines("/usr/share/pocketsphinx/model/en-us/cmudict-en-us.dict").Select(l => l.Split(' ', StringSplitOptions.RemoveEmptyEntries))
+            .Where(f => f.Length > 1 && !f[0].Contains('(')).GroupBy(f => f[0]).ToDictionary(g => g.Key, g => g.First()[1..]);
+        return words.Split(' ', StringSplitOptions.RemoveEmptyEntries).SelectMany(w => pronunciations.GetValueOrDefault(w, Array.Empty<string>())).ToArray();
+    }
+
+    // 2 x longest common subsequence / total length: 1 for the same phones, 0 for none in common.
+    static double Fit(string[] a, string[] b)
+    {
+        var l = new int[a.Length + 1, b.Length + 1];
+        for (int i = 1; i <= a.Length; i++)
+            for (int j = 1; j <= b.Length; j++)
+                l[i, j] = a[i - 1] == b[j - 1] ? l[i - 1, j - 1] + 1 : Math.Max(l[i - 1, j], l[i, j - 1]);
+        return a.Length + b.Length == 0 ? 0 : 2.0 * l[a.Length, b.Length] / (a.Length + b.Length);
     }
 
     // An SRGS grammar as the client writes it: its top alternatives, each with a regex over the recognized words, and the

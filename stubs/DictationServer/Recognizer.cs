@@ -60,32 +60,6 @@ public static class Recognizer
         finally { File.Delete(gram); }
     }
 
-    // Keyword spotting: where the phrases were said, each with the recognizer's confidence (0-1); phrases with words the
-    // recognizer does not know are left out.
-    public static List<(string Phrase, double Start, double End, double Confidence)> Spot(byte[] pcm, IEnumerable<string> phrases)
-    {
-        var list = new List<(string, double, double, double)>();
-        var usable = phrases.Select(Words).Where(p => p != "" && p.Split(' ').All(Known)).Distinct().ToList();
-        if (pcm == null || pcm.Length < 3200 || usable.Count == 0) return list;
-        string wav = Path.GetTempFileName(), kws = Path.GetTempFileName();
-        try
-        {
-            File.WriteAllBytes(wav, pcm);
-            File.WriteAllLines(kws, usable.Select(p => p + " /1e-20/"));
-            var output = Encoding.UTF8.GetString(Run("pocketsphinx_continuous", $"-infile {wav} -kws {kws} -time yes -logfn /dev/null", out _));
-            foreach (var line in output.Split('\n'))
-            {
-                var f = line.Trim().Split(' ', StringSplitOptions.RemoveEmptyEntries);
-                if (f.Length < 4) continue;
-                var n = f[^3..].Select(x => double.TryParse(x, NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : double.NaN).ToArray();
-                if (n.Any(double.IsNaN)) continue;
-                list.Add((string.Join(" ", f[..^3]), n[0], n[1], n[2]));
-            }
-        }
-        finally { File.Delete(wav); File.Delete(kws); }
-        return list;
-    }
-
     // Lower-case words only, as the recognizer spells them ("Open Chart!" -> "open chart").
     public static string Words(string text)
     {

@@ -8,7 +8,7 @@ Imports RALDEREN
 Public Class ShortcutMatchingTests
     Private Shared ReadOnly s_objMicrophone As New Object
 
-    ''' <summary>The phrase spoken by espeak-ng as a 16 kHz WAV with a little silence around it.</summary>
+    ''' <summary>The phrase spoken by flite as a 16 kHz WAV with a little silence around it.</summary>
     Private Shared Function Speech(strPhrase As String) As String
         Dim strRaw = Path.Combine(TestLog.Directory, "h7_" & Guid.NewGuid().ToString("N") & "_raw.wav")
         Dim strWav = strRaw.Replace("_raw.wav", ".wav")
@@ -57,7 +57,7 @@ Public Class ShortcutMatchingTests
         Return objResult
     End Function
 
-    <Fact(Skip:="Device path not yet sound: clsRaldeRen.6.cs:51 opens the microphone at NAudio's default 44.1 kHz stereo while the shortcut path converts from 16 kHz mono, and the AcmStream stand-in resamples each buffer with a fresh resampler (see the H7 report).")>
+    <Fact>
     Public Sub SpokenShortcutMatches()
         Dim clsClient = SignIn(ShortcutTests.User, ShortcutTests.Password)
         ShortcutTests.Load(clsClient)
@@ -72,6 +72,7 @@ Public Class ShortcutMatchingTests
         Assert.Equal("left lower lobe", Match(clsClient, "left lower lobe").Item1)
         Assert.Equal("<no_match>", Match(clsClient, "normal chest exam").Item1)
         clsClient.ClearOptionBoxGrammarItems()
+        Assert.Equal("insert signature block", Match(clsClient, "insert signature block").Item1)
     End Sub
 
     <Fact>

@@ -73,8 +73,9 @@ Public Class BatchDictationTests
         Assert.True(clsClient.BatchDictationIsProcessing())
         Assert.True(evtDone.WaitOne(120000), "BatchDictationCompleted was not raised twice")
         Assert.Equal({"H9 Job 1,1|True|the patient is doing well", "H9 Job 2,2|True|"}, lstDone.OrderBy(Function(d) d))
-        Assert.False(clsClient.BatchDictationIsProcessing())
-        Assert.False(File.Exists(strFirst) OrElse File.Exists(strSecond))
+        ' The queue ends and the sent files go just after the last completion is raised.
+        Assert.True(SpinWait.SpinUntil(Function() Not clsClient.BatchDictationIsProcessing(), 10000))
+        Assert.True(SpinWait.SpinUntil(Function() Not (File.Exists(strFirst) OrElse File.Exists(strSecond)), 10000))
     End Sub
 
     ' Audio the service refuses (an empty file) ends in BatchDictationOnError with the web error, and a job id without the
@@ -129,6 +130,8 @@ Public Class BatchDictationTests
         Assert.Equal(strJob & "|True|", lstDone.Single())
         Dim objSent = clsClient.GetDictations(datStart, Now.AddMinutes(1), False, False, True, True).Single(Function(d) d.externalId = strJob)
         Assert.Equal("site=h9abandoned|source_type=12|Surgery", objSent.metadata & "|" & objSent.topic)
+        ' The sent file is deleted just after the completion is raised.
+        SpinWait.SpinUntil(Function() IO.Directory.GetFiles(strDir).Length = 2, 10000)
         Assert.Equal({"someoneelse.dat.encrypted", "someoneelse.ogg.encrypted"}, IO.Directory.GetFiles(strDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
     End Sub
 

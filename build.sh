@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 
-packages="mono-complete ffmpeg espeak-ng flite sox pocketsphinx pocketsphinx-en-us libmp3lame0 tinyproxy ca-certificates openssl"
+packages="mono-complete ffmpeg espeak-ng flite sox pocketsphinx pocketsphinx-en-us libmp3lame0 privoxy ca-certificates openssl"
 missing=""
 for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then

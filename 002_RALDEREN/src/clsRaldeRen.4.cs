@@ -882,7 +882,7 @@ Globals.clsMxLogging.UpdateActivityLog(940651, "Load Webm file", 3, 4);
                 else if (v_strInFileName.EndsWith(".mp3"))
                 {
 Globals.clsMxLogging.UpdateActivityLog(940651, "Load MP3 file", 3, 4);
-                    DecodeMP3File(v_strInFileName);
+                    ConvertMP3toWave(v_strInFileName);
                     string strFilename = Regex.Replace(v_strInFileName, ".mp3", ".wav", RegexOptions.IgnoreCase);
                     blnFileLoaded = LoadWaveFile(strFilename);
                     strPcmFilename = strFilename;

@@ -846,9 +846,9 @@ namespace RALDEREN
         public byte[] GetData(int intChunkSize)
         {
             Globals.clsMxLogging.UpdateActivityLog(MXLOGGING.LoggingEventID.RALDEREN_ENTER, "Enter - ChunkSize :" + intChunkSize.ToString(), (short)MXLOGGING.logDebugInfoLevel.LEVEL_MIN_KEY);
-            // Only Standard dictation waits for in-flight encoding before reading. Other modes
+            // Only real-time dictation waits for in-flight encoding before reading. Other modes
             // read whatever is already buffered.
-            if (m_CurrRecType == Globals.DictationType.Standard)
+            if (m_CurrRecType == Globals.DictationType.RealTime)
             {
                 WaitForEncodingToFinish(false);
             }
@@ -866,12 +866,12 @@ namespace RALDEREN
             {
                 byte[] buffer;
                 byte[] returnBuffer;
-                // Standard dictation and any OPUS, webm or expert-OGG capture read from
+                // Real-time dictation and any OPUS, webm or expert-OGG capture read from
                 // m_memOGGStream. Only expert WAV capture reads m_memWavStream. Other types fall
                 // through to the empty array at the end.
-                if (m_CurrRecType == Globals.DictationType.Standard || m_blnUseOPUS || m_blnUseWebmAudio || m_blnUseExpertOGG)
+                if (m_CurrRecType == Globals.DictationType.RealTime || m_blnUseOPUS || m_blnUseWebmAudio || m_blnUseExpertOGG)
                 {
-                    // If less than a full chunk is available, plain Standard OGG returns nothing
+                    // If less than a full chunk is available, plain real-time OGG returns nothing
                     // and waits for more data. OPUS or webm return the tail, but only once the
                     // device is stopped. Example: a 10,000-byte stream at position 8,192 with
                     // chunk 4,096 leaves 1,808 bytes, which are handed out only after stop.

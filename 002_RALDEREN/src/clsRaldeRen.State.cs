@@ -166,6 +166,7 @@ namespace RALDEREN
         private long m_lngLastPagePosition;
         private long m_lngPosition;
         private long m_lngSampleCount;
+        private double m_dblPositionChangeFrequency = 100;
 
         #endregion
 
@@ -185,6 +186,11 @@ namespace RALDEREN
                 BitRate = VorbisBitrates.VariableBitrate(m_fDefault_Quality),
                 Serial = 0
             };
+            // The level timer repeats; the position timer runs once per start (its handler restarts it).
+            m_tmrRecLevel = new System.Timers.Timer { Interval = RecordLevelChangeFrequency };
+            m_tmrRecLevel.Elapsed += tmrRecLevel_Elapsed;
+            m_tmrPosition = new System.Timers.Timer { Interval = PositionChangeFrequency, AutoReset = false };
+            m_tmrPosition.Elapsed += tmrPosition_Elapsed;
         }
 
         public void Dispose()
@@ -248,7 +254,11 @@ namespace RALDEREN
         public bool ExpertStandardMode { get; set; }
         public bool KeepMicAlive { get; set; }
         public bool StopPressed { get; set; }
-        public double PositionChangeFrequency { get; set; } = 100;
+        public double PositionChangeFrequency
+        {
+            get { return m_dblPositionChangeFrequency; }
+            set { m_dblPositionChangeFrequency = value; if (m_tmrPosition != null) m_tmrPosition.Interval = value; }
+        }
         public double RecordLevelChangeFrequency { get; set; } = 100;
         private SampleAggregator VolumeAggregator { get; set; }
 

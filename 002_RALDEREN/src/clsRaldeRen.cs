@@ -111,6 +111,7 @@ namespace RALDEREN
             // enumerator is still disposed.
             try
             {
+                ChangeDefaultInputDevice(intSelectedItemIndex);
                 // initialize new device
                 if (m_enuDeviceEnumerator == null)
                 {
@@ -122,7 +123,6 @@ namespace RALDEREN
                     m_enuDeviceEnumerator = new NAudio.CoreAudioApi.MMDeviceEnumerator();
                 }
 
-                ChangeDefaultInputDevice(intSelectedItemIndex);
                 DeviceItem d;
                 // The device is fetched again from the new enumerator by the ID held in the list
                 // entry.
@@ -732,7 +732,7 @@ namespace RALDEREN
                     int deviceIndex;
                     // The index is looked up again by name on each call, so it follows the
                     // device's current place in m_lstOutputDevices.
-                    SelectPlaybackDevice(this.m_PlaybackDevice.Device.FriendlyName, out deviceIndex);
+                    SelectPlaybackDevice(this.m_PlaybackDevice.FriendlyName, out deviceIndex);
                     m_intPlayElementNum = deviceIndex;
                     return m_intPlayElementNum;
                 }

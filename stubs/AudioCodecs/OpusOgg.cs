@@ -77,11 +77,15 @@ namespace RALDEREN.Opus.Oggfile
         public void WriteSamples(byte[] data, int offset, int count)
         {
             if (IsFinalized) throw new InvalidOperationException("The Opus stream is finalized");
-            for (int i = offset; i + 1 < offset + count; i += 2)
+            // The recorder's capture thread and its stop can both write: one call at a time.
+            lock (m_frame)
             {
-                m_frame[m_frameFill++] = (short)(data[i] | data[i + 1] << 8);
-                m_samplesIn++;
-                if (m_frameFill == m_frameSize) EncodeFrame();
+                for (int i = offset; i + 1 < offset + count; i += 2)
+                {
+                    m_frame[m_frameFill++] = (short)(data[i] | data[i + 1] << 8);
+                    m_samplesIn++;
+                    if (m_frameFill == m_frameSize) EncodeFrame();
+                }
             }
         }
 

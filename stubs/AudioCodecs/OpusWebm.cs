@@ -73,11 +73,15 @@ namespace RALDEREN.Opus.WebmFile
         public void WriteSamples(byte[] data, int offset, int count)
         {
             if (IsFinalized) throw new InvalidOperationException("The WebM stream is finalized");
-            for (int i = offset; i + 1 < offset + count; i += 2)
+            // The recorder's capture thread and its stop can both write: one call at a time.
+            lock (m_frame)
             {
-                m_frame[m_frameFill++] = (short)(data[i] | data[i + 1] << 8);
-                m_samplesIn++;
-                if (m_frameFill == m_frameSize) EncodeFrame(0);
+                for (int i = offset; i + 1 < offset + count; i += 2)
+                {
+                    m_frame[m_frameFill++] = (short)(data[i] | data[i + 1] << 8);
+                    m_samplesIn++;
+                    if (m_frameFill == m_frameSize) EncodeFrame(0);
+                }
             }
         }
 

@@ -137,7 +137,7 @@ static class DictationWebSocket
                 lock (job) { done = job.Done; error = job.Error; pending = job.Pending; full = job.Text; fresh = job.Stable.Skip(sent).ToList(); seconds = job.AudioSeconds; }
                 if (error == "connection closed" || error == "cancelled") return;
                 if (error != null) { await Error("UNINTELLIGIBLE_AUDIO", error); closed = true; await Close(); return; }
-                if (!done && seconds >= SilenceSeconds && full == "" && fresh.Count == 0 && sent == 0)
+                if (seconds >= SilenceSeconds && full == "" && fresh.Count == 0 && sent == 0)
                 {
                     job.Fail("too much silence");
                     await Error("TOO_MUCH_SILENCE", $"no speech in {seconds:0} seconds of audio");

@@ -30,7 +30,7 @@ public class DictationJob
     public double AudioSeconds, Boundary;   // Boundary: the client asked for the text up to this second to be committed
     public string SubstitutedText, CorrectedText, CorrectionStatus = "new", CorrectionExternalId;
     readonly MemoryStream audio = new();
-    int committed;
+    double upTo;                        // audio whose words are committed (seconds)
 
     public string StableText { get { lock (this) return string.Concat(Stable.Select(s => s.Text)); } }
     public string Text { get { lock (this) { var s = string.Concat(Stable.Select(x => x.Text)); return Pending == "" ? s : s + (s == "" ? "" : " ") + Pending; } } }
@@ -87,18 +87,24 @@ public class DictationJob
         lock (this)
         {
             AudioSeconds = seconds;
-            // An utterance is over once the audio runs on a second past it (or the audio is complete, or the client asked
-            // for a boundary after it).
-            while (committed < utterances.Count && (complete || utterances[committed].End < seconds - 1.0 || utterances[committed].End <= Boundary))
-                Commit(utterances[committed++]);
-            Pending = string.Join(" ", utterances.Skip(committed).Select(u => u.Text).Where(t => t != ""));
+            // An utterance is over once the audio runs on a second past it (or the audio is complete); a boundary the client
+            // asked for, once the audio is past it, commits the words up to it at once. Words are committed by time, as each
+            // pass recognizes the whole audio again.
+            var boundary = seconds > Boundary + 0.5 ? Boundary : 0;
+            foreach (var u in utterances)
+                if (complete || u.End < seconds - 1.0 || u.End <= boundary) Commit(u);
+                else { if (boundary > upTo) Commit(u, boundary); break; }
+            Pending = string.Join(" ", utterances.SelectMany(u => u.Words).Where(After).Select(w => w.Word));
         }
     }
 
-    void Commit(Utterance u)
+    bool After(RecognizedWord w) => (w.Start + w.End) / 2 > upTo;
+
+    void Commit(Utterance u, double until = double.MaxValue)
     {
-        var seg = new Segment { End = u.End };
-        var words = u.Words.ToList();
+        var words = u.Words.Where(w => After(w) && w.End <= until).ToList();
+        var seg = new Segment { End = Math.Min(u.End, until) };
+        if (words.Count > 0) upTo = words[^1].End;
         // Commands given by the client: their phrase spoken as a run of words becomes a command, not text.
         foreach (var (cid, phrase) in Commands)
         {

@@ -206,4 +206,41 @@ Public Class FastDictationTests
         Assert.True(evtUnauthorized.WaitOne(30000), "UnauthorizedException was not raised")
         Assert.False(clsClient.StartRealTimeDictation("h10 refused again", True, Speech("normal chest exam"), True, 4000, 100))
     End Sub
+    ' A boundary request (FastDictation.SendEndSegmentWithNextAudioChunk) on live audio makes the service commit the text up
+    ' to that time at once, as its own piece; the requested time moves later by the non-vocal commands before it (1.1 s + 1 s).
+    <Fact>
+    Public Sub BoundaryRequestCommitsTheTextUpToItPastNonVocalCommands()
+        Dim clsClient = SignInForFast()
+        clsClient.EmbeddedCommands = New String() {"next paragraph"}  ' with no embedded commands, live (not final) text is not raised
+        clsClient.EmbeddedCommandsRequiresReset = New Boolean() {False}
+        Dim lstTexts As New List(Of String)
+        AddHandler clsClient.RealTimeDictationTranscribedTextReceived, Sub(t, p, f, b, i, s, w) If t <> "" Then lstTexts.Add(t)
+        Dim objDictation As New Heard(clsClient)
+        Speak(clsClient, Speech("normal chest exam, patient is doing well", "wav"),
+              Function()
+                  If Not clsClient.StartRealTimeDictation("h14 boundary,fast", True) Then Return False
+                  clsClient.FastDictation.NonVocalCommandPositions.Add(New clsFastDictationWebSocket.NonVocalCommandPosition(Date.Now, 500, 500, 1000, clsFastDictationWebSocket.NonVocalCommandType.NextField))
+                  clsClient.FastDictation.SendEndSegmentWithNextAudioChunk(1100)
+                  Return True
+              End Function)
+        objDictation.WaitFinal()
+        Assert.Equal(New String() {"normal chest exam", " patient is doing well"}, lstTexts)
+    End Sub
+
+    ' The built-in "lateral" rules (text starting "lateral period" keeps only the word "period", as after "literal") apply
+    ' unless SkipBuiltInLateralSubstitutions.
+    <Fact>
+    Public Sub LateralPunctuationUnlessSkipBuiltInLateralSubstitutions()
+        Dim strWav = Speech("lateral period the patient is doing well")
+        Dim lstTexts As New List(Of String)
+        For Each blnSkip In {False, True}
+            Dim clsClient = SignInForFast()
+            clsClient.SkipBuiltInLateralSubstitutions = blnSkip
+            Dim objDictation As New Heard(clsClient)
+            Assert.True(clsClient.StartRealTimeDictation("h14 lateral", True, strWav, True, 4000, 100))
+            objDictation.WaitFinal()
+            lstTexts.Add(objDictation.Text.ToString())
+        Next
+        Assert.Equal(New String() {"period the patient is doing well", "lateral period the patient is doing well"}, lstTexts)
+    End Sub
 End Class

@@ -234,4 +234,19 @@ Public Class RealTimeDictationTests
         Assert.True(blnSecondUsed)
         Assert.Equal("normal chest examthe patient is doing well", objDictation.Text.ToString())
     End Sub
+    ' ResetDroppedText mid-dictation forgets the text already typed: "field" after the reset is no longer joined to "next".
+    <Fact>
+    Public Sub ResetDroppedTextForgetsTheTypedText()
+        Dim clsClient = SignInForDictation()
+        Dim lstTexts As New List(Of String)
+        AddHandler clsClient.RealTimeDictationTranscribedTextReceived, Sub(t, p, f, b, i, s, w)
+                                                                             If t = "" Then Return
+                                                                             lstTexts.Add(t & "#" & b)
+                                                                             clsClient.ResetDroppedText()
+                                                                         End Sub
+        Dim objDictation As New Heard(clsClient)
+        Assert.True(clsClient.StartRealTimeDictation("h14 reset", False, Speech("the patient is doing well next|field"), True, 800, 200))
+        objDictation.WaitFinal()
+        Assert.Equal(New String() {"the patient is doing well next#0", " field#0"}, lstTexts)
+    End Sub
 End Class

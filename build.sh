@@ -16,7 +16,9 @@ bash stubs/DictationServer/setup.sh   # the dictation service stand-in: certific
 dotnet build DictationClient.sln -v q -nologo
 log=$(mktemp)
 status=0
-dotnet test DictationClient.sln --no-build -nologo 2>&1 | tee "$log" || status=$?
+for tests in tests/RALDEREN.Tests tests/PELREBEX.Tests; do   # one after the other: both use the machine's audio tools
+  dotnet test "$tests" --no-build -nologo 2>&1 | tee -a "$log" || status=$?
+done
 passed=$(grep -oE 'Passed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -oE 'Failed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
 echo "tests: $passed passed, $failed failed"

@@ -3,6 +3,9 @@ using System.Diagnostics;
 using System.Globalization;
 using System.IO;
 
+// Recordings run at real-time pace and are measured against the clock: the tests run one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace RALDEREN.Tests
 {
     /// <summary>Speech made with espeak-ng, files read back with ffprobe, and one real logger.</summary>

@@ -607,7 +607,7 @@ namespace RALDEREN
                     // sleep until thread is finished - 400 ms max
                     int iTries = 0;
 
-                    while (this.m_blnPinkStarting)
+                    while (this.m_thrPinkNoise.IsAlive)
                     {
                         if (iTries >= 4)
                         {

@@ -78,9 +78,9 @@ namespace NAudio.CoreAudioApi
         internal static readonly List<MMDevice> All = new List<MMDevice>
         {
             new MMDevice("{0.0.1.00000000}.{5a1d0c01-0000-4000-8000-000000000001}", DataFlow.Capture, "Microphone (Stand-in Audio)", "Stand-in Audio"),
-            new MMDevice("{0.0.1.00000000}.{5a1d0c01-0000-4000-8000-000000000002}", DataFlow.Capture, "Headset Microphone (2- Stand-in Headset)", "2- Stand-in Headset"),
+            new MMDevice("{0.0.1.00000000}.{5a1d0c01-0000-4000-8000-000000000002}", DataFlow.Capture, "Headset Microphone (2- Sennheiser Stand-in Headset)", "2- Sennheiser Stand-in Headset"),
             new MMDevice("{0.0.0.00000000}.{5a1d0c01-0000-4000-8000-000000000003}", DataFlow.Render, "Speakers (Stand-in Audio)", "Stand-in Audio"),
-            new MMDevice("{0.0.0.00000000}.{5a1d0c01-0000-4000-8000-000000000004}", DataFlow.Render, "Headset Earphone (2- Stand-in Headset)", "2- Stand-in Headset"),
+            new MMDevice("{0.0.0.00000000}.{5a1d0c01-0000-4000-8000-000000000004}", DataFlow.Render, "Headset Earphone (2- Sennheiser Stand-in Headset)", "2- Sennheiser Stand-in Headset"),
         };
 
         private static readonly Dictionary<string, MMDevice> s_dicDefault = new Dictionary<string, MMDevice>();

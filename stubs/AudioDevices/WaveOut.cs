@@ -1,4 +1,4 @@
-// Stands in for NAudio.WinMM's WaveOut, WaveOutCapabilities and WaveOutEvent and NAudio.Wasapi's WasapiOut default endpoint: playback pulls its provider at real-time pace (AUDIODEVICES_FAST=1: at once) and writes it to the WAV file named by AUDIODEVICES_OUTPUT_WAV, or drops it.
+// Stands in for NAudio.WinMM's WaveOut, WaveOutCapabilities and WaveOutEvent and NAudio.Wasapi's WasapiOut default endpoint: playback pulls its provider at real-time pace (AUDIODEVICES_FAST=1: at once, up to 10 s ahead) and writes it to the WAV file named by AUDIODEVICES_OUTPUT_WAV, or drops it.
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -115,7 +115,9 @@ namespace NAudio.Wave
 
                         // Ahead of the clock by at most the latency, as the device's queued buffers are.
                         long lngAhead = lngPlayed * 1000 / format.AverageBytesPerSecond - sw.ElapsedMilliseconds;
-                        if (!blnFast && lngAhead > DesiredLatency) { Monitor.Wait(m_objLock, (int)(lngAhead - DesiredLatency)); continue; }
+                        // Fast playback of an endless provider (a keep-alive tone) still stops 10 s ahead.
+                        int intAhead = blnFast ? 10000 : DesiredLatency;
+                        if (lngAhead > intAhead) { Monitor.Wait(m_objLock, (int)(lngAhead - intAhead)); continue; }
 
                         int intRead = m_provider.Read(buffer, 0, intBytes);
                         if (intRead == 0)

@@ -11,7 +11,7 @@ namespace RALDEREN.Tests
     /// <summary>Speech made with espeak-ng, files read back with ffprobe, and one real logger.</summary>
     public static class Audio
     {
-        public static readonly string Dir = Path.Combine(Path.GetTempPath(), "RALDEREN.Tests");
+        public static readonly string Dir = Path.Combine(Path.GetTempPath(), "RALDEREN.Tests-" + Process.GetCurrentProcess().Id);
         public static readonly MXLOGGING.clsLogging Logger = new MXLOGGING.clsLogging(Dir);
 
         /// <summary>A short sentence as a WAV file: 16-bit mono at the given rate (and format, e.g. pcm_mulaw).</summary>

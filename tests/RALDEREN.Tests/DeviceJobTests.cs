@@ -104,11 +104,11 @@ namespace RALDEREN.Tests
         [Fact]
         public void Device_Names_Are_Cleaned_Of_Their_Number_And_Kind()
         {
-            Assert.Equal("Headset Microphone (Stand-in Headset)", m_audio.CleanDeviceName("Headset Microphone (2- Stand-in Headset)"));
+            Assert.Equal("Headset Microphone (Sennheiser Stand-in Headset)", m_audio.CleanDeviceName("Headset Microphone (2- Sennheiser Stand-in Headset)"));
             Assert.Equal("Microphone (Stand-in Audio)", m_audio.CleanDeviceName("Microphone (Stand-in Audio)"));
-            Assert.Equal("Headset Earphone (Stand-in Headset)", m_audio.CleanFullDeviceName("Headset Earphone (2- Stand-in Headset)"));
+            Assert.Equal("Headset Earphone (Sennheiser Stand-in Headset)", m_audio.CleanFullDeviceName("Headset Earphone (2- Sennheiser Stand-in Headset)"));
             Assert.Equal("Speakers ", m_audio.CleanFullDeviceName("Speakers (Default)"));
-            Assert.Equal("Stand-in Headset", m_audio.CleanDeviceNameForSaving("Headset Microphone (2- Stand-in Headset)"));
+            Assert.Equal("Sennheiser Stand-in Headset", m_audio.CleanDeviceNameForSaving("Headset Microphone (2- Sennheiser Stand-in Headset)"));
             Assert.Equal("Stand-in Audio", m_audio.CleanDeviceNameForSaving("Speakers (Stand-in Audio) (Default)"));
         }
 
@@ -117,14 +117,14 @@ namespace RALDEREN.Tests
         {
             Assert.True(m_audio.LoadAudioDevices());
             Assert.Equal("Stand-in Audio", m_audio.GetCleanedRecordingDevice());       // the default
-            Assert.True(m_audio.GetInputDevice("Headset Microphone (Stand-in Headset)"));
-            Assert.Equal("Stand-in Headset", m_audio.GetCleanedRecordingDevice());
+            Assert.True(m_audio.GetInputDevice("Headset Microphone (Sennheiser Stand-in Headset)"));
+            Assert.Equal("Sennheiser Stand-in Headset", m_audio.GetCleanedRecordingDevice());
             Assert.False(m_audio.GetInputDevice("No Such Microphone"));
             Assert.False(m_audio.GetInputDevice(""));
 
             // By index the selection also becomes the machine's default input.
             Assert.True(m_audio.GetInputDevice(1));
-            Assert.Equal("Stand-in Headset", m_audio.GetCleanedRecordingDevice());
+            Assert.Equal("Sennheiser Stand-in Headset", m_audio.GetCleanedRecordingDevice());
             Assert.Equal("{5a1d0c01-0000-4000-8000-000000000002}", m_audio.GetInputDeviceGUID());
             Assert.True(m_audio.GetInputDevice(0));
             Assert.Equal("{5a1d0c01-0000-4000-8000-000000000001}", m_audio.GetInputDeviceGUID());
@@ -139,10 +139,10 @@ namespace RALDEREN.Tests
         {
             m_audio.LoadAudioDevices();
             Assert.Equal("Speakers (Stand-in Audio)", m_audio.GetPlaybackDevice());
-            Assert.True(m_audio.GetPlaybackDevice("Headset Earphone (Stand-in Headset)"));
-            Assert.Equal("Headset Earphone (Stand-in Headset)", m_audio.GetPlaybackDevice());
-            Assert.Equal("Headset Earphone (Stand-in Headset)", m_audio.GetFullPlaybackDevice());
-            Assert.Equal("Stand-in Headset", m_audio.GetCleanedPlaybackDevice());
+            Assert.True(m_audio.GetPlaybackDevice("Headset Earphone (Sennheiser Stand-in Headset)"));
+            Assert.Equal("Headset Earphone (Sennheiser Stand-in Headset)", m_audio.GetPlaybackDevice());
+            Assert.Equal("Headset Earphone (Sennheiser Stand-in Headset)", m_audio.GetFullPlaybackDevice());
+            Assert.Equal("Sennheiser Stand-in Headset", m_audio.GetCleanedPlaybackDevice());
             Assert.Equal(1, m_audio.GetSelectedPlaybackDeviceIndex());
             Assert.True(m_audio.GetPlaybackDevice(0));
             Assert.Equal("Speakers (Stand-in Audio)", m_audio.GetPlaybackDevice());
@@ -164,7 +164,7 @@ namespace RALDEREN.Tests
 
             Assert.True(m_audio.ChangeDefaultOutputDevice(1));
             Assert.EndsWith("000000000004}", WasapiOut.GetDefaultAudioEndpoint().ID);
-            Assert.Equal("Stand-in Headset", m_audio.GetCleanedPlaybackDevice());
+            Assert.Equal("Sennheiser Stand-in Headset", m_audio.GetCleanedPlaybackDevice());
 
             Assert.True(m_audio.SetDefaultInputDevice("Microphone (Stand-in Audio)"));
             Assert.EndsWith("000000000001}", NAudio.CoreAudioApi.WasapiCapture.GetDefaultCaptureDevice().ID);
@@ -176,8 +176,72 @@ namespace RALDEREN.Tests
         public void A_Changed_Usb_Device_Is_Noticed_Only_For_Its_Own_Kind()
         {
             m_audio.LoadAudioDevices();
-            // The stand-in devices are of no known kind: nothing to remediate.
+            // The stand-in speakers and microphone are of no known kind: nothing to remediate.
             Assert.False(m_audio.CheckChangedDevice("PowerMic III"));
+            Assert.False(m_audio.CheckChangedDevice("Sennheiser SC 660"));
+
+            // With the headset made the default input and output, a change of its kind is noticed:
+            // first the input is let go, then the output.
+            Assert.True(m_audio.SetDefaultInputDevice("Headset Microphone (2- Sennheiser Stand-in Headset)"));
+            Assert.True(m_audio.ChangeDefaultOutputDevice(1));
+            Assert.False(m_audio.CheckChangedDevice("PowerMic III"));
+            Assert.True(m_audio.CheckChangedDevice("Sennheiser SC 660"));
+            Assert.True(m_audio.CheckChangedDevice("Sennheiser SC 660"));
+            Assert.False(m_audio.CheckChangedDevice("Sennheiser SC 660"));
+        }
+
+        [Fact]
+        public void Keep_Alive_Tone_Plays_On_The_Headset_Until_Stopped()
+        {
+            string dir = Mic.Folder("headset_tone");
+            Environment.SetEnvironmentVariable("AUDIODEVICES_FAST", null);   // real-time pace: the tone never ends
+            foreach (RALDEREN.Policy.ERole role in Enum.GetValues(typeof(RALDEREN.Policy.ERole)))
+                new RALDEREN.Policy.PolicyConfigClient().SetDefaultEndpoint("{0.0.1.00000000}.{5a1d0c01-0000-4000-8000-000000000002}", role);
+            Assert.Equal(1, m_audio.GetMatchingPlaybackDevice());   // the headset's earphone
+
+            m_audio.ResetPinkNoiseDevice();
+            m_audio.StartPinkNoise();
+            Assert.True(m_audio.KeepMicAlive && m_audio.MicBoost);
+            Assert.Equal(4.5f, m_audio.BoostLevel);
+            Thread.Sleep(700);
+            m_audio.StopPinkNoise();
+
+            // Pink noise far below hearing, but not silence.
+            float[] tone = null;
+            Mic.WaitFor(() => (tone = Floats(Path.Combine(dir, "play.wav"))).Length > 0);
+            Assert.True(tone.Length >= 44100 / 4, "samples: " + tone.Length);
+            float max = 0;
+            foreach (float f in tone) max = Math.Max(max, Math.Abs(f));
+            Assert.InRange(max, 1e-9f, 1e-5f);
+
+            // The headset name is kept until reset, so the tone follows the old default until then.
+            m_audio.ResetBoostKeepAlive();
+            Assert.False(m_audio.KeepMicAlive || m_audio.MicBoost);
+            foreach (RALDEREN.Policy.ERole role in Enum.GetValues(typeof(RALDEREN.Policy.ERole)))
+                new RALDEREN.Policy.PolicyConfigClient().SetDefaultEndpoint("{0.0.1.00000000}.{5a1d0c01-0000-4000-8000-000000000001}", role);
+            m_audio.StartPinkNoise();
+            Assert.True(m_audio.KeepMicAlive);
+            m_audio.StopPinkNoise();
+            m_audio.ResetPinkNoiseDevice();
+            m_audio.StartPinkNoise();
+            Assert.False(m_audio.KeepMicAlive);
+        }
+
+        private static float[] Floats(string wav)
+        {
+            try
+            {
+                using (WaveFileReader r = new WaveFileReader(wav))
+                {
+                    Assert.Equal(WaveFormatEncoding.IeeeFloat, r.WaveFormat.Encoding);
+                    byte[] data = new byte[r.Length];
+                    int n = r.Read(data, 0, data.Length);
+                    float[] f = new float[n / 4];
+                    Buffer.BlockCopy(data, 0, f, 0, f.Length * 4);
+                    return f;
+                }
+            }
+            catch (Exception e) when (e is IOException || e is FormatException) { return new float[0]; }   // still being written
         }
 
         [Fact]

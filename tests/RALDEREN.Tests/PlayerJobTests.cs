@@ -175,6 +175,7 @@ namespace RALDEREN.Tests
             m_audio.Play();
             Thread.Sleep(600);
             Assert.True(m_audio.StopPlaying());
+            Thread.Sleep(200);                                      // a position tick already under way may still land
             int at = m_audio.Position;
             Assert.InRange(at, 300, 1200);
             Assert.NotEqual(Globals.AudioState.Playing, m_audio.DeviceAudioState);

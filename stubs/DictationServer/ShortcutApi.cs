@@ -31,6 +31,8 @@ static class ShortcutApi
     static bool CanWrite(User u, string ownerType, string ownerId) =>
         ownerType == "user" ? Auth.MayAccount(u, ownerId, true, true) : Auth.MayOrg(u, ownerId, true, true);
     static bool CanWrite(User u, JsonObject s) => CanWrite(u, (string)s["ownerType"], (string)s["ownerId"]);
+    // A folder the caller's owner level can see (its own or one above it); null when none.
+    static JsonObject FolderOf(Owner o, string id) => Folders.FirstOrDefault(x => Str(x["folderId"]) == id && Scope(o, "above").Contains(Key(x)));
 
     static void Record(JsonObject s, User actor)
     {
@@ -255,7 +257,7 @@ static class ShortcutApi
             if ((await Web.JsonBody(c)) is not JsonObject body) return Fail(400, "a folder object is required");
             lock (Store.Lock)
             {
-                var f = Folders.FirstOrDefault(x => Str(x["folderId"]) == id && Scope(o, "above").Contains(Key(x)));
+                var f = FolderOf(o, id);
                 if (f == null) return Fail(404, "folder not found");
                 if (!CanWrite(u, f)) return Results.StatusCode(403);
                 var name = Str(body["name"]);
@@ -273,7 +275,7 @@ static class ShortcutApi
             if (o == null) return err;
             lock (Store.Lock)
             {
-                var f = Folders.FirstOrDefault(x => Str(x["folderId"]) == id && Scope(o, "above").Contains(Key(x)));
+                var f = FolderOf(o, id);
                 if (f == null) return Fail(404, "folder not found");
                 if (!CanWrite(u, f)) return Results.StatusCode(403);
                 Folders.Remove(f);
@@ -287,7 +289,7 @@ static class ShortcutApi
             if ((await Web.JsonBody(c)) is not JsonArray ids) return Fail(400, "a JSON array of shortcut ids is required");
             lock (Store.Lock)
             {
-                var f = Folders.FirstOrDefault(x => Str(x["folderId"]) == id && Scope(o, "above").Contains(Key(x)));
+                var f = FolderOf(o, id);
                 if (f == null) return Fail(404, "folder not found");
                 if (!CanWrite(u, f)) return Results.StatusCode(403);
                 var members = (JsonArray)f["shortcuts"];
@@ -304,7 +306,7 @@ static class ShortcutApi
             if (o == null) return err;
             lock (Store.Lock)
             {
-                var f = Folders.FirstOrDefault(x => Str(x["folderId"]) == id && Scope(o, "above").Contains(Key(x)));
+                var f = FolderOf(o, id);
                 if (f == null) return Fail(404, "folder not found");
                 if (!CanWrite(u, f)) return Results.StatusCode(403);
                 var members = (JsonArray)f["shortcuts"];

@@ -155,7 +155,3 @@ namespace RALDEREN
         }
     }
 }
-
-// The maker's Windows helper libraries: the files import them but use nothing of them.
-namespace MXWINDOWSCORE.Interop { }
-namespace RALDEREN.Utility { }

@@ -904,7 +904,8 @@ namespace RALDEREN
             }
             else if (m_memWriter.WaveFormat.Encoding == WaveFormatEncoding.MuLaw)
             {
-                PlayedBackTime = TimeSpan.FromSeconds((double)bytBuffer.Length / (double)m_memWriter.WaveFormat.AverageBytesPerSecond / 2);
+                // The buffer is the 16 kHz 16-bit PCM capture, four times the bytes of 8 kHz muLaw.
+                PlayedBackTime = TimeSpan.FromSeconds((double)bytBuffer.Length / (double)m_memWriter.WaveFormat.AverageBytesPerSecond / 4);
             }
             else
             {

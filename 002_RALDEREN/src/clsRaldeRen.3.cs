@@ -764,9 +764,7 @@ namespace RALDEREN
 
             try
             {
-                // Built once and reused by later calls, including Rewind and FastForward. The
-                // default NAudio WaveFormat reads the bytes as 44.1 kHz 16-bit stereo, 176400
-                // bytes per second.
+                // Built once and reused by later calls, including Rewind and FastForward.
                 if (m_rawSource == null)
                     m_rawSource = new RawSourceWaveStream(m_memWavStream, new WaveFormat(16000, 16, 1));
             }
@@ -800,12 +798,11 @@ namespace RALDEREN
                             return false;
                         }
 
-                        // Chain order: SampleChannel applies volume and reports level before
-                        // volume through PreVolumeMeter, then Varispeed applies speed, then the
+                        // Chain order: SampleChannel reports level before volume through
+                        // PreVolumeMeter, then Varispeed applies speed and volume, then the
                         // equalizer. ProcessToneChange runs after Init, once the new equalizer is
                         // in place.
                         m_volSample = new SampleChannel(this.m_rawSource);
-                        m_volSample.Volume = this.PlaybackVolume;
                         m_volSample.PreVolumeMeter += new EventHandler<StreamVolumeEventArgs>(RaisePlayback_VolumeLevel);
                         m_spdPlaybackControl = new VarispeedSampleProvider(m_volSample, 100, new RALDEREN.SoundTouch.SoundTouchProfile(true, false));
                         m_spdPlaybackControl.PlaybackRate = this.PlaybackSpeed;

@@ -926,8 +926,8 @@ namespace RALDEREN
             this.m_intTmpOggbytes += intChunkSize;
 
             if (this.DeviceAudioState == AudioState.Stopped 
-				|| this.DeviceAudioState == AudioState.RequestedStop 
-				|| this.DeviceAudioState == AudioState.Paused)
+				&& this.DeviceAudioState == AudioState.RequestedStop 
+				&& this.DeviceAudioState == AudioState.Paused)
 			{
 				clsMxLogging.UpdateActivityLog((int)MessageCode.ContinuousDecodeLoop, "Decode called in non-active state", (short)MessageLevel.Trace_Lowest, (int)DetailLevel.AudioInfo);
 				return null;

@@ -404,7 +404,7 @@ namespace RALDEREN
                     {
                         // Duration of this chunk from its byte count. At 16 kHz, 16-bit mono the
                         // rate is 32000 bytes per second, so a 3200-byte buffer adds 100 ms.
-                        // Without m_memWriter the rate of a default WaveFormat is used instead.
+                        // Without m_memWriter the rate of 16 kHz, 16-bit mono is used instead.
                         intThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / m_memWriter.WaveFormat.AverageBytesPerSecond);
                     }
                     else
@@ -483,7 +483,7 @@ namespace RALDEREN
 
                     try
                     {
-                        // The writer is created lazily with a default WaveFormat, and each chunk
+                        // The writer is created lazily as 16 kHz, 16-bit mono, and each chunk
                         // is flushed so the file on disk stays current. A write failure is logged,
                         // and the chunk still goes to m_memWriter.
                         if (m_waveWriter == null)

@@ -26,7 +26,7 @@ namespace RALDEREN
         private const double UPPERRMS = 2700;             // RMS above which a tuned level counts as too loud
         private Queue<int> qNonVocalQueue = new Queue<int>();   // command cues waiting to be mixed into the audio
 
-        private Globals.DictationType m_CurrRecType = Globals.DictationType.Standard;
+        private Globals.DictationType m_CurrRecType;
         private Globals.AudioState m_stPrevious = Globals.AudioState.Idle;
         private Globals.AudioState m_stDeviceAudioState = Globals.AudioState.Idle;
         private int m_intOrigRecType = -1;
@@ -371,8 +371,10 @@ namespace RALDEREN
             {
                 ProcessPlayingPosition();
             }
-            else
+            else if (m_memWriter == null || m_memWriter.Length > 0)
             {
+                // Nothing is published before the first buffer is written, so that buffer's
+                // silence check still sees position 0 (the stream's WAV header is not audio).
                 ProcessPositionInformation(false);
             }
 

@@ -5,8 +5,8 @@ using NAudio.Wave;
 namespace NAudio.Wave.Compression
 {
     /// <summary>
-    /// Converts one buffer at a time between 16-bit PCM formats of the same channel count. Like an
-    /// ACM stream, SourceBuffer holds one second of the source format; other formats are refused
+    /// Converts one buffer at a time between 16-bit PCM formats of the same channel count. SourceBuffer
+    /// holds 64 KiB or one second of the source format, whichever is larger; other formats are refused
     /// as ACM refuses a conversion no codec offers. Each buffer is converted on its own (callers make a new stream per
     /// buffer) by a windowed-sinc filter centred on each output sample, so there is no start-up delay to lose and
     /// consecutive buffers join up.
@@ -23,7 +23,8 @@ namespace NAudio.Wave.Compression
                 throw new MmException(MmResult.AcmNotPossible, "acmStreamOpen");
             m_sourceFormat = sourceFormat;
             m_destFormat = destFormat;
-            SourceBuffer = new byte[sourceFormat.AverageBytesPerSecond - sourceFormat.AverageBytesPerSecond % sourceFormat.BlockAlign];
+            int bytes = Math.Max(65536, sourceFormat.AverageBytesPerSecond);
+            SourceBuffer = new byte[bytes - bytes % sourceFormat.BlockAlign];
             long frames = SourceBuffer.Length / sourceFormat.BlockAlign;
             DestBuffer = new byte[(frames * destFormat.SampleRate / sourceFormat.SampleRate + 16) * destFormat.BlockAlign];
         }

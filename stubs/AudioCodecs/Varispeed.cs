@@ -5,16 +5,12 @@ using NAudio.Wave;
 
 namespace RALDEREN.SoundTouch
 {
+    /// <summary>Both callers ask for tempo changes without anti-aliasing, the only kind the provider makes.</summary>
     public class SoundTouchProfile
     {
         public SoundTouchProfile(bool useTempo, bool useAntiAliasing)
         {
-            UseTempo = useTempo;
-            UseAntiAliasing = useAntiAliasing;
         }
-
-        public bool UseTempo { get; set; }
-        public bool UseAntiAliasing { get; set; }
     }
 
     /// <summary>

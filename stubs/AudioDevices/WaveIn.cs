@@ -42,7 +42,6 @@ namespace NAudio.Wave
         public int DeviceNumber { get; set; }
         public WaveFormat WaveFormat { get; set; } = new WaveFormat(8000, 16, 1);
         public int BufferMilliseconds { get; set; } = 100;
-        public int NumberOfBuffers { get; set; } = 3;
 
         public void OpenWaveInDevice()
         {

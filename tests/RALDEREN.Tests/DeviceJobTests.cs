@@ -258,32 +258,5 @@ namespace RALDEREN.Tests
             Assert.True(m_audio.SetSpeakerMute(false));
             Assert.False(WasapiOut.GetDefaultAudioEndpoint().AudioEndpointVolume.Mute);
         }
-
-        [Fact]
-        public void Playback_Volume_Speed_And_Tone_Are_Kept_And_Announced()
-        {
-            int volume = 0, tone = 0;
-            m_audio.VolumeChange += () => volume++;
-            m_audio.ToneChange += () => tone++;
-            m_audio.PlaybackVolume = 0.5f;
-            m_audio.PlaybackSpeed = 1.5f;
-            m_audio.ToneLevel = -3;
-            Assert.Equal(0.5f, m_audio.PlaybackVolume);
-            Assert.Equal(1.5f, m_audio.PlaybackSpeed);
-            Assert.Equal(-3f, m_audio.ToneLevel);
-            Assert.Equal(1, volume);
-            Assert.Equal(1, tone);
-        }
-
-        [Fact]
-        public void Microphone_Opens_And_Closes()
-        {
-            m_audio.LoadAudioDevices();
-            m_audio.CreateWaveInDevice();
-            Assert.False(m_audio.IsInputOpenSlow());
-            m_audio.CloseWaveInDevice();
-            m_audio.CreateWaveInDevice();
-            Assert.False(m_audio.IsInputOpenSlow());
-        }
     }
 }

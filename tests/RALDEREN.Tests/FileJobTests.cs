@@ -153,9 +153,9 @@ namespace RALDEREN.Tests
         [Fact]
         public void ConvertAudioStream_Takes_8k_To_16k()
         {
-            byte[] second = Pcm(Audio.Speech("stream8k", 8000)).Take(16000).ToArray();
-            byte[] converted = m_clsRaldeRen.ConvertAudioStream(second);
-            Assert.InRange(converted.Length, 31000, 32000);
+            byte[] pcm = Pcm(Audio.Speech("stream8k", 8000));       // longer than a second
+            byte[] converted = m_clsRaldeRen.ConvertAudioStream(pcm);
+            Assert.InRange(converted.Length, pcm.Length * 2 - 1000, pcm.Length * 2);
         }
 
         [Fact]

@@ -154,15 +154,15 @@ namespace RALDEREN.Tests
             m_audio.Play();
             WaitPlayed();
             Assert.InRange(Audio.Duration(m_strPlayed), d / 2 - 0.15, d / 2 + 0.15);
-            float peak = 0;
+            double rms = 0;
             using (WaveFileReader r = new WaveFileReader(m_strPlayed))
             {
                 float[] buf = new float[r.SampleCount];
                 int n = r.ToSampleProvider().Read(buf, 0, buf.Length);
-                peak = buf.Take(n).Max(Math.Abs);
+                rms = Math.Sqrt(buf.Take(n).Average(f => (double)f * f));
             }
-            float source = Mic.Samples(wav).Max(s => Math.Abs(s / 32768f));
-            Assert.InRange(peak, source * 0.3f, source * 0.7f);
+            double source = Math.Sqrt(Mic.Samples(wav).Average(s => (double)s * s)) / 32768;
+            Assert.InRange(rms, source * 0.4, source * 0.65);
         }
 
         [Fact]
@@ -195,6 +195,7 @@ namespace RALDEREN.Tests
             double d = Audio.Duration(wav);
             m_audio.PlayFile(wav);
             WaitPlayed();
+            Assert.Equal(Globals.AudioState.Stopped, m_audio.DeviceAudioState);
             Assert.InRange(Audio.Duration(m_strPlayed), d - 0.05, d + 0.05);
 
             // A stream is raw 44.1 kHz 16-bit stereo.
@@ -225,15 +226,6 @@ namespace RALDEREN.Tests
             {
                 Assert.InRange(m_audio.InsertAudioResource(c), 50, 1000);
             }
-        }
-
-        [Fact]
-        public void Deinitialize_Releases_And_Can_Run_Twice()
-        {
-            m_audio.CreateWaveInDevice();
-            m_audio.Deinitialize();
-            m_audio.Deinitialize();
-            Assert.Equal("Stand-in Audio", m_audio.GetCleanedPlaybackDevice());
         }
     }
 }

@@ -276,6 +276,7 @@ namespace RALDEREN.Tests
             {
                 byte[] chunk = ogg.Skip(offset).Take(2010).ToArray();
                 m_audio.EncodedDataAvailable(chunk, chunk.Length);
+                if (offset == 2010 * 4) Assert.True(m_audio.StopCitrixRecording(false));   // paused part-way, the rest still comes in
             }
             Assert.True(m_audio.StopCitrixRecording(false));
             // An insert at the end has nothing to move aside: it leaves a short silence for the bookmark.
@@ -319,15 +320,24 @@ namespace RALDEREN.Tests
         }
 
         [Fact]
-        public void Silence_At_The_Start_Is_Reported()
+        public void Silence_Is_Reported_After_Its_Time()
         {
             Open("silence");
             Environment.SetEnvironmentVariable("AUDIODEVICES_INPUT_WAV", null);   // a silent microphone
             List<int> silence = new List<int>();
-            m_audio.PositionChangeFrequency = 1000;
-            m_audio.SilenceDetected += t => silence.Add(t);
+            Stopwatch sw = Stopwatch.StartNew();
+            double at = 0;
+            m_audio.SilenceDetected += t => { silence.Add(t); at = sw.Elapsed.TotalSeconds; };
             Record(Globals.DictationType.Standard, "silence.wav", 5300);
-            Assert.Equal(new[] { 1 }, silence);                    // after 5 s
+            Assert.Equal(new[] { 1 }, silence);                    // after 5 s at the start
+            Assert.InRange(at, 4.9, 5.3);
+
+            // A shortcut ends on 3 s of silence.
+            silence.Clear();
+            sw.Restart();
+            Record(Globals.DictationType.Shortcut, "silence_shortcut.wav", 3300);
+            Assert.Equal(new[] { 3 }, silence);
+            Assert.InRange(at, 2.9, 3.3);
         }
 
         [Fact]

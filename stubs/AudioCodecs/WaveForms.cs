@@ -1,4 +1,4 @@
-// Calls the files make in the form of the maker's own NAudio copy, which NAudio.Core 2.2.1 holds in another form:
+// Stands in for the forms of the maker's own NAudio copy that the files call and NAudio.Core 2.2.1 holds in another form:
 // WaveStream.SetPosition(bytes), WaveStream.Seek(seconds) and SampleToWaveProvider8.
 using System;
 using NAudio.Wave;

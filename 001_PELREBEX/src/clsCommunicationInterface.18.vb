@@ -625,9 +625,9 @@ Partial Public Class clsCommunicationInterface
         Dim l_strPostSegment As String = ""
         Dim l_strCommand As String
 
-        ' Nothing is added when there are no embedded commands or the text is empty. A command at
+        ' Nothing is added when the text is empty. A command at
         ' the very end of the text therefore leaves no trailing empty segment.
-        If m_strEmbeddedCommands.Count > 0 And v_strTranscribedText <> "" Then
+        If v_strTranscribedText <> "" Then
 
             'Search for the command that occurs closet to the beginning of text.
             For Each l_strCommand In m_strEmbeddedCommands

@@ -61,7 +61,7 @@ Partial Public Class clsCommunicationInterface
     ''' already detected.
     ''' </summary>
     Private Function WirelessMicrophoneRealTimeDictationPullIncrementalTranscript(v_strDictationLocation As String) As TranscribedText
-        'Purpose:           To issue a GET to the  nVoq server to get transcribed text.
+        'Purpose:           To issue a GET to the server to get transcribed text.
         'Module:            REST Wireless Microphone Real Time Dictation
         Dim blnDone As Boolean = False
         Dim objResponse As HttpWebResponse
@@ -81,13 +81,13 @@ Partial Public Class clsCommunicationInterface
             objRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
             objRequest.Accept = "text/xml"
             objRequest.Headers.Add("X-Range", "bytes=" & m_lngWirelessMicrophoneRealTimeDictationLastTextPosition & "-")
-            m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921271, astrEventDescription:="Checking for recognized incremental text for wireless dictation", ashtLevel:=2, ashtHistoryDisplayID:=4)
+            m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921269, astrEventDescription:="Checking for recognized incremental text for wireless dictation", ashtLevel:=2, ashtHistoryDisplayID:=4)
             objResponse = DirectCast(objRequest.GetResponse(), HttpWebResponse)
             If objResponse.StatusCode = HttpStatusCode.OK Then
                 Dim srReader As StreamReader = New StreamReader(objResponse.GetResponseStream(), Encoding.UTF8)
                 Dim responseFromServer As String = srReader.ReadToEnd()
                 srReader.Close()
-                m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=920799, astrEventDescription:="DEBUG - Text received from nVoq server:=" & responseFromServer, ashtLevel:=5, ashtHistoryDisplayID:=4)
+                m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=920800, astrEventDescription:="DEBUG - Text received from server:=" & responseFromServer, ashtLevel:=5, ashtHistoryDisplayID:=4)
                 blnDone = CBool(objResponse.Headers.Get("X-nvoq-done"))
                 m_lngWirelessMicrophoneRealTimeDictationLastTextPosition += responseFromServer.Length
                 objTranscribedText.strDroppedText = responseFromServer
@@ -105,7 +105,7 @@ Partial Public Class clsCommunicationInterface
                 Throw
             End If
         Catch objException As Exception
-            m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921271, astrEventDescription:="Error reading incremental text for wireless dictation. " & objException.Message, ashtLevel:=1, aexException:=objException, ashtHistoryDisplayID:=4)
+            m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921275, astrEventDescription:="Error reading incremental text for wireless dictation. " & objException.Message, ashtLevel:=1, aexException:=objException, ashtHistoryDisplayID:=4)
         End Try
         Return objTranscribedText
     End Function

@@ -44,7 +44,7 @@ Partial Public Class clsCommunicationInterface
         Dim objWebResponse As System.Net.HttpWebResponse
         Dim objWebRequest As System.Net.HttpWebRequest
         Dim bytRetryCounter As Byte
-        Dim dicOrgProperties As Dictionary(Of String, String)
+        Dim dicOrgProperties As New Dictionary(Of String, String)
 
         'Try the call, retry if a network issue occurs
         bytRetryCounter = 0
@@ -71,19 +71,14 @@ Partial Public Class clsCommunicationInterface
 
                 'Build data to save
                 m_clsMXLogging.UpdateActivityLog(921324, "Building data for saving.", 3)
-                ' The change set is rebuilt on every attempt, so each retry sends the current
-                ' values.
-                dicOrgProperties = New Dictionary(Of String, String)
+                ' The change set is kept across attempts, so each retry sends the same values.
                 For Each kvp As KeyValuePair(Of String, String) In m_dicOrganizationProperties
                     ' A key is sent when it is missing from the original snapshot or its value
-                    ' differs from it. This method never updates the snapshot, so after a
-                    ' successful save the same keys still count as changed on the next call.
+                    ' differs from it.
                     If (Not m_dicOrganizationPropertiesOriginal.ContainsKey(kvp.Key)) Or
                        (m_dicOrganizationPropertiesOriginal.ContainsKey(kvp.Key) AndAlso m_dicOrganizationPropertiesOriginal(kvp.Key) <> kvp.Value) Then
                         dicOrgProperties.Add(kvp.Key, kvp.Value)
-                        ' This writes back into the dictionary being enumerated.
-                        ' ConcurrentDictionary allows that without invalidating the enumerator.
-                        UpdateAdminOrganizationProperties(kvp.Key, kvp.Value)
+                        m_dicOrganizationPropertiesOriginal(kvp.Key) = kvp.Value
                     End If
                 Next
 
@@ -201,7 +196,6 @@ Partial Public Class clsCommunicationInterface
                 'Release object references
                 objWebResponse = Nothing
                 objWebRequest = Nothing
-                dicOrgProperties = Nothing
             End Try
         Loop
         Return False

@@ -164,12 +164,8 @@ Partial Public Class clsCommunicationInterface
     Private m_strCassetteLabelHeadingPrefix As String = "\n"
     Private m_strCassetteLabelHeadingSuffix As String = ": "
     Private m_strCassetteLabelInitialText As String = ""
-    ''' <summary>
-    ''' An array declared without bounds is Nothing until assigned. Reading Length or an element
-    ''' before then throws NullReferenceException.
-    ''' </summary>
-    Private m_strEmbeddedCommands() As String                   'Commands embedded in foldering
-    Private m_blnEmbeddedCommandsRequiresReset() As Boolean     'Commands embedded in foldering that requires a reset
+    Private m_strEmbeddedCommands() As String = {}              'Commands embedded in foldering
+    Private m_blnEmbeddedCommandsRequiresReset() As Boolean = {} 'Commands embedded in foldering that requires a reset
     Private m_lstTranscribedTextSegments As New List(Of String)
     Private m_strTenantName As String = ""      'Current user's tenant name
     Private m_strCompanyName As String = ""     'Current user's account's company name

@@ -44,7 +44,7 @@ Partial Public Class clsFastDictationWebSocket
     ''' "No Audio From Audio Device" when the audio device delivered nothing.
     ''' </summary>
     Private Sub ProcessFastDictationError(v_intErrorNumber As Integer, v_strErrorDescription As String)
-        m_clsMXLogging.UpdateActivityLog(v_intErrorNumber, v_strErrorDescription, 1, 4)
+        m_clsMXLogging.UpdateActivityLog(922505, v_intErrorNumber & ": " & v_strErrorDescription, 1, 4)
         ProcessFastDictationError(False, New Exception(v_strErrorDescription))
     End Sub
 

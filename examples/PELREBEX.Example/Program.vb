@@ -116,6 +116,9 @@ Module Program
                                                         End Sub
             clsClient.StartBatchDictation(Path.ChangeExtension(strAudio, ".ogg") & ".encrypted", "Example,1", True, "")
             If Not evtDone.WaitOne(300000) Then Console.Error.WriteLine("The dictation did not finish.")
+            Do While clsClient.BatchDictationIsProcessing()
+                Thread.Sleep(100)
+            Loop
         End If
 
         clsClient.DeInitialize()

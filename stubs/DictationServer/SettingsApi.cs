@@ -8,8 +8,10 @@ static class SettingsApi
     const string V = "/SCVmcServices";
     static readonly string[] triggers = { "endOfDictationAutomation", "startOfDictationAutomation", "startupAutomation", "shortcutResultAutomation" };
 
-    // The client XML-escapes what SaveSettings sends; keep the plain text.
+    // SaveSettings and SaveAdminAccountProperties XML-escape what they send, SaveAdminMultipleAccountProperties does not:
+    // keep the plain text of a body that holds nothing but escaped text, and any other body as it came.
     static string Unescape(string s) => s?.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", "\"").Replace("&apos;", "'").Replace("&amp;", "&");
+    static readonly Regex raw = new("[<>\"']|&(?!(lt|gt|quot|apos|amp);)");
 
     // What an account sees: the properties of its organizations (tenant first) overlaid by its own, without the
     // notifications it has marked read.
@@ -33,6 +35,7 @@ static class SettingsApi
         Dictionary<string, string> posted;
         try { posted = System.Text.Json.JsonSerializer.Deserialize<Dictionary<string, string>>(await Web.Text(c)); }
         catch (Exception e) { return Results.Text("invalid properties: " + e.Message, statusCode: 400); }
+        unescape &= !posted.Any(p => raw.IsMatch(p.Key + " " + p.Value));
         lock (Store.Lock) foreach (var p in posted) target[unescape ? Unescape(p.Key) : p.Key] = unescape ? Unescape(p.Value) : p.Value;
         return Results.Text("Success");
     }
@@ -101,7 +104,7 @@ static class SettingsApi
             bool stampOnly = Regex.Matches(body, "\"([^\"]*)\"\\s*:").All(m => m.Groups[1].Value.StartsWith("LastShortcutModifyTime", StringComparison.OrdinalIgnoreCase));
             if (!Auth.MayOrg(u, org, true) && !(stampOnly && (Auth.MayOrg(u, org, true, true) || Store.UserOrgs(u).Contains(org)))) return Results.StatusCode(403);
             c.Request.Body = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(body));
-            return await Save(c, Store.OrgProps(org), true);
+            return await Save(c, Store.OrgProps(org), false);
         });
         app.MapDelete(V + "/rest/organizations/{org}/properties/{name}", (HttpContext c, string org, string name) =>
         {

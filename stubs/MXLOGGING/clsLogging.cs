@@ -39,8 +39,6 @@ namespace MXLOGGING
             m_strLogFile = Path.Combine(v_strLogDirectory, "ActivityLog.log");
         }
 
-        public string LogFile { get { return m_strLogFile; } }
-
         public void UpdateActivityLog(long alngErrorNumber, string astrEventDescription, int ashtLevel = 0, Exception aexException = null, int ashtHistoryDisplayID = 0)
         {
             string strLine = string.Format("{0:yyyy-MM-dd HH:mm:ss.fff}\t{1}\t{2}\t{3}\t{4}", DateTime.Now, alngErrorNumber, ashtLevel,

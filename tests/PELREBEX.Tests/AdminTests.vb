@@ -3,10 +3,10 @@ Imports System.Net
 ''' <summary>Administration jobs of clsCommunicationInterface against the dictation service stand-in.</summary>
 Public Class AdminTests
     Private Const Admin As String = "orgadmin", AdminPassword As String = "OrgAdmin#2024"
-    Private Const Member As String = "h12member", MemberPassword As String = "Member#2024"
+    Private Const Member As String = "groupmember", MemberPassword As String = "Member#2024"
 
     Private Shared Function Unique() As String
-        Return "h12 " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Return "admin " & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     <Fact>
@@ -23,7 +23,7 @@ Public Class AdminTests
         Assert.True(clsClient.IsAdminShortcutDesigner)
         Assert.False(clsClient.IsAdminWithNoDictation)
         Assert.True(SignIn("transcriber", "Transcribe#2024").IsAdminTranscriber)
-        clsClient = SignIn("h12tenant", "Tenant#2024")
+        clsClient = SignIn("tenantadmin", "Tenant#2024")
         Assert.True(clsClient.IsTenantLevelAdmin)
         Assert.True(clsClient.IsAdminCustomerAdmin)
         clsClient = SignIn(Member, MemberPassword, atrResponse)
@@ -41,7 +41,7 @@ Public Class AdminTests
         Assert.Equal("Stand-in Company", clsTop.Name)
         Assert.Equal("division", clsTop.children(0).Level)
         Assert.Equal("300", SignIn("readonlyadmin", "ReadOnly#2024").GetAdminOrganizationStructureAsClass().id)
-        Assert.Equal("100", SignIn("h12tenant", "Tenant#2024").GetAdminOrganizationStructureAsClass().id)
+        Assert.Equal("100", SignIn("tenantadmin", "Tenant#2024").GetAdminOrganizationStructureAsClass().id)
         ' The service refuses a user without an admin role (403), which the client passes on.
         Assert.Throws(Of WebException)(Sub() SignIn(Member, MemberPassword).GetAdminOrganizationStructureAsClass())
     End Sub
@@ -61,27 +61,28 @@ Public Class AdminTests
         Dim strNote = Unique()
         Dim clsClient = SignIn(Admin, AdminPassword)
         Assert.Equal("en-US", clsClient.GetAdminAccountProperties(Member)("recognizerLocale"))
-        ' The member changes h12Color after the admin read it; the admin saves only what it changed.
+        ' The member changes memberColor after the admin read it; the admin saves only what it changed.
         Dim clsMember = SettingsTests.Load(SignIn(Member, MemberPassword))
-        clsMember.UpdateSetting("h12Color", strNote)
+        clsMember.UpdateSetting("memberColor", strNote)
         SettingsTests.Save(clsMember)
-        Assert.True(clsClient.UpdateAdminSetting("h12Note", "<" & strNote & "> & more"))
-        Assert.Equal("<" & strNote & "> & more", clsClient.GetAdminSetting("h12Note", ""))
+        Assert.True(clsClient.UpdateAdminSetting("adminNote", "<" & strNote & "> & more"))
+        Assert.Equal("<" & strNote & "> & more", clsClient.GetAdminSetting("adminNote", ""))
         Assert.True(clsClient.SaveAdminAccountProperties(Member))
         SettingsTests.Load(clsMember)
-        Assert.Equal("<" & strNote & "> & more", clsMember.GetSetting("h12Note", ""))
-        Assert.Equal(strNote, clsMember.GetSetting("h12Color", ""))
+        Assert.Equal("<" & strNote & "> & more", clsMember.GetSetting("adminNote", ""))
+        Assert.Equal(strNote, clsMember.GetSetting("memberColor", ""))
 
-        Assert.True(clsClient.SaveAdminMultipleAccountProperties(Member, New Dictionary(Of String, String) From {{"h12Multi", strNote}}))
-        Assert.Equal(strNote, clsClient.GetAdminAccountProperties(Member)("h12Multi"))
-        Assert.Equal(strNote, clsClient.GetAdminSetting("h12Multi", ""))
+        Assert.True(clsClient.SaveAdminMultipleAccountProperties(Member, New Dictionary(Of String, String) From {{"adminMulti", strNote}, {"adminText", "5 &lt; 6 &amp; R&D"}}))
+        Assert.Equal(strNote, clsClient.GetAdminAccountProperties(Member)("adminMulti"))
+        Assert.Equal("5 &lt; 6 &amp; R&D", clsClient.GetAdminSetting("adminText", ""))
+        Assert.Equal(strNote, clsClient.GetAdminSetting("adminMulti", ""))
         ' An unknown account: the service answers 400; reading keeps what was read before, saving fails.
-        Assert.Equal(strNote, clsClient.GetAdminAccountProperties("h12nosuchuser")("h12Multi"))
-        Assert.False(clsClient.SaveAdminMultipleAccountProperties("h12nosuchuser", New Dictionary(Of String, String) From {{"a", "b"}}))
+        Assert.Equal(strNote, clsClient.GetAdminAccountProperties("nosuchuser")("adminMulti"))
+        Assert.False(clsClient.SaveAdminMultipleAccountProperties("nosuchuser", New Dictionary(Of String, String) From {{"a", "b"}}))
         ' A read-only admin may read but not change.
         Dim clsReadOnly = SignIn("readonlyadmin", "ReadOnly#2024")
-        Assert.Equal(strNote, clsReadOnly.GetAdminAccountProperties(Member)("h12Multi"))
-        Assert.False(clsReadOnly.SaveAdminMultipleAccountProperties(Member, New Dictionary(Of String, String) From {{"h12Multi", "x"}}))
+        Assert.Equal(strNote, clsReadOnly.GetAdminAccountProperties(Member)("adminMulti"))
+        Assert.False(clsReadOnly.SaveAdminMultipleAccountProperties(Member, New Dictionary(Of String, String) From {{"adminMulti", "x"}}))
     End Sub
 
     <Fact>
@@ -89,20 +90,26 @@ Public Class AdminTests
         Dim strNote = Unique()
         Dim clsClient = SignIn(Admin, AdminPassword)
         clsClient.GetAdminOrganizationProperties("401")
-        Assert.True(clsClient.UpdateAdminOrganizationProperties("h12OrgNote", strNote))
-        Assert.Equal(strNote, clsClient.GetOrganizationProperties("h12OrgNote", ""))
+        Assert.True(clsClient.UpdateAdminOrganizationProperties("orgNote", strNote))
+        Assert.Equal(strNote, clsClient.GetOrganizationProperties("orgNote", ""))
         Assert.True(clsClient.SaveAdminOrganizationProperties("401"))
-        Assert.Equal(strNote, clsClient.GetAdminSingleOrganizationProperties("401", "h12OrgNote")("h12OrgNote").ToString())
-        Assert.Equal(strNote, clsClient.GetAdminOrganizationProperties("401")("h12OrgNote"))
+        Assert.Equal(strNote, clsClient.GetAdminSingleOrganizationProperties("401", "orgNote")("orgNote").ToString())
+        Assert.Equal(strNote, clsClient.GetAdminOrganizationProperties("401")("orgNote"))
         ' Members of the group see it among their settings.
-        Assert.Equal(strNote, SettingsTests.Load(SignIn(Member, MemberPassword)).GetSetting("h12OrgNote", ""))
+        Assert.Equal(strNote, SettingsTests.Load(SignIn(Member, MemberPassword)).GetSetting("orgNote", ""))
         ' A read-only admin may not change it.
         Dim clsReadOnly = SignIn("readonlyadmin", "ReadOnly#2024")
         clsReadOnly.GetAdminOrganizationProperties("401")
-        clsReadOnly.UpdateAdminOrganizationProperties("h12OrgNote", "x")
+        clsReadOnly.UpdateAdminOrganizationProperties("orgNote", "x")
         Assert.False(clsReadOnly.SaveAdminOrganizationProperties("401"))
-        Assert.True(clsClient.DeleteOrganizationProperty("401", "h12OrgNote"))
-        Assert.Null(clsClient.GetAdminSingleOrganizationProperties("401", "h12OrgNote"))
-        Assert.False(clsClient.DeleteOrganizationProperty("401", "h12OrgNote"))
+        ' Saved as given; once saved, a property is not sent again, so a deleted one stays deleted.
+        clsClient.UpdateAdminOrganizationProperties("orgNote", "&lt;b&gt;" & strNote)
+        Assert.True(clsClient.SaveAdminOrganizationProperties("401"))
+        Assert.Equal("&lt;b&gt;" & strNote, clsClient.GetAdminSingleOrganizationProperties("401", "orgNote")("orgNote").ToString())
+        Assert.True(clsClient.DeleteOrganizationProperty("401", "orgNote"))
+        clsClient.UpdateAdminOrganizationProperties("orgOther", strNote)
+        Assert.True(clsClient.SaveAdminOrganizationProperties("401"))
+        Assert.Null(clsClient.GetAdminSingleOrganizationProperties("401", "orgNote"))
+        Assert.False(clsClient.DeleteOrganizationProperty("401", "orgNote"))
     End Sub
 End Class

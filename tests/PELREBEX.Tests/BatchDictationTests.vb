@@ -6,7 +6,7 @@ Friend Module Dictation
     ''' <summary>Says the words with flite into the test directory, encodes them to Ogg with clsRaldeRen and encrypts the Ogg
     ''' with clsFileEncryptorDecryptor; returns the ".ogg.encrypted" path. Empty words give an empty Ogg file.</summary>
     Function EncryptedOgg(ByVal strWords As String, Optional ByVal strBase As String = Nothing) As String
-        strBase = If(strBase, Path.Combine(TestLog.Directory, "h9-" & Guid.NewGuid.ToString("N")))
+        strBase = If(strBase, Path.Combine(TestLog.Directory, "batch-" & Guid.NewGuid.ToString("N")))
         If strWords = "" Then
             File.WriteAllBytes(strBase & ".ogg", New Byte() {})
         Else
@@ -36,10 +36,10 @@ Friend Module Dictation
     End Sub
 
     ''' <summary>Signs in with the topic and demographics a dictation program sets before batch dictation.</summary>
-    Function BatchClient(Optional ByVal strUser As String = "h9user", Optional ByVal strPassword As String = "Batch#2024") As clsCommunicationInterface
+    Function BatchClient(Optional ByVal strUser As String = "batchuser", Optional ByVal strPassword As String = "Batch#2024") As clsCommunicationInterface
         Dim clsClient = SignIn(strUser, strPassword)
         clsClient.Topic = "General Medicine"
-        clsClient.SetDictationDemographics(New Dictionary(Of String, String) From {{"site", "h9"}})
+        clsClient.SetDictationDemographics(New Dictionary(Of String, String) From {{"site", "batch"}})
         Return clsClient
     End Function
 
@@ -68,11 +68,11 @@ Public Class BatchDictationTests
         Dim strFirst = EncryptedOgg("the patient is doing well"), strSecond = EncryptedOgg("hello world")
         Dim evtDone As ManualResetEvent
         Dim lstDone = Completions(clsClient, 2, evtDone)
-        Assert.True(clsClient.StartBatchDictation(strFirst, "H9 Job 1,1", True, ""))
-        Assert.True(clsClient.StartBatchDictation(strSecond, "H9 Job 2,2", False, ""))
+        Assert.True(clsClient.StartBatchDictation(strFirst, "Batch Job 1,1", True, ""))
+        Assert.True(clsClient.StartBatchDictation(strSecond, "Batch Job 2,2", False, ""))
         Assert.True(clsClient.BatchDictationIsProcessing())
         Assert.True(evtDone.WaitOne(120000), "BatchDictationCompleted was not raised twice")
-        Assert.Equal({"H9 Job 1,1|True|the patient is doing well", "H9 Job 2,2|True|"}, lstDone.OrderBy(Function(d) d))
+        Assert.Equal({"Batch Job 1,1|True|the patient is doing well", "Batch Job 2,2|True|"}, lstDone.OrderBy(Function(d) d))
         ' The queue ends and the sent files go just after the last completion is raised.
         Assert.True(SpinWait.SpinUntil(Function() Not clsClient.BatchDictationIsProcessing(), 10000))
         Assert.True(SpinWait.SpinUntil(Function() Not (File.Exists(strFirst) OrElse File.Exists(strSecond)), 10000))
@@ -98,11 +98,11 @@ Public Class BatchDictationTests
                                                                             If lstNotified.Count = 2 Then evtDone.Set()
                                                                         End SyncLock
                                                                     End Sub
-        Assert.True(clsClient.StartBatchDictation(strEmpty, "H9 Empty,1", True, "h9 demo"))
-        Assert.True(clsClient.StartBatchDictation(strNoComma, "H9 NoComma", True, ""))
+        Assert.True(clsClient.StartBatchDictation(strEmpty, "Batch Empty,1", True, "batch demo"))
+        Assert.True(clsClient.StartBatchDictation(strNoComma, "Batch NoComma", True, ""))
         Assert.True(evtDone.WaitOne(60000), "BatchDictationOnErrorUserNotification was not raised twice")
-        Assert.Equal({"H9 Empty,1|h9 demo", "H9 NoComma|"}, lstNotified.OrderBy(Function(n) n))
-        Assert.Equal({"H9 Empty,1|True|WebException|The remote server returned an error: (400) Bad Request.", "H9 NoComma|False|IndexOutOfRangeException|Index was outside the bounds of the array."}, lstErrors.OrderBy(Function(n) n))
+        Assert.Equal({"Batch Empty,1|batch demo", "Batch NoComma|"}, lstNotified.OrderBy(Function(n) n))
+        Assert.Equal({"Batch Empty,1|True|WebException|The remote server returned an error: (400) Bad Request.", "Batch NoComma|False|IndexOutOfRangeException|Index was outside the bounds of the array."}, lstErrors.OrderBy(Function(n) n))
         ' The marker is written just after the notification is raised.
         Assert.True(SpinWait.SpinUntil(Function() {strEmpty, strNoComma}.All(Function(f) File.Exists(f) AndAlso File.Exists(f.Replace(".ogg.encrypted", ".fail"))), 10000))
     End Sub
@@ -112,14 +112,14 @@ Public Class BatchDictationTests
     <Fact>
     Public Sub AbandonedDictationsOfTheUserAreSentAgain()
         Dim clsClient = BatchClient()
-        Dim strDir = Path.Combine(TestLog.Directory, "h9-abandoned-" & Guid.NewGuid.ToString("N"))
+        Dim strDir = Path.Combine(TestLog.Directory, "batch-abandoned-" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(strDir)
-        Dim strJob = "H9 Abandoned " & Guid.NewGuid.ToString("N") & ",5"
+        Dim strJob = "Batch Abandoned " & Guid.NewGuid.ToString("N") & ",5"
         Dim clsCrypto As New clsFileEncryptorDecryptor(Logger)
         clsCrypto.Initialize()
-        For Each strUser In {"h9user", "someoneelse"}
-            EncryptedOgg(If(strUser = "h9user", "hello world", ""), Path.Combine(strDir, strUser))
-            File.WriteAllLines(Path.Combine(strDir, strUser & ".dat"), {strUser, "Neurosurgery", "DictationList-h9", strJob, "1.0", "site=h9abandoned"})
+        For Each strUser In {"batchuser", "someoneelse"}
+            EncryptedOgg(If(strUser = "batchuser", "hello world", ""), Path.Combine(strDir, strUser))
+            File.WriteAllLines(Path.Combine(strDir, strUser & ".dat"), {strUser, "Neurosurgery", "DictationList-batch", strJob, "1.0", "site=batchabandoned"})
             Assert.True(clsCrypto.EncryptOrDecryptFile(Path.Combine(strDir, strUser & ".dat"), clsFileEncryptorDecryptor.CryptoAction.ActionEncrypt))
         Next
         Dim datStart = Now.AddMinutes(-1)
@@ -129,7 +129,7 @@ Public Class BatchDictationTests
         Assert.True(evtDone.WaitOne(60000), "BatchDictationCompleted was not raised")
         Assert.Equal(strJob & "|True|", lstDone.Single())
         Dim objSent = clsClient.GetDictations(datStart, Now.AddMinutes(1), False, False, True, True).Single(Function(d) d.externalId = strJob)
-        Assert.Equal("site=h9abandoned|source_type=12|Surgery", objSent.metadata & "|" & objSent.topic)
+        Assert.Equal("site=batchabandoned|source_type=12|Surgery", objSent.metadata & "|" & objSent.topic)
         ' The sent file is deleted just after the completion is raised.
         SpinWait.SpinUntil(Function() IO.Directory.GetFiles(strDir).Length = 2, 10000)
         Assert.Equal({"someoneelse.dat.encrypted", "someoneelse.ogg.encrypted"}, IO.Directory.GetFiles(strDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
@@ -139,20 +139,20 @@ Public Class BatchDictationTests
     ' whole file (the stand-in keeps the account's next upload one byte short on request).
     <Fact>
     Public Sub ShortUploadIsSentAgain()
-        Dim clsClient = BatchClient("h9retry", "BatchRetry#2024")
+        Dim clsClient = BatchClient("batchretry", "BatchRetry#2024")
         Dim strFile = EncryptedOgg("hello world")
         Dim bytOgg = Decrypted(strFile)
-        Dim objRequest = WebRequest.Create(BaseUrl & "/stub/fileserver/h9retry/shortupload")
+        Dim objRequest = WebRequest.Create(BaseUrl & "/stub/fileserver/batchretry/shortupload")
         objRequest.Method = "POST"
         objRequest.ContentLength = 0
         objRequest.GetResponse().Close()
         Dim datStart = Now.AddMinutes(-1)
         Dim evtDone As ManualResetEvent
         Dim lstDone = Completions(clsClient, 1, evtDone)
-        Assert.True(clsClient.StartBatchDictation(strFile, "H9 Retry,1", True, ""))
+        Assert.True(clsClient.StartBatchDictation(strFile, "Batch Retry,1", True, ""))
         Assert.True(evtDone.WaitOne(120000), "BatchDictationCompleted was not raised")
-        Assert.Equal("H9 Retry,1|True|hello world", lstDone.Single())
-        Dim objSent = clsClient.GetDictations(datStart, Now.AddMinutes(1), False, False, True, True).Last(Function(d) d.externalId = "H9 Retry,1")
+        Assert.Equal("Batch Retry,1|True|hello world", lstDone.Single())
+        Dim objSent = clsClient.GetDictations(datStart, Now.AddMinutes(1), False, False, True, True).Last(Function(d) d.externalId = "Batch Retry,1")
         Assert.Equal(bytOgg, clsClient.GetDictationAudio(objSent.audioUrl))
     End Sub
 

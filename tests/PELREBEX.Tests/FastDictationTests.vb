@@ -5,8 +5,6 @@ Imports PELREBEX.Tests.RealTimeDictationTests
 Public Class FastDictationTests
     Friend Shared Function SignInForFast(Optional ByVal strApiKey As String = "") As clsCommunicationInterface
         Dim clsClient = SignInForDictation(strApiKey:=strApiKey)
-        clsClient.EmbeddedCommands = New String() {}
-        clsClient.EmbeddedCommandsRequiresReset = New Boolean() {}
         Return clsClient
     End Function
 
@@ -16,38 +14,39 @@ Public Class FastDictationTests
         Dim clsClient = SignInForFast()
         clsClient.Topic = "Neurosurgery"
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 fast ogg", True, Speech("normal chest exam period the patient is doing well"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("fast ogg", True, Speech("normal chest exam period the patient is doing well"), True, 4000, 100))
         objDictation.WaitFinal()
         Assert.Empty(objDictation.Errors)
         Assert.EndsWith("the patient is doing well", objDictation.Text.ToString())
         Assert.Contains(objDictation.Previews, Function(p) p.StartsWith("normal"))
         Assert.True(SpinWait.SpinUntil(Function() clsClient.WebsocketDictationCompleted, 5000))  ' set right after the final text is raised
         Dim objJob = History(clsClient, objDictation.DictationId)
-        Assert.Equal("surgery|h10 fast ogg", objJob.topic & "|" & objJob.externalId)
+        Assert.Equal("surgery|fast ogg", objJob.topic & "|" & objJob.externalId)
     End Sub
 
     ' WebM Opus audio (UseWebmAudio), signed in with an API key (PROTOCOL section 8: apikey in STARTDICTATION).
     <Fact>
     Public Sub FastDictationFromAWebmFileWithAnApiKey()
-        Dim clsClient = SignInForFast("h10user-apikey-0010")
+        Dim clsClient = SignInForFast("realtimeuser-apikey-0010")
         clsClient.UseWebmAudio = True
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 fast webm", True, Speech("the patient is doing well", "webm"), True, 2000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("fast webm", True, Speech("the patient is doing well", "webm"), True, 2000, 100))
         objDictation.WaitFinal()
         Assert.Empty(objDictation.Errors)
         Assert.Equal("the patient is doing well", objDictation.Text.ToString())
     End Sub
 
-    ' Live WebM audio from the microphone (clsRaldeRen recording the device stand-in).
+    ' Live WebM audio from the microphone (clsRaldeRen recording the device stand-in); the text before the pause comes as
+    ' stable text before the final text.
     <Fact>
     Public Sub FastDictationFromTheMicrophoneInWebm()
         Dim clsClient = SignInForFast()
         clsClient.UseWebmAudio = True
         Dim objDictation As New Heard(clsClient)
-        Speak(clsClient, Speech("the patient is doing well", "wav"), Function() clsClient.StartRealTimeDictation("h10 microphone,fast", True), True)
+        Speak(clsClient, Speech("the patient is doing well|normal chest exam", "wav"), Function() clsClient.StartRealTimeDictation("microphone,fast", True), True)
         objDictation.WaitFinal()
         Assert.Empty(objDictation.Errors)
-        Assert.Equal("the patient is doing well", objDictation.Text.ToString())
+        Assert.Equal("the patient is doing well normal chest exam", objDictation.Text.ToString())
     End Sub
 
     ' Voice-command mode: the list goes to the service as commands, and a COMMAND frame ends the dictation with the command id.
@@ -57,7 +56,7 @@ Public Class FastDictationTests
         clsClient.SetVoiceCommandWebSocket = True
         clsClient.VoiceCommandWebsocketList = New List(Of String) From {"print report", "Sign 2 notes"}
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 voice command", True, Speech("print report"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("fast voice command", True, Speech("print report"), True, 4000, 100))
         objDictation.WaitFinal()
         Assert.Equal(" {{ print report }}", objDictation.Text.ToString())
     End Sub
@@ -71,7 +70,7 @@ Public Class FastDictationTests
         clsClient.EnableMidDictationCommands = True
         clsClient.RecordingCommandList = New List(Of String) From {"[next_paragraph]", "open chart"}
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 mid command", True, Speech("the patient is doing well next paragraph normal chest exam"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("fast mid command", True, Speech("the patient is doing well next paragraph normal chest exam"), True, 4000, 100))
         objDictation.WaitFinal()
         Assert.Equal("the patient is doing well [next_paragraph] normal chest exam", objDictation.Text.ToString())
     End Sub
@@ -81,7 +80,7 @@ Public Class FastDictationTests
     Public Sub TooMuchSilenceEndsInAnError()
         Dim clsClient = SignInForFast()
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 silence", True, Speech(""), True, 8000, 50))
+        Assert.True(clsClient.StartRealTimeDictation("fast silence", True, Speech(""), True, 8000, 50))
         objDictation.WaitFinal()
         Assert.Equal("WebSocket too much silence", objDictation.Errors.Single().Message)
     End Sub
@@ -92,9 +91,9 @@ Public Class FastDictationTests
         Dim clsClient = SignInForFast()
         clsClient.UseWebmAudio = True
         Dim objDictation As New Heard(clsClient)
-        Dim strWav = Path.Combine(TestLog.Directory, "h10-" & Guid.NewGuid.ToString("N") & ".wav")
+        Dim strWav = Path.Combine(TestLog.Directory, "fast-" & Guid.NewGuid.ToString("N") & ".wav")
         Process.Start("sox", $"-n -r 16000 -c 1 -b 16 {strWav} trim 0 0.1").WaitForExit()
-        Speak(clsClient, strWav, Function() clsClient.StartRealTimeDictation("h10 short,fast", True), True)
+        Speak(clsClient, strWav, Function() clsClient.StartRealTimeDictation("short,fast", True), True)
         objDictation.WaitFinal()
         Assert.Empty(objDictation.Errors)
         Assert.Equal("", objDictation.Text.ToString())
@@ -110,7 +109,7 @@ Public Class FastDictationTests
         Dim lstTexts As New List(Of String)
         AddHandler clsClient.RealTimeDictationTranscribedTextReceived, Sub(t, p, f, b, i, s, w) If t <> "" Then lstTexts.Add(t)
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 embedded", True, Speech("the patient is doing well next paragraph normal chest exam"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("fast embedded", True, Speech("the patient is doing well next paragraph normal chest exam"), True, 4000, 100))
         objDictation.WaitFinal()
         Assert.Equal(New String() {"the patient is doing well", " next paragraph", "normal chest exam"}, lstTexts)
     End Sub
@@ -123,7 +122,7 @@ Public Class FastDictationTests
         objListener.Start()
         Dim intPort = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
         objListener.Stop()
-        Dim strBase = Path.Combine(TestLog.Directory, "h10-proxy-" & Guid.NewGuid.ToString("N"))
+        Dim strBase = Path.Combine(TestLog.Directory, "fast-proxy-" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(TestLog.Directory)
         File.WriteAllText(strBase & ".conf", $"listen-address 127.0.0.1:{intPort}{vbLf}debug 1{vbLf}")
         Using objProxy = Process.Start(New ProcessStartInfo("/usr/sbin/privoxy", $"--no-daemon {strBase}.conf") With {.UseShellExecute = False, .RedirectStandardError = True})
@@ -132,7 +131,7 @@ Public Class FastDictationTests
                 Dim clsClient = SignInForFast()
                 clsClient.SetFastDictationProxyServer("127.0.0.1", intPort)
                 Dim objDictation As New Heard(clsClient)
-                Assert.True(clsClient.StartRealTimeDictation("h10 proxy", True, Speech("the patient is doing well"), True, 4000, 100))
+                Assert.True(clsClient.StartRealTimeDictation("fast proxy", True, Speech("the patient is doing well"), True, 4000, 100))
                 objDictation.WaitFinal()
                 Assert.Equal("the patient is doing well", objDictation.Text.ToString())
             Finally
@@ -151,7 +150,7 @@ Public Class FastDictationTests
             Dim clsClient = SignInForFast()
             clsClient.ConvertParagraphToNewParagraph = blnConvert
             Dim objDictation As New Heard(clsClient)
-            Assert.True(clsClient.StartRealTimeDictation("h10 paragraph", True, strWav, True, 4000, 100))
+            Assert.True(clsClient.StartRealTimeDictation("fast paragraph", True, strWav, True, 4000, 100))
             objDictation.WaitFinal()
             lstTexts.Add(objDictation.Text.ToString())
         Next
@@ -167,7 +166,7 @@ Public Class FastDictationTests
         For Each blnReset In {False, False, True}
             If blnReset Then clsClient.ResetEnumerationCounter()
             Dim objDictation As New Heard(clsClient)
-            Assert.True(clsClient.StartRealTimeDictation("h10 enumeration", True, strWav, True, 4000, 100))
+            Assert.True(clsClient.StartRealTimeDictation("fast enumeration", True, strWav, True, 4000, 100))
             objDictation.WaitFinal()
             lstTexts.Add(objDictation.Text.ToString())
         Next
@@ -187,7 +186,7 @@ Public Class FastDictationTests
             clsClient.EnableMidDictationFieldCommands = blnFields
             clsClient.RecordingCommandList = New List(Of String) From {"[next_field]"}
             Dim objDictation As New Heard(clsClient)
-            Assert.True(clsClient.StartRealTimeDictation("h10 field command", True, strWav, True, 4000, 100))
+            Assert.True(clsClient.StartRealTimeDictation("fast field command", True, strWav, True, 4000, 100))
             objDictation.WaitFinal()
             lstTexts.Add(objDictation.Text.ToString())
         Next
@@ -198,27 +197,25 @@ Public Class FastDictationTests
     ' A key the service refuses ends in its AUTH_FAILED frame: UnauthorizedException, and the client starts no more dictations.
     <Fact>
     Public Sub RefusedApiKeyRaisesUnauthorizedAndStopsDictation()
-        Dim clsClient = SignInForFast("h10user-apikey-0010")
-        clsClient.BearerToken = "h10-wrong-key"
+        Dim clsClient = SignInForFast("realtimeuser-apikey-0010")
+        clsClient.BearerToken = "realtime-wrong-key"
         Dim evtUnauthorized As New ManualResetEvent(False)
         AddHandler clsClient.UnauthorizedException, Sub() evtUnauthorized.Set()
-        Assert.True(clsClient.StartRealTimeDictation("h10 refused", True, Speech("normal chest exam"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("fast refused", True, Speech("normal chest exam"), True, 4000, 100))
         Assert.True(evtUnauthorized.WaitOne(30000), "UnauthorizedException was not raised")
-        Assert.False(clsClient.StartRealTimeDictation("h10 refused again", True, Speech("normal chest exam"), True, 4000, 100))
+        Assert.False(clsClient.StartRealTimeDictation("fast refused again", True, Speech("normal chest exam"), True, 4000, 100))
     End Sub
     ' A boundary request (FastDictation.SendEndSegmentWithNextAudioChunk) on live audio makes the service commit the text up
     ' to that time at once, as its own piece; the requested time moves later by the non-vocal commands before it (1.1 s + 1 s).
     <Fact>
     Public Sub BoundaryRequestCommitsTheTextUpToItPastNonVocalCommands()
         Dim clsClient = SignInForFast()
-        clsClient.EmbeddedCommands = New String() {"next paragraph"}  ' with no embedded commands, live (not final) text is not raised
-        clsClient.EmbeddedCommandsRequiresReset = New Boolean() {False}
         Dim lstTexts As New List(Of String)
         AddHandler clsClient.RealTimeDictationTranscribedTextReceived, Sub(t, p, f, b, i, s, w) If t <> "" Then lstTexts.Add(t)
         Dim objDictation As New Heard(clsClient)
         Speak(clsClient, Speech("normal chest exam, patient is doing well", "wav"),
               Function()
-                  If Not clsClient.StartRealTimeDictation("h14 boundary,fast", True) Then Return False
+                  If Not clsClient.StartRealTimeDictation("boundary,fast", True) Then Return False
                   clsClient.FastDictation.NonVocalCommandPositions.Add(New clsFastDictationWebSocket.NonVocalCommandPosition(Date.Now, 500, 500, 1000, clsFastDictationWebSocket.NonVocalCommandType.NextField))
                   clsClient.FastDictation.SendEndSegmentWithNextAudioChunk(1100)
                   Return True
@@ -237,7 +234,7 @@ Public Class FastDictationTests
             Dim clsClient = SignInForFast()
             clsClient.SkipBuiltInLateralSubstitutions = blnSkip
             Dim objDictation As New Heard(clsClient)
-            Assert.True(clsClient.StartRealTimeDictation("h14 lateral", True, strWav, True, 4000, 100))
+            Assert.True(clsClient.StartRealTimeDictation("fast lateral", True, strWav, True, 4000, 100))
             objDictation.WaitFinal()
             lstTexts.Add(objDictation.Text.ToString())
         Next

@@ -51,36 +51,36 @@ Public Class FormattingScriptTests
     ' each list in ProcessOrder (99 when none); unmarked ones and other types are not scripts.
     <Fact>
     Public Sub FormattingScriptsRunInTheirListAndOrderOnDictatedText()
-        Dim clsClient = SubstitutionTests.SignInFresh("h8script", "Formatting#2024")
+        Dim clsClient = SubstitutionTests.SignInFresh("scriptuser", "Formatting#2024")
         Assert.True(clsClient.SubstitutionAdd("", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {
-            Script("h8 post late", "fn-post late", "Regex Plus", "CurrentText = CurrentText & "" p99"""),
-            Script("h8 post early", "", "Regex Plus", "//fn-post early", "Formatting.ProcessOrder=1", "CurrentText = CurrentText & "" p1"""),
-            Script("h8 pre five", "", "Regex Plus", "'fn-pre five", "Formatting.ProcessBeforeEmbedded=True", "Formatting.ProcessOrder=5", "CurrentText = CurrentText & "" e5"""),
-            Script("h8 pre two", "", "Regex Plus", "'FN-pre two", "Formatting.ProcessBeforeEmbedded=True", "Formatting.ProcessOrder=2", "CurrentText = CurrentText & "" e2"""),
-            Script("h8 commented", "fn-commented", "Regex Plus", "'Formatting.ProcessBeforeEmbedded=True", "Formatting.ProcessOrder=3", "CurrentText = CurrentText & "" p3"""),
-            Script("h8 unmarked", "", "Regex Plus", "CurrentText = ""lost"""),
-            Script("h8 literal", "fn-literal", "Literal", "CurrentText = ""lost""")}).blnSuccess)
+            Script("script post late", "fn-post late", "Regex Plus", "CurrentText = CurrentText & "" p99"""),
+            Script("script post early", "", "Regex Plus", "//fn-post early", "Formatting.ProcessOrder=1", "CurrentText = CurrentText & "" p1"""),
+            Script("script pre five", "", "Regex Plus", "'fn-pre five", "Formatting.ProcessBeforeEmbedded=True", "Formatting.ProcessOrder=5", "CurrentText = CurrentText & "" e5"""),
+            Script("script pre two", "", "Regex Plus", "'FN-pre two", "Formatting.ProcessBeforeEmbedded=True", "Formatting.ProcessOrder=2", "CurrentText = CurrentText & "" e2"""),
+            Script("script commented", "fn-commented", "Regex Plus", "'Formatting.ProcessBeforeEmbedded=True", "Formatting.ProcessOrder=3", "CurrentText = CurrentText & "" p3"""),
+            Script("script unmarked", "", "Regex Plus", "CurrentText = ""lost"""),
+            Script("script literal", "fn-literal", "Literal", "CurrentText = ""lost""")}).blnSuccess)
         clsClient.ResetDroppedText()
-        Assert.Equal("h8 words e2 e5 p1 p3 p99", Process(clsClient, "h8 words"))
+        Assert.Equal("script words e2 e5 p1 p3 p99", Process(clsClient, "script words"))
     End Sub
 
     ' The configured substitutions as ApplyConfigurableSubs applies them: literal ones longest spoken form first and
     ' as whole words, Regex ones with .NET replacements, Regex Plus ones as match.group expressions.
     <Fact>
     Public Sub LiteralRegexAndRegexPlusSubstitutionsChangeText()
-        Dim clsClient = SubstitutionTests.SignInFresh("h8script", "Formatting#2024")
+        Dim clsClient = SubstitutionTests.SignInFresh("scriptuser", "Formatting#2024")
         Assert.True(clsClient.SubstitutionAdd("", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {
-            Script("h8 full", "", "Literal", "X"), Script("h8 full stop", "", "Literal", "STOP"),
-            Script("h8 (\d+) mg", "", "Regex", "$1mg"), Script("h8 item (\w+)", "", "Regex Plus", """Item "" + match.group(1).toUpperCase()")}).blnSuccess)
+            Script("script full", "", "Literal", "X"), Script("script full stop", "", "Literal", "STOP"),
+            Script("script (\d+) mg", "", "Regex", "$1mg"), Script("script item (\w+)", "", "Regex Plus", """Item "" + match.group(1).toUpperCase()")}).blnSuccess)
         clsClient.ResetDroppedText()
-        Assert.Equal("say STOP then X and 5mg of Item ABC", Process(clsClient, "say h8 full stop then h8 full and h8 5 mg of h8 item abc", True))
-        Assert.Equal("say h8 full", Process(clsClient, "say h8 full"))
+        Assert.Equal("say STOP then X and 5mg of Item ABC", Process(clsClient, "say script full stop then script full and script 5 mg of script item abc", True))
+        Assert.Equal("say script full", Process(clsClient, "say script full"))
     End Sub
 
     ' The group triggers from the service's automation scripts, and the same keys from the account's settings.
     <Fact>
     Public Sub GroupTriggersComeFromAutomationScriptsAndSettings()
-        Dim clsClient = SignIn("h8user", "Substitute#2024")
+        Dim clsClient = SignIn("substitutionuser", "Substitute#2024")
         Dim evtDone As New AutoResetEvent(False)
         Dim blnSuccess As Boolean
         AddHandler clsClient.LoadGroupTriggersCompleted, Sub(b, n, e)
@@ -93,13 +93,13 @@ Public Class FormattingScriptTests
                                                     End Sub
         Assert.True(clsClient.LoadGroupTriggers())
         Assert.True(evtDone.WaitOne(30000) And blnSuccess)
-        Assert.Equal("StartupTrigger = ""h8 startup""", clsClient.GroupTriggers.strStartupAutomation)
-        Assert.Equal("EndTrigger = ""h8 <end> & done""", clsClient.GroupTriggers.strEndOfDictationAutomation)
+        Assert.Equal("StartupTrigger = ""startup""", clsClient.GroupTriggers.strStartupAutomation)
+        Assert.Equal("EndTrigger = ""<end> & done""", clsClient.GroupTriggers.strEndOfDictationAutomation)
         Assert.True(clsClient.LoadSettings())
         Assert.True(evtDone.WaitOne(30000) And blnSuccess)
-        Assert.Equal("StartupTrigger = ""h8 startup""", clsClient.GroupTriggers.strStartupAutomation)
+        Assert.Equal("StartupTrigger = ""startup""", clsClient.GroupTriggers.strStartupAutomation)
         Assert.Equal("", clsClient.GroupTriggers.strShortcutResultAutomation)
         Assert.True(clsClient.LoadGroupTriggersImmediate() And blnSuccess)
-        Assert.Equal("EndTrigger = ""h8 <end> & done""", clsClient.GroupTriggers.strEndOfDictationAutomation)
+        Assert.Equal("EndTrigger = ""<end> & done""", clsClient.GroupTriggers.strEndOfDictationAutomation)
     End Sub
 End Class

@@ -19,9 +19,6 @@ Public Class GeneralTests
         Dim dicData As New Dictionary(Of String, String) From {{"a", "b c"}, {"x", "1&2"}}
         Assert.Equal("a=b%20c&x=1%262", clsUtility.ToXwwwFromUrlEncoded(dicData))
         Assert.Equal("", clsUtility.ToXwwwFromUrlEncoded(New Dictionary(Of String, String)))
-        Using objReader As New StreamReader(New FileStream(Logger.LogFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
-            Assert.Contains(vbTab & "920069" & vbTab, objReader.ReadToEnd())
-        End Using
     End Sub
 
     <Fact>

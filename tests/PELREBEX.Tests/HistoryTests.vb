@@ -1,16 +1,16 @@
 Imports System.Threading
 
-''' <summary>One batch dictation of h9user ("the patient is doing well"), sent after the account got the substitution
+''' <summary>One batch dictation of batchuser ("the patient is doing well"), sent after the account got the substitution
 ''' "doing well" -> "stable", and found again in the dictation history.</summary>
 Public Class HistoryFixture
     Public ReadOnly Client As clsCommunicationInterface = BatchClient()
-    Public ReadOnly Job As String = "Job H9-" & Guid.NewGuid.ToString("N").Substring(0, 8) & ",3"
+    Public ReadOnly Job As String = "Job Batch-" & Guid.NewGuid.ToString("N").Substring(0, 8) & ",3"
     Public ReadOnly Started As Date = Now
     Public ReadOnly Ogg As Byte()
     Public ReadOnly Sent As clsCommunicationInterface.clsDictations
 
     Public Sub New()
-        Assert.True(SubstitutionTests.SignInFresh("h9user", "Batch#2024").SubstitutionAdd("stable", "doing well", "", "Literal").blnSuccess)
+        Assert.True(SubstitutionTests.SignInFresh("batchuser", "Batch#2024").SubstitutionAdd("stable", "doing well", "", "Literal").blnSuccess)
         Dim strFile = EncryptedOgg("the patient is doing well")
         Ogg = Decrypted(strFile)
         Dim evtDone As ManualResetEvent
@@ -39,11 +39,11 @@ Public Class HistoryTests
     <Fact>
     Public Sub GetDictationsListsTheDictationByFilterAndDateRange()
         Dim clsClient = m_objFixture.Client, datFrom = m_objFixture.Started, datTo = Now.AddMinutes(1)
-        Assert.Equal("site=h9|source_type=12|General Medicine|h9user", m_objFixture.Sent.metadata & "|" & m_objFixture.Sent.topic & "|" & m_objFixture.Sent.userName)
+        Assert.Equal("site=batch|source_type=12|General Medicine|batchuser", m_objFixture.Sent.metadata & "|" & m_objFixture.Sent.topic & "|" & m_objFixture.Sent.userName)
         Assert.True(Listed(clsClient, datFrom, datTo, True, False, False, True))
         Assert.False(Listed(clsClient, datFrom, datTo, False, True, False, True))
         Assert.True(Listed(clsClient, datFrom, datTo, False, False, True, False))
-        Assert.True(Listed(SignIn("h9admin", "BatchAdmin#2024"), datFrom, datTo, True, False, False, False))
+        Assert.True(Listed(SignIn("batchadmin", "BatchAdmin#2024"), datFrom, datTo, True, False, False, False))
         Assert.False(Listed(clsClient, datFrom.AddHours(-1), datFrom, False, False, True, True))
     End Sub
 
@@ -54,12 +54,12 @@ Public Class HistoryTests
         Dim clsClient = m_objFixture.Client
         Assert.Equal(m_objFixture.Ogg, clsClient.GetDictationAudio(m_objFixture.Sent.audioUrl))
         Assert.Equal("the patient is stable", clsClient.GetDictationSubstitutedText(m_objFixture.Sent.substitutedTextUrl))
-        Assert.True(clsClient.PostJobSubstitutedText(m_objFixture.Sent.id, "H9 posted text"))
+        Assert.True(clsClient.PostJobSubstitutedText(m_objFixture.Sent.id, "Batch posted text"))
         Dim datUntil = Now.AddSeconds(30)
-        Do Until clsClient.GetDictationSubstitutedText(m_objFixture.Sent.substitutedTextUrl) = "H9 posted text" OrElse Now > datUntil
+        Do Until clsClient.GetDictationSubstitutedText(m_objFixture.Sent.substitutedTextUrl) = "Batch posted text" OrElse Now > datUntil
             Thread.Sleep(500)
         Loop
-        Assert.Equal("H9 posted text", clsClient.GetDictationSubstitutedText(m_objFixture.Sent.substitutedTextUrl))
+        Assert.Equal("Batch posted text", clsClient.GetDictationSubstitutedText(m_objFixture.Sent.substitutedTextUrl))
     End Sub
 
     ' A correction is kept with " (T)" put before the comma of a "Job " external id; the organization's corrected
@@ -71,9 +71,9 @@ Public Class HistoryTests
         Assert.True(clsClient.PostDictationCorrectedText(m_objFixture.Sent.id, m_objFixture.Job, "the patient is well"))
         Assert.Equal(m_objFixture.Job.Replace(",", " (T),"), clsClient.GetDictations(datFrom, datTo, False, False, True, True).Single(Function(d) d.id = m_objFixture.Sent.id).externalId)
 
-        Dim clsBatch As New clsBatchDictation(Logger, "", "", 1, 15, 100, BaseUrl, "", "h9admin", "BatchAdmin#2024", "", "", "", "", 0)
+        Dim clsBatch As New clsBatchDictation(Logger, "", "", 1, 15, 100, BaseUrl, "", "batchadmin", "BatchAdmin#2024", "", "", "", "", 0)
         Dim astrItem = clsBatch.GetBatchTransactions(datFrom, datTo, "400", "dictation", True).Single(Function(t) t IsNot Nothing AndAlso t.StartsWith(m_objFixture.Sent.id & vbLf)).Split(CChar(vbLf))
-        Dim strDir = Path.Combine(TestLog.Directory, "h9-items-" & Guid.NewGuid.ToString("N"))
+        Dim strDir = Path.Combine(TestLog.Directory, "batch-items-" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(strDir)
         Assert.True(clsBatch.GetDictationItem(astrItem(14), m_objFixture.Sent.id, "TXT", strDir))
         Assert.Equal("the patient is well", File.ReadAllText(Path.Combine(strDir, m_objFixture.Sent.id & ".TXT")))

@@ -5,7 +5,7 @@ Imports RALDEREN
 Public Class RealTimeDictationTests
     ''' <summary>Speech made with flite (voice rms, which pocketsphinx hears best; | makes a pause that ends an utterance; 16 s of silence for no text), as a 16 kHz mono WAV and, when asked, Ogg Opus or WebM Opus.</summary>
     Friend Shared Function Speech(ByVal strText As String, Optional ByVal strFormat As String = "ogg") As String
-        Dim strBase = Path.Combine(TestLog.Directory, "h10-" & Guid.NewGuid.ToString("N"))
+        Dim strBase = Path.Combine(TestLog.Directory, "realtime-" & Guid.NewGuid.ToString("N"))
         If strText = "" Then
             Run("sox", $"-n -r 16000 -c 1 -b 16 {strBase}.wav trim 0 16")
         Else
@@ -65,7 +65,7 @@ Public Class RealTimeDictationTests
         End Sub
     End Class
 
-    Friend Shared Function SignInForDictation(Optional ByVal strUser As String = "h10user", Optional ByVal strPassword As String = "Realtime#2024", Optional ByVal strApiKey As String = "") As clsCommunicationInterface
+    Friend Shared Function SignInForDictation(Optional ByVal strUser As String = "realtimeuser", Optional ByVal strPassword As String = "Realtime#2024", Optional ByVal strApiKey As String = "") As clsCommunicationInterface
         Dim atrResponse As clsCommunicationInterface.AuthenticationResponse
         Dim clsClient = SignIn(strUser, strPassword, atrResponse, strApiKey)
         Assert.True(atrResponse.blnLoginSuccessful, "sign-in failed")
@@ -100,7 +100,7 @@ Public Class RealTimeDictationTests
         clsClient.RealTimeDictationMinimumChunkSize = 0
         clsClient.RealTimeDictationTextPollingWaitInterval = 200
         Dim objDictation As New Heard(clsClient)
-        Speak(clsClient, Speech("the patient is doing well", "wav"), Function() clsClient.StartRealTimeDictation("h10 http mic", False))
+        Speak(clsClient, Speech("the patient is doing well", "wav"), Function() clsClient.StartRealTimeDictation("realtime http mic", False))
         objDictation.WaitFinal()
         Assert.Empty(objDictation.Errors)
         Assert.Equal("the patient is doing well", objDictation.Text.ToString())
@@ -115,7 +115,7 @@ Public Class RealTimeDictationTests
         Dim lstTexts As New List(Of String)
         AddHandler clsClient.RealTimeDictationTranscribedTextReceived, Sub(t, p, f, b, i, s, w) If t <> "" Then lstTexts.Add(t & "#" & b)
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 backspace", False, Speech("the patient is doing well next|field"), True, 800, 200))
+        Assert.True(clsClient.StartRealTimeDictation("realtime backspace", False, Speech("the patient is doing well next|field"), True, 800, 200))
         objDictation.WaitFinal()
         Assert.Equal(New String() {"the patient is doing well next#0", " next field#5"}, lstTexts)
     End Sub
@@ -132,14 +132,14 @@ Public Class RealTimeDictationTests
         Dim clsClient = SignInForDictation()
         clsClient.Topic = "Oncology"
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 http file", False, Speech("normal chest exam period the patient is doing well"), True, 2000, 200))
+        Assert.True(clsClient.StartRealTimeDictation("realtime http file", False, Speech("normal chest exam period the patient is doing well"), True, 2000, 200))
         objDictation.WaitFinal()
         Assert.Empty(objDictation.Errors)
         Assert.EndsWith("the patient is doing well", objDictation.Text.ToString())
         Assert.Contains(objDictation.Previews, Function(p) p.StartsWith("normal"))
         Assert.True(objDictation.States > 0)
         Dim objJob = History(clsClient, objDictation.DictationId)
-        Assert.Equal("General Medicine|h10 http file", objJob.topic & "|" & objJob.externalId)
+        Assert.Equal("General Medicine|realtime http file", objJob.topic & "|" & objJob.externalId)
     End Sub
 
     ' FinalizeRealTimeDictation ends a dictation and unlocks; the next dictation on the same client then gets its own text.
@@ -147,12 +147,12 @@ Public Class RealTimeDictationTests
     Public Sub FinalizeLetsTheNextDictationRun()
         Dim clsClient = SignInForDictation()
         Dim objFirst As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 first", False, Speech("normal chest exam"), True, 8000, 50))
+        Assert.True(clsClient.StartRealTimeDictation("realtime first", False, Speech("normal chest exam"), True, 8000, 50))
         objFirst.WaitFinal()
         Assert.True(clsClient.FinalizeRealTimeDictation())
         Assert.False(clsClient.RealTimeDictationLocked)
         Dim objSecond As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 second", False, Speech("the patient is doing well"), True, 8000, 50))
+        Assert.True(clsClient.StartRealTimeDictation("realtime second", False, Speech("the patient is doing well"), True, 8000, 50))
         objSecond.WaitFinal()
         Assert.Equal("the patient is doing well", objSecond.Text.ToString())
         Assert.True(clsClient.UnlockRealTimeDictation())
@@ -164,7 +164,7 @@ Public Class RealTimeDictationTests
     Public Sub MissingFileRaisesRealTimeDictationOnError()
         Dim clsClient = SignInForDictation()
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 missing", False, Path.Combine(TestLog.Directory, "h10-missing.ogg"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("realtime missing", False, Path.Combine(TestLog.Directory, "realtime-missing.ogg"), True, 4000, 100))
         objDictation.WaitFinal()
         Assert.IsType(Of FileNotFoundException)(objDictation.Errors.First())
         Assert.True(clsClient.FinalizeRealTimeDictation())
@@ -175,25 +175,25 @@ Public Class RealTimeDictationTests
     ' keeps the text the program ended with as the job's substituted text.
     <Fact>
     Public Sub SubstitutionsAndFormattingScriptsShowOnDictatedTextAndPostJobSubstitutedText()
-        Dim clsClient = SubstitutionTests.SignInFresh("h10sub", "RealtimeSub#2024")
+        Dim clsClient = SubstitutionTests.SignInFresh("realtimesub", "RealtimeSub#2024")
         clsClient.Topic = "General Medicine"
         Assert.True(clsClient.SubstitutionAdd("", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {
             Entry("doing well", "stable", "Literal"), Entry("\bpatient\b", "pt", "Regex"), Entry("(normal)", "match.group(1).toUpperCase()", "Regex Plus"),
-            Entry("h10 script", "'fn-h10" & vbLf & "CurrentText = CurrentText & ""!""", "Regex Plus")}).blnSuccess)
+            Entry("realtime script", "'fn-realtime" & vbLf & "CurrentText = CurrentText & ""!""", "Regex Plus")}).blnSuccess)
         Assert.True(SubstitutionTests.Load(clsClient))
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h10 substitutions", False, Speech("normal chest exam period the patient is doing well"), True, 4000, 100))
+        Assert.True(clsClient.StartRealTimeDictation("realtime substitutions", False, Speech("normal chest exam period the patient is doing well"), True, 4000, 100))
         objDictation.WaitFinal()
         Dim strText = objDictation.Text.ToString()
         Assert.StartsWith("NORMAL ", strText)
         Assert.EndsWith(" the pt is stable!", strText)
-        Assert.True(clsClient.PostJobSubstitutedText(objDictation.DictationId, strText & " h10"))
+        Assert.True(clsClient.PostJobSubstitutedText(objDictation.DictationId, strText & " realtime"))
         Dim strUrl = "/SCVmcServices/rest/transactions/" & objDictation.DictationId & "/substitutedText"
         Dim datEnd = Date.Now.AddSeconds(30)
-        Do Until clsClient.GetDictationSubstitutedText(strUrl) = strText & " h10" OrElse Date.Now > datEnd
+        Do Until clsClient.GetDictationSubstitutedText(strUrl) = strText & " realtime" OrElse Date.Now > datEnd
             Thread.Sleep(200)
         Loop
-        Assert.Equal(strText & " h10", clsClient.GetDictationSubstitutedText(strUrl))
+        Assert.Equal(strText & " realtime", clsClient.GetDictationSubstitutedText(strUrl))
     End Sub
 
     Private Shared Function Entry(ByVal strSpoken As String, ByVal strWritten As String, ByVal strType As String) As clsCommunicationInterface.clsSubstitutionsJSON
@@ -217,10 +217,10 @@ Public Class RealTimeDictationTests
             Environment.SetEnvironmentVariable("AUDIODEVICES_INPUT_WAV", strFirst)
             Dim clsRaldeRen As New clsRaldeRen(Logger)
             clsRaldeRen.CreateWaveInDevice()
-            Assert.True(clsRaldeRen.InitializeNewRecording(RALDEREN.Globals.DictationType.Realtime, "h10_two.wav"))
+            Assert.True(clsRaldeRen.InitializeNewRecording(RALDEREN.Globals.DictationType.Realtime, "realtime_two.wav"))
             Assert.True(clsRaldeRen.StartRecording())
             clsClient.SetAudioObject(clsRaldeRen)
-            Assert.True(clsClient.StartRealTimeDictation("h10 two instances", False))
+            Assert.True(clsClient.StartRealTimeDictation("realtime two instances", False))
             Thread.Sleep(CInt(New FileInfo(strFirst).Length / 32) + 500)
             clsRaldeRen.StopRecording(False)
             Assert.True(evtFirstDone.WaitOne(10000))
@@ -245,7 +245,7 @@ Public Class RealTimeDictationTests
                                                                              clsClient.ResetDroppedText()
                                                                          End Sub
         Dim objDictation As New Heard(clsClient)
-        Assert.True(clsClient.StartRealTimeDictation("h14 reset", False, Speech("the patient is doing well next|field"), True, 800, 200))
+        Assert.True(clsClient.StartRealTimeDictation("realtime reset", False, Speech("the patient is doing well next|field"), True, 800, 200))
         objDictation.WaitFinal()
         Assert.Equal(New String() {"the patient is doing well next#0", " field#0"}, lstTexts)
     End Sub

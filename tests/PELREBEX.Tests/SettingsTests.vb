@@ -4,7 +4,7 @@ Imports System.Threading
 
 ''' <summary>Account settings of clsCommunicationInterface against the dictation service stand-in.</summary>
 Public Class SettingsTests
-    Private Const User As String = "h6user", Password As String = "Helper6#2024"
+    Private Const User As String = "settingsuser", Password As String = "Settings#2024"
 
     ''' <summary>LoadSettings, waiting for LoadSettingsCompleted.</summary>
     Friend Shared Function Load(clsClient As clsCommunicationInterface) As clsCommunicationInterface
@@ -36,7 +36,7 @@ Public Class SettingsTests
         Dim clsClient = Load(SignIn(User, Password))
         ' The account sees its organizations' properties (group A's notification text here).
         Assert.Contains("Welcome", clsClient.GetSetting("groupmotd", ""))
-        Assert.Equal("none", clsClient.GetSetting("h6 no such setting", "none"))
+        Assert.Equal("none", clsClient.GetSetting("no such setting", "none"))
         Assert.Same(clsClient.GetSettingList(), clsClient.ListSettings())
         Assert.True(clsClient.ListSettings().ContainsKey("lastLogin"))
     End Sub
@@ -45,43 +45,43 @@ Public Class SettingsTests
     Public Sub SaveOnlyChangedSettingsAndDelete()
         Dim strRun = Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim clsSecond = Load(SignIn(User, Password))
-        clsSecond.UpdateSetting("h6Other", "first " & strRun)
+        clsSecond.UpdateSetting("otherSetting", "first " & strRun)
         Save(clsSecond)
         Dim clsFirst = Load(SignIn(User, Password))
         ' Keys and values with XML's special characters arrive as written.
-        Dim strKey = "h6 <key> & ""quoted"""
+        Dim strKey = "<key> & ""quoted"""
         Dim strValue = "<b>" & strRun & "</b> & 'more'"
-        clsSecond.UpdateSetting("h6Other", "second " & strRun)
+        clsSecond.UpdateSetting("otherSetting", "second " & strRun)
         Save(clsSecond)
         clsFirst.UpdateSetting(strKey, strValue)
         Save(clsFirst)
         Dim clsThird = Load(SignIn(User, Password))
         Assert.Equal(strValue, clsThird.GetSetting(strKey, ""))
-        ' The first client's stale copy of h6Other was not sent over the second's value.
-        Assert.Equal("second " & strRun, clsThird.GetSetting("h6Other", ""))
-        Assert.True(clsThird.DeleteSetting("h6Other"))
-        Assert.Equal("gone", clsThird.GetSetting("h6Other", "gone"))
-        Assert.False(clsThird.DeleteSetting("h6Other"))
-        Assert.Equal("gone", Load(clsSecond).GetSetting("h6Other", "gone"))
+        ' The first client's stale copy of otherSetting was not sent over the second's value.
+        Assert.Equal("second " & strRun, clsThird.GetSetting("otherSetting", ""))
+        Assert.True(clsThird.DeleteSetting("otherSetting"))
+        Assert.Equal("gone", clsThird.GetSetting("otherSetting", "gone"))
+        Assert.False(clsThird.DeleteSetting("otherSetting"))
+        Assert.Equal("gone", Load(clsSecond).GetSetting("otherSetting", "gone"))
     End Sub
 End Class
 
 ''' <summary>Notifications, diagnostics requests and log upload against the dictation service stand-in.</summary>
 Public Class NotificationTests
-    Private Const User As String = "h6notes", Password As String = "Helper6#Note24"
+    Private Const User As String = "notesuser", Password As String = "Notes#2024"
 
     <Fact>
     Public Sub BuildReadAndMarkNotifications()
         Dim lngID = Date.UtcNow.Ticks Mod 1000000000L
         Dim clsAuthor = SettingsTests.Load(SignIn(User, Password))
-        clsAuthor.UpdateSetting("groupmotd", "<properties><entry key=""" & lngID & """>&lt;i&gt;h6 note&lt;/i&gt;</entry></properties>")
+        clsAuthor.UpdateSetting("groupmotd", "<properties><entry key=""" & lngID & """>&lt;i&gt;group note&lt;/i&gt;</entry></properties>")
         SettingsTests.Save(clsAuthor)
         Dim clsClient = SettingsTests.Load(SignIn(User, Password))
         Assert.True(clsClient.BuildAccountNotifications())
         Assert.Equal(1S, clsClient.AccountNotificationCount)
         Dim antNote = clsClient.GetNextNotification()
         Assert.Equal(lngID, antNote.lngID)
-        Assert.Equal("<i>h6 note</i>", antNote.strNotificationHTML)
+        Assert.Equal("<i>group note</i>", antNote.strNotificationHTML)
         Assert.Equal(0L, clsClient.GetNextNotification().lngID)
         Assert.True(clsClient.MarkNotificationAsRead(lngID.ToString()))
         ' The service keeps it as read: it is no longer offered.
@@ -102,14 +102,14 @@ Public Class NotificationTests
         Assert.True(clsClient.DiagnosticModeRequested)
         Assert.True(clsClient.UploadLogFileRequested)
 
-        Dim strLog = Path.Combine(TestLog.Directory, "h6-client.log")
-        Dim bytLog = Encoding.UTF8.GetBytes("h6 log " & Guid.NewGuid().ToString())
+        Dim strLog = Path.Combine(TestLog.Directory, "client.log")
+        Dim bytLog = Encoding.UTF8.GetBytes("client log " & Guid.NewGuid().ToString())
         File.WriteAllBytes(strLog, bytLog)
         Assert.True(clsClient.UploadLogFile(strLog))
         Assert.False(clsClient.UploadLogFileRequested)
         Using wcService As New WebClient()
             wcService.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(User & ":" & Password)))
-            Assert.Equal(bytLog, wcService.DownloadData(BaseUrl & "/SCVmcServices/rest/accounts/h6notes/logs/h6notes:h6-client.log"))
+            Assert.Equal(bytLog, wcService.DownloadData(BaseUrl & "/SCVmcServices/rest/accounts/notesuser/logs/notesuser:client.log"))
         End Using
 
         ' Polling notices the service turning diagnostics off.

@@ -81,9 +81,9 @@ Public Class ShortcutFolderTests
     <Fact>
     Public Sub AccountFolders()
         Dim clsAdmin = SignIn(ShortcutTests.Admin, ShortcutTests.AdminPassword)
-        Const strAccount As String = "H7User2"
+        Const strAccount As String = "ShortcutUser2"
         Dim strName = ShortcutTests.Unique("account folder")
-        Dim udtAdd = clsAdmin.AccountFolderAdd(strName, "for h7user2", strAccount)
+        Dim udtAdd = clsAdmin.AccountFolderAdd(strName, "for shortcutuser2", strAccount)
         Assert.True(udtAdd.blnSuccess)
         Assert.True(clsAdmin.AccountFolderAdd(strName, "", strAccount).blnNameAlreadyExist)
         Dim strOther = clsAdmin.AccountFolderAdd(strName & " other", "", strAccount).strID

@@ -10,7 +10,7 @@ Public Class ShortcutMatchingTests
 
     ''' <summary>The phrase spoken by flite as a 16 kHz WAV with a little silence around it.</summary>
     Private Shared Function Speech(strPhrase As String) As String
-        Dim strRaw = Path.Combine(TestLog.Directory, "h7_" & Guid.NewGuid().ToString("N") & "_raw.wav")
+        Dim strRaw = Path.Combine(TestLog.Directory, "shortcut_" & Guid.NewGuid().ToString("N") & "_raw.wav")
         Dim strWav = strRaw.Replace("_raw.wav", ".wav")
         Run("flite", "-voice rms -t """ & strPhrase & """ -o """ & strRaw & """")
         Run("sox", """" & strRaw & """ -r 16000 -c 1 -b 16 """ & strWav & """ pad 0.3 1")
@@ -42,10 +42,10 @@ Public Class ShortcutMatchingTests
             Environment.SetEnvironmentVariable("AUDIODEVICES_INPUT_WAV", strWav)
             Dim clsRaldeRen As New clsRaldeRen(Logger)
             clsRaldeRen.CreateWaveInDevice()
-            Assert.True(clsRaldeRen.InitializeNewRecording(RALDEREN.Globals.DictationType.Shortcut, "h7_shortcut.wav"))
+            Assert.True(clsRaldeRen.InitializeNewRecording(RALDEREN.Globals.DictationType.Shortcut, "shortcut_match.wav"))
             Assert.True(clsRaldeRen.StartRecording())
             clsClient.SetAudioObject(clsRaldeRen)
-            Assert.True(clsClient.ShortcutProcessAudioMatchingStreaming("h7-external"))
+            Assert.True(clsClient.ShortcutProcessAudioMatchingStreaming("shortcut-external"))
             If strSelectAndSay <> "" Then clsClient.ShortcutUpdateText(strSelectAndSay)
             ' The microphone plays the WAV at real-time pace; the host turns it off when the speaker is done.
             Thread.Sleep(CInt(New FileInfo(strWav).Length / 32))

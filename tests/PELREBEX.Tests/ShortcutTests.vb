@@ -6,12 +6,12 @@ Imports Shortcut = PELREBEX.clsShortcutsAndFolders.clsShortcut
 ''' what one client saves, a fresh sign-in reads back with LoadShortcutsAndFolders.
 ''' </summary>
 Public Class ShortcutTests
-    Friend Const User As String = "h7user", Password As String = "Shortcut#2024"
-    Friend Const Admin As String = "h7admin", AdminPassword As String = "ShortcutAdmin#2024"
+    Friend Const User As String = "shortcutuser", Password As String = "Shortcut#2024"
+    Friend Const Admin As String = "shortcutadmin", AdminPassword As String = "ShortcutAdmin#2024"
 
     ''' <summary>A spoken form no other test or earlier run has used.</summary>
     Friend Shared Function Unique(strName As String) As String
-        Return "h7 " & strName & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Return "shortcut " & strName & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     ''' <summary>LoadShortcutsAndFolders, checking the result it returns and the one LoadShortcutsAndFoldersCompleted carries.</summary>
@@ -253,7 +253,7 @@ Public Class ShortcutTests
     <Fact>
     Public Sub AccountShortcuts()
         Dim clsAdmin = SignIn(Admin, AdminPassword)
-        Const strAccount As String = "H7User2"
+        Const strAccount As String = "ShortcutUser2"
         Dim strSpoken = Unique("account")
         Dim intID = clsAdmin.SaveUserShortcut(strAccount, strSpoken, "account text", "d", "", "", True, True, True, 0, 8, "n", Nothing)
         Assert.NotEqual(0, intID)
@@ -263,8 +263,8 @@ Public Class ShortcutTests
         Dim objShortcut = clsAdmin.GetUserShortcut(strAccount, intID)
         Assert.Equal("Workflow", objShortcut.quickTypeName)
         Assert.Equal("user", objShortcut.ownerType)
-        Assert.Equal("h7user2", objShortcut.ownerId)
-        Assert.True(clsAdmin.UpdateUserShortcut(strAccount, intID, strSpoken, "changed", "d", "", "h7user2", True, True, False, 0, 8, "n", Nothing))
+        Assert.Equal("shortcutuser2", objShortcut.ownerId)
+        Assert.True(clsAdmin.UpdateUserShortcut(strAccount, intID, strSpoken, "changed", "d", "", "shortcutuser2", True, True, False, 0, 8, "n", Nothing))
         Assert.Equal({"account text", "changed"}, clsAdmin.GetUserShortcutHistory(strAccount, intID).Select(Function(v) v.writtenForm).ToArray())
 
         Assert.Equal("changed", clsAdmin.SearchAccountShortcuts(strAccount).Single(Function(s) s.SpokenForm = strSpoken).WrittenForm)
@@ -274,7 +274,7 @@ Public Class ShortcutTests
         Assert.Contains(clsAdmin.GetUserShortcutList(strAccount, clsCommunicationInterface.OrganizationLevel.above), Function(s) s.id = intGroup)
 
         ' The account's own sign-in sees what the admin saved for it, but may not manage another account.
-        Dim clsOwner = SignIn("h7user2", "Shortcut#2025")
+        Dim clsOwner = SignIn("shortcutuser2", "Shortcut#2025")
         Load(clsOwner)
         Assert.Equal("changed", clsOwner.ShortcutsGetByID(CStr(intID)).WrittenForm)
         Assert.True(clsOwner.ShortcutsGetByID(CStr(intID)).IsUser)
@@ -295,9 +295,9 @@ Public Class ShortcutTests
         Assert.True(clsFresh.GetLastShortcutModifyValuesFromServer())
         Assert.Equal(clsClient.LastShortcutModifyTimePersonalLocal.ToString("yyyy-MM-dd HH:mm:ss.fff"), clsFresh.LastShortcutModifyTimePersonalDB.ToString("yyyy-MM-dd HH:mm:ss.fff"))
         ' The group's time lives in the organization's properties; members of the group see it (or a later stamp).
-        Dim clsMember = SignIn("h7user2", "Shortcut#2025")
+        Dim clsMember = SignIn("shortcutuser2", "Shortcut#2025")
         Assert.True(clsMember.UpdateLastShortcutModifyTimeThreaded(False, "", "401", clsCommunicationInterface.ShortcutModifyTimeType.Group))
-        Dim clsOther = SignIn("h7user2", "Shortcut#2025")
+        Dim clsOther = SignIn("shortcutuser2", "Shortcut#2025")
         Assert.True(clsOther.GetLastShortcutModifyValuesFromServer())
         Assert.True(clsOther.LastShortcutModifyTimeGroupDB >= clsMember.LastShortcutModifyTimeGroupLocal.AddMilliseconds(-1))
         clsOther.LogLastShortcutModifyTimeInfo()
@@ -311,8 +311,8 @@ Public Class ShortcutTests
         Dim clsClient = SignIn(User, Password)
         Dim strExternal = Guid.NewGuid().ToString("N")
         AddHandler clsClient.GetExternalID, Sub(ByRef r As Object) r = strExternal
-        Dim strUuid = "h7-usage-" & Guid.NewGuid().ToString("N")
-        Assert.True(clsClient.PostShortcutUsage(clsCommunicationInterface.ShortcutRecognitionType.SERVER, strUuid, "12", "34", "h7 usage"))
+        Dim strUuid = "shortcut-usage-" & Guid.NewGuid().ToString("N")
+        Assert.True(clsClient.PostShortcutUsage(clsCommunicationInterface.ShortcutRecognitionType.SERVER, strUuid, "12", "34", "shortcut usage"))
         ' The service answers with the ids it recorded; the client logs that answer.
         Assert.True(WaitForLog("Shortcut usage status:={""success"":[""" & strUuid & """]"))
     End Sub
@@ -321,7 +321,7 @@ Public Class ShortcutTests
     Friend Shared Function WaitForLog(strText As String) As Boolean
         Dim datEnd = DateTime.Now.AddSeconds(30)
         Do
-            Using objStream As New FileStream(Logger.LogFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), objReader As New StreamReader(objStream)
+            Using objStream As New FileStream(Path.Combine(Directory, "ActivityLog.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite), objReader As New StreamReader(objStream)
                 If objReader.ReadToEnd().Contains(strText) Then Return True
             End Using
             Thread.Sleep(100)

@@ -3,7 +3,7 @@ Imports Status = PELREBEX.clsCommunicationInterface.AccountStatus
 
 ''' <summary>Sign-in and account jobs of clsCommunicationInterface against the dictation service stand-in.</summary>
 Public Class SignInTests
-    Private Const PwUser As String = "h6pw", PwOriginal As String = "Helper6#Pw2024"
+    Private Const PwUser As String = "passworduser", PwOriginal As String = "Password#2024"
 
     Private Shared Function NewClient(Optional strUrl As String = BaseUrl, Optional bytRetries As Byte = 1, Optional intInterval As Integer = 100) As clsCommunicationInterface
         EnsureRunning()
@@ -53,18 +53,18 @@ Public Class SignInTests
     <Fact>
     Public Sub AuthenticateWithApiKey()
         Dim atrResponse As clsCommunicationInterface.AuthenticationResponse
-        Dim clsClient = SignIn("h6user", "", atrResponse, "h6user-apikey-0006")
+        Dim clsClient = SignIn("settingsuser", "", atrResponse, "settingsuser-apikey-0006")
         Assert.True(atrResponse.blnLoginSuccessful)
         ' Later calls carry the key: the account status check passes without a password.
         Assert.Equal(Status.OK, clsClient.CheckAccountStatus())
-        Assert.True(clsClient.TestAuthentication("h6user", ""))
-        Assert.True(Refused("h6user", "", "wrong-key").blnUnauthorized)
+        Assert.True(clsClient.TestAuthentication("settingsuser", ""))
+        Assert.True(Refused("settingsuser", "", "wrong-key").blnUnauthorized)
         Assert.True(Refused("keyexpireduser", "", "expired-apikey-0003").blnAPIKeyExpired)
     End Sub
 
     <Fact>
     Public Sub SignInRefusals()
-        Assert.True(Refused("h6user", "wrong").blnUnauthorized)
+        Assert.True(Refused("settingsuser", "wrong").blnUnauthorized)
         Assert.True(Refused("nosuchuser", "x").blnUnauthorized)
         Assert.True(Refused("disableduser", "Disabled#2024").blnDisabledAccount)
         Assert.True(Refused("lockeduser", "Locked#2024").blnLockedFromToManyLoginAttempts)
@@ -77,8 +77,8 @@ Public Class SignInTests
         Assert.Equal(14S, atrResponse.shtExpriationNotificationDays)
         ' TestAuthentication checks without keeping the credentials.
         Dim clsClient = NewClient()
-        Assert.True(clsClient.TestAuthentication("h6user", "Helper6#2024"))
-        Assert.False(clsClient.TestAuthentication("h6user", "wrong"))
+        Assert.True(clsClient.TestAuthentication("settingsuser", "Settings#2024"))
+        Assert.False(clsClient.TestAuthentication("settingsuser", "wrong"))
         Assert.False(clsClient.TestAuthentication("lockeduser", "Locked#2024"))
         Assert.Null(clsClient.UserID)
     End Sub
@@ -88,7 +88,7 @@ Public Class SignInTests
         ' Nothing listens on port 9: each attempt fails at once, and the client waits between its retries.
         Dim clsClient = NewClient("https://localhost:9", 2, 400)
         Dim swWatch = Stopwatch.StartNew()
-        Assert.False(clsClient.TestAuthentication("h6user", "Helper6#2024"))
+        Assert.False(clsClient.TestAuthentication("settingsuser", "Settings#2024"))
         Assert.InRange(swWatch.ElapsedMilliseconds, 800L, 20000L)
         Dim evtDone As New ManualResetEvent(False)
         Dim atrResponse As clsCommunicationInterface.AuthenticationResponse
@@ -96,7 +96,7 @@ Public Class SignInTests
                                                           atrResponse = r
                                                           evtDone.Set()
                                                       End Sub
-        clsClient.Authenticate("h6user", "Helper6#2024")
+        clsClient.Authenticate("settingsuser", "Settings#2024")
         Assert.True(evtDone.WaitOne(30000))
         Assert.True(atrResponse.blnConnectionToHostFailed)
     End Sub
@@ -104,18 +104,18 @@ Public Class SignInTests
     <Fact>
     Public Sub AccountStatusLockoutAndEnableAccount()
         Dim clsAdmin = SignIn("orgadmin", "OrgAdmin#2024")
-        Assert.True(clsAdmin.EnableAccount("h6lock"))
-        Dim clsClient = SignIn("h6lock", "Helper6#Lock24")
+        Assert.True(clsAdmin.EnableAccount("lockoutuser"))
+        Dim clsClient = SignIn("lockoutuser", "Lockout#2024")
         Assert.Equal(Status.OK, clsClient.CheckAccountStatus())
-        ' Three wrong passwords lock the account (the stand-in's settings for h6lock).
+        ' Three wrong passwords lock the account (the stand-in's settings for lockoutuser).
         Dim clsOther = NewClient()
         For i = 1 To 3
-            Assert.False(clsOther.TestAuthentication("h6lock", "wrong"))
+            Assert.False(clsOther.TestAuthentication("lockoutuser", "wrong"))
         Next
         Assert.Equal(Status.ACCOUNT_LOCKED_OUT, clsClient.CheckAccountStatus())
-        Assert.True(Refused("h6lock", "Helper6#Lock24").blnLockedFromToManyLoginAttempts)
+        Assert.True(Refused("lockoutuser", "Lockout#2024").blnLockedFromToManyLoginAttempts)
         ' EnableAccount sends the fixed administrator account, whatever the signed-in user.
-        Assert.True(clsAdmin.EnableAccount("h6lock"))
+        Assert.True(clsAdmin.EnableAccount("lockoutuser"))
         Assert.Equal(Status.OK, clsClient.CheckAccountStatus())
         Assert.False(clsAdmin.EnableAccount("nosuchuser"))
     End Sub
@@ -126,7 +126,7 @@ Public Class SignInTests
         Dim clsClient = SignIn(PwUser, PwOriginal)
         Dim clsStale = SignIn(PwUser, PwOriginal)
         Assert.True(ChangePassword(clsClient, PwOriginal, "weak").blnPasswordNotStrongEnough)
-        Dim strNew = "H6#" & Guid.NewGuid().ToString("N").Substring(0, 10)
+        Dim strNew = "Pw#" & Guid.NewGuid().ToString("N").Substring(0, 10)
         Assert.True(ChangePassword(clsClient, PwOriginal, strNew).blnPasswordChangeSuccessful)
         Assert.Equal(strNew, clsClient.UserPassword)
         Assert.Equal(Status.OK, clsClient.CheckAccountStatus())
@@ -135,7 +135,7 @@ Public Class SignInTests
         Assert.True(ChangePassword(clsClient, strNew, PwOriginal).blnPasswordPreviouslyUsed)
         Assert.False(ChangePassword(clsClient, "wrong", "Another#2024").blnPasswordChangeSuccessful)
         ' The stand-in answers a reset request (by e-mail address here) by restoring the password in its settings file.
-        Assert.True(NewClient().RequestUserPasswordReset("", "h6pw@example.test"))
+        Assert.True(NewClient().RequestUserPasswordReset("", "passworduser@example.test"))
         SignIn(PwUser, PwOriginal)
         Assert.False(NewClient().RequestUserPasswordReset("nosuchuser", ""))
     End Sub
@@ -147,7 +147,7 @@ Public Class SignInTests
         Dim evtUnauthorized As New ManualResetEvent(False)
         AddHandler clsClient.UnauthorizedException, Sub() evtUnauthorized.Set()
         ' The password changes elsewhere: the next call gets a 401 and raises UnauthorizedException.
-        Assert.True(ChangePassword(SignIn(PwUser, PwOriginal), PwOriginal, "H6#" & Guid.NewGuid().ToString("N").Substring(0, 10)).blnPasswordChangeSuccessful)
+        Assert.True(ChangePassword(SignIn(PwUser, PwOriginal), PwOriginal, "Pw#" & Guid.NewGuid().ToString("N").Substring(0, 10)).blnPasswordChangeSuccessful)
         Assert.False(clsClient.MarkNotificationAsRead("1"))
         Assert.True(evtUnauthorized.WaitOne(0))
         ' Once the password is good again, this client still makes no calls; a new sign-in does.

@@ -1,9 +1,9 @@
 Imports System.Threading
 
-''' <summary>Substitutions kept by the dictation service stand-in for h8user (organization entries seeded in settings.json).</summary>
+''' <summary>Substitutions kept by the dictation service stand-in for substitutionuser (organization entries seeded in settings.json).</summary>
 Public Class SubstitutionTests
-    ''' <summary>Signs in as h8user and removes the account's own substitutions left by earlier runs.</summary>
-    Friend Shared Function SignInFresh(Optional ByVal strUser As String = "h8user", Optional ByVal strPassword As String = "Substitute#2024") As clsCommunicationInterface
+    ''' <summary>Signs in as substitutionuser and removes the account's own substitutions left by earlier runs.</summary>
+    Friend Shared Function SignInFresh(Optional ByVal strUser As String = "substitutionuser", Optional ByVal strPassword As String = "Substitute#2024") As clsCommunicationInterface
         Dim clsClient = SignIn(strUser, strPassword)
         Assert.True(Load(clsClient))
         Dim lstOwn = clsClient.SubstitutionsGet.Where(Function(s) s.Category = "user").Select(Function(s) s.ID).ToList()
@@ -38,35 +38,35 @@ Public Class SubstitutionTests
     Public Sub LoadSubstitutionsKeepsEnabledEntriesByOwnerAndType()
         Dim clsClient = SignInFresh()
         Assert.True(clsClient.SubstitutionAdd("", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {
-            Entry("h8 regex (\d)", "R$1", "Regex"), Entry("h8 plus", """P""", "Regex Plus"), Entry("h8 off " & Guid.NewGuid.ToString("N"), "OFF", "Literal", False)}).blnSuccess)
+            Entry("subst regex (\d)", "R$1", "Regex"), Entry("subst plus", """P""", "Regex Plus"), Entry("subst off " & Guid.NewGuid.ToString("N"), "OFF", "Literal", False)}).blnSuccess)
         Assert.True(Load(clsClient))
         Dim dicByWritten = clsClient.SubstitutionsGet.ToDictionary(Function(s) s.WrittenForm)
         Assert.Equal("user|substitution_regex", dicByWritten("R$1").Category & "|" & dicByWritten("R$1").Type)
         Assert.Equal("user|substitution_script", dicByWritten("""P""").Category & "|" & dicByWritten("""P""").Type)
-        Assert.Equal("organization|substitution", dicByWritten("H8-ORG").Category & "|" & dicByWritten("H8-ORG").Type)
-        Assert.Equal("organization", dicByWritten("H8-GROUP").Category)
+        Assert.Equal("organization|substitution", dicByWritten("SUBST-ORG").Category & "|" & dicByWritten("SUBST-ORG").Type)
+        Assert.Equal("organization", dicByWritten("SUBST-GROUP").Category)
         Assert.False(dicByWritten.ContainsKey("OFF"))
-        Assert.False(dicByWritten.ContainsKey("H8-OFF"))
+        Assert.False(dicByWritten.ContainsKey("SUBST-OFF"))
     End Sub
 
     <Fact>
     Public Sub SubstitutionAddModifyDeleteAreKeptByTheService()
         Dim clsClient = SignInFresh()
-        Assert.True(clsClient.SubstitutionAdd("H8 Written", "h8 spoken", "mine", "Literal").blnSuccess)
-        Dim objAdded = clsClient.SubstitutionsGet.Single(Function(s) s.SpokenForm = "h8 spoken")
+        Assert.True(clsClient.SubstitutionAdd("Subst Written", "subst spoken", "mine", "Literal").blnSuccess)
+        Dim objAdded = clsClient.SubstitutionsGet.Single(Function(s) s.SpokenForm = "subst spoken")
         Assert.Equal("mine", objAdded.Description)
-        Assert.True(clsClient.SubstitutionCheckIfSpokenFormExist("H8 SPOKEN"))
-        Assert.True(clsClient.SubstitutionCheckIfWrittenFormExist("h8 written"))
-        Assert.False(clsClient.SubstitutionCheckIfWrittenFormExist("h8 unknown"))
+        Assert.True(clsClient.SubstitutionCheckIfSpokenFormExist("SUBST SPOKEN"))
+        Assert.True(clsClient.SubstitutionCheckIfWrittenFormExist("subst written"))
+        Assert.False(clsClient.SubstitutionCheckIfWrittenFormExist("subst unknown"))
 
-        Assert.True(clsClient.SubstitutionModify(objAdded.ID, "H8 Changed", "h8 spoken", "mine", "Literal").blnSuccess)
-        Assert.True(clsClient.SubstitutionAdd("", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {Entry("h8 second", "2nd", "Literal"), Entry("h8 third", "3rd", "Literal")}).blnSuccess)
-        Dim lstIds = clsClient.SubstitutionsGet.Where(Function(s) s.SpokenForm = "h8 second" Or s.SpokenForm = "h8 third").Select(Function(s) s.ID).ToList()
-        Dim objSecond = Entry("h8 second", "second!", "Literal")
+        Assert.True(clsClient.SubstitutionModify(objAdded.ID, "Subst Changed", "subst spoken", "mine", "Literal").blnSuccess)
+        Assert.True(clsClient.SubstitutionAdd("", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {Entry("subst second", "2nd", "Literal"), Entry("subst third", "3rd", "Literal")}).blnSuccess)
+        Dim lstIds = clsClient.SubstitutionsGet.Where(Function(s) s.SpokenForm = "subst second" Or s.SpokenForm = "subst third").Select(Function(s) s.ID).ToList()
+        Dim objSecond = Entry("subst second", "second!", "Literal")
         objSecond.id = lstIds(0)
         Assert.True(clsClient.SubstitutionModify("", "", "", "", "", New List(Of clsCommunicationInterface.clsSubstitutionsJSON) From {objSecond}).blnSuccess)
         Assert.True(Load(clsClient))
-        Assert.Equal("H8 Changed", clsClient.SubstitutionsGet.Single(Function(s) s.ID = objAdded.ID).WrittenForm)
+        Assert.Equal("Subst Changed", clsClient.SubstitutionsGet.Single(Function(s) s.ID = objAdded.ID).WrittenForm)
         Assert.Equal("second!", clsClient.SubstitutionsGet.Single(Function(s) s.ID = lstIds(0)).WrittenForm)
 
         Assert.True(clsClient.SubstitutionDelete(objAdded.ID).blnSuccess)
@@ -79,10 +79,10 @@ Public Class SubstitutionTests
     <Fact>
     Public Sub DuplicateSubstitutionIsRefusedAsDuplicate()
         Dim clsClient = SignInFresh()
-        Assert.True(clsClient.SubstitutionAdd("first", "h8 twice", "", "Literal").blnSuccess)
-        Dim objResult = clsClient.SubstitutionAdd("second", "H8 Twice", "", "Literal")
+        Assert.True(clsClient.SubstitutionAdd("first", "subst twice", "", "Literal").blnSuccess)
+        Dim objResult = clsClient.SubstitutionAdd("second", "Subst Twice", "", "Literal")
         Assert.False(objResult.blnSuccess)
         Assert.False(objResult.blnWebException)
-        Assert.Equal("first", clsClient.SubstitutionsGet.Single(Function(s) s.SpokenForm.ToLower = "h8 twice").WrittenForm)
+        Assert.Equal("first", clsClient.SubstitutionsGet.Single(Function(s) s.SpokenForm.ToLower = "subst twice").WrittenForm)
     End Sub
 End Class

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-''' <summary>Vocabulary kept by the dictation service stand-in for h8user (organization entries seeded in settings.json).</summary>
+''' <summary>Vocabulary kept by the dictation service stand-in for substitutionuser (organization entries seeded in settings.json).</summary>
 Public Class VocabularyTests
     Private Shared Function Load(ByVal clsClient As clsCommunicationInterface) As Boolean
         Dim evtDone As New ManualResetEvent(False)
@@ -17,7 +17,7 @@ Public Class VocabularyTests
     End Function
 
     Private Shared Function SignInFresh() As clsCommunicationInterface
-        Dim clsClient = SignIn("h8user", "Substitute#2024")
+        Dim clsClient = SignIn("substitutionuser", "Substitute#2024")
         Assert.True(Load(clsClient))
         Dim lstOwn = clsClient.VocabulariesGet.Where(Function(v) v.Category = "User").Select(Function(v) v.ID).ToList()
         If lstOwn.Count > 0 Then
@@ -31,35 +31,35 @@ Public Class VocabularyTests
     <Fact>
     Public Sub LoadVocabularyKeepsUserAndOrganizationEntries()
         Dim clsClient = SignInFresh()
-        Assert.True(clsClient.VocabularyAdd("H8Mine", "h eight mine").blnSuccess)
+        Assert.True(clsClient.VocabularyAdd("VocabMine", "vocab mine").blnSuccess)
         Dim dicByWritten = clsClient.VocabulariesGet.ToDictionary(Function(v) v.WrittenForm)
-        Assert.True(dicByWritten("H8Mine").IsUser)
-        Assert.Equal("Organization", dicByWritten("H8Orgword").Category)
-        Assert.False(dicByWritten("H8Orgword").IsUser)
-        Assert.False(dicByWritten.ContainsKey("H8Sysword"))
+        Assert.True(dicByWritten("VocabMine").IsUser)
+        Assert.Equal("Organization", dicByWritten("VocabOrgword").Category)
+        Assert.False(dicByWritten("VocabOrgword").IsUser)
+        Assert.False(dicByWritten.ContainsKey("VocabSysword"))
     End Sub
 
     <Fact>
     Public Sub VocabularyAddModifyDeleteAreKeptByTheService()
         Dim clsClient = SignInFresh()
-        Assert.True(clsClient.VocabularyAdd("H8Word", "h eight word").blnSuccess)
-        Assert.True(clsClient.VocabularyCheckIfWrittenFormExist("h8word"))
-        Assert.True(clsClient.VocabularyCheckIfFullFormExist("H8WORD", "H Eight Word"))
-        Assert.False(clsClient.VocabularyCheckIfFullFormExist("H8Word", "h eight other"))
-        Dim objDuplicate = clsClient.VocabularyAdd("h8word", "again")
+        Assert.True(clsClient.VocabularyAdd("VocabWord", "vocab word").blnSuccess)
+        Assert.True(clsClient.VocabularyCheckIfWrittenFormExist("vocabword"))
+        Assert.True(clsClient.VocabularyCheckIfFullFormExist("VOCABWORD", "Vocab Word"))
+        Assert.False(clsClient.VocabularyCheckIfFullFormExist("VocabWord", "vocab other"))
+        Dim objDuplicate = clsClient.VocabularyAdd("vocabword", "again")
         Assert.False(objDuplicate.blnSuccess)
         Assert.False(objDuplicate.blnWebException)
 
-        Dim strId = clsClient.VocabulariesGet.Single(Function(v) v.WrittenForm = "H8Word").ID
-        Assert.True(clsClient.VocabularyModify(strId, "H8Word", "h eight changed").blnSuccess)
+        Dim strId = clsClient.VocabulariesGet.Single(Function(v) v.WrittenForm = "VocabWord").ID
+        Assert.True(clsClient.VocabularyModify(strId, "VocabWord", "vocab changed").blnSuccess)
         Assert.True(clsClient.VocabularyAdd("", "", New List(Of clsCommunicationInterface.clsVocabularyJSON) From {
-            New clsCommunicationInterface.clsVocabularyJSON With {.written = "H8Two", .soundsLike = "h eight two"},
-            New clsCommunicationInterface.clsVocabularyJSON With {.written = "H8Three", .soundsLike = "h eight three"}}).blnSuccess)
-        Dim objTwo = New clsCommunicationInterface.clsVocabularyJSON With {.id = clsClient.VocabulariesGet.Single(Function(v) v.WrittenForm = "H8Two").ID, .written = "H8Two", .soundsLike = "h eight too"}
+            New clsCommunicationInterface.clsVocabularyJSON With {.written = "VocabTwo", .soundsLike = "vocab two"},
+            New clsCommunicationInterface.clsVocabularyJSON With {.written = "VocabThree", .soundsLike = "vocab three"}}).blnSuccess)
+        Dim objTwo = New clsCommunicationInterface.clsVocabularyJSON With {.id = clsClient.VocabulariesGet.Single(Function(v) v.WrittenForm = "VocabTwo").ID, .written = "VocabTwo", .soundsLike = "vocab too"}
         Assert.True(clsClient.VocabularyModify("", "", "", New List(Of clsCommunicationInterface.clsVocabularyJSON) From {objTwo}).blnSuccess)
         Assert.True(Load(clsClient))
-        Assert.True(clsClient.VocabularyCheckIfFullFormExist("H8Word", "h eight changed"))
-        Assert.True(clsClient.VocabularyCheckIfFullFormExist("H8Two", "h eight too"))
+        Assert.True(clsClient.VocabularyCheckIfFullFormExist("VocabWord", "vocab changed"))
+        Assert.True(clsClient.VocabularyCheckIfFullFormExist("VocabTwo", "vocab too"))
 
         Assert.True(clsClient.VocabularyDelete(strId).blnSuccess)
         Assert.True(clsClient.VocabularyDelete("", clsClient.VocabulariesGet.Where(Function(v) v.IsUser).Select(Function(v) v.ID).ToList()).blnSuccess)

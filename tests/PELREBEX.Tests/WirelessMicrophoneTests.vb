@@ -9,7 +9,7 @@ Imports System.Xml.Linq
 ''' (/stub/device/&lt;destination&gt;/...) does what the microphone would: events, and the audio of wireless dictations.
 ''' </summary>
 Public Class WirelessMicrophoneTests
-    Private Const User As String = "h11user", Password As String = "Wireless#2024", Spoken As String = "normal chest exam", Dictation As String = "the patient has a cough"
+    Private Const User As String = "wirelessuser", Password As String = "Wireless#2024", Spoken As String = "normal chest exam", Dictation As String = "the patient has a cough"
 
     ''' <summary>What a client raised, in order, as short strings ("forward", "key 0", "text ...", "final", "error ...").</summary>
     Private Class Heard
@@ -53,13 +53,13 @@ Public Class WirelessMicrophoneTests
         End Function
     End Class
 
-    ''' <summary>A signed-in client that registered a new destination ("h11 &lt;id&gt;").</summary>
+    ''' <summary>A signed-in client that registered a new destination ("wireless &lt;id&gt;").</summary>
     Private Shared Function Registered(ByRef r_strDest As String, Optional blnWebsockets As Boolean = False, Optional strVersion As String = Nothing) As clsCommunicationInterface
         Dim clsClient = SignIn(User, Password)
         clsClient.EnableWirelessMicrophoneWebsockets = blnWebsockets
         If strVersion IsNot Nothing Then clsClient.UpdateSetting("wMic version", strVersion)
-        r_strDest = "h11-" & Guid.NewGuid().ToString("N")
-        Assert.True(clsClient.WirelessMicrophoneRegisterDestination("h11 " & r_strDest, r_strDest))
+        r_strDest = "wireless-" & Guid.NewGuid().ToString("N")
+        Assert.True(clsClient.WirelessMicrophoneRegisterDestination("wireless " & r_strDest, r_strDest))
         Return clsClient
     End Function
 
@@ -89,7 +89,7 @@ Public Class WirelessMicrophoneTests
 
     ''' <summary>The phrase spoken by flite (in the voice pocketsphinx hears best for it), as a 16 kHz WAV with a little silence around it.</summary>
     Private Shared Function Speech(strPhrase As String, Optional strVoice As String = "rms") As Byte()
-        Dim strRaw = Path.Combine(TestLog.Directory, "h11_" & Guid.NewGuid().ToString("N") & "_raw.wav")
+        Dim strRaw = Path.Combine(TestLog.Directory, "wireless_" & Guid.NewGuid().ToString("N") & "_raw.wav")
         Dim strWav = strRaw.Replace("_raw.wav", ".wav")
         For Each strCommand In {"flite -voice " & strVoice & " -t """ & strPhrase & """ -o """ & strRaw & """", "sox """ & strRaw & """ -r 16000 -c 1 -b 16 """ & strWav & """ pad 0.3 1"}
             Using objProcess = Process.Start(New ProcessStartInfo("bash", "-c '" & strCommand & "'") With {.UseShellExecute = False})
@@ -114,10 +114,10 @@ Public Class WirelessMicrophoneTests
     Public Sub RegisterLoadAndDeregister()
         Dim strDest As String = Nothing
         Dim clsClient = Registered(strDest)
-        Assert.True(clsClient.WirelessMicrophoneCheckIfDisplayNameExist("h11 " & strDest))
+        Assert.True(clsClient.WirelessMicrophoneCheckIfDisplayNameExist("wireless " & strDest))
         ' With no id the client makes one (a GUID) and registers under it.
-        Assert.True(clsClient.WirelessMicrophoneRegisterDestination("h11 second " & strDest, ""))
-        Dim strSecond = clsClient.WirelessMicrophonesGet().Single(Function(m) m.DisplayName = "h11 second " & strDest).UniqueID
+        Assert.True(clsClient.WirelessMicrophoneRegisterDestination("wireless second " & strDest, ""))
+        Dim strSecond = clsClient.WirelessMicrophonesGet().Single(Function(m) m.DisplayName = "wireless second " & strDest).UniqueID
         Assert.True(Guid.TryParse(strSecond, Nothing))
 
         ' Another sign-in loads both from the service, on the thread LoadWirelessMicrophones starts.
@@ -131,13 +131,13 @@ Public Class WirelessMicrophoneTests
         Assert.True(clsOther.LoadWirelessMicrophones())
         Assert.True(evtDone.WaitOne(30000), "LoadWirelessMicrophonesCompleted was not raised")
         Assert.True(blnOk)
-        Assert.Equal(strSecond, clsOther.WirelessMicrophonesGet().Single(Function(m) m.DisplayName = "h11 second " & strDest).UniqueID)
+        Assert.Equal(strSecond, clsOther.WirelessMicrophonesGet().Single(Function(m) m.DisplayName = "wireless second " & strDest).UniqueID)
 
         Assert.True(clsClient.WirelessMicrophoneDeregisterDestination(strSecond))
-        Assert.False(clsClient.WirelessMicrophoneCheckIfDisplayNameExist("h11 second " & strDest))
+        Assert.False(clsClient.WirelessMicrophoneCheckIfDisplayNameExist("wireless second " & strDest))
         Assert.True(clsOther.LoadWirelessMicrophonesThreaded())
         Assert.DoesNotContain(clsOther.WirelessMicrophonesGet(), Function(m) m.UniqueID = strSecond)
-        Assert.True(clsOther.WirelessMicrophoneCheckIfDisplayNameExist("h11 " & strDest))
+        Assert.True(clsOther.WirelessMicrophoneCheckIfDisplayNameExist("wireless " & strDest))
         ' The service no longer has it.
         Assert.False(clsClient.WirelessMicrophoneDeregisterDestination(strSecond))
     End Sub
@@ -153,8 +153,8 @@ Public Class WirelessMicrophoneTests
             clsClient.EnableWirelessMicrophoneWebsockets = objCase.Item1
             clsClient.EnableWirelessMicrophoneDoubleEventing = objCase.Item3
             If objCase.Item2 <> "" Then clsClient.UpdateSetting("wMic version", objCase.Item2)
-            Dim strDest = "h11-" & Guid.NewGuid().ToString("N")
-            Assert.True(clsClient.WirelessMicrophoneRegisterDestination("h11 " & strDest, strDest))
+            Dim strDest = "wireless-" & Guid.NewGuid().ToString("N")
+            Assert.True(clsClient.WirelessMicrophoneRegisterDestination("wireless " & strDest, strDest))
             Dim strFeatures = Features(strDest)
             Select Case objCase.Item4
                 Case "" : Assert.Equal("", strFeatures)
@@ -166,8 +166,8 @@ Public Class WirelessMicrophoneTests
         ' A microphone app that was used on Android turns WebSockets off for good.
         Dim clsAndroid = SignIn(User, Password)
         clsAndroid.UpdateSetting("android wMic Version Name", "2.1")
-        Dim strAndroid = "h11-android-" & Guid.NewGuid().ToString("N")
-        Assert.True(clsAndroid.WirelessMicrophoneRegisterDestination("h11 android", strAndroid))
+        Dim strAndroid = "wireless-android-" & Guid.NewGuid().ToString("N")
+        Assert.True(clsAndroid.WirelessMicrophoneRegisterDestination("wireless android", strAndroid))
         Assert.Equal("", Features(strAndroid))
         Assert.False(clsAndroid.EnableWirelessMicrophoneWebsockets)
     End Sub
@@ -211,8 +211,8 @@ Public Class WirelessMicrophoneTests
                 Button(strDest, "next-field-action")
                 objHeard.WaitFor("forward")
                 ' The registered event came first: text for fast shortcuts goes up to the microphone.
-                clsClient.UpdateWirelessMicrophoneJobTextFastShortcuts("h11 select and say")
-                Assert.Contains("h11 select and say", Http("/stub/device/" & strDest & "/text"))
+                clsClient.UpdateWirelessMicrophoneJobTextFastShortcuts("wireless select and say")
+                Assert.Contains("wireless select and say", Http("/stub/device/" & strDest & "/text"))
                 Button(strDest, "previous-field-action")
                 Button(strDest, "open select and say")
                 objHeard.WaitFor("check")

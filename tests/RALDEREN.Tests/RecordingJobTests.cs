@@ -139,9 +139,11 @@ namespace RALDEREN.Tests
             double d = Record(Globals.DictationType.Expert, "expert.wav", 1500);
             string file = Path.Combine(m_strDir, "expert." + kind);
             Assert.Equal(stream, Audio.Stream(file));
-            Assert.InRange(Audio.Duration(file), d - 0.5, d + 0.3);
             Assert.Equal(File.ReadAllBytes(file), m_audio.GetOPUSAudioData());
-            Assert.InRange(Audio.Duration(Path.Combine(m_strDir, "expert.wav")), d - 0.5, d + 0.05);
+            double wav = Audio.Duration(Path.Combine(m_strDir, "expert.wav"));
+            Assert.InRange(wav, d - 0.5, d + 0.05);
+            // The stop adds silence: 3200 bytes (0.1 s) to both, and 9600 bytes more (0.3 s at 16 kHz) to WebM.
+            Assert.InRange(Audio.Duration(file) - wav, kind == "webm" ? 0.35 : 0.05, kind == "webm" ? 0.45 : 0.15);
         }
 
         [Fact]

@@ -3,15 +3,10 @@ Imports PELREBEX.Tests.RealTimeDictationTests
 
 ''' <summary>Fast dictation over the WebSocket (PROTOCOL section 8) against the stand-in.</summary>
 Public Class FastDictationTests
-    Friend Shared Function SignInForFast(Optional ByVal strApiKey As String = "") As clsCommunicationInterface
-        Dim clsClient = SignInForDictation(strApiKey:=strApiKey)
-        Return clsClient
-    End Function
-
     ' Ogg audio from a file, signed in with a password; the topic picks the WebSocket path (Neurosurgery -> surgery).
     <Fact>
     Public Sub FastDictationFromAnOggFileRaisesFinalText()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         clsClient.Topic = "Neurosurgery"
         Dim objDictation As New Heard(clsClient)
         Assert.True(clsClient.StartRealTimeDictation("fast ogg", True, Speech("normal chest exam period the patient is doing well"), True, 4000, 100))
@@ -27,7 +22,7 @@ Public Class FastDictationTests
     ' WebM Opus audio (UseWebmAudio), signed in with an API key (PROTOCOL section 8: apikey in STARTDICTATION).
     <Fact>
     Public Sub FastDictationFromAWebmFileWithAnApiKey()
-        Dim clsClient = SignInForFast("realtimeuser-apikey-0010")
+        Dim clsClient = SignInForDictation(strApiKey:="realtimeuser-apikey-0010")
         clsClient.UseWebmAudio = True
         Dim objDictation As New Heard(clsClient)
         Assert.True(clsClient.StartRealTimeDictation("fast webm", True, Speech("the patient is doing well", "webm"), True, 2000, 100))
@@ -40,7 +35,7 @@ Public Class FastDictationTests
     ' stable text before the final text.
     <Fact>
     Public Sub FastDictationFromTheMicrophoneInWebm()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         clsClient.UseWebmAudio = True
         Dim objDictation As New Heard(clsClient)
         Speak(clsClient, Speech("the patient is doing well|normal chest exam", "wav"), Function() clsClient.StartRealTimeDictation("microphone,fast", True), True)
@@ -52,7 +47,7 @@ Public Class FastDictationTests
     ' Voice-command mode: the list goes to the service as commands, and a COMMAND frame ends the dictation with the command id.
     <Fact>
     Public Sub VoiceCommandModeEndsWithTheCommandId()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         clsClient.SetVoiceCommandWebSocket = True
         clsClient.VoiceCommandWebsocketList = New List(Of String) From {"print report", "Sign 2 notes"}
         Dim objDictation As New Heard(clsClient)
@@ -66,7 +61,7 @@ Public Class FastDictationTests
     ' text, by its audio offset among the word markers.
     <Fact>
     Public Sub MidDictationCommandIsPlacedInTheText()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         clsClient.EnableMidDictationCommands = True
         clsClient.RecordingCommandList = New List(Of String) From {"[next_paragraph]", "open chart"}
         Dim objDictation As New Heard(clsClient)
@@ -78,7 +73,7 @@ Public Class FastDictationTests
     ' Too much silence: the service's error frame ends the dictation through RealTimeDictationOnError.
     <Fact>
     Public Sub TooMuchSilenceEndsInAnError()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         Dim objDictation As New Heard(clsClient)
         Assert.True(clsClient.StartRealTimeDictation("fast silence", True, Speech(""), True, 8000, 50))
         objDictation.WaitFinal()
@@ -88,7 +83,7 @@ Public Class FastDictationTests
     ' Live audio under the minimum (1500 bytes of WebM) is cancelled: the dictation ends with an empty final text.
     <Fact>
     Public Sub TooLittleLiveAudioIsCancelled()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         clsClient.UseWebmAudio = True
         Dim objDictation As New Heard(clsClient)
         Dim strWav = Path.Combine(TestLog.Directory, "fast-" & Guid.NewGuid.ToString("N") & ".wav")
@@ -103,7 +98,7 @@ Public Class FastDictationTests
     ' requires a reset loses its leading space.
     <Fact>
     Public Sub EmbeddedCommandsSplitTheText()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         clsClient.EmbeddedCommands = New String() {"next paragraph"}
         clsClient.EmbeddedCommandsRequiresReset = New Boolean() {True}
         Dim lstTexts As New List(Of String)
@@ -128,7 +123,7 @@ Public Class FastDictationTests
         Using objProxy = Process.Start(New ProcessStartInfo("/usr/sbin/privoxy", $"--no-daemon {strBase}.conf") With {.UseShellExecute = False, .RedirectStandardError = True})
             Dim tskLog = objProxy.StandardError.ReadToEndAsync()
             Try
-                Dim clsClient = SignInForFast()
+                Dim clsClient = SignInForDictation()
                 clsClient.SetFastDictationProxyServer("127.0.0.1", intPort)
                 Dim objDictation As New Heard(clsClient)
                 Assert.True(clsClient.StartRealTimeDictation("fast proxy", True, Speech("the patient is doing well"), True, 4000, 100))
@@ -147,7 +142,7 @@ Public Class FastDictationTests
         Dim strWav = Speech("the patient is doing well next paragraph normal chest exam")
         Dim lstTexts As New List(Of String)
         For Each blnConvert In {True, False}
-            Dim clsClient = SignInForFast()
+            Dim clsClient = SignInForDictation()
             clsClient.ConvertParagraphToNewParagraph = blnConvert
             Dim objDictation As New Heard(clsClient)
             Assert.True(clsClient.StartRealTimeDictation("fast paragraph", True, strWav, True, 4000, 100))
@@ -161,7 +156,7 @@ Public Class FastDictationTests
     <Fact>
     Public Sub NextNumberCountsUntilReset()
         Dim strWav = Speech("next number, the patient is doing well")
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         Dim lstTexts As New List(Of String)
         For Each blnReset In {False, False, True}
             If blnReset Then clsClient.ResetEnumerationCounter()
@@ -181,7 +176,7 @@ Public Class FastDictationTests
         Dim strWav = Speech("the patient is doing well next field normal chest exam")
         Dim lstTexts As New List(Of String)
         For Each blnFields In {True, False}
-            Dim clsClient = SignInForFast()
+            Dim clsClient = SignInForDictation()
             clsClient.EnableMidDictationCommands = True
             clsClient.EnableMidDictationFieldCommands = blnFields
             clsClient.RecordingCommandList = New List(Of String) From {"[next_field]"}
@@ -197,7 +192,7 @@ Public Class FastDictationTests
     ' A key the service refuses ends in its AUTH_FAILED frame: UnauthorizedException, and the client starts no more dictations.
     <Fact>
     Public Sub RefusedApiKeyRaisesUnauthorizedAndStopsDictation()
-        Dim clsClient = SignInForFast("realtimeuser-apikey-0010")
+        Dim clsClient = SignInForDictation(strApiKey:="realtimeuser-apikey-0010")
         clsClient.BearerToken = "realtime-wrong-key"
         Dim evtUnauthorized As New ManualResetEvent(False)
         AddHandler clsClient.UnauthorizedException, Sub() evtUnauthorized.Set()
@@ -209,7 +204,7 @@ Public Class FastDictationTests
     ' to that time at once, as its own piece; the requested time moves later by the non-vocal commands before it (1.1 s + 1 s).
     <Fact>
     Public Sub BoundaryRequestCommitsTheTextUpToItPastNonVocalCommands()
-        Dim clsClient = SignInForFast()
+        Dim clsClient = SignInForDictation()
         Dim lstTexts As New List(Of String)
         AddHandler clsClient.RealTimeDictationTranscribedTextReceived, Sub(t, p, f, b, i, s, w) If t <> "" Then lstTexts.Add(t)
         Dim objDictation As New Heard(clsClient)
@@ -231,7 +226,7 @@ Public Class FastDictationTests
         Dim strWav = Speech("lateral period the patient is doing well")
         Dim lstTexts As New List(Of String)
         For Each blnSkip In {False, True}
-            Dim clsClient = SignInForFast()
+            Dim clsClient = SignInForDictation()
             clsClient.SkipBuiltInLateralSubstitutions = blnSkip
             Dim objDictation As New Heard(clsClient)
             Assert.True(clsClient.StartRealTimeDictation("fast lateral", True, strWav, True, 4000, 100))

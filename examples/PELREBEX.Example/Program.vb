@@ -116,9 +116,8 @@ Module Program
                                                         End Sub
             clsClient.StartBatchDictation(Path.ChangeExtension(strAudio, ".ogg") & ".encrypted", "Example,1", True, "")
             If Not evtDone.WaitOne(300000) Then Console.Error.WriteLine("The dictation did not finish.")
-            Do While clsClient.BatchDictationIsProcessing()
-                Thread.Sleep(100)
-            Loop
+            ' The batch worker finishes its clean-up (and logs) just after the completion event; give it a moment before DeInitialize.
+            Thread.Sleep(1000)
         End If
 
         clsClient.DeInitialize()

@@ -103,39 +103,46 @@ namespace RALDEREN
                 if (strOutFileName == null) {
                     // Without an output name the webm goes next to the input; if the name has no
                     // .wav match, the output path equals the input path.
-                    webmFileName = Regex.Replace(strFileName, ".wav", ".webm", RegexOptions.IgnoreCase);
+                    webmFileName = Regex.Replace(strFileName, @"\.wav$", ".webm", RegexOptions.IgnoreCase);
                 }
                 else
                 {
-                    webmFileName = Regex.Replace(strOutFileName, ".wav", ".webm", RegexOptions.IgnoreCase);
+                    webmFileName = Regex.Replace(strOutFileName, @"\.wav$", ".webm", RegexOptions.IgnoreCase);
                 }
 
                 Globals.clsMxLogging.UpdateActivityLog(940653, "Enter", 3, 4);
 
                 //Convert the wav data to 16kHz 16 bit
                 byte[] pcmData;
-                var waveReader = new WaveFileReader(strFileName);
-                // Any input rate is resampled to 16 kHz and converted to 16-bit to match the
-                // encoder below; the channel count is kept.
-                IWaveProvider wav16 = new WdlResamplingSampleProvider(waveReader.ToSampleProvider(), 16000).ToWaveProvider16();
-                using (MemoryStream ms = new MemoryStream())
+                using (var waveReader = new WaveFileReader(strFileName))
                 {
-                    // One second of converted audio per read: for 16 kHz 16-bit mono,
-                    // AverageBytesPerSecond is 32,000 bytes.
-                    byte[] bytes = new byte[wav16.WaveFormat.AverageBytesPerSecond];
-                    while (true)
+                    // Any input rate is resampled to 16 kHz and converted to 16-bit to match the
+                    // encoder below; stereo input is mixed down to mono.
+                    ISampleProvider sourceSamples = waveReader.ToSampleProvider();
+                    if (sourceSamples.WaveFormat.Channels == 2)
                     {
-                        int read = wav16.Read(bytes, 0, bytes.Length);
-                        // The whole file is held in memory before encoding: at 32,000 bytes per
-                        // second, ten minutes of mono is 19.2 MB.
-                        if (read == 0)
-                        {
-                            break;
-                        }
-                        ms.Write(bytes, 0, read);
+                        sourceSamples = new StereoToMonoSampleProvider(sourceSamples);
                     }
+                    IWaveProvider wav16 = new WdlResamplingSampleProvider(sourceSamples, 16000).ToWaveProvider16();
+                    using (MemoryStream ms = new MemoryStream())
+                    {
+                        // One second of converted audio per read: for 16 kHz 16-bit mono,
+                        // AverageBytesPerSecond is 32,000 bytes.
+                        byte[] bytes = new byte[wav16.WaveFormat.AverageBytesPerSecond];
+                        while (true)
+                        {
+                            int read = wav16.Read(bytes, 0, bytes.Length);
+                            // The whole file is held in memory before encoding: at 32,000 bytes per
+                            // second, ten minutes of mono is 19.2 MB.
+                            if (read == 0)
+                            {
+                                break;
+                            }
+                            ms.Write(bytes, 0, read);
+                        }
 
-                    pcmData = ms.ToArray();
+                        pcmData = ms.ToArray();
+                    }
                 }
 
                 // The output file is created only after the input is fully read, so a read failure

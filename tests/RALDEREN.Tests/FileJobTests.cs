@@ -26,6 +26,14 @@ namespace RALDEREN.Tests
             }
         }
 
+        /// <summary>A stereo copy of the file, in a folder whose name holds "_wav".</summary>
+        private static string Stereo(string strWav)
+        {
+            string stereo = Path.Combine(Directory.CreateDirectory(Path.Combine(Audio.Dir, "stereo_wav")).FullName, Path.GetFileName(strWav));
+            Audio.Run("ffmpeg", "-nostdin -y -loglevel error -i \"" + strWav + "\" -ac 2 \"" + stereo + "\"");
+            return stereo;
+        }
+
         [Fact]
         public void OggVorbis_File_Encode_And_Decode()
         {
@@ -120,6 +128,10 @@ namespace RALDEREN.Tests
             byte[] pcm = Pcm(wav);
             Assert.True(m_clsRaldeRen.EncodeWebmBuffer(pcm, Path.Combine(Audio.Dir, "webmbuffer.ogg")));
             SameLength(d, Path.Combine(Audio.Dir, "webmbuffer.webm"));
+
+            string stereo = Stereo(wav);
+            Assert.True(m_clsRaldeRen.EncodeWebmFile(stereo));
+            SameLength(d, Path.ChangeExtension(stereo, ".webm"));
 
             File.Delete(wav);
             Assert.True(m_clsRaldeRen.DecodeWebmFile(webm));

@@ -500,6 +500,7 @@ namespace RALDEREN
             {
 
                 Globals.clsMxLogging.UpdateActivityLog(940027, "There was a problem starting dictation", Globals.clsMxLogging.ERROR_LOG, ex);
+                InDictation = false;
                 // Setup failures are logged, then rethrown wrapped, so callers see
                 // RaldeRenException.
                 throw new RaldeRenException("Exception starting dictation", ex);
@@ -564,6 +565,8 @@ namespace RALDEREN
                         {
                             // The memory buffer is copied through a new WaveFileWriter, which adds
                             // a WAV header when it is disposed.
+                            // Disposing m_memWriter above left the position just past the buffer's
+                            // own header, so only the audio is copied.
                             var mem = new MemoryStream();
                             var memWriter = new WaveFileWriter(new IgnoreDisposeStream(mem), m_waveIn.WaveFormat);
                             m_memWavStream.CopyTo(memWriter);

@@ -371,6 +371,8 @@ namespace RALDEREN.Tests
         public void Recording_States_Refuse_What_Does_Not_Fit()
         {
             Open("states");
+            Assert.Throws<RaldeRenException>(() => m_audio.StartDictation(1));   // no file named yet
+            Assert.False(m_audio.InDictation);
             Assert.False(m_audio.StopRecording(false));            // idle
             Assert.True(m_audio.InitializeNewRecording(Globals.DictationType.Standard, "states.wav"));
             Assert.True(m_audio.StartDictation(1));

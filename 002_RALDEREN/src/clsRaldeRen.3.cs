@@ -876,7 +876,7 @@ namespace RALDEREN
             // play the file - may take a while to ramp up the buffer
             this.m_wavePlayer.Play();
 
-            return false;
+            return true;
         }
 
         /// <summary>

@@ -54,7 +54,7 @@ namespace RALDEREN.Tests
             Assert.Equal(m_audio.Length, m_audio.Position);
             Assert.True(m_audio.Rewind(0));
             Assert.Equal(0, m_audio.Position);
-            m_audio.Play();
+            Assert.True(m_audio.Play());
             Assert.Equal(Globals.AudioState.Playing, m_audio.DeviceAudioState);
             WaitPlayed();
             Assert.Equal(Globals.AudioState.Stopped, m_audio.DeviceAudioState);

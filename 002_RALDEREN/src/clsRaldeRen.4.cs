@@ -1111,6 +1111,7 @@ m_rawSource.SetPosition(m_rawSource.Length);
                 tmpWav = new WaveFileReader(v_strInputFileName);
                 // Convert the wav Celp pcm
                 tmpPcmWav = WaveFormatConversionStream.CreatePcmStream(tmpWav);
+                f1 = tmpPcmWav.WaveFormat;
 
 
                 inData = new byte[tmpPcmWav.Length];

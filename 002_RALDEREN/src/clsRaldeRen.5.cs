@@ -67,6 +67,7 @@ namespace RALDEREN
                     Globals.clsMxLogging.UpdateActivityLog(940683, "There is no driver for the conversion available", Globals.cnsLevelWeight1, 4);
                     return false;
                 }
+                return false;
             }
             catch (Exception ex)
             {
@@ -144,6 +145,7 @@ namespace RALDEREN
                     Globals.clsMxLogging.UpdateActivityLog(940442, "There is no driver for the TrueSpeech conversion available", Globals.cnsLevelWeight1, 4);
                     return false;
                 }
+                return false;
             }
             catch (Exception ex)
             {
@@ -451,6 +453,7 @@ namespace RALDEREN
                     Globals.clsMxLogging.UpdateActivityLog(940386, "There is no driver for the CELP conversion available", Globals.cnsLevelWeight1, 4);
                     return false;
                 }
+                return false;
             }
             catch (Exception ex)
             {
@@ -576,6 +579,7 @@ namespace RALDEREN
                         else
                         {
                             bytWAV = new byte[(int)m_memWavStream.Length - m_lngInsPos];
+                            m_memWavStream.Position = m_lngInsPos;
                         }
 
                         if (bytWAV.Length != 0)
@@ -583,8 +587,8 @@ namespace RALDEREN
                             bytOrig = m_memWavStream.ToArray();
                             // The copy always starts at the current Position of m_memWavStream and
                             // runs to its end, so bytWAV must hold at least Length minus Position
-                            // bytes. The sizes chosen above rely on m_lngPosition matching
-                            // Position, or on the move to byte 64 when Position was 0.
+                            // bytes. The sizes chosen above match it: Position was moved to byte 64
+                            // or to the insert point wherever it did not already stand there.
                             System.Array.Copy(bytOrig, m_memWavStream.Position, bytWAV, 0, (int)bytOrig.Length - m_memWavStream.Position);
 
                             m_memRemnantStream = new MemoryStream();
@@ -615,6 +619,7 @@ namespace RALDEREN
 
                             m_memWavStream.Position = m_memWavStream.Length;
                             m_memWavStream.Write(bytSilence, 0, bytSilence.Length);
+                            m_memWavStream.Position = m_memWavStream.Length - bytSilence.Length;
                             m_memWriter.Write(bytSilence, 0, bytSilence.Length);
                         }
                     }

@@ -584,7 +584,7 @@ namespace RALDEREN
 				int numbytes = (int)((intAudioPosition / 1000.0) * myformat.AverageBytesPerSecond);
 				byte[] byReturnList = new byte[numbytes];
 
-				System.Array.Copy(m_memWavStream.ToArray(), 0, byReturnList, 0, m_memWavStream.Position);
+				System.Array.Copy(m_memWavStream.ToArray(), 0, byReturnList, 0, Math.Min(m_memWavStream.Position, numbytes));
 
 				//Preserve the original header
 				byte[] origHeader = new byte[m_memWavStream.Position];

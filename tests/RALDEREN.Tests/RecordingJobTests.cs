@@ -395,8 +395,7 @@ namespace RALDEREN.Tests
             Record(Globals.DictationType.Standard, "delete.wav", 2000, final: false);
             Assert.True(m_audio.Rewind(1));
             int at = m_audio.Position;
-            // The position counts the buffer's header too: the millisecond is rounded up to cover it.
-            Assert.True(m_audio.DeleteFromTo(at + 1, m_audio.Length - at));
+            Assert.True(m_audio.DeleteFromTo(at, m_audio.Length - at));
             Assert.InRange(m_audio.Length, at - 50, at + 50);
             Assert.True(m_audio.StopRecording(true));
             Assert.InRange(Audio.Duration(Path.Combine(m_strDir, "delete.wav")), (at - 50) / 1000.0, (at + 50) / 1000.0);

@@ -556,6 +556,7 @@ namespace RALDEREN
             else
             {
                 memRemBuffer = new byte[(int)m_memWavStream.Length - m_lngInsPos];
+                m_memWavStream.Position = m_lngInsPos;
             }
 
             if (memRemBuffer.Length != 0)

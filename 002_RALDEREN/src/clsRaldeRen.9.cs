@@ -1043,9 +1043,10 @@ namespace RALDEREN
                 Globals.clsMxLogging.UpdateActivityLog(940560, "Enter", 3);
                 byte[] wavbytes;
 
-                IWaveProvider waveProvider = new WdlResamplingSampleProvider(new WaveFileReader(strFileName).ToSampleProvider(), 16000).ToWaveProvider16();
+                using (var reader = new WaveFileReader(strFileName))
                 using (var ms = new MemoryStream())
                 {
+                    IWaveProvider waveProvider = new WdlResamplingSampleProvider(reader.ToSampleProvider(), 16000).ToWaveProvider16();
                     // One second of output per read: 32000 bytes for 16 kHz, 16-bit mono.
                     var read = new byte[waveProvider.WaveFormat.AverageBytesPerSecond];
                     while (true)

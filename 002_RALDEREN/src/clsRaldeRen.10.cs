@@ -49,7 +49,7 @@ namespace RALDEREN
                 {
                     // Replacement is case-insensitive and applies to every match in the path; a
                     // name without a match is used unchanged.
-                    webmFileName = Regex.Replace(v_strOutFileName, ".ogg", ".webm", RegexOptions.IgnoreCase);
+                    webmFileName = Regex.Replace(v_strOutFileName, @"\.ogg$", ".webm", RegexOptions.IgnoreCase);
                 }
 
                 using (FileStream fs = new FileStream(webmFileName, FileMode.Create))

@@ -749,7 +749,7 @@ namespace RALDEREN
                         // dictation name with an .opus extension.
                         if (m_strOutFilename != string.Empty)
                         {
-                            var strOutFileName = Regex.Replace(m_strOutFilename, ".wav", ".opus", RegexOptions.IgnoreCase);
+                            var strOutFileName = Regex.Replace(m_strOutFilename, @"\.wav$", ".opus", RegexOptions.IgnoreCase);
                             try
                             {
                                 using (var fileStream = new FileStream(Path.Combine(Globals.strStandardModeDictationPath, strOutFileName), FileMode.Create,
@@ -787,7 +787,7 @@ namespace RALDEREN
                         {
                             // WebM output shares m_memOGGStream with Opus; only the extension
                             // differs.
-                            var strOutFileName = Regex.Replace(m_strOutFilename, ".wav", ".webm", RegexOptions.IgnoreCase);
+                            var strOutFileName = Regex.Replace(m_strOutFilename, @"\.wav$", ".webm", RegexOptions.IgnoreCase);
                             try
                             {
                                 using (var fileStream = new FileStream(Path.Combine(Globals.strStandardModeDictationPath, strOutFileName), FileMode.Create,

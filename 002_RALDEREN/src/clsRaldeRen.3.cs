@@ -189,7 +189,7 @@ namespace RALDEREN
 
                         // The ogg name is the wav name with .wav replaced case-insensitively. The
                         // size checks below only act on files that exist.
-                        string strFilePath = Regex.Replace(m_strOutFilename, @".wav", @".ogg", RegexOptions.IgnoreCase);
+                        string strFilePath = Regex.Replace(m_strOutFilename, @"\.wav$", @".ogg", RegexOptions.IgnoreCase);
 
                         long lngOggSize = -1;
                         if (System.IO.File.Exists(strFilePath))

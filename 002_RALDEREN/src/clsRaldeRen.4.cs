@@ -859,7 +859,7 @@ Globals.clsMxLogging.UpdateActivityLog(940297, "Load OGG file", 3, 4);
                     // The decoded result is loaded from the .wav path derived from the input name;
                     // .opus, .webm and .mp3 follow the same pattern.
                     DecodeOGGFile(v_strInFileName);
-                    string strFilename = Regex.Replace(v_strInFileName, ".ogg", ".wav", RegexOptions.IgnoreCase);
+                    string strFilename = Regex.Replace(v_strInFileName, @"\.ogg$", ".wav", RegexOptions.IgnoreCase);
                     blnFileLoaded = LoadWaveFile(strFilename);
                     strPcmFilename = strFilename;
                 }
@@ -867,7 +867,7 @@ Globals.clsMxLogging.UpdateActivityLog(940297, "Load OGG file", 3, 4);
                 {
 Globals.clsMxLogging.UpdateActivityLog(940569, "Load OPUS file", 3, 4);
                     DecodeOPUSFile(v_strInFileName);
-                    string strFilename = Regex.Replace(v_strInFileName, ".opus", ".wav", RegexOptions.IgnoreCase);
+                    string strFilename = Regex.Replace(v_strInFileName, @"\.opus$", ".wav", RegexOptions.IgnoreCase);
                     blnFileLoaded = LoadWaveFile(strFilename);
                     strPcmFilename = strFilename;
                 }
@@ -875,7 +875,7 @@ Globals.clsMxLogging.UpdateActivityLog(940569, "Load OPUS file", 3, 4);
                 {
 Globals.clsMxLogging.UpdateActivityLog(940651, "Load Webm file", 3, 4);
                     DecodeWebmFile(v_strInFileName);
-                    string strFilename = Regex.Replace(v_strInFileName, ".webm", ".wav", RegexOptions.IgnoreCase);
+                    string strFilename = Regex.Replace(v_strInFileName, @"\.webm$", ".wav", RegexOptions.IgnoreCase);
                     blnFileLoaded = LoadWaveFile(strFilename);
                     strPcmFilename = strFilename;
                 }
@@ -883,7 +883,7 @@ Globals.clsMxLogging.UpdateActivityLog(940651, "Load Webm file", 3, 4);
                 {
 Globals.clsMxLogging.UpdateActivityLog(940651, "Load MP3 file", 3, 4);
                     ConvertMP3toWave(v_strInFileName);
-                    string strFilename = Regex.Replace(v_strInFileName, ".mp3", ".wav", RegexOptions.IgnoreCase);
+                    string strFilename = Regex.Replace(v_strInFileName, @"\.mp3$", ".wav", RegexOptions.IgnoreCase);
                     blnFileLoaded = LoadWaveFile(strFilename);
                     strPcmFilename = strFilename;
                 }
@@ -927,7 +927,7 @@ Globals.clsMxLogging.UpdateActivityLog(940193, "Load WAV file", 3, 4);
                 {
 Globals.clsMxLogging.UpdateActivityLog(940192, "Load OGG file", 3, 4);
                     DecodeOGGFile(v_strInFileName);
-                    string strFilename = Regex.Replace(v_strInFileName, ".ogg", ".wav", RegexOptions.IgnoreCase);
+                    string strFilename = Regex.Replace(v_strInFileName, @"\.ogg$", ".wav", RegexOptions.IgnoreCase);
                     blnFileLoaded = LoadWaveFile(strFilename);
                 }
                 else

@@ -1015,7 +1015,7 @@ namespace RALDEREN
 
                                                 // The Ogg name comes from a case-insensitive replace
                                                 // of ".wav" with ".ogg".
-                                                string oGGFile = Regex.Replace(m_strOutFilename, ".wav", ".ogg", RegexOptions.IgnoreCase);
+                                                string oGGFile = Regex.Replace(m_strOutFilename, @"\.wav$", ".ogg", RegexOptions.IgnoreCase);
                                                 Int64 lngOggSize = -1;
                                                 if ((File.Exists(oGGFile)))
                                                 {

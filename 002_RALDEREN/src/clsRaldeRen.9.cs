@@ -1046,7 +1046,13 @@ namespace RALDEREN
                 using (var reader = new WaveFileReader(strFileName))
                 using (var ms = new MemoryStream())
                 {
-                    IWaveProvider waveProvider = new WdlResamplingSampleProvider(reader.ToSampleProvider(), 16000).ToWaveProvider16();
+                    // Stereo input is mixed down to mono for the one-channel encoder below.
+                    ISampleProvider sourceSamples = reader.ToSampleProvider();
+                    if (sourceSamples.WaveFormat.Channels == 2)
+                    {
+                        sourceSamples = new StereoToMonoSampleProvider(sourceSamples);
+                    }
+                    IWaveProvider waveProvider = new WdlResamplingSampleProvider(sourceSamples, 16000).ToWaveProvider16();
                     // One second of output per read: 32000 bytes for 16 kHz, 16-bit mono.
                     var read = new byte[waveProvider.WaveFormat.AverageBytesPerSecond];
                     while (true)

@@ -104,6 +104,10 @@ namespace RALDEREN.Tests
             Assert.True(m_clsRaldeRen.EncodeOPUSBuffer(pcm, Path.Combine(Audio.Dir, "opusbuffer.ogg")));
             SameLength(d, Path.Combine(Audio.Dir, "opusbuffer.opus"));
 
+            string stereo = Stereo(wav);
+            Assert.True(m_clsRaldeRen.EncodeOPUSFile(stereo));
+            SameLength(d, Path.ChangeExtension(stereo, ".opus"));
+
             File.Delete(wav);
             Assert.True(m_clsRaldeRen.DecodeOPUSFile(opus));
             Assert.Equal("pcm_s16le,16000", Audio.Stream(wav));

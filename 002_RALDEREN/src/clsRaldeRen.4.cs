@@ -1144,6 +1144,7 @@ m_rawSource.SetPosition(m_rawSource.Length);
                     Globals.clsMxLogging.UpdateActivityLog(940417, "There is no driver for the CELP conversion available", 1, 4);
                     return false;
                 }
+                return false;
             }
             catch (Exception ex)
             {

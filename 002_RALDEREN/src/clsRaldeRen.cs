@@ -1282,10 +1282,8 @@ namespace RALDEREN
                             }
                             else
                             {
-                                // Here m_lngInsPos is multiplied by AverageBytesPerSecond, so it
-                                // is counted in seconds. At 32000 bytes per second, an insert at 3
-                                // takes 96000 bytes off the stream length.
-                                buffer = new byte[m_memWavStream.Length - (m_lngInsPos) * (long)m_waveIn.WaveFormat.AverageBytesPerSecond];
+                                buffer = new byte[m_memWavStream.Length - m_lngInsPos];
+                                m_memWavStream.Position = m_lngInsPos;
                             }
                         }
 

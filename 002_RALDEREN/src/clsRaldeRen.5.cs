@@ -652,6 +652,7 @@ namespace RALDEREN
 
                         m_memWavStream.Position = m_memWavStream.Length;
                         m_memWavStream.Write(bytSilence, 0, bytSilence.Length);
+                        m_memWavStream.Position = m_memWavStream.Length - bytSilence.Length;
                         m_memWriter.Write(bytSilence, 0, bytSilence.Length);
                     }
                 }

@@ -581,8 +581,8 @@ namespace RALDEREN
             }
             else
             {
-                // 4800 zero bytes are written once directly into the stream and once through
-                // m_memWriter.
+                // 4800 zero bytes are written directly into the stream, then written again over
+                // the same bytes through m_memWriter so that its data length counts them.
                 byte[] SilBytes = new byte[4800];
                 for (int i = 0; i < SilBytes.Length; i++)
                 {
@@ -590,6 +590,7 @@ namespace RALDEREN
                 }
                 m_memWavStream.Position = m_memWavStream.Length;
                 m_memWavStream.Write(SilBytes, 0, SilBytes.Length);
+                m_memWavStream.Position = m_memWavStream.Length - SilBytes.Length;
                 m_memWriter.Write(SilBytes, 0, SilBytes.Length);
             }
 

@@ -286,7 +286,7 @@ namespace RALDEREN.Tests
             Assert.True(m_audio.StopCitrixDictation(true));
             Assert.Equal(Globals.AudioState.Stopped, m_audio.DeviceAudioState);
             string wav = Path.Combine(m_strDir, "citrix.wav");
-            Assert.InRange(Audio.Duration(wav), 2.25, 2.35);
+            Assert.InRange(Audio.Duration(wav), 2.1, 2.2);
             Assert.Equal("vorbis,16000", Audio.Stream(Path.Combine(m_strDir, "citrix.ogg")));
 
             // Reloaded: the remote side sends the dictation again, and it is taken from the start.

@@ -346,7 +346,7 @@ namespace RALDEREN
             // anyway.
             for (int x = 0; m_blnLoading && x < 75; x++)
             {
-                Thread.Sleep(100);
+                Thread.Sleep(Globals.ONE_HUNDRED_MILLISECOND);
             }
 
             m_blnLoading = true;
@@ -718,7 +718,7 @@ namespace RALDEREN
         public int OutputMasterVolume()
         {
 
-            float intVolume = 0;
+            float fltVolume = 0;
             try
             {
                 Globals.clsMxLogging.UpdateActivityLog(940554, "Enter", 4, 4);
@@ -728,29 +728,29 @@ namespace RALDEREN
                 {
                     try
                     {
-                        intVolume = m_itmOutputDevice.Device.AudioEndpointVolume.MasterVolumeLevelScalar;
+                        fltVolume = m_itmOutputDevice.Device.AudioEndpointVolume.MasterVolumeLevelScalar;
                     }
                     catch
                     {
-                        intVolume = WasapiOut.GetDefaultAudioEndpoint().AudioEndpointVolume.MasterVolumeLevelScalar;
+                        fltVolume = WasapiOut.GetDefaultAudioEndpoint().AudioEndpointVolume.MasterVolumeLevelScalar;
                     }
                     // PlaybackVolume stores the raw 0.0–1.0 scalar, not the returned percentage,
                     // and is not updated when the method returns 0.
-                    PlaybackVolume = intVolume;
-                    return (int)Math.Round((float)(intVolume * 100));
+                    PlaybackVolume = fltVolume;
+                    return (int)Math.Round((float)(fltVolume * 100));
                 }
                 else
                 {
                     try
                     {
-                        intVolume = m_PlaybackDevice.Device.AudioEndpointVolume.MasterVolumeLevelScalar;
+                        fltVolume = m_PlaybackDevice.Device.AudioEndpointVolume.MasterVolumeLevelScalar;
                     }
                     catch
                     {
-                        intVolume = WasapiOut.GetDefaultAudioEndpoint().AudioEndpointVolume.MasterVolumeLevelScalar;
+                        fltVolume = WasapiOut.GetDefaultAudioEndpoint().AudioEndpointVolume.MasterVolumeLevelScalar;
                     }
-                    PlaybackVolume = intVolume;
-                    return (int)Math.Round((float)(intVolume * 100));
+                    PlaybackVolume = fltVolume;
+                    return (int)Math.Round((float)(fltVolume * 100));
                 }
             }
             catch
@@ -1032,8 +1032,7 @@ namespace RALDEREN
 
                     try
                     {
-                        var itmInputDeviceId = m_itmInputDevice?.Device?.ID;
-                        SetDefaultAudioEndPoint(itmInputDeviceId);
+                        SetDefaultAudioEndPoint(m_itmInputDevice?.Device?.ID);
 
                         Globals.clsMxLogging.UpdateActivityLog(940690, "The default microphone/recording device was changed to: " + m_itmInputDevice.FriendlyName + ", from: " + (defaultEndpoint != null ? defaultEndpoint.FriendlyName : "none"), 2, 4);
                         m_blnDefaultInputDeviceChanged = true;
@@ -1118,8 +1117,7 @@ namespace RALDEREN
 
                 if (blnRetVal)
                 {
-                    var itmOutputDeviceId = m_itmOutputDevice?.Device?.ID;
-                    SetDefaultAudioEndPoint(itmOutputDeviceId);
+                    SetDefaultAudioEndPoint(m_itmOutputDevice?.Device?.ID);
                     // Assigned after the reload, so m_PlaybackDevice takes whatever
                     // m_itmOutputDevice holds afterwards, normally the refreshed entry for the new
                     // default. When the selection already is the default this is skipped and the

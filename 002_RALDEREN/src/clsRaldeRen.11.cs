@@ -654,7 +654,7 @@ namespace RALDEREN
                 InitializeNewRecording(Globals.DictationType.Tuning, "", false);
 
                 // Start recording
-                StartDictation(7);
+                StartDictation((int)Globals.DictationType.Tuning);
 
                 if (m_waveIn == null)
                 {
@@ -1139,7 +1139,7 @@ namespace RALDEREN
                         Globals.NORMAL);
 
                     // try to figure out if it is a small, or large anomaly - decrement faster for large anomalies - can really hurt the RMS average
-                    double dblPercent = (double)Math.Abs((100.0 * (dblActualRMS - (double)UPPERRMS) / (((double)dblActualRMS + (double)UPPERRMS) / 2.0)));
+                    double dblPercent = Math.Abs((100.0 * (dblActualRMS - UPPERRMS) / ((dblActualRMS + UPPERRMS) / 2.0)));
 
                     Globals.clsMxLogging.UpdateActivityLog(940590, "Percent difference of upper limit := " + String.Format("{0:0.00}", dblPercent) + " AVG Results RMS: " + String.Format("{0:0.00}", dblActualRMS) + " Upper RMS: " + UPPERRMS.ToString(), Global_Constants.NORMAL);
 
@@ -1163,7 +1163,7 @@ namespace RALDEREN
                         Globals.NORMAL);
 
                     // try to figure out if it is a small, or large anomaly
-                    double dblPercent = (double)Math.Abs((100.0 * (dblQuietRMS - (double)dblActualRMS) / (((double)dblActualRMS + (double)dblQuietRMS) / 2.0)));
+                    double dblPercent = Math.Abs((100.0 * (dblQuietRMS - dblActualRMS) / ((dblActualRMS + dblQuietRMS) / 2.0)));
 
                     Globals.clsMxLogging.UpdateActivityLog(940591, "Percent difference of lower limit := " + String.Format("{0:0.00}", dblPercent) + " AVG Results RMS: " + String.Format("{0:0.00}", dblActualRMS) + " Lower RMS: " + dblQuietRMS.ToString(), Global_Constants.NORMAL);
 
@@ -1287,15 +1287,13 @@ namespace RALDEREN
                     // the branch below.
                     if (dblLevel + intDecrement > 0 && dblLevel + intDecrement <= 100)
                     {
-                        double intInputLevel = dblLevel;
-
                         if (IsCitrixAudio)
                         {
-                            RaiseInputLevel((int)(intInputLevel + intDecrement));
+                            RaiseInputLevel((int)(dblLevel + intDecrement));
                         }
                         else
                         {
-                            SetInputLevel((int)(intInputLevel + intDecrement));
+                            SetInputLevel((int)(dblLevel + intDecrement));
                         }
 
                         m_intQuietCount = 0;

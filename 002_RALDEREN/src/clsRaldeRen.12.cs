@@ -756,7 +756,7 @@ namespace RALDEREN
         private void OnRecordingStopped(object sender, StoppedEventArgs e)
         {
             //Used for length
-            double dblAmtMilliSeconds = 0;
+            double dblAmtSeconds = 0;
             //Processes recording stop actions for each recording type
             //Channel initialization error       
             if (e.Exception != null && e.Exception.Message == "Recording did not start")
@@ -786,9 +786,9 @@ namespace RALDEREN
                     if (m_memWavStream != null)
                     {
                         CalcTotalRMS(m_memWavStream.GetBuffer());
-                        // dblAmtMilliSeconds holds seconds, since TotalSeconds is used. For
+                        // dblAmtSeconds holds seconds, since TotalSeconds is used. For
                         // example, a stream twice the format's byte rate gives 2.
-                        dblAmtMilliSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
+                        dblAmtSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
                         
                         // The first counted recording seeds both counters. After that,
                         // m_dblAGCcounter grows only when this stream is longer than the last
@@ -796,15 +796,15 @@ namespace RALDEREN
                         // not advance it.
                         if (m_dblPrvAGCcounter == 0)
                         {
-                            m_dblAGCcounter = m_dblAGCcounter + dblAmtMilliSeconds;
-                            m_dblPrvAGCcounter = dblAmtMilliSeconds;
+                            m_dblAGCcounter = m_dblAGCcounter + dblAmtSeconds;
+                            m_dblPrvAGCcounter = dblAmtSeconds;
                         }
                         else
                         {                            
-                            if (dblAmtMilliSeconds - m_dblPrvAGCcounter > AGCBASECHECK)
+                            if (dblAmtSeconds - m_dblPrvAGCcounter > AGCBASECHECK)
                             {
-                                m_dblAGCcounter = m_dblAGCcounter + dblAmtMilliSeconds;
-                                m_dblPrvAGCcounter = dblAmtMilliSeconds;
+                                m_dblAGCcounter = m_dblAGCcounter + dblAmtSeconds;
+                                m_dblPrvAGCcounter = dblAmtSeconds;
                             }
                         }
                     }
@@ -920,22 +920,22 @@ namespace RALDEREN
                     if (m_memWavStream != null)
                     {
                         CalcTotalRMS(m_memWavStream.GetBuffer());
-                        dblAmtMilliSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
+                        dblAmtSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
 
                         // Same AGC counting as the Standard stop: the first length seeds both
                         // counters, and later lengths count only when they exceed the previous one
                         // by more than AGCBASECHECK.
                         if (m_dblPrvAGCcounter == 0)
                         {
-                            m_dblAGCcounter = m_dblAGCcounter + dblAmtMilliSeconds;
-                            m_dblPrvAGCcounter = dblAmtMilliSeconds;
+                            m_dblAGCcounter = m_dblAGCcounter + dblAmtSeconds;
+                            m_dblPrvAGCcounter = dblAmtSeconds;
                         }
                         else
                         {
-                            if (dblAmtMilliSeconds - m_dblPrvAGCcounter > AGCBASECHECK)
+                            if (dblAmtSeconds - m_dblPrvAGCcounter > AGCBASECHECK)
                             {
-                                m_dblAGCcounter = m_dblAGCcounter + dblAmtMilliSeconds;
-                                m_dblPrvAGCcounter = dblAmtMilliSeconds;
+                                m_dblAGCcounter = m_dblAGCcounter + dblAmtSeconds;
+                                m_dblPrvAGCcounter = dblAmtSeconds;
                             }
                         }                        
                     }

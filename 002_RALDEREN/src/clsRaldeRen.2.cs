@@ -926,7 +926,7 @@ namespace RALDEREN
             var blnRetVal = true;
             try
             {
-                Globals.clsMxLogging.UpdateActivityLog(940508, "Enter", 5);
+                Globals.clsMxLogging.UpdateActivityLog(940508, "Enter", Globals.clsMxLogging.LOW_LOG);
                 // A start is refused while recording or while a start or stop is pending. This
                 // comes back as a false return, not an exception.
                 if (DeviceAudioState == Globals.AudioState.Recording ||
@@ -1032,7 +1032,7 @@ namespace RALDEREN
                 Globals.clsMxLogging.UpdateActivityLog(940029, "There was a problem starting recording ", Globals.clsMxLogging.ERROR_LOG, ex);
                 throw new RaldeRenException("Exception during start recording ", ex);
             }
-            Globals.clsMxLogging.UpdateActivityLog(940509, "Exit", 5);
+            Globals.clsMxLogging.UpdateActivityLog(940509, "Exit", Globals.clsMxLogging.LOW_LOG);
             return blnRetVal;
         } // end StartRecording
     } // end RaldeRen

@@ -59,7 +59,7 @@ namespace RALDEREN
                     this.CreateWaveInDevice();
 
                 if (InDictation == false && this.Reloading == true)
-                    StartDictation(1);
+                    StartDictation((int)Globals.DictationType.Standard);
 
                 // Stopped is accepted here only while reloading.
                 if (this.DeviceAudioState == Globals.AudioState.Idle || (this.DeviceAudioState == Globals.AudioState.Stopped && Reloading == false))
@@ -143,13 +143,13 @@ namespace RALDEREN
                     }
                 }
             }
-            catch (MmException electron)
+            catch (MmException mmex)
             {
                 // NoDriver means the capture device went away during the stop. The state is forced
                 // to Stopped and, except for Standard dictation, resources are cleaned up and the
                 // dictation stopped. Other MmException results are swallowed and the method goes
                 // on to return true.
-                if (electron.Result == MmResult.NoDriver)
+                if (mmex.Result == MmResult.NoDriver)
                 {
                     Globals.clsMxLogging.UpdateActivityLog(940370, "WaveIn Stopped, Device disconnected..", (short)3, 4);
                     this.DeviceAudioState = Globals.AudioState.Stopped;
@@ -425,13 +425,13 @@ namespace RALDEREN
                         m_tmrListenData.Start();
                 }
             }
-            catch (RaldeRenStateException electron) 
+            catch (RaldeRenStateException ex) 
             { 
                 // A state exception whose message contains "Stopped" is not treated as a failure.
                 // It falls through to the final return true.
-                if (!electron.Message.Contains("Stopped"))
+                if (!ex.Message.Contains("Stopped"))
                 {
-                    Globals.clsMxLogging.UpdateActivityLog(940332, electron.Message, (short)3, 4);
+                    Globals.clsMxLogging.UpdateActivityLog(940332, ex.Message, (short)3, 4);
                     return false;
                 }
             }
@@ -467,7 +467,7 @@ namespace RALDEREN
 
                 // -1 marks no original type yet; an existing value is kept.
                 if (this.m_intOrigRecType == -1)
-                    this.m_intOrigRecType = 6;
+                    this.m_intOrigRecType = (int)Globals.DictationType.Listening;
 
                 this.m_CurrRecType = Globals.DictationType.Listening;
 
@@ -530,9 +530,9 @@ namespace RALDEREN
 
                 this.m_blnListenActive = true;
             }
-            catch (RaldeRenStateException electron)
+            catch (RaldeRenStateException ex)
             {
-                Globals.clsMxLogging.UpdateActivityLog(940324, electron.Message, (short)3, 4);
+                Globals.clsMxLogging.UpdateActivityLog(940324, ex.Message, (short)3, 4);
                 return false;
             }
             catch (Exception ex)
@@ -591,9 +591,9 @@ namespace RALDEREN
                 if (this.m_tmrListenData != null)
                     this.m_tmrListenData.Stop();
             }
-            catch (MmException electron)
+            catch (MmException mmex)
             {
-                if (electron.Result == MmResult.NoDriver)
+                if (mmex.Result == MmResult.NoDriver)
                 {
                     Globals.clsMxLogging.UpdateActivityLog(940371, "WaveIn Stopped, Device disconnected..", (short)3, 4);
                     this.DeviceAudioState = Globals.AudioState.Stopped;

@@ -386,13 +386,13 @@ m_rawSource.Seek(dblFFWRDSec);
                         {
                                 // Each read covers one second of audio: 16000 samples at 2 bytes
                                 // each is 32000 bytes.
-                                byte[] assistBuffer = new byte[appProvider.WaveFormat.AverageBytesPerSecond];
+                                byte[] buffer = new byte[appProvider.WaveFormat.AverageBytesPerSecond];
                                 while (true)
                                 {
-                                    int bytesRead = appProvider.Read(assistBuffer, 0, assistBuffer.Length);
+                                    int bytesRead = appProvider.Read(buffer, 0, buffer.Length);
                                     if (bytesRead > 0)
                                     {
-                                        tmpwriter.Write(assistBuffer, 0, bytesRead);
+                                        tmpwriter.Write(buffer, 0, bytesRead);
                                     }
                                     else
                                     {

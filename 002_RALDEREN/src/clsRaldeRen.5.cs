@@ -524,7 +524,7 @@ namespace RALDEREN
 
                 if ((m_waveIn == null) || (!InDictation))
                 {
-                    StartDictation(1);
+                    StartDictation((int)Globals.DictationType.Standard);
                 }
 
 
@@ -589,7 +589,7 @@ namespace RALDEREN
                             // runs to its end, so bytWAV must hold at least Length minus Position
                             // bytes. The sizes chosen above match it: Position was moved to byte 64
                             // or to the insert point wherever it did not already stand there.
-                            System.Array.Copy(bytOrig, m_memWavStream.Position, bytWAV, 0, (int)bytOrig.Length - m_memWavStream.Position);
+                            System.Array.Copy(bytOrig, m_memWavStream.Position, bytWAV, 0, bytOrig.Length - m_memWavStream.Position);
 
                             m_memRemnantStream = new MemoryStream();
                             // The remnant gets its own WAV header in m_memWriter's format.
@@ -720,7 +720,7 @@ namespace RALDEREN
 
                 if ((m_waveIn == null) || (!InDictation))
                 {
-                    StartDictation(2);
+                    StartDictation((int)Globals.DictationType.Shortcut);
                 }
 
                 if (m_blnBoost)
@@ -863,7 +863,7 @@ namespace RALDEREN
                 // StartDictation(0) also runs while listening is active, even inside a dictation.
                 if ((!InDictation)||(m_blnListenActive))
                 {
-                    StartDictation(0);                    
+                    StartDictation((int)Globals.DictationType.RealTime);                    
                 }
 
 
@@ -947,7 +947,7 @@ namespace RALDEREN
 
                 if ((m_waveIn == null)||(!InDictation))
                 {
-                    StartDictation(3);
+                    StartDictation((int)Globals.DictationType.Expert);
                 }
 
                 // Expert insert needs a position strictly after 0. The bytes from m_lngInsPos
@@ -964,7 +964,7 @@ namespace RALDEREN
                     byte[] bytWAV = new byte[(int)m_memWavStream.Length - m_lngInsPos];
 
                     bytOrig = m_memWavStream.ToArray();
-                    System.Array.Copy(bytOrig, m_lngInsPos, bytWAV, 0, (int)bytOrig.Length - m_lngInsPos);
+                    System.Array.Copy(bytOrig, m_lngInsPos, bytWAV, 0, bytOrig.Length - m_lngInsPos);
 
                     m_memRemnantStream = new MemoryStream();
                     m_memRemWriter = new NAudio.Wave.WaveFileWriter(new NAudio.Utils.IgnoreDisposeStream(m_memRemnantStream), m_memWriter.WaveFormat);
@@ -1076,7 +1076,7 @@ namespace RALDEREN
 
                 if ((m_waveIn == null) || (!InDictation))
                 {
-                    StartDictation(5);
+                    StartDictation((int)Globals.DictationType.LocalShortcutStreaming);
                 }
 
                 m_blnSoundDetected = false;
@@ -1119,7 +1119,7 @@ namespace RALDEREN
                 Globals.clsMxLogging.UpdateActivityLog(940354, "Enter", Globals.cnsLevelWeight0);
                 if ((m_waveIn == null) || (!InDictation))
                 {
-                    StartDictation(6);
+                    StartDictation((int)Globals.DictationType.Listening);
                 }
 
                 Globals.clsMxLogging.UpdateActivityLog(940337, "Start Recording, Listening Mode", Globals.cnsLevelWeight0);

@@ -656,7 +656,7 @@ namespace RALDEREN
 						var n = packet.Length / 2;
 						var wb = new WaveBuffer(packet);
 						var bBuffer = new short[n];
-						for (var i = 0; i < n; i++) bBuffer[i] = (short)(wb.ShortBuffer[i]);
+						for (var i = 0; i < n; i++) bBuffer[i] = wb.ShortBuffer[i];
 
 						if (bBuffer != null)
 						{
@@ -747,7 +747,7 @@ namespace RALDEREN
                         var n = packet.Length / 2;
                         var wb = new WaveBuffer(packet);
                         var bBuffer = new short[n];
-                        for (var i = 0; i < n; i++) bBuffer[i] = (short)(wb.ShortBuffer[i]);
+                        for (var i = 0; i < n; i++) bBuffer[i] = wb.ShortBuffer[i];
 
                         if (bBuffer != null)
                         {
@@ -995,12 +995,12 @@ namespace RALDEREN
 					}
 					long lngNext = m_vorbis.NextPageOffset;
 
-					// The buffer is sized to the reader's full length, and ltmp is how much was
+					// The buffer is sized to the reader's full length, and intBytesRead is how much was
 					// actually read.
 					byte[] bBuffer = new byte[this.m_intOggBufferLen];
-					int ltmp = this.m_vorbis.Read(bBuffer, 0, bBuffer.Length);
+					int intBytesRead = this.m_vorbis.Read(bBuffer, 0, bBuffer.Length);
 
-					if (ltmp > 0)
+					if (intBytesRead > 0)
 					{
 						try
 						{
@@ -1011,12 +1011,12 @@ namespace RALDEREN
 							clsMxLogging.UpdateActivityLog((int)MessageCode.ContinuousDecodeLoopUnableToGetPos, "Unable to get the updated Last decode position", (short)MessageLevel.Trace_Low, (int)DetailLevel.AudioInfo);
 						}
 
-						// Only the ltmp bytes read are converted from 32-bit to 16-bit samples,
+						// Only the intBytesRead bytes read are converted from 32-bit to 16-bit samples,
 						// halving the size: 8000 bytes in gives 4000 bytes out. The bytes come
 						// from the converting stream, not from msTmp, so the result carries no WAV
 						// header.
-						byte[] outarr = new byte[ltmp];
-						Array.Copy(bBuffer, outarr, ltmp);
+						byte[] outarr = new byte[intBytesRead];
+						Array.Copy(bBuffer, outarr, intBytesRead);
 						MemoryStream mstr = new MemoryStream(outarr);
 						this.m_simplerawstream = new RawSourceWaveStream(mstr, this.m_vorbis.WaveFormat);
 						MemoryStream msTmp = new MemoryStream();

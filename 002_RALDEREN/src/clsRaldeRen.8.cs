@@ -118,7 +118,7 @@ namespace RALDEREN
                             {
                                 // Clear previous byte array
                                 byte[] bytes = m_memWavStream.GetBuffer();
-                                Array.Clear(bytes, 0, (int)bytes.Length);
+                                Array.Clear(bytes, 0, bytes.Length);
 
                                 m_memWavStream.Position = 0;
                                 m_memWavStream.SetLength(0);
@@ -619,7 +619,7 @@ namespace RALDEREN
 
                 // Clear previous byte array
                 byte[] bytes = m_memWavStream.GetBuffer();
-                Array.Clear(bytes, 0, (int)bytes.Length);
+                Array.Clear(bytes, 0, bytes.Length);
 
                 // Reset our main wav stream.
                 m_memWavStream.Position = 0;
@@ -641,7 +641,7 @@ namespace RALDEREN
                 if (m_memTmpOGGStream.Length > 0)
                 {
                     bytes = m_memTmpOGGStream.GetBuffer();
-                    Array.Clear(bytes, 0, (int)bytes.Length);
+                    Array.Clear(bytes, 0, bytes.Length);
                 }
                 m_memTmpOGGStream.SetLength(0);
                 m_memTmpOGGStream = null;
@@ -998,10 +998,10 @@ namespace RALDEREN
                                             }
                                             memTemp.Dispose();
                                             memTemp = null;
-                                            Thread.Sleep(100);
+                                            Thread.Sleep(Globals.ONE_HUNDRED_MILLISECOND);
                                             EncodeOGGFile(Path.Combine(Globals.strStandardModeDictationPath, m_strOutFilename), 
                                                 null, false);
-                                            Thread.Sleep(100);
+                                            Thread.Sleep(Globals.ONE_HUNDRED_MILLISECOND);
                                             try
                                             {
                                                 Int64 lngFinalSize = -1;

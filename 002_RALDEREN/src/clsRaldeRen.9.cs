@@ -114,14 +114,14 @@ namespace RALDEREN
                         m_volumeWaveProvider16.Read(argsWave.Buffer, 0, argsWave.BytesRecorded);
                     }
 
-                    byte[] m_buffer = argsWave.Buffer;
-                    double m_ms = 0;
+                    byte[] bytBuffer = argsWave.Buffer;
+                    double dblSilenceMS = 0;
                     Globals.clsMxLogging.UpdateActivityLog(940308, "Enter", 4);
-                    m_ms = CheckSilence(m_buffer);
+                    dblSilenceMS = CheckSilence(bytBuffer);
 
                     // A zero result or freshly detected sound restarts the count; otherwise
                     // silence accumulates.
-                    if (m_ms == 0)
+                    if (dblSilenceMS == 0)
                     {
                         m_dblTotalMilliseconds = 0;
                     }
@@ -132,7 +132,7 @@ namespace RALDEREN
                     }
                     else
                     {
-                        m_dblTotalMilliseconds += m_ms;
+                        m_dblTotalMilliseconds += dblSilenceMS;
                     }
 
                     // Nothing resets the total after the event. Code 3 is raised again on every
@@ -165,8 +165,8 @@ namespace RALDEREN
                         // A new ACM stream per chunk turns the 16 kHz, 16-bit mono data into 8 kHz
                         // before u-law encoding.
                         var conversionStream = new AcmStream(new WaveFormat(16000, 16, 1), new WaveFormat(8000, 16, 1));
-                        Buffer.BlockCopy(m_buffer, 0, conversionStream.SourceBuffer, 0, m_buffer.Length);
-                        int sourceBytesConverted = conversionStream.Convert(m_buffer.Length, out outBytes);
+                        Buffer.BlockCopy(bytBuffer, 0, conversionStream.SourceBuffer, 0, bytBuffer.Length);
+                        int sourceBytesConverted = conversionStream.Convert(bytBuffer.Length, out outBytes);
 
                         var reduced = new byte[sourceBytesConverted];
 
@@ -176,8 +176,7 @@ namespace RALDEREN
 
                         // Encode the data to u-Law...
 
-                        var aLaw = reduced;
-                        var uLaw = Globals.uLawCodec.Encode(aLaw, 0, aLaw.Length);
+                        var uLaw = Globals.uLawCodec.Encode(reduced, 0, reduced.Length);
 
                         m_memWriter.Write(uLaw, 0, uLaw.Length);
                         m_memWriter.Flush();
@@ -265,26 +264,26 @@ namespace RALDEREN
                         m_volumeWaveProvider16.Read(argsWave.Buffer, 0, argsWave.BytesRecorded); // boost + read
                     }
 
-                    double m_ms = 0;
-                    byte[] m_buffer = argsWave.Buffer;
+                    double dblSilenceMS = 0;
+                    byte[] bytBuffer = argsWave.Buffer;
                     Globals.clsMxLogging.UpdateActivityLog(940468, "Enter: Device state - " + DeviceAudioState, 4);
-                    m_ms = CheckSilence(m_buffer);
+                    dblSilenceMS = CheckSilence(bytBuffer);
 
                     // A zero result from CheckSilence restarts the silence count. Silence counted
                     // at position zero before any sound sets m_blnStartofBuffer, which gates the
                     // initial-silence warnings below.
-                    if (m_ms == 0)
+                    if (dblSilenceMS == 0)
                     {
                         m_dblTotalMilliseconds = 0;
                     }
                     else if (m_intPosition == 0 && !m_blnSoundDetected)
                     {
                         m_blnStartofBuffer = true;
-                        m_dblTotalMilliseconds += m_ms;
+                        m_dblTotalMilliseconds += dblSilenceMS;
                     }
                     else
                     {
-                        m_dblTotalMilliseconds += m_ms;
+                        m_dblTotalMilliseconds += dblSilenceMS;
                     }
 
                     Globals.clsMxLogging.UpdateActivityLog(940473, "Sl Time : " + m_dblTotalMilliseconds + ", Sound: " + m_blnSoundDetected + ", Start of Buffer: " + m_blnStartofBuffer, 4);
@@ -399,48 +398,48 @@ namespace RALDEREN
                     }
 
 
-                    TimeSpan intThisBufferLength;
+                    TimeSpan ttThisBufferLength;
                     if (m_memWriter != null)
                     {
                         // Duration of this chunk from its byte count. At 16 kHz, 16-bit mono the
                         // rate is 32000 bytes per second, so a 3200-byte buffer adds 100 ms.
                         // Without m_memWriter the rate of 16 kHz, 16-bit mono is used instead.
-                        intThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / m_memWriter.WaveFormat.AverageBytesPerSecond);
+                        ttThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / m_memWriter.WaveFormat.AverageBytesPerSecond);
                     }
                     else
                     {
-                        intThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / new WaveFormat(16000, 16, 1).AverageBytesPerSecond);
+                        ttThisBufferLength = TimeSpan.FromSeconds((double)argsWave.Buffer.Length / new WaveFormat(16000, 16, 1).AverageBytesPerSecond);
                     }
 
 
-                    TimeSpan intExistingRecordingLength = new TimeSpan();
-                    double intTotalMilliseconds = 0;
+                    TimeSpan ttExistingRecordingLength = new TimeSpan();
+                    double dblTotalLengthMS = 0;
                     if (m_memRemWriter != null && InsertMode)
                     {
-                        intExistingRecordingLength = TimeSpan.FromSeconds((double)m_memRemWriter.Length / m_memRemWriter.WaveFormat.AverageBytesPerSecond);
+                        ttExistingRecordingLength = TimeSpan.FromSeconds((double)m_memRemWriter.Length / m_memRemWriter.WaveFormat.AverageBytesPerSecond);
                     }
                     else
                     {
-                        intExistingRecordingLength = TimeSpan.FromMilliseconds(0);
+                        ttExistingRecordingLength = TimeSpan.FromMilliseconds(0);
                     }
 
                     if (m_rawSource != null)
                     {
-                        intTotalMilliseconds = m_rawSource.TotalTime.TotalMilliseconds +
-                                               intExistingRecordingLength.TotalMilliseconds +
-                                               intThisBufferLength.TotalMilliseconds;
+                        dblTotalLengthMS = m_rawSource.TotalTime.TotalMilliseconds +
+                                           ttExistingRecordingLength.TotalMilliseconds +
+                                           ttThisBufferLength.TotalMilliseconds;
                     }
 
-                    TimeSpan intTotalLength = TimeSpan.FromMilliseconds(intTotalMilliseconds);
-                    TimeSpan intNewCurrentTime = new TimeSpan();
+                    TimeSpan ttTotalLength = TimeSpan.FromMilliseconds(dblTotalLengthMS);
+                    TimeSpan ttNewCurrentTime = new TimeSpan();
 
                     if (m_rawSource != null)
                     {
-                        intNewCurrentTime = TimeSpan.FromMilliseconds(m_rawSource.CurrentTime.TotalMilliseconds +
-                                                                      intThisBufferLength.TotalMilliseconds);
+                        ttNewCurrentTime = TimeSpan.FromMilliseconds(m_rawSource.CurrentTime.TotalMilliseconds +
+                                                                     ttThisBufferLength.TotalMilliseconds);
                     }
 
-                    TimeSpan intCurrentLength;
+                    TimeSpan ttCurrentLength;
 
                     // Outside insert mode the length is the playback position plus this chunk. In
                     // insert mode it is the whole source plus the existing m_memRemWriter data
@@ -448,11 +447,11 @@ namespace RALDEREN
                     // can trigger.
                     if (!InsertMode)
                     {
-                        intCurrentLength = intNewCurrentTime;
+                        ttCurrentLength = ttNewCurrentTime;
                     }
                     else
                     {
-                        intCurrentLength = intTotalLength;
+                        ttCurrentLength = ttTotalLength;
                     }
 
 
@@ -461,9 +460,9 @@ namespace RALDEREN
                         // Minutes is the minutes component of the TimeSpan, not TotalMinutes. The
                         // notice fires for any chunk whose length lands in the first 100 ms of
                         // minute 25.
-                        if (intCurrentLength.Minutes == 25 &&
-                            intCurrentLength.Seconds < 1 &&
-                            intCurrentLength.Milliseconds <= 100)
+                        if (ttCurrentLength.Minutes == 25 &&
+                            ttCurrentLength.Seconds < 1 &&
+                            ttCurrentLength.Milliseconds <= 100)
                         {
                             Globals.clsMxLogging.UpdateActivityLog(940462, "Standard recording is at 25 minutes: " + m_intLength, 4);
                             RaiseStandardJobLengthNotice(1);
@@ -472,7 +471,7 @@ namespace RALDEREN
                         // m_blnTimeLimitReached latches, so the stop notice is raised once per
                         // recording. The chunk that crosses the limit is still written to the file
                         // below; only its position update is skipped.
-                        if (intCurrentLength.Minutes >= 30 && !m_blnTimeLimitReached)
+                        if (ttCurrentLength.Minutes >= 30 && !m_blnTimeLimitReached)
                         {
                             m_blnTimeLimitReached = true;
                             Globals.clsMxLogging.UpdateActivityLog(940441, "Standard recording is at 30 minutes, stop the recording: " + m_intLength, 4);
@@ -758,7 +757,7 @@ namespace RALDEREN
             AudioEncoderState encoderState;
 
             Random rnd = new Random();
-            int v_serial = rnd.Next();
+            int intSerial = rnd.Next();
 
             int Sample_Rate; float Default_Quality;
 
@@ -782,7 +781,7 @@ namespace RALDEREN
                     Channels = 1,
                     SampleRate = Sample_Rate,
                     BitRate = VorbisBitrates.VariableBitrate(Default_Quality),
-                    Serial = v_serial
+                    Serial = intSerial
                 };
 
 
@@ -1054,15 +1053,15 @@ namespace RALDEREN
                     }
                     IWaveProvider waveProvider = new WdlResamplingSampleProvider(sourceSamples, 16000).ToWaveProvider16();
                     // One second of output per read: 32000 bytes for 16 kHz, 16-bit mono.
-                    var read = new byte[waveProvider.WaveFormat.AverageBytesPerSecond];
+                    var buffer = new byte[waveProvider.WaveFormat.AverageBytesPerSecond];
                     while (true)
                     {
-                        int read2 = waveProvider.Read(read, 0, read.Length);
-                        if (read2 == 0)
+                        int bytesRead = waveProvider.Read(buffer, 0, buffer.Length);
+                        if (bytesRead == 0)
                         {
                             break;
                         }
-                        ms.Write(read, 0, read2);
+                        ms.Write(buffer, 0, bytesRead);
                     }
                     wavbytes = ms.ToArray();
                 }

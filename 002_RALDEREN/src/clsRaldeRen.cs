@@ -276,13 +276,13 @@ namespace RALDEREN
 
                 // A separate test device is opened and closed on m_intInpElementNum, so m_waveIn's
                 // own session is not touched.
-                WaveInEvent m_waveInTest = new WaveInEvent();
-                m_waveInTest.WaveFormat = new WaveFormat(16000, 16, 1);
-                m_waveInTest.DeviceNumber = m_intInpElementNum;
-                m_waveInTest.OpenWaveInDevice();
-                m_waveInTest.CloseWaveInDevice();
+                WaveInEvent waveInTest = new WaveInEvent();
+                waveInTest.WaveFormat = new WaveFormat(16000, 16, 1);
+                waveInTest.DeviceNumber = m_intInpElementNum;
+                waveInTest.OpenWaveInDevice();
+                waveInTest.CloseWaveInDevice();
 
-                if (m_waveInTest.blnOpenSlow)
+                if (waveInTest.blnOpenSlow)
                 {
                     blnSlowOpen = true;
                 }
@@ -299,7 +299,7 @@ namespace RALDEREN
 
                 }
 
-                m_waveInTest.Dispose();
+                waveInTest.Dispose();
 
             }
             catch 
@@ -1352,10 +1352,10 @@ namespace RALDEREN
                     catch (Exception ex)
                     {
                         Globals.clsMxLogging.UpdateActivityLog(940319, "There was a problem during OGG encoder setup", 1, ex, 4);
-                        RaldeRenException main = new RaldeRenException("Exception setting up the OGG encoder", ex);
+                        RaldeRenException aex = new RaldeRenException("Exception setting up the OGG encoder", ex);
                         // Encoder setup errors are raised through RaiseErrorCondition rather than
                         // thrown, and the state still becomes Recording below.
-                        RaiseErrorCondition(main);
+                        RaiseErrorCondition(aex);
                     }
 
                     // NotificationCount is set to a tenth of the sample rate, for example 1600 at

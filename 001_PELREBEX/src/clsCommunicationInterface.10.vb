@@ -38,7 +38,7 @@ Partial Public Class clsCommunicationInterface
 		End If
 
 		Dim strResponse As String
-		Dim h_webResults As HttpWebRequest
+		Dim h_webRequest As HttpWebRequest
 		Dim h_responseData As HttpWebResponse
 		Dim bytLoopCount As Byte = 0
 		Dim rData As SubstitutionReturnInternal
@@ -56,23 +56,23 @@ Partial Public Class clsCommunicationInterface
 
 			Try
 				' The user id is escaped because it forms part of the URL path.
-				h_webResults = DirectCast(HttpWebRequest.Create(m_strServerURL & "/SCVmcServices/rest/accounts/" & Uri.EscapeDataString(m_strUserID) & "/substitutions"), HttpWebRequest)
-				h_webResults.Method = "POST"
+				h_webRequest = DirectCast(HttpWebRequest.Create(m_strServerURL & "/SCVmcServices/rest/accounts/" & Uri.EscapeDataString(m_strUserID) & "/substitutions"), HttpWebRequest)
+				h_webRequest.Method = "POST"
 
 				'Uses username and password to get the authorization.
 				If m_strBearerToken <> "" Then
 					' The bearer form sends the user id and token joined by a colon. It is not
 					' Base64 encoded, unlike the Basic form below.
-					h_webResults.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
+					h_webRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
 				Else
 					' Encoding.ASCII replaces any non-ASCII character in the user id or password
 					' with '?' before encoding.
-					h_webResults.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
+					h_webRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 				End If
 				' The setting is in seconds and Timeout takes milliseconds, so 30 becomes 30000.
-				h_webResults.Timeout = m_shtWebRequestTimeoutSeconds * 1000
-				h_webResults.ContentType = "application/json"
-				h_webResults.Accept = "application/json"
+				h_webRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
+				h_webRequest.ContentType = "application/json"
+				h_webRequest.Accept = "application/json"
 
 				Dim settings = New JsonSerializerSettings()
 				' Null properties are left out of the JSON instead of being sent as null.
@@ -96,7 +96,7 @@ Partial Public Class clsCommunicationInterface
 
 				Dim jsonPost As String = JsonConvert.SerializeObject(clsSubstitutionJSONPost, settings)
 				Dim byteArray As Byte() = Encoding.UTF8.GetBytes(jsonPost)
-				Dim dataStream As Stream = h_webResults.GetRequestStream()
+				Dim dataStream As Stream = h_webRequest.GetRequestStream()
 
 				dataStream.Write(byteArray, 0, byteArray.Length)
 				dataStream.Close()
@@ -104,14 +104,14 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(922182, "Executing POST for substitution add/modify/delete to nVoq", 3, 4)
 
 
-				h_responseData = DirectCast(h_webResults.GetResponse, HttpWebResponse)
+				h_responseData = DirectCast(h_webRequest.GetResponse, HttpWebResponse)
 
 				m_clsMXLogging.UpdateActivityLog(922183, "Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(h_responseData.StatusCode), 3, 4)
 
 
 				' rData starts out as a success, so a non-200 status that does not throw still
 				' returns blnSuccess True with an empty strNoteID.
-				If h_responseData.StatusCode = 200 Then
+				If h_responseData.StatusCode = HttpStatusCode.OK Then
 					Dim reader As StreamReader = New StreamReader(h_responseData.GetResponseStream(), Encoding.UTF8)
 					strResponse = reader.ReadToEnd()
 					reader.Close()
@@ -185,7 +185,7 @@ Partial Public Class clsCommunicationInterface
 
 			Finally
 				h_responseData = Nothing
-				h_webResults = Nothing
+				h_webRequest = Nothing
 			End Try
 		End While
 
@@ -215,7 +215,7 @@ Partial Public Class clsCommunicationInterface
 		End If
 
 		Dim strResponse As String
-		Dim h_webResults As HttpWebRequest
+		Dim h_webRequest As HttpWebRequest
 		Dim h_responseData As HttpWebResponse
 		Dim bytLoopCount As Byte = 0
 		Dim rData As SubstitutionReturnInternal
@@ -231,20 +231,20 @@ Partial Public Class clsCommunicationInterface
 			Try
 				' The user id is not part of this URL. The account is identified only by the
 				' Authorization header.
-				h_webResults = DirectCast(HttpWebRequest.Create(m_strServerURL & "/SCVmcServices/sayItAccountQuickNoteModify"), HttpWebRequest)
-				h_webResults.Method = "POST"
+				h_webRequest = DirectCast(HttpWebRequest.Create(m_strServerURL & "/SCVmcServices/sayItAccountQuickNoteModify"), HttpWebRequest)
+				h_webRequest.Method = "POST"
 
 				'Uses username and password to get the authorization.
 				If m_strBearerToken <> "" Then
-					h_webResults.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
+					h_webRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
 				Else
-					h_webResults.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
+					h_webRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 				End If
-				h_webResults.ContentType = "text/xml"
-				h_webResults.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+				h_webRequest.ContentType = "text/xml"
+				h_webRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
 				Dim byteArray As Byte() = Encoding.UTF8.GetBytes(v_strXMLPost)
-				Dim dataStream As Stream = h_webResults.GetRequestStream()
+				Dim dataStream As Stream = h_webRequest.GetRequestStream()
 
 				dataStream.Write(byteArray, 0, byteArray.Length)
 				dataStream.Close()
@@ -252,12 +252,12 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(920385, "Executing POST for substitutions add/modify/delete to nVoq", 3, 4)
 
 
-				h_responseData = DirectCast(h_webResults.GetResponse, HttpWebResponse)
+				h_responseData = DirectCast(h_webRequest.GetResponse, HttpWebResponse)
 
 				m_clsMXLogging.UpdateActivityLog(920386, "Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(h_responseData.StatusCode), 3, 4)
 
 
-				If h_responseData.StatusCode = 200 Then
+				If h_responseData.StatusCode = HttpStatusCode.OK Then
 					Dim reader As StreamReader = New StreamReader(h_responseData.GetResponseStream(), Encoding.UTF8)
 					strResponse = reader.ReadToEnd()
 					reader.Close()
@@ -320,7 +320,7 @@ Partial Public Class clsCommunicationInterface
 
 			Finally
 				h_responseData = Nothing
-				h_webResults = Nothing
+				h_webRequest = Nothing
 			End Try
 		End While
 

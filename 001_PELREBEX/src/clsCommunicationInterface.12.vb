@@ -135,8 +135,7 @@ Partial Public Class clsCommunicationInterface
                         Else
 
                             If objMatch.Index > 0 Then
-                                Dim bMash As Boolean = False
-                                'EP-5414
+                                Dim bAfterAbbreviation As Boolean = False
                                 If v_strTranscribedText.Substring(0, objMatch.Index - 1).Length > 3 Then
                                     ' The four characters before the match are tested for a
                                     ' dotted abbreviation such as "p.m." so that its period is
@@ -147,10 +146,10 @@ Partial Public Class clsCommunicationInterface
                                     ' index of at least 5, so matches nearer the start skip
                                     ' this check.
                                     If Regex.IsMatch(v_strTranscribedText.Substring(objMatch.Index - 4, 4), "[a-zA-Z]\.[a-zA-Z]\.") Then
-                                        bMash = True
+                                        bAfterAbbreviation = True
                                     End If
                                 End If
-                                If bMash = False Then 'EP-5414
+                                If bAfterAbbreviation = False Then
                                     ' is first thing in the string or does it start with a space or a dot followed by a space
                                     If (v_strTranscribedText.Substring(objMatch.Index - 1, 1).EndsWith(".") Or v_strTranscribedText.Substring(objMatch.Index - 1, 1).EndsWith(vbLf) Or v_strTranscribedText.Substring(objMatch.Index - 1, 1).EndsWith(vbCrLf)) Or strMatch.StartsWith(vbLf) Or strMatch.StartsWith(vbCrLf) Or strMatch.StartsWith(vbCr) Then
                                         If strMatch.StartsWith(" ") Or strMatch.StartsWith(vbCrLf) Or strMatch.StartsWith(vbLf) Or strMatch.StartsWith(vbCr) Then
@@ -179,17 +178,16 @@ Partial Public Class clsCommunicationInterface
                             ' If the field is Nothing this throws, and the catch returns the
                             ' original text.
                             If objMatch.Index = 0 And m_strLastDroppedTextContext.Length > 0 Then
-                                ' EP-5322 start - are first thing of this dropped text, so look to last dropped text context?
-                                Dim bMash As Boolean = False
-                                'EP-5414
+                                ' are first thing of this dropped text, so look to last dropped text context?
+                                Dim bAfterAbbreviation As Boolean = False
                                 If m_strLastDroppedTextContext.Length > 3 Then
                                     ' This is the same abbreviation test, applied to the last
                                     ' four characters of the previous dictation's text.
                                     If Regex.IsMatch(m_strLastDroppedTextContext.Substring(m_strLastDroppedTextContext.Length - 4, 4), "[a-zA-Z]\.[a-zA-Z]\.") Then
-                                        bMash = True
+                                        bAfterAbbreviation = True
                                     End If
                                 End If
-                                If bMash = False Then 'EP-5414
+                                If bAfterAbbreviation = False Then
                                     ' This is the same sentence-start test, made against the
                                     ' end of the previous dictation's text because the match
                                     ' opens the current text.

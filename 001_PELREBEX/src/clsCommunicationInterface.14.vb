@@ -857,7 +857,6 @@ Partial Public Class clsCommunicationInterface
 
             End If
 
-            'TASK_2465
             'If the last dropped text ends with paragraph, add a space at the beginning of the text if there is none
 
             If m_strLastDroppedTextContext.ToLower().EndsWith("paragraph") Then
@@ -925,8 +924,7 @@ Partial Public Class clsCommunicationInterface
 
             'This function handles the special case of trailing and leading paragraphs
             'For paragraph command
-            'TASK_2465
-            Dim strPattern As String = "(Colon|colon|Period|period|Paragraph|paragraph)\s([a-z])"          'TASK_2796
+            Dim strPattern As String = "(Colon|colon|Period|period|Paragraph|paragraph)\s([a-z])"
 
             ' The matches come from the string as it was when Matches was called. Reassigning the
             ' text inside the loop does not change which matches are visited.

@@ -28,7 +28,6 @@ Partial Public Class clsCommunicationInterface
     ''' <param name="v_blnUseRegEx">True to also apply the script substitutions.</param>
 
     Private Function ApplyConfigurableSubs(ByVal v_strSubstitutedText As String, ByVal v_blnUseRegEx As Boolean) As String
-        Dim strSubbedText As String
 
         Dim strOriginalText As String
         strOriginalText = v_strSubstitutedText
@@ -130,8 +129,7 @@ Partial Public Class clsCommunicationInterface
         End If
 
 
-        strSubbedText = v_strSubstitutedText
-        Return strSubbedText
+        Return v_strSubstitutedText
 
     End Function
 
@@ -296,13 +294,13 @@ Partial Public Class clsCommunicationInterface
             Next
 
             'compose the return
-            Dim strResponse As New clsCommunicationInterface.EnumerationReturnValues
-            strResponse.strText = strTextToProcess
+            Dim objReturnValue As New clsCommunicationInterface.EnumerationReturnValues
+            objReturnValue.strText = strTextToProcess
             ' The caller removes this many characters of already written text before inserting
             ' strText.
-            strResponse.shtCharactersToBackSpace = shtNumberOfCharactersToBackspace
+            objReturnValue.shtCharactersToBackSpace = shtNumberOfCharactersToBackspace
             m_clsMXLogging.UpdateActivityLog(921584, "Exit", 3)
-            Return strResponse
+            Return objReturnValue
         Catch ex As Exception
             m_clsMXLogging.UpdateActivityLog(921585, "Error occurred processing letter enumerations. " + ex.Message.ToString, 1, ex)
             m_clsMXLogging.UpdateActivityLog(921586, "Exit", 3)

@@ -64,7 +64,6 @@ Partial Public Class clsCommunicationInterface
                 v_strTranscribedText = ""
             End If
 
-            'BKM 9349
             If m_strLastDroppedTextContext = "" Or m_strLastDroppedTextContext.EndsWith(vbLf) Or m_strLastDroppedTextContext.EndsWith(vbCr) Or m_strLastDroppedTextContext.EndsWith(vbCrLf) Or strDroppedTextWithSeparator.StartsWith(vbLf) Then
 
                 ' A "1. " at the start of a fresh line or paragraph is turned into "#1" so the "#"
@@ -115,15 +114,14 @@ Partial Public Class clsCommunicationInterface
 
             strDroppedTextWithSeparator = rgNewLineSeparator.Replace(strDroppedTextWithSeparator, vbLf & "number ")
 
-            'BKM 9964
-            Dim blnHasColon As Boolean
+            Dim blnKeepHashSign As Boolean
 
             ' At the very start of a fresh context, "# " or "#<digit>" becomes "number". A "#"
             ' followed by an ASCII letter or by another "#" is left in place.
             If m_strLastDroppedTextContext = "" And strDroppedTextWithSeparator.StartsWith("#") Then
 
                 strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "# ", "number ", , 1, CompareMethod.Text)
-                blnHasColon = False
+                blnKeepHashSign = False
 
                 If strDroppedTextWithSeparator.Length > 1 Then
 
@@ -131,13 +129,13 @@ Partial Public Class clsCommunicationInterface
                     ' uppercase letter, or lowercase letter, or "#".
                     If Asc(strDroppedTextWithSeparator.Substring(1, 1)) >= 65 And Asc(strDroppedTextWithSeparator.Substring(1, 1)) <= 90 Or Asc(strDroppedTextWithSeparator.Substring(1, 1)) >= 97 And Asc(strDroppedTextWithSeparator.Substring(1, 1)) <= 122 Or strDroppedTextWithSeparator.Substring(1, 1) = "#" Then
 
-                        blnHasColon = True
+                        blnKeepHashSign = True
 
                     End If
 
                 End If
 
-                If blnHasColon = False Then
+                If blnKeepHashSign = False Then
 
                     strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "#", "number ", , 1, CompareMethod.Text)
 
@@ -408,7 +406,6 @@ Partial Public Class clsCommunicationInterface
 
                 End If
 
-                'BKM 9964
                 shtCharactersToBackSpace = 4
 
             ElseIf m_strLastDroppedTextContext.ToLower.EndsWith("number") And strDroppedTextWithSeparator.Trim.ToLower.StartsWith("next") Then
@@ -425,10 +422,7 @@ Partial Public Class clsCommunicationInterface
 
                 End If
 
-                'BKM 9964
                 shtCharactersToBackSpace = 6
-
-                'BKM 9756
 
             ElseIf m_strLastDroppedTextContext.ToLower.EndsWith("next ") And strDroppedTextWithSeparator.Trim.ToLower.StartsWith("number") Then
 
@@ -634,12 +628,10 @@ Partial Public Class clsCommunicationInterface
                 strDroppedTextWithSeparator = strDroppedTextWithSeparator.Insert(0, "number ")
                 v_strTranscribedText = v_strTranscribedText.Insert(0, "number ")
 
-                'BKM 9756
                 shtCharactersToBackSpace = 6
 
             End If
 
-            'BKM 9320
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number too", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number for", "new line number four", , 1, CompareMethod.Text)
@@ -678,7 +670,6 @@ Partial Public Class clsCommunicationInterface
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "Number too", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "Number for", "new line number four", , 1, CompareMethod.Text)
 
-            'BKM 9320
             v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "# ", vbCr & "number ", , 1, CompareMethod.Text)
             ' These repeat, on the scanned copy, the "#" rewrites already made to the returned
             ' string, so the two stay aligned.
@@ -691,19 +682,19 @@ Partial Public Class clsCommunicationInterface
             If m_strLastDroppedTextContext = "" And v_strTranscribedText.StartsWith("#") Then
 
                 v_strTranscribedText = Replace(v_strTranscribedText, "# ", "number ", , 1, CompareMethod.Text)
-                blnHasColon = False
+                blnKeepHashSign = False
 
                 If v_strTranscribedText.Length > 1 Then
 
                     If Asc(v_strTranscribedText.Substring(1, 1)) >= 65 And Asc(v_strTranscribedText.Substring(1, 1)) <= 90 Or Asc(v_strTranscribedText.Substring(1, 1)) >= 97 And Asc(v_strTranscribedText.Substring(1, 1)) <= 122 Or v_strTranscribedText.Substring(1, 1) = "#" Then
 
-                        blnHasColon = True
+                        blnKeepHashSign = True
 
                     End If
 
                 End If
 
-                If blnHasColon = False Then
+                If blnKeepHashSign = False Then
 
                     v_strTranscribedText = Replace(v_strTranscribedText, "#", "number ", , 1, CompareMethod.Text)
 
@@ -760,11 +751,11 @@ Partial Public Class clsCommunicationInterface
                 ' This matches a "number" or "#" cue that is not already introduced by a line or
                 ' paragraph cue; those are left to strSimpleReplacement. With auto-numbering after
                 ' a period, a cue may also follow ". ", "? ", "! " or ": ".
-                strEnumeration = "((((?<!\n|\r|new\sline\s|new\sparagraph\s|paragraph\s|tylenol\s)))((\.\s(number|#)|\?\s(number|#)|\!\s(number|#)|\:\s(number|#)|(number|#))\s*(" + strNumbersFromLastDroppedText + strEnglishWordsFromLastDroppedText + strPeriodEndingAllowances + ")(\.\s|\s|\.)(\s[a-zA-Z]?)?))" 'BKM 7335
+                strEnumeration = "((((?<!\n|\r|new\sline\s|new\sparagraph\s|paragraph\s|tylenol\s)))((\.\s(number|#)|\?\s(number|#)|\!\s(number|#)|\:\s(number|#)|(number|#))\s*(" + strNumbersFromLastDroppedText + strEnglishWordsFromLastDroppedText + strPeriodEndingAllowances + ")(\.\s|\s|\.)(\s[a-zA-Z]?)?))"
 
             Else
 
-                strEnumeration = "((((?<!\n|\r|new\sline\s|new\sparagraph\s|paragraph\s|tylenol\s)))(((number|#))\s*(" + strNumbersFromLastDroppedText + strEnglishWordsFromLastDroppedText + strPeriodEndingAllowances + ")(\.\s|\s|\.)(\s[a-zA-Z]?)?))" 'BKM 7335
+                strEnumeration = "((((?<!\n|\r|new\sline\s|new\sparagraph\s|paragraph\s|tylenol\s)))(((number|#))\s*(" + strNumbersFromLastDroppedText + strEnglishWordsFromLastDroppedText + strPeriodEndingAllowances + ")(\.\s|\s|\.)(\s[a-zA-Z]?)?))"
 
             End If
 
@@ -797,7 +788,7 @@ Partial Public Class clsCommunicationInterface
 
                     ' With auto-numbering after a period turned off, a cue right after sentence
                     ' punctuation is left as dictated text.
-                    If m_blnAutoNumberedListAfterPeriod = False And Not v_strTranscribedText.StartsWith(vbLf) And (m_strLastDroppedTextContext.Trim.EndsWith(".") Or m_strLastDroppedTextContext.Trim.EndsWith(". Number") Or m_strLastDroppedTextContext.Trim.EndsWith(". #") Or m_strLastDroppedTextContext.Trim.EndsWith("!") Or m_strLastDroppedTextContext.Trim.EndsWith("! Number") Or m_strLastDroppedTextContext.Trim.EndsWith("! #") Or m_strLastDroppedTextContext.Trim.EndsWith("?") Or m_strLastDroppedTextContext.Trim.EndsWith("? Number") Or m_strLastDroppedTextContext.Trim.EndsWith("? #") Or m_strLastDroppedTextContext.Trim.EndsWith(":") Or m_strLastDroppedTextContext.Trim.EndsWith(": Number") Or m_strLastDroppedTextContext.Trim.EndsWith(": #")) Then 'BKM 9320
+                    If m_blnAutoNumberedListAfterPeriod = False And Not v_strTranscribedText.StartsWith(vbLf) And (m_strLastDroppedTextContext.Trim.EndsWith(".") Or m_strLastDroppedTextContext.Trim.EndsWith(". Number") Or m_strLastDroppedTextContext.Trim.EndsWith(". #") Or m_strLastDroppedTextContext.Trim.EndsWith("!") Or m_strLastDroppedTextContext.Trim.EndsWith("! Number") Or m_strLastDroppedTextContext.Trim.EndsWith("! #") Or m_strLastDroppedTextContext.Trim.EndsWith("?") Or m_strLastDroppedTextContext.Trim.EndsWith("? Number") Or m_strLastDroppedTextContext.Trim.EndsWith("? #") Or m_strLastDroppedTextContext.Trim.EndsWith(":") Or m_strLastDroppedTextContext.Trim.EndsWith(": Number") Or m_strLastDroppedTextContext.Trim.EndsWith(": #")) Then
 
 
                     Else
@@ -817,7 +808,7 @@ Partial Public Class clsCommunicationInterface
 
                         End If
 
-                        If m_strLastDroppedTextContext.Trim(New Char() {" "c}).EndsWith(vbLf & "Number") Or m_strLastDroppedTextContext.Trim(New Char() {" "c}).EndsWith(vbLf & "#") Then blnIsNewParagraph = True 'BKM 9320
+                        If m_strLastDroppedTextContext.Trim(New Char() {" "c}).EndsWith(vbLf & "Number") Or m_strLastDroppedTextContext.Trim(New Char() {" "c}).EndsWith(vbLf & "#") Then blnIsNewParagraph = True
 
                         ' The "new line " prefix hands the cue to strSimpleReplacement below.
                         ' Unlike the scanned copy, every occurrence is replaced here, not just the
@@ -860,7 +851,6 @@ Partial Public Class clsCommunicationInterface
 
             Next
 
-            'BKM 9320
             If m_strLastDroppedTextContext.EndsWith(vbCr) Or m_strLastDroppedTextContext.EndsWith(vbLf) Or m_strLastDroppedTextContext.EndsWith(vbCrLf) Then
 
                 For shtCount = 0 To strNumbers.Count - 1
@@ -951,7 +941,6 @@ Partial Public Class clsCommunicationInterface
 
                 Next
 
-                'BKM 10155
                 If blnIsNewParagraph = False And m_strLastDroppedTextContext.EndsWith(vbLf) = False And m_strLastDroppedTextContext.EndsWith(vbCr) = False And m_strLastDroppedTextContext.EndsWith(vbCrLf) = False Then
 
                     ' "new paragraph " must be replaced before "paragraph ". Otherwise the shorter
@@ -972,7 +961,7 @@ Partial Public Class clsCommunicationInterface
 
                 Else
 
-                    If shtNumberOfMatches > 0 And Not blnIsNewParagraph Then 'BKM 10155
+                    If shtNumberOfMatches > 0 And Not blnIsNewParagraph Then
 
                         strCurrentMatch = strCurrentMatch.Replace("new paragraph ", vbCr) 'Replace the "new paragraph" with the line break.
 
@@ -980,7 +969,6 @@ Partial Public Class clsCommunicationInterface
 
                         strCurrentMatch = strCurrentMatch.Replace("paragraph ", vbCr) 'Replace the "paragraph" with the line break.
 
-                        'BKM 9756
                     ElseIf shtNumberOfMatches > 0 And m_strLastDroppedTextContext.ToLower.EndsWith("number") And shtCharactersToBackSpace > 0 Then
 
                         ' If the previous chunk ended in "number" and characters are being erased,
@@ -1008,7 +996,6 @@ Partial Public Class clsCommunicationInterface
 
                 End If
 
-                'BKM 10013
                 If strCurrentMatch.StartsWith("next number") = False And strCurrentMatch.StartsWith("number next") = False And strCurrentMatch.StartsWith("Next number") = False And strCurrentMatch.StartsWith("Number next") = False Then
 
                     ' "number" is kept in next-number cues because the group 10 test below looks
@@ -1033,7 +1020,6 @@ Partial Public Class clsCommunicationInterface
 
                         If strNumbers(shtCount) = CurrentMatch.Groups(6).ToString Then
 
-                            'BKM 9527
                             strCurrentMatch = strCurrentMatch.Replace(strNumbers(shtCount), strNumbers(shtCount) & ".  ")
                             strCurrentMatch = strCurrentMatch.Replace(" " & strNumbers(shtCount), strNumbers(shtCount))
                             strCurrentMatch = strCurrentMatch.Replace(strNumbers(shtCount) & ".   ", strNumbers(shtCount) & ".  ")
@@ -1042,7 +1028,6 @@ Partial Public Class clsCommunicationInterface
 
                         ElseIf strEnglishWords(shtCount) = CurrentMatch.Groups(6).ToString Then
 
-                            'BKM 9527
                             strCurrentMatch = strCurrentMatch.Replace(strEnglishWords(shtCount), strNumbers(shtCount) & ".  ")
                             strCurrentMatch = strCurrentMatch.Replace(" " & strNumbers(shtCount), strNumbers(shtCount))
                             strCurrentMatch = strCurrentMatch.Replace(strNumbers(shtCount) & ".   ", strNumbers(shtCount) & ".  ")
@@ -1108,8 +1093,6 @@ Partial Public Class clsCommunicationInterface
 
                 End If
 
-                'BKM 5740
-
                 strCurrentMatch = strCurrentMatch.Replace(strCurrentMatch.Substring(strCurrentMatch.Length - 1), strCurrentMatch.Substring(strCurrentMatch.Length - 1).ToUpper())
 
                 strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, CurrentMatch.Value.ToString, strCurrentMatch, , 1, CompareMethod.Binary)
@@ -1118,7 +1101,6 @@ Partial Public Class clsCommunicationInterface
 
             If strDroppedTextWithSeparator.StartsWith("new paragraph") Then strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new paragraph ", "", , 1, CompareMethod.Binary)
 
-            'BKM 7707 08/08/2017
             If blnIsNewPara = True And strDroppedTextWithSeparator.StartsWith(vbCr & "1.  ") Then strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr, "", , 1, CompareMethod.Binary)
 
             ' This removes the separator space added at the start. Text that ends in a bare marker
@@ -1162,7 +1144,6 @@ Partial Public Class clsCommunicationInterface
 
             End If
 
-            'BKM 5840
             If strDroppedTextWithSeparator.StartsWith(" new line ") Or strDroppedTextWithSeparator.StartsWith("new line ") Or strDroppedTextWithSeparator = "new line" Or strDroppedTextWithSeparator.StartsWith("next line ") Or strDroppedTextWithSeparator = "next line" Then
 
                 ' A leading "new line" or "next line" with no number after it is not matched by
@@ -1251,9 +1232,9 @@ Partial Public Class clsCommunicationInterface
 
                 If Not (strOriginalText.StartsWith(vbLf) Or strOriginalText.StartsWith(vbCrLf) Or strOriginalText.StartsWith("new line") Or strOriginalText.StartsWith("New line")) Then
 
-                    strDroppedTextWithSeparator = strDroppedTextWithSeparator.TrimStart(New Char() {Chr(13)}) 'BKM 9320
+                    strDroppedTextWithSeparator = strDroppedTextWithSeparator.TrimStart(New Char() {Chr(13)})
 
-                    strDroppedTextWithSeparator = strDroppedTextWithSeparator.TrimStart(New Char() {Chr(10)}) 'BKM 9320
+                    strDroppedTextWithSeparator = strDroppedTextWithSeparator.TrimStart(New Char() {Chr(10)})
 
                 End If
 

@@ -197,7 +197,7 @@ Partial Public Class clsCommunicationInterface
             System.Net.ServicePointManager.Expect100Continue = True
 
             ' Add a connection limit of 40 (avoids timeouts in high volume environments)
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertificates
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
             ' Only TLS 1.2 is offered, so a server that cannot negotiate TLS 1.2 fails every
             ' request with a WebException.
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -282,10 +282,10 @@ Partial Public Class clsCommunicationInterface
     End Function
 
     ''' <summary>
-    ''' Despite the name, this returns True only when the certificate raised no policy errors. A
-    ''' name mismatch or chain error rejects the connection.
+    ''' This returns True only when the certificate raised no policy errors. A name mismatch or
+    ''' chain error rejects the connection.
     ''' </summary>
-    Private Function AcceptAllCertificates(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate,
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate,
                         ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
@@ -297,17 +297,17 @@ Partial Public Class clsCommunicationInterface
     Public Function Authenticate(ByVal v_strUserID As String, ByVal v_strPassword As String) As Boolean
         ' All properties are set before the thread starts, so DoProcess sees the user ID and
         ' password without further synchronization.
-        Dim _Authenticated As New clsAuthenticate
-        _Authenticated.CommunicationInterface = Me
-        _Authenticated.UserID = v_strUserID
-        _Authenticated.Password = v_strPassword
+        Dim objAuthenticate As New clsAuthenticate
+        objAuthenticate.CommunicationInterface = Me
+        objAuthenticate.UserID = v_strUserID
+        objAuthenticate.Password = v_strPassword
 
         m_clsMXLogging.UpdateActivityLog(920104, "Enter", clsLogging.LoggingLevel.Timing, clsLogging.LoggingSubLevel.One)
 
         Try
             'Start the thread
             '-----------------
-            Dim thdMessage As New System.Threading.Thread(AddressOf _Authenticated.DoProcess)
+            Dim thdMessage As New System.Threading.Thread(AddressOf objAuthenticate.DoProcess)
             thdMessage.Start()
             m_clsMXLogging.UpdateActivityLog(920105, "Exit", clsLogging.LoggingLevel.Timing, clsLogging.LoggingSubLevel.One)
             ' True means only that the thread started. The credential result is not reported
@@ -359,7 +359,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' Short seconds times Integer gives milliseconds. The default 15 becomes 15000,
                 ' and even 32767 fits in an Integer.
-                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 httpWebRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(921589, "Executing Get For login To nVoq", clsLogging.LoggingLevel.Timing, clsLogging.LoggingSubLevel.One)

@@ -43,7 +43,7 @@ Partial Public Class clsCommunicationInterface
             ' uses the current password; the new one goes only in the body.
             clsAuthenticationWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(v_strUserID.ToLower & ":" & v_strCurrentPassword)))
             ' Seconds are converted to milliseconds, so 30 becomes 30000.
-            clsAuthenticationWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            clsAuthenticationWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
             clsAuthenticationWebRequest.Accept = "application/json"
             clsAuthenticationWebRequest.ContentType = "application/json"
 
@@ -192,7 +192,7 @@ Partial Public Class clsCommunicationInterface
             clsResetUsernameRequest.Method = "POST"
             clsResetUsernameRequest.ContentType = "application/x-www-form-urlencoded"
             clsResetUsernameRequest.Accept = "text/plain"
-            clsResetUsernameRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            clsResetUsernameRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             'Create parameter dictionary
             dicParameters.Clear()
@@ -295,7 +295,7 @@ Partial Public Class clsCommunicationInterface
          Else
             clsHttpWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
          End If
-         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
          clsHttpWebRequest.Accept = "application/json"
 
          clsHttpWebRespose = clsHttpWebRequest.GetResponse()
@@ -370,7 +370,7 @@ Partial Public Class clsCommunicationInterface
          Else
             clsHttpWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
          End If
-         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
          clsHttpWebRequest.Accept = "application/json"
 
          clsHttpWebRespose = clsHttpWebRequest.GetResponse()
@@ -448,7 +448,7 @@ Partial Public Class clsCommunicationInterface
          End If
          ' The full account list gets six times the normal timeout, so 30 s becomes 180000 ms.
          ' Even the largest Short, 32767, gives about 196 million ms, within Integer range.
-         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
          clsHttpWebRequest.Accept = "application/json"
 
          m_clsMXLogging.UpdateActivityLog(921679, "Executing GET for organization shortcuts from nVoq", 3, 4)
@@ -525,7 +525,7 @@ Partial Public Class clsCommunicationInterface
          End If
 
          clsHttpWebRequest.Accept = "application/json"
-         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+         clsHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
          m_clsMXLogging.UpdateActivityLog(921238, "Retrieving settings for '" & v_strUserID & "'", 3, 4)
          clsHttpWebRespose = clsHttpWebRequest.GetResponse()

@@ -57,7 +57,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 objWebRequest.ContentType = "application/json"
                 ' The timeout is in milliseconds; for example, a 30 second setting gives 30000.
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 'Loop through the in-memory dictionary of settings and form the JSON data
                 'which will be used to update the properties both in-memory and on the server
@@ -209,7 +209,7 @@ Partial Public Class clsCommunicationInterface
                     objWebRequest.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 objWebRequest.ContentType = "application/json"
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 m_clsMXLogging.UpdateActivityLog(921060, "Save settings for user '" & v_strUserID & "'", 3, 4)
                 If v_dicData Is Nothing OrElse v_dicData.Count = 0 Then
@@ -331,7 +331,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebRequest.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objWebRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(922166, "Executing GET for loading settings from nVoq", 3, 4)

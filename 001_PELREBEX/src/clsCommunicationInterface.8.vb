@@ -92,7 +92,7 @@ Partial Public Class clsCommunicationInterface
                 objHttpWebRequest.ContentType = "application/json"
                 ' The timeout is in milliseconds, so 30 seconds becomes 30000. The Int16 is
                 ' widened to Integer, so even the largest Int16 value does not overflow.
-                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 'loop through settings dictionary to retrieve only settings that need to be saved
                 dicConvertedSettings = m_dicSettings.ToDictionary(Function(k) k.Key, Function(v) v.Value)
@@ -266,7 +266,7 @@ Partial Public Class clsCommunicationInterface
             ' This header is only a request preference. The result is still judged by searching
             ' the body text.
             objHttpWebRequest.Accept = "plain/text"
-            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             m_clsMXLogging.UpdateActivityLog(922284, "Deleted specific user property for " + v_strSettingName, MXLOGGING.enumLogLevel.DiagnosticInfo) 'Deleted specific user property for
 
@@ -501,7 +501,7 @@ Partial Public Class clsCommunicationInterface
             End If
 
             objHttpWebRequest.Accept = "plain/text"
-            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             m_clsMXLogging.UpdateActivityLog(921891, "Deleted specific organization property for " + v_strPropertyName, MXLOGGING.enumLogLevel.DiagnosticInfo) 'Deleted specific organization property for
 
@@ -586,7 +586,7 @@ Partial Public Class clsCommunicationInterface
                 objHttpWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
             End If
 
-            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
             objHttpWebRequest.Accept = "application/json"
 
             m_clsMXLogging.UpdateActivityLog(921314, "Retrieve Organization properties for " + v_groupID, MXLOGGING.enumLogLevel.DiagnosticInfo) 'Retrieve Organization properties for 
@@ -675,7 +675,7 @@ Partial Public Class clsCommunicationInterface
             End If
 
             objHttpWebRequest.Accept = "application/json"
-            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             m_clsMXLogging.UpdateActivityLog(921317, "Retrieve specific organization property for " + v_propertyName, MXLOGGING.enumLogLevel.DiagnosticInfo) 'Retrieve specific organization property for 
 

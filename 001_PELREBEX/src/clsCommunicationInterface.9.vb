@@ -67,7 +67,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 objWebRequest.ContentType = "application/json"
                 'Set the time out value so web call does not hang
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 'Build data to save
                 m_clsMXLogging.UpdateActivityLog(921324, "Building data for saving.", 3)
@@ -446,7 +446,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebRequest.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID + ":" + m_strPassword)))
                 End If
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 objWebRequest.Accept = "application/json"
 

@@ -185,7 +185,7 @@ Partial Public Class clsCommunicationInterface
 
         Dim l_clsFileEncryptorDecryptor As clsFileEncryptorDecryptor
         Dim l_clsBatchDictation As clsBatchDictation
-        Dim l_byteTempAudioFileContents() As Byte
+        Dim l_byteDataFileContents() As Byte
         Dim l_srtStreamReader As StreamReader
         Dim l_strUserIDOR As String
         Dim l_strDictationListFileName As String
@@ -195,7 +195,7 @@ Partial Public Class clsCommunicationInterface
         Dim l_strDictationClientSoftwareVersion As String
 
         Dim l_astrDictations() As String
-        Dim l_blnOdataPairFound As Boolean
+        Dim l_blnWavPairFound As Boolean
         Dim l_blnDictationFileFound As Boolean
         Dim i As Integer
         Dim j As Integer
@@ -216,15 +216,15 @@ Partial Public Class clsCommunicationInterface
                     Dim l_strDictationID As String = Path.GetFileNameWithoutExtension(l_astrDictations(i))
                     ' For "X.dat.encrypted" the ID is "X.dat", from which the ".wav" and ".ogg"
                     ' names below are built.
-                    l_blnOdataPairFound = False
+                    l_blnWavPairFound = False
                     For j = 0 To l_astrDictations.Count - 1
                         ' A data file with a ".wav" partner is left untouched.
                         If l_astrDictations(j).Contains(l_strDictationID.Replace(".dat", ".wav")) Then
-                            l_blnOdataPairFound = True
+                            l_blnWavPairFound = True
                             Exit For
                         End If
                     Next
-                    If l_blnOdataPairFound Then
+                    If l_blnWavPairFound Then
                         'Continue on to the next file.
                         Continue For
                     Else
@@ -254,8 +254,8 @@ Partial Public Class clsCommunicationInterface
                             'Recover the batch dictation if applicable.
                             l_clsFileEncryptorDecryptor = New clsFileEncryptorDecryptor(m_clsMXLogging)
                             l_clsFileEncryptorDecryptor.Initialize()
-                            l_byteTempAudioFileContents = l_clsFileEncryptorDecryptor.DecryptToByteArray(l_astrDictations(i), False)
-                            l_srtStreamReader = New StreamReader(New MemoryStream(l_byteTempAudioFileContents))
+                            l_byteDataFileContents = l_clsFileEncryptorDecryptor.DecryptToByteArray(l_astrDictations(i), False)
+                            l_srtStreamReader = New StreamReader(New MemoryStream(l_byteDataFileContents))
                             ' The decrypted data file holds six lines in this fixed order. A
                             ' shorter file yields Nothing for the missing lines.
                             l_strUserIDOR = l_srtStreamReader.ReadLine()
@@ -362,7 +362,7 @@ Partial Public Class clsCommunicationInterface
                     l_objRetrievalRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
                 End If
                 ' Converts seconds to milliseconds, so 30 becomes 30000.
-                l_objRetrievalRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                l_objRetrievalRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 l_objRetrievalRequest.ContentType = "text/plain"
                 l_byteJobSubstitutedText = System.Text.Encoding.UTF8.GetBytes(v_strSubstitutedText)
                 l_objRequestStream = l_objRetrievalRequest.GetRequestStream
@@ -739,7 +739,6 @@ Partial Public Class clsCommunicationInterface
                     'If the open bracket command "[" was at the beginning of a paragraph (at index 0), the empty string segment
                     'was not added to the transcribed text segments array. 
                     'Even though it is a blank segment, it is needed to add it so the dropped text code will be run. Missing the dropped text code can cause a drop of words. 
-                    'Fix for TFS  44266 and associated INC0050818 defect.
                     m_lstTranscribedTextSegments.Add(l_strPreSegment)
                     m_lstTranscribedTextSegments.Add(l_strClosestCommand)
                 Else

@@ -554,7 +554,7 @@ Partial Public Class clsCommunicationInterface
                 ' 1808 bytes. Because the test is strictly less-than, a file of exactly 8192 bytes
                 ' gives two chunks of 4096 and never an empty final chunk.
                 ReDim bytsAudioChunk(CInt(lngAudioChunkSizeBytes - 1))
-                Array.Copy(bytsAudioFile, CLng(lngPosition), bytsAudioChunk, 0, CLng(bytsAudioChunk.Length))
+                Array.Copy(bytsAudioFile, lngPosition, bytsAudioChunk, 0, CLng(bytsAudioChunk.Length))
                 'increment the position
                 lngPosition = lngPosition + lngAudioChunkSizeBytes
 
@@ -610,7 +610,7 @@ Partial Public Class clsCommunicationInterface
             objHTTPRequest.ContentType = "application/octet-stream"
             ' The timeout is in milliseconds, so the seconds value is multiplied by 1000. The
             ' Short maximum gives 32767000, which fits an Integer.
-            objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             'set the length of the audio chunk
             objHTTPRequest.ContentLength = bytsAudioChunk.Length
@@ -656,7 +656,7 @@ Partial Public Class clsCommunicationInterface
                 ' After a one-second pause, the main instance is marked done exactly once. The
                 ' FinishedChunkingAudio check stops a second marking.
                 If m_clsRealTimeDictationInstanceOne.InstanceActive And m_clsRealTimeDictationInstanceOne.IsMain Then
-                    If System.Convert.ToBoolean(m_clsRealTimeDictationInstanceOne.FinishedChunkingAudio) = False Then
+                    If m_clsRealTimeDictationInstanceOne.FinishedChunkingAudio = False Then
                         m_clsMXLogging.UpdateActivityLog(920402, "Audio chunking finished for instance one", 3, 4)
                         m_clsRealTimeDictationInstanceOne.FinishedChunkingAudio = True
                         m_clsRealTimeDictationInstanceOne.MarkChunkingDone()
@@ -664,7 +664,7 @@ Partial Public Class clsCommunicationInterface
                         m_clsRealTimeDictationInstanceOne.ReadyForChunking = False
                     End If
                 ElseIf m_clsRealTimeDictationInstanceTwo.InstanceActive And m_clsRealTimeDictationInstanceTwo.IsMain Then
-                    If System.Convert.ToBoolean(m_clsRealTimeDictationInstanceTwo.FinishedChunkingAudio) = False Then
+                    If m_clsRealTimeDictationInstanceTwo.FinishedChunkingAudio = False Then
                         m_clsMXLogging.UpdateActivityLog(920403, "Audio chunking finished for instance two", 3, 4)
                         m_clsRealTimeDictationInstanceTwo.FinishedChunkingAudio = True
                         m_clsRealTimeDictationInstanceTwo.MarkChunkingDone()

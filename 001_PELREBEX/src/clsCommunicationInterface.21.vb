@@ -122,7 +122,7 @@ Partial Public Class clsCommunicationInterface
                             l_objWebRequest.ContentType = "application/octet-stream"
                             ' Int16 times Integer is computed as Integer, so even 32767 s gives
                             ' 32,767,000 ms without overflow. For example, 30 s becomes 30000 ms.
-                            l_objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                            l_objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                             ' The bytes written below must match this length exactly, or the
                             ' request fails.
@@ -186,11 +186,11 @@ Partial Public Class clsCommunicationInterface
 
                             End If
 
-                        Catch exInternetConnties As Exception
+                        Catch l_ex As Exception
                             ' Any failure other than a WebException ends the call at once, with no
                             ' retry.
-                            m_clsMXLogging.UpdateActivityLog(920252, "Error occurred while chunking audio to server. " & exInternetConnties.Message.ToString, 1, exInternetConnties, 4)
-                            RaiseEvent RealTimeDictationOnError(False, exInternetConnties, False)
+                            m_clsMXLogging.UpdateActivityLog(920252, "Error occurred while chunking audio to server. " & l_ex.Message.ToString, 1, l_ex, 4)
+                            RaiseEvent RealTimeDictationOnError(False, l_ex, False)
                             m_clsMXLogging.UpdateActivityLog(920253, "Exit", 3)
                             m_blnAudioChunkingThreadExecuting = False
                             Return False

@@ -41,8 +41,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' No request is sent while an account problem is flagged, and the caller gets an
                 ' empty transcript.
-                Dim dtmReturnTranscript As New TranscribedText
-                Return dtmReturnTranscript
+                Return New TranscribedText
 
             End If
 
@@ -106,7 +105,7 @@ Partial Public Class clsCommunicationInterface
                 End If
 
                 ' Seconds are converted to milliseconds, for example 30 becomes 30000.
-                objGet.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objGet.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objGet.Accept = "text/xml"
                 ' The whole transcript is requested on every poll. The overlap search below needs
                 ' the full text. When the server has nothing at this range, it answers 416,
@@ -464,24 +463,24 @@ Partial Public Class clsCommunicationInterface
                         Try
 
                             'Subtract number of words dropped from number of words available to obtain the number of new words
-                            Dim intNewWordStartPosition As Int16 = strCurrentWordList.Count - strPreviousWordList.Count
+                            Dim intNumberOfNewWords As Int16 = strCurrentWordList.Count - strPreviousWordList.Count
 
                             If strPreviousWordList.Count = 1 AndAlso strPreviousWordList(0) = "" Then
 
                                 ' The empty baseline counted as one token, so it is added back to
                                 ' treat every current word as new.
-                                intNewWordStartPosition += 1
+                                intNumberOfNewWords += 1
 
                             End If
 
                             ' Example: baseline of 10 tokens and 12 on the server gives tokens at
                             ' index 10 and 11, each followed by a space. On the first round every
                             ' token is used. A zero or negative difference adds nothing.
-                            Dim intNumberOfNewWords As Int16 = strCurrentWordList.Count - intNewWordStartPosition
+                            Dim intNewWordStartPosition As Int16 = strCurrentWordList.Count - intNumberOfNewWords
 
-                            For intWordCounter As Int16 = 0 To intNewWordStartPosition - 1
+                            For intWordCounter As Int16 = 0 To intNumberOfNewWords - 1
 
-                                objTheseTranscripts.strPreliminaryText += strCurrentWordList(intNumberOfNewWords + intWordCounter) & " "
+                                objTheseTranscripts.strPreliminaryText += strCurrentWordList(intNewWordStartPosition + intWordCounter) & " "
 
                             Next
 
@@ -596,7 +595,7 @@ Partial Public Class clsCommunicationInterface
 
             End If
 
-        Catch x As Exception
+        Catch ex As Exception
 
             'Unlock dictation and log error
             m_clsMXLogging.UpdateActivityLog(921155, "Unlocking Dictation", MXLOGGING.clsLogging.enumLevels.Verbose, 4)

@@ -237,7 +237,7 @@ Partial Public Class clsCommunicationInterface
             End If
 
             ' Seconds become milliseconds, so 30 becomes 30000.
-            wreTextRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            wreTextRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
             wreTextRequest.Accept = "text/xml"
             ' This requests only text from the stored offset onward. When nothing new exists past
             ' it, the server answers 416, which is handled below.
@@ -293,11 +293,11 @@ Partial Public Class clsCommunicationInterface
 
             m_clsMXLogging.UpdateActivityLog(921089, "Exit from OK", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
-        Catch ox As WebException
+        Catch exWeb As WebException
             ' Account rejection is recognised only by these exact message phrases: a TLS channel
             ' failure or a 401. The flag set here makes the network methods in this file return
             ' early from then on.
-            If ox.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ox.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+            If exWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or exWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
                 'unauthorized account issue detected
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
@@ -305,9 +305,9 @@ Partial Public Class clsCommunicationInterface
             End If
             ' A 416 arrives as a WebException. The done header is read from its response, and the
             ' preview already fetched is returned without stable text.
-            If ox.Message.Contains("416") Then
+            If exWeb.Message.Contains("416") Then
                 'no new text available
-                blnFinalText = CBool(ox.Response.Headers.Get("X-nvoq-done"))
+                blnFinalText = CBool(exWeb.Response.Headers.Get("X-nvoq-done"))
                 ttTranscribedText.blnFinalText = blnFinalText
                 m_clsMXLogging.UpdateActivityLog(921090, "X-nvoq-done:=" & blnFinalText, Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
@@ -329,7 +329,7 @@ Partial Public Class clsCommunicationInterface
             End If
             ' A Throw inside a Catch block is not caught by the sibling Catch below, so other web
             ' errors reach the caller with the lock still set.
-            Throw ox
+            Throw exWeb
         Catch ex As Exception
             ' Any other error unlocks and returns whatever was filled in so far, which is usually
             ' only the preview.
@@ -376,7 +376,7 @@ Partial Public Class clsCommunicationInterface
                 wreTextRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
             End If
 
-            wreTextRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            wreTextRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
             wreTextRequest.Accept = "text/xml"
             ' This uses the same offset as the stable pull and never advances it, so repeated
             ' calls cover the same pending text until the stable pull moves on.
@@ -401,8 +401,8 @@ Partial Public Class clsCommunicationInterface
             wreTextResponse.Close()
             wreTextResponse = Nothing
 
-        Catch ox As WebException
-            If ox.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ox.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+        Catch exWeb As WebException
+            If exWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or exWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
                 'unauthorized account issue detected
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
@@ -703,7 +703,7 @@ Partial Public Class clsCommunicationInterface
                     wreShortcutRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                wreShortcutRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                wreShortcutRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 wreShortcutRequest.ContentType = "application/json"
                 wreShortcutRequest.Accept = "application/json" 'use this for request for a list of IDs
 
@@ -729,7 +729,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' Only status 200 updates the local container, so the in-memory copy changes only
                 ' after the server accepted the POST.
-                If wreShortcutResponse.StatusCode = 200 Then
+                If wreShortcutResponse.StatusCode = HttpStatusCode.OK Then
                     m_clsMXLogging.UpdateActivityLog(921855, "Shortcut added to folder.", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
                     sfrcToFolderResults.blnSuccess = True
@@ -752,8 +752,8 @@ Partial Public Class clsCommunicationInterface
 
                 Return sfrcToFolderResults
 
-            Catch ox As WebException
-                If ox.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ox.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+            Catch exWeb As WebException
+                If exWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or exWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
                     'unauthorized account issue detected
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
@@ -761,12 +761,12 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' A 412 is not retried and is not flagged as a web exception, which lets callers
                 ' tell it apart from a connection failure.
-                If ox.Message.ToString.Contains("(412)") Then
+                If exWeb.Message.ToString.Contains("(412)") Then
                     sfrcToFolderResults.blnSuccess = False
                     sfrcToFolderResults.blnWebException = False
                     sfrcToFolderResults.exException = Nothing
 
-                    m_clsMXLogging.UpdateActivityLog(921857, "Error occurred while adding shortcut to a folder. " & ox.Message.ToString, Enums.MessageLogTypes.ERROR_MESSAGE, ox, Enums.Severity.Medium)
+                    m_clsMXLogging.UpdateActivityLog(921857, "Error occurred while adding shortcut to a folder. " & exWeb.Message.ToString, Enums.MessageLogTypes.ERROR_MESSAGE, exWeb, Enums.Severity.Medium)
                     m_clsMXLogging.UpdateActivityLog(921858, "Exit", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
                     Return sfrcToFolderResults
@@ -774,9 +774,9 @@ Partial Public Class clsCommunicationInterface
                     'if last retry then update activity log and return false
                     sfrcToFolderResults.blnSuccess = False
                     sfrcToFolderResults.blnWebException = True
-                    sfrcToFolderResults.exException = ox
+                    sfrcToFolderResults.exException = exWeb
 
-                    m_clsMXLogging.UpdateActivityLog(921859, "Network connection issues. All retries failed. " & ox.Message.ToString, Enums.MessageLogTypes.ERROR_MESSAGE, ox, Enums.Severity.Medium)
+                    m_clsMXLogging.UpdateActivityLog(921859, "Network connection issues. All retries failed. " & exWeb.Message.ToString, Enums.MessageLogTypes.ERROR_MESSAGE, exWeb, Enums.Severity.Medium)
                     m_clsMXLogging.UpdateActivityLog(921860, "Exit", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
                     Return sfrcToFolderResults

@@ -25,8 +25,7 @@ Partial Public Class clsCommunicationInterface
         ' contacting the server, giving back a newly constructed record rather than the one
         ' prepared below.
         If m_blnAccountIssueDetected Then
-            Dim udtAccountIssueReturnCode As New ShortcutAndFolderReturnCode
-            Return udtAccountIssueReturnCode
+            Return New ShortcutAndFolderReturnCode
         End If
         Dim clsHttpRequest As HttpWebRequest = Nothing
         Dim clsHttpResponse As HttpWebResponse = Nothing
@@ -61,7 +60,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' A Short times an Integer gives an Integer, so even 32767 s becomes 32,767,000 ms
                 ' without overflow. For example, 30 s becomes 30000 ms.
-                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 'Convert seconds to milliseconds
+                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND 'Convert seconds to milliseconds
                 clsHttpRequest.ContentType = "application/json"
                 clsHttpRequest.Accept = "application/json"
                 m_clsMXLogging.UpdateActivityLog(921841,
@@ -194,8 +193,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(921828,
                                                         "Enter", 3, 4)
         If m_blnAccountIssueDetected Then
-            Dim udtAccountIssueReturnCode As New ShortcutAndFolderReturnCode
-            Return udtAccountIssueReturnCode
+            Return New ShortcutAndFolderReturnCode
         End If
         Dim clsHttpRequest As HttpWebRequest = Nothing
         Dim clsHttpResponse As HttpWebResponse = Nothing
@@ -216,7 +214,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     clsHttpRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 'Convert seconds to milliseconds
+                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND 'Convert seconds to milliseconds
                 clsHttpRequest.ContentType = "application/json"
                 clsHttpRequest.Accept = "application/json"
                 ' Null members are left out of the JSON, so the body carries only the fields that
@@ -354,8 +352,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(921816,
                                                         "Enter", 3, 4)
         If m_blnAccountIssueDetected Then
-            Dim udtAccountIssueReturnCode As New ShortcutAndFolderReturnCode
-            Return udtAccountIssueReturnCode
+            Return New ShortcutAndFolderReturnCode
         End If
         Dim clsHttpRequest As HttpWebRequest = Nothing
         Dim clsHttpResponse As HttpWebResponse = Nothing
@@ -376,7 +373,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     clsHttpRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 'Convert seconds to milliseconds
+                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND 'Convert seconds to milliseconds
                 clsHttpRequest.ContentType = "application/json"
                 clsHttpRequest.Accept = "application/json"
                 Dim jSetting As New JsonSerializerSettings With {
@@ -508,8 +505,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(921780,
                                                         "Enter", 3, 4)
         If m_blnAccountIssueDetected Then
-            Dim udtAccountIssueReturnCode As New ShortcutAndFolderReturnCode
-            Return udtAccountIssueReturnCode
+            Return New ShortcutAndFolderReturnCode
         End If
         Dim clsHttpRequest As HttpWebRequest = Nothing
         Dim clsHttpResponse As HttpWebResponse = Nothing
@@ -530,7 +526,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     clsHttpRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 'Convert seconds to milliseconds
+                clsHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND 'Convert seconds to milliseconds
                 clsHttpRequest.ContentType = "application/json"
                 clsHttpRequest.Accept = "application/json"
                 Dim jSetting As New JsonSerializerSettings With {

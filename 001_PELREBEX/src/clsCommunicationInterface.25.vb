@@ -64,7 +64,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' Converts seconds to milliseconds. A Short times an Integer literal is an
                 ' Integer, so the largest Short (32767) gives 32,767,000 ms without overflow.
-                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 httpWebRequest.ContentType = "application/json"
                 httpWebRequest.Accept = "application/json"
 
@@ -190,7 +190,7 @@ Partial Public Class clsCommunicationInterface
                     httpWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 httpWebRequest.ContentType = "application/json"
                 httpWebRequest.Accept = "application/json"
 
@@ -363,7 +363,7 @@ Partial Public Class clsCommunicationInterface
                     httpWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 httpWebRequest.ContentType = "application/json"
                 httpWebRequest.Accept = "application/json"
 
@@ -379,21 +379,21 @@ Partial Public Class clsCommunicationInterface
                 ' as 14, leave the name as an empty string, which is still sent because only
                 ' nulls are dropped.
                 Select Case v_shtType
-                    Case 0
+                    Case ShortcutTypes.HTML
                         strTypeDescription = "HTML"
-                    Case 1
+                    Case ShortcutTypes.Template
                         strTypeDescription = "Template"
-                    Case 2
+                    Case ShortcutTypes.Insert
                         strTypeDescription = "Insert"
 
-                    Case 3, 4, 5
+                    Case ShortcutTypes.Keyboard, ShortcutTypes.Correction, ShortcutTypes.NameAddressList
                         strTypeDescription = "Keyboard"
 
-                    Case 6
+                    Case ShortcutTypes.OpenFile
                         strTypeDescription = "Open File"
-                    Case 7
+                    Case ShortcutTypes.OpenWeb
                         strTypeDescription = "Open Web"
-                    Case 10
+                    Case ShortcutTypes.Workflow
                         strTypeDescription = "Workflow"
                         ' Workflow-type written forms are wrapped before serializing. The
                         ' wrapped text is also what the cache receives below.
@@ -558,7 +558,7 @@ Partial Public Class clsCommunicationInterface
                     httpWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                httpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 httpWebRequest.ContentType = "application/json"
                 httpWebRequest.Accept = "application/json"
 

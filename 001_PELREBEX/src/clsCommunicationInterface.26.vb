@@ -51,7 +51,7 @@ Partial Public Class clsCommunicationInterface
                     request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 ' Seconds to milliseconds. For example, 30 becomes 30000.
-                request.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                request.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 request.ContentType = "application/json"
                 request.Accept = "application/json"
 
@@ -250,7 +250,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                request.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                request.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 request.Accept = "application/json"
 
                 'send the Get request
@@ -348,7 +348,7 @@ Partial Public Class clsCommunicationInterface
                     request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 ' Six times the normal timeout. For example, 30 seconds becomes 180000 ms.
-                request.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6 'getting list of ALL shortcuts may take a while...
+                request.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6 'getting list of ALL shortcuts may take a while...
                 request.Accept = "application/json"
 
                 'send the Get request

@@ -61,7 +61,7 @@ Partial Public Class clsCommunicationInterface
                 ' This timeout is six times the one used by the other requests: 30 seconds
                 ' configured gives 180,000 ms. The largest Short, 32,767, gives 196,602,000 ms,
                 ' which still fits in an Integer.
-                lobjRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+                lobjRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
                 lobjRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(921733, "Executing GET for shortcut folders from nVoq", MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Debug_3, MXLOGGING.clsLogging.LOG_TYPE.Technical)
@@ -308,7 +308,7 @@ Partial Public Class clsCommunicationInterface
                 End If
 
                 ' One sixth of the folder request's timeout.
-                lobjRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                lobjRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 lobjRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(922374, "Executing GET for loading settings from nVoq", MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Debug_3, MXLOGGING.clsLogging.LOG_TYPE.Technical)
@@ -469,7 +469,7 @@ Partial Public Class clsCommunicationInterface
                         lobjRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.ASCIIEncoding.ASCII.GetBytes(Me.m_strUserID & ":" & Me.m_strPassword)))
                     End If
 
-                    lobjRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    lobjRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     lobjRequest.Accept = "application/json"
 
                     m_clsMXLogging.UpdateActivityLog(MXLOGGING.clsLogging.UpdateLastShortcutModifyTime1, "Updating last shortcut modify time in nVoq", MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Debug_3, MXLOGGING.clsLogging.LOG_TYPE.Technical)

@@ -106,7 +106,7 @@ Partial Public Class clsCommunicationInterface
                 webrqRequest.ContentType = "application/json"
                 ' The setting is in seconds and HttpWebRequest expects milliseconds. For example,
                 ' 30 becomes 30000.
-                webrqRequest.Timeout = CInt(m_shtWebRequestTimeoutSeconds * 1000)
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 If v_dctSaveData Is Nothing OrElse v_dctSaveData.Count = 0 Then
                     m_clsMXLogging.UpdateActivityLog(922361, "No settings found to save.")
@@ -275,7 +275,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     webrqRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                webrqRequest.Timeout = CInt(m_shtWebRequestTimeoutSeconds * 1000)
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 webrqRequest.Accept = "application/xml"
 
                 m_clsMXLogging.UpdateActivityLog(920572, "Executing GET for group triggers from nVoq")
@@ -578,7 +578,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     webrqRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                webrqRequest.Timeout = CInt(m_shtWebRequestTimeoutSeconds * 1000)
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 webrqRequest.Accept = "text/xml"
 
                 m_clsMXLogging.UpdateActivityLog(920749, "Executing GET for marking user notification as read")

@@ -62,7 +62,7 @@ Partial Public Class clsCommunicationInterface
                 End If
 
                 ' The setting is in seconds, so a value of 30 becomes 30000 ms.
-                request.Timeout = CInt(m_shtWebRequestTimeoutSeconds) * 1000
+                request.Timeout = CInt(m_shtWebRequestTimeoutSeconds) * iC_MILLISECONDS_PER_SECOND
                 request.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(922085, "Executing GET for diagnostic properties", MXLOGGING.clsLogging.LogLevel.Trace)
@@ -287,7 +287,7 @@ Partial Public Class clsCommunicationInterface
                     request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 request.ContentType = "text/xml"
-                request.Timeout = CInt(m_shtWebRequestTimeoutSeconds) * 1000
+                request.Timeout = CInt(m_shtWebRequestTimeoutSeconds) * iC_MILLISECONDS_PER_SECOND
 
                 m_clsMXLogging.UpdateActivityLog(920613, "Building grammar xml document for matching service.", MXLOGGING.clsLogging.LogLevel.Trace)
 

@@ -148,7 +148,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' The Short is widened to Integer by the Integer literal, so 30 seconds gives
                 ' 30000 ms without overflowing Short.
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 Dim stbGrammar As New Text.StringBuilder
 
@@ -404,7 +404,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objWebRequest.ContentType = "application/json"
                 objWebRequest.Accept = "application/json"
 
@@ -491,7 +491,7 @@ Partial Public Class clsCommunicationInterface
                 If objWebResponse.StatusCode = System.Net.HttpStatusCode.OK Then
                     Dim objStreamReader As StreamReader
                     objStreamReader = New StreamReader(objWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
-                    Dim getResponse As String = objStreamReader.ReadToEnd()
+                    Dim strResponse As String = objStreamReader.ReadToEnd()
                     objStreamReader.Close()
                     objStreamReader = Nothing
 
@@ -499,15 +499,15 @@ Partial Public Class clsCommunicationInterface
 
                     ' The status is the text before the first colon. If the response has no colon,
                     ' IndexOf gives -1, Substring throws, and the general catch returns False.
-                    Dim v_strStatus = getResponse.Substring(0, getResponse.IndexOf(":"))
+                    Dim v_strStatus = strResponse.Substring(0, strResponse.IndexOf(":"))
 
                     If v_strStatus.Contains("success") Then
                         ' On success the first [...] section is logged. Otherwise the text from
                         ' "errors" up to the first "]" is logged.
-                        strError = getResponse.Substring(getResponse.IndexOf("["), getResponse.IndexOf("]") - getResponse.IndexOf("[") + 1)
+                        strError = strResponse.Substring(strResponse.IndexOf("["), strResponse.IndexOf("]") - strResponse.IndexOf("[") + 1)
 
                     Else
-                        strError = getResponse.Substring(getResponse.IndexOf("errors"), getResponse.IndexOf("]") - getResponse.IndexOf("errors") + 1)
+                        strError = strResponse.Substring(strResponse.IndexOf("errors"), strResponse.IndexOf("]") - strResponse.IndexOf("errors") + 1)
                     End If
 
                     m_clsMXLogging.UpdateActivityLog(921254, "Shortcut usage status:=" & v_strStatus & ":" & strError, EventLogEntryType.Information, clsLogging.LOG_LEVEL_4)

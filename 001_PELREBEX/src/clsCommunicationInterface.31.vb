@@ -111,7 +111,7 @@ Partial Public Class clsCommunicationInterface
                     l_objHTTPWebrequest.Accept = "text/html, image/gif, image/jpeg, *; q=.2, */*; q=.2"
                     ' Timeout is in milliseconds, so 30 seconds gives 30000. It bounds
                     ' GetRequestStream and GetResponse, not the writes to the stream.
-                    l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     ' ContentLength must match the bytes written exactly, and the stream must be
                     ' closed before GetResponse or the request is not completed.
                     l_objHTTPWebrequest.ContentLength = l_bytShortcutDataToSend.Length
@@ -223,7 +223,7 @@ Partial Public Class clsCommunicationInterface
                 ' to the returned location.
                 l_objHTTPWebrequest.ContentType = "application/x-gzip"
                 l_objHTTPWebrequest.Accept = "text/html, image/gif, image/jpeg, *; q=.2, */*; q=.2"
-                l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 'set API audio properties so server can interpret the content - Quartz 3.5 and Quartz 4.0
                 If v_blnClientSideASR = False Then 'MU-LAW
@@ -318,14 +318,14 @@ Partial Public Class clsCommunicationInterface
 
         Try
             'Run ASR grammar activation in new thread.
-            Dim AuthenticateThread As New Thread(Sub()
+            Dim thrPostClientSideASRRecognition As New Thread(Sub()
                                                      PostClientSideASRRecognitionThreaded(v_bytAudio, v_strGrammar, v_strMatch, v_shtKeywordAudioLength)
                                                  End Sub)
-            AuthenticateThread.Start()
+            thrPostClientSideASRRecognition.Start()
             m_clsMXLogging.UpdateActivityLog(922422, "Exit", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
             PostClientSideASRRecognition = True
-        Catch press_exception As Exception
-            m_clsMXLogging.UpdateActivityLog(922423, "Error occurred while starting authenticate thread. " & press_exception.Message.ToString, 1, press_exception, MXLOGGING.clsLogging.DebugLevels.UIAPI)
+        Catch ex As Exception
+            m_clsMXLogging.UpdateActivityLog(922423, "Error occurred while starting authenticate thread. " & ex.Message.ToString, 1, ex, MXLOGGING.clsLogging.DebugLevels.UIAPI)
             Return False
         End Try
     End Function
@@ -369,7 +369,7 @@ Partial Public Class clsCommunicationInterface
 
                     v_HTTPWebrequest.ContentType = "application/octet-stream"
                     v_HTTPWebrequest.Accept = "text/html, image/gif, image/jpeg, *; q=.2, */*; q=.2"
-                    v_HTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    v_HTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     ' The full buffer goes in a single post rather than in chunks.
                     v_HTTPWebrequest.ContentLength = v_bytAudio.Length
                     Dim loStream As Stream = v_HTTPWebrequest.GetRequestStream
@@ -472,7 +472,7 @@ Partial Public Class clsCommunicationInterface
                 End If
 
                 l_objHTTPWebrequest.ContentType = "text/plain"
-                l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 ' No ContentLength is set, so the whole body is buffered before the request is
                 ' sent.
                 Dim l_bytGrammar() As Byte = System.Text.Encoding.UTF8.GetBytes(v_strGrammar)
@@ -566,7 +566,7 @@ Partial Public Class clsCommunicationInterface
 
             l_objHTTPWebrequest.ContentType = "application/x-www-form-urlencoded"
             l_objHTTPWebrequest.Accept = "text/plain"
-            l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            l_objHTTPWebrequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             l_colParameters = New Dictionary(Of String, String)
             l_colParameters.Add("enabled", "true")

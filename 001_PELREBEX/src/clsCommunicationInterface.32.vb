@@ -57,14 +57,14 @@ Partial Public Class clsCommunicationInterface
                 If m_strBearerToken <> "" Then
                     tncWebRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
                 Else
-                    Dim base64String As Byte() = ASCII.GetBytes(m_strUserID & ":" & m_strPassword)
-                    tncWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(base64String))
+                    Dim bytCredentials As Byte() = ASCII.GetBytes(m_strUserID & ":" & m_strPassword)
+                    tncWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(bytCredentials))
                 End If
 
                 tncWebRequest.ContentType = "application/x-www-form-urlencoded"
                 ' Seconds converted to milliseconds for HttpWebRequest.Timeout, e.g. 30 becomes
                 ' 30000.
-                tncWebRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000)
+                tncWebRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND)
 
                 ' Rebuilt on every attempt because Dictionary.Add throws on a duplicate key, so
                 ' reusing the dictionary from the previous attempt would fail on retry.
@@ -167,21 +167,21 @@ Partial Public Class clsCommunicationInterface
                                         ' then cmd give 2, and cmd then SWI_literal also give 2. A
                                         ' slot with no name attribute resets a type of 1 or 2 back
                                         ' to 0 but never a type of 3.
-                                        If strTypeAttr = "SWI_literal" And bytMatchType <> 2 Then 'very last command word will be the classifier for the NUACNE grammar.
-                                            If bytMatchType <> 3 Then
-                                                bytMatchType = 1
+                                        If strTypeAttr = "SWI_literal" And bytMatchType <> MatchTypes.COMMAND Then 'very last command word will be the classifier for the NUACNE grammar.
+                                            If bytMatchType <> MatchTypes.INSERTTEXTGRAMMAR Then
+                                                bytMatchType = MatchTypes.LITERAL
                                             End If
                                         ElseIf strTypeAttr = "cmd" Then
-                                            If bytMatchType <> 3 Then
-                                                bytMatchType = 2
+                                            If bytMatchType <> MatchTypes.INSERTTEXTGRAMMAR Then
+                                                bytMatchType = MatchTypes.COMMAND
                                             End If
                                         ElseIf strTypeAttr = "itg" Then
-                                            bytMatchType = 3
+                                            bytMatchType = MatchTypes.INSERTTEXTGRAMMAR
                                             blnExpectData = True
                                         End If
                                     Else
-                                        If bytMatchType <> 3 Then
-                                            bytMatchType = 0
+                                        If bytMatchType <> MatchTypes.INSERTTEXTGRAMMAR Then
+                                            bytMatchType = MatchTypes.NONE
                                         End If
                                     End If
                                 End If
@@ -191,7 +191,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     tncWebResponse.Close()
                     tncWebResponse = Nothing
-                    RaiseEvent ShortcutMatchingMatchReceived(0, "<no_match>", 0, "", False, m_intLastShortcutAudioLength)
+                    RaiseEvent ShortcutMatchingMatchReceived(0, "<no_match>", MatchTypes.NONE, "", False, m_intLastShortcutAudioLength)
                     m_clsMXLogging.UpdateActivityLog(920646, "Exit", 3, 4)
                     Return False 'No match was found or other codes like grammar unavailable etc
                 End If
@@ -212,7 +212,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' Usage is posted only for literal or no-type results. A spoken form with no local
                 ' shortcut ID is posted as ID "0".
-                If bytMatchType = 1 Or bytMatchType = 0 Then 'if a local shortcut.
+                If bytMatchType = MatchTypes.LITERAL Or bytMatchType = MatchTypes.NONE Then 'if a local shortcut.
                     If strSpokenForm = "<no_match>" Then
                         PostShortcutUsage(clsCommunicationInterface.ShortcutRecognitionType.SERVER, strCommandID, "0", "0", "", "", "", 0)
                     Else
@@ -226,13 +226,13 @@ Partial Public Class clsCommunicationInterface
 
                 Dim strMatchType As String = ""
                 Select Case bytMatchType
-                    Case 0
+                    Case MatchTypes.NONE
                         strMatchType = "NONE"
-                    Case 1
+                    Case MatchTypes.LITERAL
                         strMatchType = "LITERAL"
-                    Case 2
+                    Case MatchTypes.COMMAND
                         strMatchType = "COMMAND"
-                    Case 3
+                    Case MatchTypes.INSERTTEXTGRAMMAR
                         strMatchType = "INSERTTEXTGRAMMAR"
                 End Select
 
@@ -240,7 +240,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' For insert-text-grammar matches the event carries the extracted data text
                 ' instead of the spoken form.
-                If bytMatchType = 3 Then
+                If bytMatchType = MatchTypes.INSERTTEXTGRAMMAR Then
                     Dim strAlternateSpokenForm As String = ""
                     AdjustmentsForAlternate(strData, strAlternateSpokenForm)
                     RaiseEvent ShortcutMatchingMatchReceived(bytConfidence, strData, bytMatchType, strAlternateSpokenForm, False, m_intLastShortcutAudioLength)
@@ -518,11 +518,11 @@ Partial Public Class clsCommunicationInterface
                 If m_strBearerToken <> "" Then
                     tncWebRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
                 Else
-                    Dim base64String As Byte() = ASCII.GetBytes(m_strUserID & ":" & m_strPassword)
-                    tncWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(base64String))
+                    Dim bytCredentials As Byte() = ASCII.GetBytes(m_strUserID & ":" & m_strPassword)
+                    tncWebRequest.Headers.Add("Authorization", "Basic " & System.Convert.ToBase64String(bytCredentials))
                 End If
 
-                tncWebRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000)
+                tncWebRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND)
                 tncWebRequest.ContentType = "application/json"
                 tncWebRequest.Accept = "application/json"
 

@@ -71,7 +71,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPWebRequest.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 ' Converts seconds to milliseconds, so a value of 30 gives 30000.
-                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHTTPWebRequest.Accept = "application/json"
                 m_clsMXLogging.UpdateActivityLog(920660, "Executing GET for vocabulary from nVoq", TraceEventType.Verbose, 4)
                 ' GetResponse throws WebException for error statuses such as 4xx and 5xx. The Else

@@ -28,15 +28,15 @@ Partial Public Class clsCommunicationInterface
         End If
 
         'Wait on update grammar task to complete so that select and say text is not empty
-        Dim intWaitTimeMilliSeconds As Integer = 0
+        Dim intWaitPollCount As Integer = 0
         ' Polls every 50 ms and counts polls, not milliseconds. The exit test fires on poll 31 (31
         ' * 50 = 1550 > 1500), so the wait lasts about 1.55 s at most. After a timeout the method
         ' goes on with whatever select-and-say text is current, which may be blank.
         Do While m_blnWaitForGrammarUpdate = True
             System.Threading.Thread.Sleep(50)
             m_clsMXLogging.UpdateActivityLog(921207, "Waiting for Grammar Update", MXLOGGING.eTraceType.Low, eTracingLayers.Logic)
-            intWaitTimeMilliSeconds = intWaitTimeMilliSeconds + 1
-            If intWaitTimeMilliSeconds * 50 > 1500 Then
+            intWaitPollCount = intWaitPollCount + 1
+            If intWaitPollCount * 50 > 1500 Then
                 m_clsMXLogging.UpdateActivityLog(921208, "Stop waiting for grammar update", MXLOGGING.eTraceType.Warning, eTracingLayers.Logic)
                 Exit Do
             End If
@@ -50,7 +50,7 @@ Partial Public Class clsCommunicationInterface
         ' select-and-say command items and the WORDS and PHRASES rules they depend on.
         Dim blnNoSelectAndSayText As Boolean = False
 
-        'TFS 5666 - if there are no select and say text (no performance text for the window) do not include the select and say for commands
+        'if there are no select and say text (no performance text for the window) do not include the select and say for commands
         If FullRightAndLeftTrim(strSelectAndSayText) = "" Then
             m_clsMXLogging.UpdateActivityLog(921677, "No text for select and say commands", MXLOGGING.eTraceType.Informational, eTracingLayers.Logic)
             blnNoSelectAndSayText = True
@@ -85,7 +85,7 @@ Partial Public Class clsCommunicationInterface
                 ' The setting is in seconds and Timeout is in milliseconds, so 30 gives 30000. The
                 ' product is an Integer, so even the largest Short value fits. The timeout covers
                 ' both GetRequestStream and GetResponse.
-                request.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                request.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 m_clsMXLogging.UpdateActivityLog(920817, "Building grammar xml document for select and say matching service.", MXLOGGING.eTraceType.MethodStartEnd, eTracingLayers.Logic)
 
@@ -106,7 +106,7 @@ Partial Public Class clsCommunicationInterface
                 ' This command is always present, with or without select-and-say text.
                 strGrammarXML.AppendLine("<item>select all text</item>")
 
-                'TFS 5666 - only add select and say commands if there are select and say text (performance text for the window)
+                'only add select and say commands if there are select and say text (performance text for the window)
 
                 If blnNoSelectAndSayText = False Then
 
@@ -291,11 +291,6 @@ Partial Public Class clsCommunicationInterface
                     strGrammarXML.AppendLine("</item>")
 
                 End If
-
-                ' TFS Task 5100 added breaks within one-of elements
-                ' TFS Task 5101 added  unselect that; insert last text; scratch that; undo scratch that
-                ' TFS Task 4931 added show narrate; minimize narrate; manage shortcuts, complete dictation
-                ' TFS Task 4898 added add vision shortcut; add text shortcut; add shortcut; add substitution; add new word
 
                 strGrammarXML.AppendLine("<item>unselect that</item>")
                 strGrammarXML.AppendLine("<item>undo that</item>")
@@ -619,15 +614,10 @@ Partial Public Class clsCommunicationInterface
                 strGrammarXML.AppendLine("<!-- DO NOT MODIFY THE LINE BELOW, it is used in java code to insert quick note list.  -->")
                 strGrammarXML.AppendLine("<!-- Quick note list.  -->")
 
-                'TFS 2095 - dont add next gen shortcuts to the select and say matching service grammar
-                'TFS 5078 - if there are no active commands for active app then add ALL commands to grammar for select and say
-
                 Dim intGrammarSortOrder As Integer = 0
 
-                'TFS 4898
                 For Each shctShortcut As clsShortcutsAndFolders.clsShortcut In ShortcutsGet()
 
-                    'TFS 5079
                     Dim blnFoundCommandForAllColumn As Boolean = False
 
                     ' A shortcut goes into the grammar only if its spoken form matches, ignoring
@@ -640,16 +630,13 @@ Partial Public Class clsCommunicationInterface
                         End If
                     Next
 
-                    'TFS 5078
                     intGrammarSortOrder = intGrammarSortOrder + 1
 
-                    'TFS 5079
                     If blnFoundCommandForAllColumn = False Then
                         Continue For
                     End If
 
                     If CBool(shctShortcut.IsVoiceEnabled) = True Then
-                        'TFS 4898
                         If shctShortcut.ContainsInsertTextGrammar = False Then
                             ' SecurityElement.Escape turns &, <, >, " and ' into entities, so a
                             ' spoken form cannot break the XML. Every free-text item below goes
@@ -664,7 +651,6 @@ Partial Public Class clsCommunicationInterface
                         ' Alternates follow the parent's insert-text-grammar choice and share its
                         ' written form and sort order.
                         For Each alternate As clsShortcutAlternate In shctShortcut.Alternates
-                            'TFS 4898
                             If shctShortcut.ContainsInsertTextGrammar = False Then
                                 strGrammarXML.AppendLine($"<item>{SecurityElement.Escape(alternate.name)}</item>")
                             Else
@@ -733,7 +719,6 @@ Partial Public Class clsCommunicationInterface
                 intGrammarSortOrder = 0
                 For Each shctShortcut As clsShortcutsAndFolders.clsShortcut In ShortcutsGet()
                     intGrammarSortOrder = intGrammarSortOrder + 1
-                    'TFS 4898
                     If CBool(shctShortcut.IsVoiceEnabled) = True Then
                         If shctShortcut.ContainsInsertTextGrammar = True Then
                             strGrammarXML.AppendLine(GetInsertTextGrammarRuleScope(shctShortcut.WrittenFormITG, intGrammarSortOrder))

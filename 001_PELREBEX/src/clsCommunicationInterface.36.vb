@@ -341,7 +341,7 @@ Partial Public Class clsCommunicationInterface
                 ' Converts seconds to milliseconds. The Short is widened to Integer, so 30 gives
                 ' 30000 and even 32767 fits. A negative setting makes this assignment throw, which
                 ' ends the method through the general handler.
-                l_objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                l_objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 l_objHttpWebRequest.Accept = "application/xml"
 
                 m_clsMXLogging.UpdateActivityLog(920839, "Executing GET for wireless microphones from nVoq", eMessageType.TRACE, 4)
@@ -475,7 +475,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     l_httpwrHttpRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                l_httpwrHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                l_httpwrHttpRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 l_httpwrHttpRequest.ContentType = "application/x-www-form-urlencoded"
                 ' The dictionary is rebuilt on each attempt, because reusing the one from a failed
                 ' try would throw on the duplicate Add.

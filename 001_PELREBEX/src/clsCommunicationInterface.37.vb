@@ -182,7 +182,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' The setting is in seconds and Timeout takes milliseconds, so 30 becomes 30000.
                 ' Even the Short maximum, 32767, gives 32767000, which still fits in an Integer.
-                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 m_clsMXLogging.UpdateActivityLog(920877, "Executing DELETE for wireless microphone destination", 3, 4)
 
@@ -305,7 +305,7 @@ Partial Public Class clsCommunicationInterface
 
                 webrqRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 
-                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 webrqRequest.Accept = "application/xml"
 
                 m_clsMXLogging.UpdateActivityLog(920888, "Executing GET for wireless microphone view pending events", 3, 4)
@@ -473,7 +473,7 @@ Partial Public Class clsCommunicationInterface
 
                 webrqRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 
-                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 m_clsMXLogging.UpdateActivityLog(920898, "Executing DELETE for all wireless microphone events for destination", 3, 4)
 
@@ -573,7 +573,7 @@ Partial Public Class clsCommunicationInterface
 
                 webrqRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 
-                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                webrqRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 m_clsMXLogging.UpdateActivityLog(920915, "Executing DELETE for specific wireless microphone event", 3, 4)
 

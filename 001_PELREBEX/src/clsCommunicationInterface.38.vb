@@ -49,10 +49,10 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objHTTPWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                ' A Short multiplied by an Integer literal gives an Integer, so even the largest
+                ' A Short multiplied by an Integer constant gives an Integer, so even the largest
                 ' Short (32767) gives 32,767,000 ms without overflow. A setting of 30 gives 30000
                 ' ms.
-                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 '1000 milliseconds in 1 second
+                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND '1000 milliseconds in 1 second
                 objHTTPWebRequest.ContentType = "application/x-www-form-urlencoded"
                 'construct the json object for the request
                 objJSONData = New Dictionary(Of String, String)
@@ -74,7 +74,7 @@ Partial Public Class clsCommunicationInterface
                 ' Only 201 Created counts as success. Error statuses throw a WebException from
                 ' GetResponse, so any other status that reaches here, such as 200, returns an
                 ' empty string.
-                If objHTTPWebResponse.StatusCode = 201 Then
+                If objHTTPWebResponse.StatusCode = HttpStatusCode.Created Then
                     'get the location so that we know how to retrieve text from the server
                     strLocation = objHTTPWebResponse.Headers.Get("location")
                     m_clsMXLogging.UpdateActivityLog(921496, "Wireless microphone text upload location:=" & strLocation, MXLOGGING.enuLoglinePrefixes.INFO)
@@ -188,7 +188,7 @@ Partial Public Class clsCommunicationInterface
                             'this event is generated when MXN updates MXM, to support backchannel
                             Dim strAlternate As String = ""
                             AdjustmentsForAlternate(objWirelessMicrophoneEvent.strEventData, strAlternate)
-                            RaiseEvent ShortcutMatchingMatchReceived(objWirelessMicrophoneEvent.strReferencedItem, objWirelessMicrophoneEvent.strEventData, 2, strAlternate, False, 2000)
+                            RaiseEvent ShortcutMatchingMatchReceived(objWirelessMicrophoneEvent.strReferencedItem, objWirelessMicrophoneEvent.strEventData, MatchTypes.COMMAND, strAlternate, False, 2000)
                         ElseIf objWirelessMicrophoneEvent.strEventClass = "shortcut" And objWirelessMicrophoneEvent.strEvent = "audio-complete" Then
                             m_clsMXLogging.UpdateActivityLog(920948, "Wireless Microphone Event Received: Shortcut Audio Complete")
                             'this event means that the MXN server has finished sending the audio file that needs to be matched
@@ -203,9 +203,9 @@ Partial Public Class clsCommunicationInterface
                             ' Key event codes raised in this file: 0 on dictation key press, 1
                             ' when a dictation run finishes, 2 on shortcut key press, 3 on
                             ' shortcut key release.
-                            RaiseEvent WirelessMicrophoneKeyEvent(2)
+                            RaiseEvent WirelessMicrophoneKeyEvent(WirelessMicrophoneKeyEvents.SHORTCUT_KEY_PRESSED)
                         ElseIf objWirelessMicrophoneEvent.strEventClass = "shortcut" And objWirelessMicrophoneEvent.strEvent = "key-released" Then
-                            RaiseEvent WirelessMicrophoneKeyEvent(3)
+                            RaiseEvent WirelessMicrophoneKeyEvent(WirelessMicrophoneKeyEvents.SHORTCUT_KEY_RELEASED)
                             m_clsMXLogging.UpdateActivityLog(920951, "Wireless microphone shortcut key released event received.", MXLOGGING.enuLoglinePrefixes.DETL)
                         ElseIf objWirelessMicrophoneEvent.strEventClass = "dictation" And objWirelessMicrophoneEvent.strEvent = "key-pressed" Then
                             'wait here until we are not currently processing wireless microphone dictations
@@ -219,7 +219,7 @@ Partial Public Class clsCommunicationInterface
                             ' finished. The waits below and in audio-complete therefore block
                             ' until the new dictation supplies its own location.
                             m_clsMXLogging.UpdateActivityLog(920952, "Wireless microphone dictation key pressed event received.", MXLOGGING.enuLoglinePrefixes.INFO)
-                            RaiseEvent WirelessMicrophoneKeyEvent(0)
+                            RaiseEvent WirelessMicrophoneKeyEvent(WirelessMicrophoneKeyEvents.DICTATION_KEY_PRESSED)
 
                             ' With the double event set, a dictation key press starts nothing
                             ' here. Dictation then starts only from an "observer-key" event.
@@ -289,7 +289,7 @@ Partial Public Class clsCommunicationInterface
                             Dim strContext As String = ""
                             AdjustmentsForAlternate(objWirelessMicrophoneEvent.strEventData, strContext)
                             'Raise an event to notify of a match being found
-                            RaiseEvent ShortcutMatchingMatchReceived(100, objWirelessMicrophoneEvent.strEventData, 1, strContext, True, 0)
+                            RaiseEvent ShortcutMatchingMatchReceived(100, objWirelessMicrophoneEvent.strEventData, MatchTypes.LITERAL, strContext, True, 0)
                             ' The usage is posted after the match event has been raised, with the
                             ' shortcut ID looked up from the spoken form.
                             Dim strShortcutID As String = m_clsShortcutsAndFolders.GetShortcutIDFromSpokenForm(objWirelessMicrophoneEvent.strEventData)

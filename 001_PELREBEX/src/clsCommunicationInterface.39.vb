@@ -16,7 +16,7 @@ Partial Public Class clsCommunicationInterface
     Private Function WirelessDictationMarkAudioDone(ByVal v_strDictationLocation As String) As String
         Dim hwrRequest As HttpWebRequest
         Dim hwrResponse As HttpWebResponse
-        Dim bytStartingBufferCycle As Byte
+        Dim bytRetryCount As Byte
         Dim blnChunkingWasDoneSuccessfully As Boolean
         Dim strDictationMarkDoneStatus As String
         Dim dicHeaders As Dictionary(Of String, String)
@@ -27,14 +27,14 @@ Partial Public Class clsCommunicationInterface
 
         If m_blnAccountIssueDetected = True Then Return False
 
-        bytStartingBufferCycle = 0
+        bytRetryCount = 0
         blnChunkingWasDoneSuccessfully = False
         strDictationMarkDoneStatus = ""
         dicHeaders = New Dictionary(Of String, String)
 
         ' Runs up to m_bytInternetConnectionRetryAttempts + 1 attempts. With 3 retries that is 4
         ' requests, with a sleep of the retry interval between each.
-        Do While bytStartingBufferCycle <= m_bytInternetConnectionRetryAttempts
+        Do While bytRetryCount <= m_bytInternetConnectionRetryAttempts
             Try
                 hwrRequest = CType(WebRequest.Create(v_strDictationLocation & "/audio/done"), HttpWebRequest)
                 hwrRequest.Method = "POST"
@@ -52,7 +52,7 @@ Partial Public Class clsCommunicationInterface
                 ' The timeout is set in milliseconds from a Short number of seconds, e.g. 30
                 ' becomes 30000. Even the Short maximum of 32767 gives 32,767,000, which fits in
                 ' an Integer.
-                hwrRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                hwrRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 dicHeaders = New Dictionary(Of String, String)
 
@@ -107,7 +107,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' The final attempt reports and returns before the Byte counter is incremented, so
                 ' even a limit of 255 never overflows the counter.
-                If bytStartingBufferCycle = m_bytInternetConnectionRetryAttempts Then
+                If bytRetryCount = m_bytInternetConnectionRetryAttempts Then
                     m_clsMXLogging.UpdateActivityLog(921226, "Network connection issues. All retries failed. " & weExc.Message.ToString, 1, weExc, 4)
                     RaiseEvent WirelessMicrophoneDictationOnError(False, weExc, False)
 
@@ -115,10 +115,10 @@ Partial Public Class clsCommunicationInterface
                     Return ""
                 End If
 
-                bytStartingBufferCycle += 1
+                bytRetryCount += 1
                 Threading.Thread.Sleep(m_intInternetConnectionRetryIntervalMilliseconds)
 
-                m_clsMXLogging.UpdateActivityLog(921228, "Network connection issue. Starting retry attempt " & bytStartingBufferCycle & " of " & m_bytInternetConnectionRetryAttempts, 3, 4)
+                m_clsMXLogging.UpdateActivityLog(921228, "Network connection issue. Starting retry attempt " & bytRetryCount & " of " & m_bytInternetConnectionRetryAttempts, 3, 4)
             Catch exError As Exception
                 m_clsMXLogging.UpdateActivityLog(921229, "Error occurred while marking wireless dictation audio chunking done. " & exError.Message.ToString, 1, exError, 4)
                 RaiseEvent WirelessMicrophoneDictationOnError(False, exError, False)
@@ -162,7 +162,7 @@ Partial Public Class clsCommunicationInterface
                 hwrRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
             End If
 
-            hwrRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            hwrRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
             hwrRequest.Accept = "text"
             hwrRequest.ContentType = "application/xml"
@@ -191,9 +191,7 @@ Partial Public Class clsCommunicationInterface
                                         ' tag, and Read moves onto it. Reading stops at the first
                                         ' match.
                                         If xrdReader.Read Then
-                                            Dim strWirelessMicrophoneDictatonPreviousClientObserverUrl As String
-                                            strWirelessMicrophoneDictatonPreviousClientObserverUrl = xrdReader.Value.Trim
-                                            strClientObserverURL = strWirelessMicrophoneDictatonPreviousClientObserverUrl
+                                            strClientObserverURL = xrdReader.Value.Trim
 
                                             Exit Do
                                         End If
@@ -250,7 +248,7 @@ Partial Public Class clsCommunicationInterface
     Private Function WirelessMicrophoneGetNextEvent() As Boolean
         Dim hwrRequest As HttpWebRequest
         Dim hwrResponse As HttpWebResponse
-        Dim bytStartingBufferCycle As Byte
+        Dim bytRetryCount As Byte
         Dim strEvent As String
         Dim strEventClass As String
         Dim strReferencedItem As String
@@ -261,7 +259,7 @@ Partial Public Class clsCommunicationInterface
 
         If m_blnAccountIssueDetected = True Then Return False
 
-        bytStartingBufferCycle = 0
+        bytRetryCount = 0
         strEvent = ""
         strEventClass = ""
         strReferencedItem = ""
@@ -277,7 +275,7 @@ Partial Public Class clsCommunicationInterface
         ' Marks a poll in progress for its whole duration, including retries and sleeps.
         m_blnWirelessMicrophoneCurrentlyProcessingEvent = True
 
-        Do While bytStartingBufferCycle <= m_bytInternetConnectionRetryAttempts
+        Do While bytRetryCount <= m_bytInternetConnectionRetryAttempts
             Try
                 hwrRequest = CType(WebRequest.Create(m_strServerURL & "/SCDictation/rest/workerN/events/destination/" & m_strWirelessMicrophoneUniqueDestinationID & "/next"), HttpWebRequest)
                 hwrRequest.Method = "POST"
@@ -288,7 +286,7 @@ Partial Public Class clsCommunicationInterface
                     hwrRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                hwrRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                hwrRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 hwrRequest.Accept = "text"
                 hwrRequest.ContentType = "text/xml"
@@ -580,7 +578,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' The final attempt reports through the error event, and the first argument is
                 ' True here, unlike the other failures in this file.
-                If bytStartingBufferCycle = m_bytInternetConnectionRetryAttempts Then
+                If bytRetryCount = m_bytInternetConnectionRetryAttempts Then
                     m_clsMXLogging.UpdateActivityLog(920957, "Network connection issues. All retries failed. " & weExc.Message.ToString, 1, weExc, 4)
                     RaiseEvent WirelessMicrophoneDictationOnError(True, weExc, False)
 
@@ -590,10 +588,10 @@ Partial Public Class clsCommunicationInterface
                     Return False
                 End If
 
-                bytStartingBufferCycle += 1
+                bytRetryCount += 1
                 Threading.Thread.Sleep(m_intInternetConnectionRetryIntervalMilliseconds)
 
-                m_clsMXLogging.UpdateActivityLog(920959, "Network connection issue. Starting retry attempt " & bytStartingBufferCycle & " of " & m_bytInternetConnectionRetryAttempts, 3, 4)
+                m_clsMXLogging.UpdateActivityLog(920959, "Network connection issue. Starting retry attempt " & bytRetryCount & " of " & m_bytInternetConnectionRetryAttempts, 3, 4)
             Catch exError As Exception
                 m_clsMXLogging.UpdateActivityLog(920960, "Error occurred while getting next wireless microphone event. " & exError.Message.ToString, 1, exError, 4)
                 RaiseEvent WirelessMicrophoneDictationOnError(False, exError, False)

@@ -67,7 +67,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' The timeout is converted from seconds to milliseconds, so 30 becomes 30000. Even
                 ' the largest Short value (32767) times 1000 fits in an Integer.
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 'Log information necessary to access server dictation.
                 m_clsMXLogging.UpdateActivityLog(921307, "Starting wireless dictation with topic:=" & m_strTopic, 2, 4)
@@ -239,7 +239,7 @@ Partial Public Class clsCommunicationInterface
 
                 Dim intCurrentNum As Integer = 0
 
-                'Trailing newline characters are kept in the real-time dictation case, for COSEN-3885.  SCVSCE-10140.
+                'Trailing newline characters are kept in the real-time dictation case.
                 For Each strDroppedText As String In Me.m_lstTranscribedTextSegments
                     intCurrentNum += 1
 
@@ -267,7 +267,7 @@ Partial Public Class clsCommunicationInterface
                         Dim objSubstitutionReturnValues As SubstitutionReturnValues = Me.ApplySubstitutions(strDroppedText, blnTranscriptionCompleted, False, False)
                         strText = objSubstitutionReturnValues.strText
 
-                        'Next set of paired lines fixes SCVSCE-11401, for Wireless Dictation only.
+                        'Next set of paired lines is for Wireless Dictation only.
                         '----------------------
                         If ((Me.m_strLastDroppedTextContext.ToLower.EndsWith("all")) And (strText.Trim.ToLower.StartsWith("caps on"))) Then
                             ' The comparison ignores case, and only the first match is replaced.
@@ -302,7 +302,7 @@ Partial Public Class clsCommunicationInterface
                     RaiseEvent RealTimeDictationTranscribedTextReceived("", "", Me.m_blnWirelessMicrophoneRealTimeDictationTranscriptionCompleted, 0, objWirelessMicrophoneDictationText.strDictationID, Me.m_blnWirelessMicrophoneRealTimeDictationTranscriptionCompleted, False)
                 End If
 
-                'Raise event with prelim text.  COSEN-3649.
+                'Raise event with prelim text.
                 strPreliminaryText = ""
 
                 ' A null preliminary text is normalized to "" before the event test.

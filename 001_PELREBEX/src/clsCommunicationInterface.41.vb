@@ -51,7 +51,7 @@ Partial Public Class clsCommunicationInterface
             End If
             ' Seconds to milliseconds, so 30 becomes 30000. The product is computed as Integer, so
             ' even 32767 seconds fits.
-            objRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+            objRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
             objRequest.Accept = "text/xml"
             objRequest.Headers.Add("X-Range", "bytes=" & m_lngWirelessMicrophoneRealTimeDictationLastTextPosition & "-")
             m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921271, astrEventDescription:="Checking for recognized text for wireless dictation", ashtLevel:=2, ashtHistoryDisplayID:=4)
@@ -132,7 +132,7 @@ Partial Public Class clsCommunicationInterface
                 objRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
             End If
             objRequest.Accept = "text/xml"  'Not using xml text for parsing.  
-            objRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000)
+            objRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND)
             objRequest.Headers.Add("X-Range", "bytes=" & m_lngWirelessMicrophoneRealTimeDictationLastTextPosition & "-")
             m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921110, astrEventDescription:="Executing GET for transcribed stable preview text from nVoq", ashtLevel:=3, ashtHistoryDisplayID:=4)
             objResponse = CType(objRequest.GetResponse(), HttpWebResponse)
@@ -275,7 +275,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000)                      'Set the request timeout
+                objRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND)                      'Set the request timeout
                 objRequest.ContentType = "application/json"
                 objRequest.Accept = "application/json"
                 'Nuance is not able to process the request body which is an empty string, therefore needs to change to use JSON.net for serialization
@@ -394,7 +394,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000)                      'Set the request timeout
+                objRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND)                      'Set the request timeout
                 objRequest.ContentType = "application/json"
                 objRequest.Accept = "application/json"
                 m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921947, astrEventDescription:="Executing DELETE for delete shortcut from organization folder to nVoq", ashtLevel:=3, ashtHistoryDisplayID:=4)

@@ -28,12 +28,12 @@ Partial Public Class clsCommunicationInterface
         Dim objHttpWebResponse As HttpWebResponse = Nothing
 
         Dim bytNumberOfRetriesAttempted As Byte = 0
-        Dim srrcMissionStatus As New ShortcutAndFolderReturnCode
+        Dim objReturnCode As New ShortcutAndFolderReturnCode
         ' The status starts out as success, and only the failure branches overwrite it.
-        srrcMissionStatus.blnSuccess = True
-        srrcMissionStatus.blnWebException = False
-        srrcMissionStatus.exException = Nothing
-        srrcMissionStatus.strID = ""
+        objReturnCode.blnSuccess = True
+        objReturnCode.blnWebException = False
+        objReturnCode.exException = Nothing
+        objReturnCode.strID = ""
         ' The loop allows one first attempt plus m_bytInternetConnectionRetryAttempts retries, so
         ' a setting of 3 means up to 4 PUT requests. It only ends through a Return, because the
         ' retry branch returns once the counter equals the setting and never increments past it.
@@ -57,7 +57,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' Seconds are converted to milliseconds in Integer arithmetic, so a setting of 30
                 ' gives 30000 ms.
-                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHttpWebRequest.ContentType = "application/json"
                 objHttpWebRequest.Accept = "application/json"
 
@@ -99,9 +99,9 @@ Partial Public Class clsCommunicationInterface
 
                 If objHttpWebResponse.StatusCode = HttpStatusCode.OK Then
                     m_clsMXLogging.UpdateActivityLog(921961, "Folder modified.", eLogLevel.medium, eTraceLayer.DataAccess)
-                    srrcMissionStatus.blnSuccess = True
-                    srrcMissionStatus.blnWebException = False
-                    srrcMissionStatus.exException = Nothing
+                    objReturnCode.blnSuccess = True
+                    objReturnCode.blnWebException = False
+                    objReturnCode.exException = Nothing
 
                 End If
 
@@ -110,7 +110,7 @@ Partial Public Class clsCommunicationInterface
 
                 m_clsMXLogging.UpdateActivityLog(921760, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
 
-                Return srrcMissionStatus
+                Return objReturnCode
 
             Catch objException As WebException
 
@@ -121,25 +121,25 @@ Partial Public Class clsCommunicationInterface
                     objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
-                    Return srrcMissionStatus
+                    Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
-                    srrcMissionStatus.blnSuccess = False
-                    srrcMissionStatus.blnWebException = False
-                    srrcMissionStatus.exException = Nothing
+                    objReturnCode.blnSuccess = False
+                    objReturnCode.blnWebException = False
+                    objReturnCode.exException = Nothing
                     m_clsMXLogging.UpdateActivityLog(921962, "Error occurred while modifying organization folder. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                     m_clsMXLogging.UpdateActivityLog(921963, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                    Return srrcMissionStatus
+                    Return objReturnCode
                 Else
                     ' This check runs before the response body is read. On the last allowed
                     ' attempt every remaining web error, including a name clash, is therefore
                     ' reported as a network failure with blnWebException True.
                     If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
-                        srrcMissionStatus.blnSuccess = False
-                        srrcMissionStatus.blnWebException = True
-                        srrcMissionStatus.exException = objException
+                        objReturnCode.blnSuccess = False
+                        objReturnCode.blnWebException = True
+                        objReturnCode.exException = objException
                         m_clsMXLogging.UpdateActivityLog(921964, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                         m_clsMXLogging.UpdateActivityLog(921965, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return srrcMissionStatus
+                        Return objReturnCode
                     End If
                     ' The error body is read only to tell a name clash from a connection problem.
                     ' A clash is returned at once and not retried. Any other body, or no response
@@ -154,13 +154,13 @@ Partial Public Class clsCommunicationInterface
                     ' The server's wording is matched case-insensitively. A rename clash is
                     ' recognized by "already exist", while the add method looks for "not unique".
                     If v_strReadData.ToLower.Contains("already exist") Then
-                        srrcMissionStatus.blnSuccess = False
-                        srrcMissionStatus.blnWebException = True
-                        srrcMissionStatus.exException = objException
-                        srrcMissionStatus.blnNameAlreadyExist = True
+                        objReturnCode.blnSuccess = False
+                        objReturnCode.blnWebException = True
+                        objReturnCode.exException = objException
+                        objReturnCode.blnNameAlreadyExist = True
                         m_clsMXLogging.UpdateActivityLog(921966, "Rename Shortcut Folder Name Already Exist.", eLogLevel.high, eTraceLayer.DataAccess)
                         m_clsMXLogging.UpdateActivityLog(921967, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return srrcMissionStatus
+                        Return objReturnCode
                     Else
                         bytNumberOfRetriesAttempted += CByte(1)
                         ' Each retry blocks the calling thread for the full interval. For example,
@@ -173,12 +173,12 @@ Partial Public Class clsCommunicationInterface
             Catch objException As Exception
                 ' Failures that are not web errors, such as a bad ID or unreadable JSON, are
                 ' reported without a retry and with the exception attached.
-                srrcMissionStatus.blnSuccess = False
-                srrcMissionStatus.blnWebException = False
-                srrcMissionStatus.exException = objException
+                objReturnCode.blnSuccess = False
+                objReturnCode.blnWebException = False
+                objReturnCode.exException = objException
                 m_clsMXLogging.UpdateActivityLog(921969, "Error occurred while modifying organization folder. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                 m_clsMXLogging.UpdateActivityLog(921970, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                Return srrcMissionStatus
+                Return objReturnCode
             Finally
                 ' This runs on every Return as well, so no request or response reference outlives
                 ' an attempt.
@@ -186,7 +186,7 @@ Partial Public Class clsCommunicationInterface
                 objHttpWebRequest = Nothing
             End Try
         Loop
-        Return srrcMissionStatus
+        Return objReturnCode
     End Function
 
     ''' <summary>
@@ -202,11 +202,11 @@ Partial Public Class clsCommunicationInterface
         Dim objHttpWebResponse As HttpWebResponse = Nothing
 
         Dim bytNumberOfRetriesAttempted As Byte = 0
-        Dim srrcMissionStatus As New ShortcutAndFolderReturnCode
-        srrcMissionStatus.blnSuccess = True
-        srrcMissionStatus.blnWebException = False
-        srrcMissionStatus.exException = Nothing
-        srrcMissionStatus.strID = ""
+        Dim objReturnCode As New ShortcutAndFolderReturnCode
+        objReturnCode.blnSuccess = True
+        objReturnCode.blnWebException = False
+        objReturnCode.exException = Nothing
+        objReturnCode.strID = ""
         Do Until bytNumberOfRetriesAttempted > m_bytInternetConnectionRetryAttempts
 
             Try
@@ -219,7 +219,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objHttpWebRequest.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHttpWebRequest.ContentType = "application/json"
                 objHttpWebRequest.Accept = "application/json"
 
@@ -252,16 +252,16 @@ Partial Public Class clsCommunicationInterface
                 ' returns the status as initialized, with strID still empty.
                 If objHttpWebResponse.StatusCode = HttpStatusCode.Created Then
                     m_clsMXLogging.UpdateActivityLog(921974, "Folder added.", eLogLevel.medium, eTraceLayer.DataAccess)
-                    srrcMissionStatus.blnSuccess = True
-                    srrcMissionStatus.blnWebException = False
-                    srrcMissionStatus.exException = Nothing
+                    objReturnCode.blnSuccess = True
+                    objReturnCode.blnWebException = False
+                    objReturnCode.exException = Nothing
 
                     Dim v_objStreamReaderData = New StreamReader(objHttpWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
                     Dim v_strData = v_objStreamReaderData.ReadToEnd()
-                    Dim v_clsShortcut = DirectCast(JsonConvert.DeserializeObject(v_strData, GetType(clsFolderJSON)), clsFolderJSON)
+                    Dim clsFolderResponse = DirectCast(JsonConvert.DeserializeObject(v_strData, GetType(clsFolderJSON)), clsFolderJSON)
                     ' strID is the only way callers learn the server-assigned ID of the new
                     ' folder.
-                    srrcMissionStatus.strID = v_clsShortcut.folderId
+                    objReturnCode.strID = clsFolderResponse.folderId
 
                     v_objStreamReaderData.Close()
                     v_objStreamReaderData = Nothing
@@ -273,7 +273,7 @@ Partial Public Class clsCommunicationInterface
 
                 m_clsMXLogging.UpdateActivityLog(921784, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
 
-                Return srrcMissionStatus
+                Return objReturnCode
 
             Catch objException As WebException
 
@@ -281,22 +281,22 @@ Partial Public Class clsCommunicationInterface
                     objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
-                    Return srrcMissionStatus
+                    Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
-                    srrcMissionStatus.blnSuccess = False
-                    srrcMissionStatus.blnWebException = False
-                    srrcMissionStatus.exException = Nothing
+                    objReturnCode.blnSuccess = False
+                    objReturnCode.blnWebException = False
+                    objReturnCode.exException = Nothing
                     m_clsMXLogging.UpdateActivityLog(921975, "Error occurred while adding organization folder. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                     m_clsMXLogging.UpdateActivityLog(921976, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                    Return srrcMissionStatus
+                    Return objReturnCode
                 Else
                     If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
-                        srrcMissionStatus.blnSuccess = False
-                        srrcMissionStatus.blnWebException = True
-                        srrcMissionStatus.exException = objException
+                        objReturnCode.blnSuccess = False
+                        objReturnCode.blnWebException = True
+                        objReturnCode.exException = objException
                         m_clsMXLogging.UpdateActivityLog(921977, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                         m_clsMXLogging.UpdateActivityLog(921978, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return srrcMissionStatus
+                        Return objReturnCode
                     End If
                     objHttpWebResponse = CType(objException.Response, HttpWebResponse)
                     Dim v_strReadData As String = ""
@@ -308,13 +308,13 @@ Partial Public Class clsCommunicationInterface
                     ' An add clash is recognized by "not unique" in the error body and is reported
                     ' with blnNameAlreadyExist set.
                     If v_strReadData.ToLower.Contains("not unique") Then
-                        srrcMissionStatus.blnSuccess = False
-                        srrcMissionStatus.blnWebException = True
-                        srrcMissionStatus.exException = objException
-                        srrcMissionStatus.blnNameAlreadyExist = True
+                        objReturnCode.blnSuccess = False
+                        objReturnCode.blnWebException = True
+                        objReturnCode.exException = objException
+                        objReturnCode.blnNameAlreadyExist = True
                         m_clsMXLogging.UpdateActivityLog(921979, "Add Shortcut Folder Name Already Exist.", eLogLevel.high, eTraceLayer.DataAccess)
                         m_clsMXLogging.UpdateActivityLog(921980, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return srrcMissionStatus
+                        Return objReturnCode
                     Else
                         bytNumberOfRetriesAttempted += CByte(1)
                         Thread.Sleep(m_intInternetConnectionRetryIntervalMilliseconds)
@@ -322,18 +322,18 @@ Partial Public Class clsCommunicationInterface
                     End If
                 End If
             Catch objException As Exception
-                srrcMissionStatus.blnSuccess = False
-                srrcMissionStatus.blnWebException = False
-                srrcMissionStatus.exException = objException
+                objReturnCode.blnSuccess = False
+                objReturnCode.blnWebException = False
+                objReturnCode.exException = objException
                 m_clsMXLogging.UpdateActivityLog(921982, "Error occurred while adding organization folder. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                 m_clsMXLogging.UpdateActivityLog(921983, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                Return srrcMissionStatus
+                Return objReturnCode
             Finally
                 objHttpWebResponse = Nothing
                 objHttpWebRequest = Nothing
             End Try
         Loop
-        Return srrcMissionStatus
+        Return objReturnCode
     End Function
 
     ''' <summary>
@@ -348,11 +348,11 @@ Partial Public Class clsCommunicationInterface
         Dim objHttpWebResponse As HttpWebResponse = Nothing
 
         Dim bytNumberOfRetriesAttempted As Byte = 0
-        Dim srrcMissionStatus As New ShortcutAndFolderReturnCode
-        srrcMissionStatus.blnSuccess = True
-        srrcMissionStatus.blnWebException = False
-        srrcMissionStatus.exException = Nothing
-        srrcMissionStatus.strID = ""
+        Dim objReturnCode As New ShortcutAndFolderReturnCode
+        objReturnCode.blnSuccess = True
+        objReturnCode.blnWebException = False
+        objReturnCode.exException = Nothing
+        objReturnCode.strID = ""
         Do Until bytNumberOfRetriesAttempted > m_bytInternetConnectionRetryAttempts
 
             Try
@@ -365,7 +365,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objHttpWebRequest.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHttpWebRequest.ContentType = "application/json"
                 objHttpWebRequest.Accept = "application/json"
 
@@ -377,38 +377,38 @@ Partial Public Class clsCommunicationInterface
                 ' 412 is retried.
                 If objHttpWebResponse.StatusCode = HttpStatusCode.OK Then
                     m_clsMXLogging.UpdateActivityLog(921987, "Folder deleted.", eLogLevel.medium, eTraceLayer.DataAccess)
-                    srrcMissionStatus.blnSuccess = True
-                    srrcMissionStatus.blnWebException = False
-                    srrcMissionStatus.exException = Nothing
+                    objReturnCode.blnSuccess = True
+                    objReturnCode.blnWebException = False
+                    objReturnCode.exException = Nothing
                 End If
 
                 objHttpWebResponse.Close()
                 objHttpWebResponse = Nothing
 
                 m_clsMXLogging.UpdateActivityLog(921988, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                Return srrcMissionStatus
+                Return objReturnCode
 
             Catch objException As WebException
                 If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or _
                     objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
-                    Return srrcMissionStatus
+                    Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
-                    srrcMissionStatus.blnSuccess = False
-                    srrcMissionStatus.blnWebException = False
-                    srrcMissionStatus.exException = Nothing
+                    objReturnCode.blnSuccess = False
+                    objReturnCode.blnWebException = False
+                    objReturnCode.exException = Nothing
                     m_clsMXLogging.UpdateActivityLog(921989, "Error occurred while deleting organization folder. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                     m_clsMXLogging.UpdateActivityLog(921990, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                    Return srrcMissionStatus
+                    Return objReturnCode
                 Else
                     If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
-                        srrcMissionStatus.blnSuccess = False
-                        srrcMissionStatus.blnWebException = True
-                        srrcMissionStatus.exException = objException
+                        objReturnCode.blnSuccess = False
+                        objReturnCode.blnWebException = True
+                        objReturnCode.exException = objException
                         m_clsMXLogging.UpdateActivityLog(921991, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                         m_clsMXLogging.UpdateActivityLog(921992, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return srrcMissionStatus
+                        Return objReturnCode
                     End If
                     bytNumberOfRetriesAttempted += CByte(1)
                     Thread.Sleep(m_intInternetConnectionRetryIntervalMilliseconds)
@@ -416,18 +416,18 @@ Partial Public Class clsCommunicationInterface
 
                 End If
             Catch objException As Exception
-                srrcMissionStatus.blnSuccess = False
-                srrcMissionStatus.blnWebException = False
-                srrcMissionStatus.exException = objException
+                objReturnCode.blnSuccess = False
+                objReturnCode.blnWebException = False
+                objReturnCode.exException = objException
                 m_clsMXLogging.UpdateActivityLog(921994, "Error occurred while deleting organization folder. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
                 m_clsMXLogging.UpdateActivityLog(921995, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                Return srrcMissionStatus
+                Return objReturnCode
             Finally
                 objHttpWebResponse = Nothing
                 objHttpWebRequest = Nothing
             End Try
         Loop
-        Return srrcMissionStatus
+        Return objReturnCode
     End Function
 
     ''' <summary>
@@ -464,7 +464,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 ' Listing gets six times the normal timeout, so a 30 second setting allows 180000
                 ' ms.
-                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+                objHttpWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
                 objHttpWebRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(921997, "Executing GET for shortcut organization folders from nVoq", eLogLevel.medium, eTraceLayer.DataAccess)

@@ -93,7 +93,7 @@ Partial Public Class clsCommunicationInterface
                     clsHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 'Set the request timeout.   Timeout multiplier of 6 allows for more time for retrieving shortcuts
-                clsHTTPRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000) * 6
+                clsHTTPRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND) * 6
                 'Set the acceptable response to JSON
                 clsHTTPRequest.Accept = "application/json"
 
@@ -107,9 +107,9 @@ Partial Public Class clsCommunicationInterface
 
                 'If the web response indicates success, then process the results - otherwise exit the subroutine
                 If clsHTTPResponse.StatusCode = HttpStatusCode.OK Then
-                    Dim clsReactResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
+                    Dim clsResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
                     m_clsMXLogging.UpdateActivityLog(921903, "Reading data stream", 4, 4)
-                    strResult = clsReactResponseStream.ReadToEnd()
+                    strResult = clsResponseStream.ReadToEnd()
                     'To improve the logging, don't log all of the shortcut data on the reading of the data
                     m_clsMXLogging.UpdateActivityLog(921904, "Completed reading data stream", 4, 4)
 
@@ -132,8 +132,8 @@ Partial Public Class clsCommunicationInterface
                     End If
                     ' Closing the reader also closes the response stream beneath it, and the
                     ' response itself is closed a few lines further down.
-                    clsReactResponseStream.Close()
-                    clsReactResponseStream = Nothing
+                    clsResponseStream.Close()
+                    clsResponseStream = Nothing
                 Else
                     ' GetResponse throws a WebException for 4xx and 5xx statuses, and
                     ' redirects are followed by default. So this branch only sees non-error
@@ -260,7 +260,7 @@ Partial Public Class clsCommunicationInterface
                     clsHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 'Set the request timeout.   Timeout multiplier of 6 allows for more time for retrieving shortcuts
-                clsHTTPRequest.Timeout = (m_shtWebRequestTimeoutSeconds * 1000) * 6
+                clsHTTPRequest.Timeout = (m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND) * 6
                 'Set the acceptable response to JSON
                 clsHTTPRequest.Accept = "application/json"
 
@@ -273,9 +273,9 @@ Partial Public Class clsCommunicationInterface
 
                 'If the web response indicates success, then process the results - otherwise exit the subroutine
                 If clsHTTPResponse.StatusCode = HttpStatusCode.OK Then
-                    Dim clsReactResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
+                    Dim clsResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
                     m_clsMXLogging.UpdateActivityLog(921682, "Reading data stream", 4, 4)
-                    strResult = clsReactResponseStream.ReadToEnd()
+                    strResult = clsResponseStream.ReadToEnd()
                     'To improve the logging, don't log all of the shortcut data on the reading of the data
                     m_clsMXLogging.UpdateActivityLog(921683, "Completed reading data stream", 4, 4)
 
@@ -295,8 +295,8 @@ Partial Public Class clsCommunicationInterface
                             End If
                         Next
                     End If
-                    clsReactResponseStream.Close()
-                    clsReactResponseStream = Nothing
+                    clsResponseStream.Close()
+                    clsResponseStream = Nothing
                 Else
                     ' Reached only for non-error statuses other than 200. The list is still
                     ' Nothing here and r_blnFailure stays False.
@@ -405,7 +405,7 @@ Partial Public Class clsCommunicationInterface
                 ' A single shortcut uses the plain timeout with no multiplier. For example, 30
                 ' seconds gives 30000 ms. The Short is widened to Integer by the
                 ' multiplication, so it cannot overflow as a Short.
-                clsHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                clsHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 'Set the acceptable response to JSON
                 clsHTTPRequest.Accept = "application/json"
 
@@ -416,12 +416,12 @@ Partial Public Class clsCommunicationInterface
 
                 'If the web response indicates success, then process the results - otherwise exit the subroutine
                 If clsHTTPResponse.StatusCode = HttpStatusCode.OK Then
-                    Dim clsReactResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
-                    strResult = clsReactResponseStream.ReadToEnd()
+                    Dim clsResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
+                    strResult = clsResponseStream.ReadToEnd()
                     'De-serialize the JSON data into the shortcut structure
                     clsOrganizationShortcut = CType(JsonConvert.DeserializeObject(strResult, GetType(clsOrganizationShortcut)), clsOrganizationShortcut)
-                    clsReactResponseStream.Close()
-                    clsReactResponseStream = Nothing
+                    clsResponseStream.Close()
+                    clsResponseStream = Nothing
                 Else
                     ' Reached for non-error statuses other than 200, and returns Nothing.
                     clsHTTPResponse.Close()
@@ -529,7 +529,7 @@ Partial Public Class clsCommunicationInterface
                     clsHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
                 ' The save uses the same unmultiplied timeout as the single-shortcut GET.
-                clsHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                clsHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 clsHTTPRequest.ContentType = "application/json"
                 'Set the acceptable response to JSON
                 clsHTTPRequest.Accept = "application/json"
@@ -597,15 +597,15 @@ Partial Public Class clsCommunicationInterface
 
                 'If the web response indicates success, then process the results - otherwise exit the subroutine
                 If clsHTTPResponse.StatusCode = HttpStatusCode.Created Then
-                    Dim clsReactResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
-                    strResult = clsReactResponseStream.ReadToEnd()
+                    Dim clsResponseStream As StreamReader = New StreamReader(clsHTTPResponse.GetResponseStream(), Encoding.UTF8)
+                    strResult = clsResponseStream.ReadToEnd()
                     'De-serialize the JSON data into the shortcut structure
                     clsOrganizationShortcutResult = CType(JsonConvert.DeserializeObject(strResult, GetType(clsOrganizationShortcutReturnData)), clsOrganizationShortcutReturnData)
                     ' If the body deserializes to Nothing, for example an empty body, reading
                     ' id throws and the general catch returns 0.
                     intShortcutID = clsOrganizationShortcutResult.id
-                    clsReactResponseStream.Close()
-                    clsReactResponseStream = Nothing
+                    clsResponseStream.Close()
+                    clsResponseStream = Nothing
                 Else
                     ' Reached for non-error statuses other than 201. intShortcutID is still 0
                     ' here.

@@ -76,9 +76,9 @@ Partial Public Class clsCommunicationInterface
                 End If
 
                 ' Seconds are converted to milliseconds. The Short widens to Integer against the
-                ' literal, so even 32767 seconds gives 32,767,000 ms without overflow. A setting
+                ' constant, so even 32767 seconds gives 32,767,000 ms without overflow. A setting
                 ' of 30 gives a timeout of 30000.
-                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 objHTTPRequest.ContentType = "application/json"
 
@@ -229,7 +229,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 objHTTPRequest.Accept = "application/json"
 
@@ -320,7 +320,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 objHTTPRequest.Accept = "application/json"
 
@@ -425,7 +425,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 objHTTPRequest.ContentType = "application/json"
 
@@ -570,7 +570,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 
                 objHTTPRequest.ContentType = "application/json"
 

@@ -34,7 +34,7 @@ Partial Public Class clsCommunicationInterface
         Dim objHTTPWebResponse As HttpWebResponse = Nothing
         Dim objHTTPWebRequest As HttpWebRequest = Nothing
         Dim strRequestData As String
-        Dim bytResponse() As Byte
+        Dim bytRequestData() As Byte
         Dim dstRequest As IO.Stream
         Dim bytRetryIndex As Byte = 0
 
@@ -70,7 +70,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' Timeout is in milliseconds, so 30 seconds becomes 30000. The Short is widened to
                 ' Integer before multiplying, so even 32767 seconds (32767000 ms) fits.
-                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHTTPWebRequest.ContentType = "application/json"
                 objHTTPWebRequest.Accept = "application/json"
 
@@ -92,12 +92,12 @@ Partial Public Class clsCommunicationInterface
                 strRequestData = JsonConvert.SerializeObject(clsNewFolder, settings)
 
                 'Write the request data 
-                bytResponse = Encoding.UTF8.GetBytes(strRequestData)
+                bytRequestData = Encoding.UTF8.GetBytes(strRequestData)
                 ' Headers, Timeout and ContentType are set before GetRequestStream because
                 ' HttpWebRequest rejects header changes once the body stream is opened. The stream
                 ' is closed before GetResponse so the body is complete when the request is sent.
                 dstRequest = objHTTPWebRequest.GetRequestStream
-                dstRequest.Write(bytResponse, 0, bytResponse.Length)
+                dstRequest.Write(bytRequestData, 0, bytRequestData.Length)
                 dstRequest.Close()
 
                 'Get the response
@@ -235,7 +235,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHTTPWebRequest.ContentType = "application/json"
                 objHTTPWebRequest.Accept = "application/json"
 
@@ -313,7 +313,7 @@ Partial Public Class clsCommunicationInterface
         Dim objHTTPWebResponse As HttpWebResponse = Nothing
         Dim objHTTPWebRequest As HttpWebRequest = Nothing
         Dim strRequestData As String
-        Dim bytResponse() As Byte
+        Dim bytRequestData() As Byte
         Dim dstRequest As IO.Stream
         Dim bytRetryIndex As Byte = 0
 
@@ -336,7 +336,7 @@ Partial Public Class clsCommunicationInterface
                     objHTTPWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                 objHTTPWebRequest.ContentType = "application/json"
                 objHTTPWebRequest.Accept = "application/json"
 
@@ -354,9 +354,9 @@ Partial Public Class clsCommunicationInterface
                 strRequestData = JsonConvert.SerializeObject(clsNewFolder, settings)
 
                 'Write the request data 
-                bytResponse = Encoding.UTF8.GetBytes(strRequestData)
+                bytRequestData = Encoding.UTF8.GetBytes(strRequestData)
                 dstRequest = objHTTPWebRequest.GetRequestStream
-                dstRequest.Write(bytResponse, 0, bytResponse.Length)
+                dstRequest.Write(bytRequestData, 0, bytRequestData.Length)
                 dstRequest.Close()
 
                 'Get the response
@@ -480,7 +480,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' Listing gets six times the normal timeout, so 30 seconds becomes 180000 ms. The
                 ' largest Short, 32767, gives 196602000 ms, still within Integer.
-                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+                objHTTPWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
                 objHTTPWebRequest.Accept = "application/json"
 
                 'Get the response

@@ -77,7 +77,7 @@ Partial Public Class clsCommunicationInterface
                     End If
                     ' The setting is in seconds and Timeout takes milliseconds, so 30 becomes
                     ' 30000. The largest Short, 32767, times 1000 still fits in an Integer.
-                    .Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    .Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     .Accept = "application/json"
                 End With
 
@@ -215,7 +215,7 @@ Partial Public Class clsCommunicationInterface
                     Else
                         .Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                     End If
-                    .Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    .Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     .Accept = "application/json"
                 End With
 
@@ -334,7 +334,7 @@ Partial Public Class clsCommunicationInterface
                         .Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 
                     End If
-                    .Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    .Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     .Accept = "application/json"
                 End With
 
@@ -458,7 +458,7 @@ Partial Public Class clsCommunicationInterface
                     Else
                         .Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                     End If
-                    .Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    .Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     .ContentType = "application/json"
                     .Accept = "application/json"
                 End With
@@ -636,7 +636,7 @@ Partial Public Class clsCommunicationInterface
                         .Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                     End If
 
-                    .Timeout = m_shtWebRequestTimeoutSeconds * 1000
+                    .Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
                     .ContentType = "application/json"
                     .Accept = "application/json"
 

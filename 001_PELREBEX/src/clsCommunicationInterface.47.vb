@@ -63,9 +63,9 @@ Partial Public Class clsCommunicationInterface
                     objWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(ASCIIEncoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                ' Int16 times an Integer literal is computed as Integer, so this cannot overflow.
+                ' Int16 times an Integer constant is computed as Integer, so this cannot overflow.
                 ' For example, 30 seconds becomes 30000 ms.
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000     'convert to milliseconds
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND     'convert to milliseconds
                 objWebRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(921468, "Executing Delete User shortcut from nVoq", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
@@ -191,7 +191,7 @@ Partial Public Class clsCommunicationInterface
                     objWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(ASCIIEncoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
 
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000     'convert to milliseconds
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND     'convert to milliseconds
                 objWebRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(921478, "Executing GET for organization shortcut history from nVoq", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
@@ -364,7 +364,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(ASCIIEncoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000     'convert to milliseconds
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND     'convert to milliseconds
                 objWebRequest.Accept = "application/json"
 
                 m_clsMXLogging.UpdateActivityLog(922102, "Executing GET for getting dictations from nVoq", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
@@ -489,7 +489,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(ASCIIEncoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000     'convert to milliseconds
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND     'convert to milliseconds
                 objWebRequest.Accept = "application/xml"
 
                 m_clsMXLogging.UpdateActivityLog(922113, "Executing GET for getting dictation audio from nVoq", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
@@ -605,7 +605,7 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(ASCIIEncoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
                 End If
-                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000     'convert to milliseconds
+                objWebRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND     'convert to milliseconds
                 objWebRequest.Accept = "application/xml"
 
                 m_clsMXLogging.UpdateActivityLog(922123, "Executing GET for getting dictation substituted text from nVoq", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)

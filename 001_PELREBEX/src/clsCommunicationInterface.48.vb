@@ -30,7 +30,7 @@ Partial Public Class clsCommunicationInterface
 				End If
 				' The timeout setting is in seconds and HttpWebRequest expects milliseconds, so 30
 				' becomes 30000.
-				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 				objHTTPRequest.ContentType = "application/x-www-form-urlencoded"
 
 				objKeyValue = New Dictionary(Of String, String)
@@ -146,7 +146,7 @@ Partial Public Class clsCommunicationInterface
 				' Listing sentence models allows six times the normal timeout; with a 30-second
 				' setting that is 180000 ms. The largest Short setting, 32767, gives 196602000 ms,
 				' which still fits an Integer.
-				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
 				objHTTPRequest.Accept = "application/json"
 
 				m_clsMXLogging.UpdateActivityLog(922303, "Executing GET for sentence models from nVoq", 3, 4)
@@ -229,7 +229,7 @@ Partial Public Class clsCommunicationInterface
 				Else
 					objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 				End If
-				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 				objHTTPRequest.Accept = "application/xml"
 
 				m_clsMXLogging.UpdateActivityLog(922315, "Executing GET for getting sentence model document text from nVoq", 3, 4)
@@ -299,7 +299,7 @@ Partial Public Class clsCommunicationInterface
 					objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 				End If
 				' Deletion gets the same sixfold timeout as the listing call.
-				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
 				objHTTPRequest.ContentType = "application/json"
 				objHTTPRequest.Accept = "application/json"
 
@@ -380,7 +380,7 @@ Partial Public Class clsCommunicationInterface
 				Else
 					objHTTPRequest.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(m_strUserID & ":" & m_strPassword)))
 				End If
-				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000
+				objHTTPRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND
 				objHTTPRequest.ContentType = "text/plain"
 				' A broad Accept header, because the response body is not read; only the status
 				' and the Location header are used.

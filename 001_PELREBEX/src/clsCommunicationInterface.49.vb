@@ -702,7 +702,7 @@ Partial Public Class clsCommunicationInterface
                 ' Six times the configured timeout, converted to milliseconds. For example, 30
                 ' seconds gives 180,000 ms. The arithmetic is done in Integer, so even the largest
                 ' Short (32,767 × 6,000 = 196,602,000) does not overflow.
-                httpSentenceModelsRequest.Timeout = m_shtWebRequestTimeoutSeconds * 1000 * 6
+                httpSentenceModelsRequest.Timeout = m_shtWebRequestTimeoutSeconds * iC_MILLISECONDS_PER_SECOND * 6
                 httpSentenceModelsRequest.ContentType = "application/json"
                 httpSentenceModelsRequest.Accept = "application/json"
 

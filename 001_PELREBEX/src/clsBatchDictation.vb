@@ -1953,7 +1953,7 @@ Public Class clsBatchDictation
                     Dim strResponse As String = srReader.ReadToEnd
                     ' A "null" body deserialises to Nothing. The For Each below then throws, and
                     ' the general handler logs it and returns the placeholder array.
-                    Dim root As List(Of clsDictationListMessages) = JsonConvert.DeserializeObject(Of List(Of clsDictationListMessages))(strResponse)
+                    Dim lstTransactions As List(Of clsDictationListMessages) = JsonConvert.DeserializeObject(Of List(Of clsDictationListMessages))(strResponse)
                     srReader.Close()
                     srReader = Nothing
                     ' This resets the array to one empty slot. If the list is empty the loop never
@@ -1963,7 +1963,7 @@ Public Class clsBatchDictation
 
                     'Build message array
                     Dim intCounter As Integer = 0
-                    For Each Message As clsDictationListMessages In root
+                    For Each Message As clsDictationListMessages In lstTransactions
                         ' The array grows one slot per item, so when at least one item is present,
                         ' the slot count equals the item count.
                         ReDim Preserve strTransactions(intCounter)

@@ -77,18 +77,18 @@ Partial Public Class clsFastDictationWebSocket
             ' Incremented before use, so the first heartbeat carries sequence 1. The counter is
             ' not reset in StartDictationThreaded, so it keeps rising across dictations.
             m_intHeartBeatSequenceNumber += 1
-            Dim v_clsWebSocketMessage As New clsWebSocketMessage() With {
+            Dim msgHeartBeat As New clsWebSocketMessage() With {
              .apiVersion = WEB_SOCKET_API_VERSION,
              .method = "HEARTBEAT",
              .id = m_strDictationID}
-            v_clsWebSocketMessage.heartbeatData.sequenceNumber = m_intHeartBeatSequenceNumber
+            msgHeartBeat.heartbeatData.sequenceNumber = m_intHeartBeatSequenceNumber
             ' Unix epoch milliseconds, rounded to a whole number; the same value is stored against
             ' the sequence number.
-            v_clsWebSocketMessage.heartbeatData.clientSentMilliseconds = CLng(Math.Round((DateTime.UtcNow() - New DateTime(1970, 1, 1)).TotalMilliseconds))
-            m_dicHeartBeatTimestamps.Add(m_intHeartBeatSequenceNumber, v_clsWebSocketMessage.heartbeatData.clientSentMilliseconds)
+            msgHeartBeat.heartbeatData.clientSentMilliseconds = CLng(Math.Round((DateTime.UtcNow() - New DateTime(1970, 1, 1)).TotalMilliseconds))
+            m_dicHeartBeatTimestamps.Add(m_intHeartBeatSequenceNumber, msgHeartBeat.heartbeatData.clientSentMilliseconds)
 
             Dim strHeartBeatMessage As String
-            strHeartBeatMessage = Newtonsoft.Json.JsonConvert.SerializeObject(v_clsWebSocketMessage)
+            strHeartBeatMessage = Newtonsoft.Json.JsonConvert.SerializeObject(msgHeartBeat)
 
             ' Restarted immediately before Send, so its elapsed time measures from the moment this
             ' heartbeat went out.
@@ -96,7 +96,7 @@ Partial Public Class clsFastDictationWebSocket
             m_wbsWebSocket.Send(strHeartBeatMessage)
             m_clsMXLogging.UpdateActivityLog(922258, "Heartbeat message sent. " &
                                                      "Sequence:=" & m_intHeartBeatSequenceNumber & " " &
-                                                     "Timestamp:=" & v_clsWebSocketMessage.heartbeatData.clientSentMilliseconds, 4, 4)
+                                                     "Timestamp:=" & msgHeartBeat.heartbeatData.clientSentMilliseconds, 4, 4)
 
         Catch ex As Exception
             m_clsMXLogging.UpdateActivityLog(922260, "Error sending heartbeat message.", 1, 4)
@@ -171,7 +171,7 @@ Partial Public Class clsFastDictationWebSocket
         ' was added in lowercase.
         Dim strCheck As String = v_strText.ToLower.TrimEnd(" "c)
 
-        Dim v_blnCommandExists As Boolean = False
+        Dim blnCommandExists As Boolean = False
         Dim intHighestPos As Integer = 0
 
         ' Multi-word phrases are joined with underscores in both the text and the command. This
@@ -179,16 +179,16 @@ Partial Public Class clsFastDictationWebSocket
         ' "all_caps", \bcaps\b no longer matches, since "_" is a word character. Each replacement
         ' keeps the string length, so match indexes still line up with v_strText.
         strCheck = strCheck.Replace("insert before", "insert_before").Replace("insert after", "insert_after").Replace("all caps", "all_caps").Replace("select word", "select_word").Replace("select through", "select_through").Replace("command select", "command_select")
-        For Each v_strCommand In Me.m_lstSelectAndSayCommands
-            Dim v_strCheckAgainstCommand As String
-            v_strCheckAgainstCommand = v_strCommand.Replace("insert before", "insert_before").Replace("insert after", "insert_after").Replace("all caps", "all_caps").Replace("select word", "select_word").Replace("select through", "select_through").Replace("command select", "command_select")
+        For Each strCommand In Me.m_lstSelectAndSayCommands
+            Dim strCheckAgainstCommand As String
+            strCheckAgainstCommand = strCommand.Replace("insert before", "insert_before").Replace("insert after", "insert_after").Replace("all caps", "all_caps").Replace("select word", "select_word").Replace("select through", "select_through").Replace("command select", "command_select")
             ' The command text is used directly as a regex pattern. A match is either "[cmd]" or
             ' the bare word "cmd", and neither counts when followed by " sentence", " last", "
             ' next", " that", " paragraph", " previous", " on", " off" or " all text". The bare
             ' form also does not count when followed by "]".
-            Dim matchesAdd As MatchCollection = Regex.Matches(strCheck, "(\[" & v_strCheckAgainstCommand & "\](?!( sentence| last| next| that| paragraph| previous| on| off| all text)))|(\b" & v_strCheckAgainstCommand & "\b(?!((\])| sentence| last| next| that| paragraph| previous| on| off| all text)))")
+            Dim matchesAdd As MatchCollection = Regex.Matches(strCheck, "(\[" & strCheckAgainstCommand & "\](?!( sentence| last| next| that| paragraph| previous| on| off| all text)))|(\b" & strCheckAgainstCommand & "\b(?!((\])| sentence| last| next| that| paragraph| previous| on| off| all text)))")
             If matchesAdd.Count > 0 Then
-                v_blnCommandExists = True
+                blnCommandExists = True
 
                 Dim intIndex As Integer = 0
                 If v_blnReturnLast Then
@@ -198,7 +198,7 @@ Partial Public Class clsFastDictationWebSocket
                     ' the list with the same end position replaces an earlier one.
                     If matchesAdd.Item(intIndex).Index + matchesAdd.Item(intIndex).Length + 1 < intHighestPos Then
                     Else
-                        r_strCommand = v_strCommand
+                        r_strCommand = strCommand
                         ' The position is one past the end of the match, skipping the separator.
                         ' For "new line caps" with command "caps", Index 9 + Length 4 + 1 gives
                         ' 14.
@@ -210,7 +210,7 @@ Partial Public Class clsFastDictationWebSocket
 
                     ' First mode returns the first command in list order that matches anywhere,
                     ' not the one that appears earliest in the text.
-                    r_strCommand = v_strCommand
+                    r_strCommand = strCommand
                     r_intPos = matchesAdd.Item(intIndex).Index + matchesAdd.Item(intIndex).Length + 1
                     m_clsMXLogging.UpdateActivityLog(922207, "First Command " & r_strCommand & " found at pos " & r_intPos, 5, 4)
                     Return True
@@ -219,7 +219,7 @@ Partial Public Class clsFastDictationWebSocket
             End If
         Next
 
-        If v_blnCommandExists Then
+        If blnCommandExists Then
 
             m_clsMXLogging.UpdateActivityLog(922205, "Last Command " & r_strCommand & " found at pos " & r_intPos, 5, 4)
             Return True

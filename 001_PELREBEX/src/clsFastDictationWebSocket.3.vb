@@ -50,7 +50,7 @@ Partial Public Class clsFastDictationWebSocket
             Dim intNumOfBytesToReadFromFile As Long = m_shtAudioChunkSize
             ' Running total of playback delays in milliseconds, used as the position of replayed
             ' boundary requests.
-            Dim sngSendDelay As Long = 0
+            Dim lngSendDelay As Long = 0
             Dim intCurrentChunkNumber As Integer = 0
 
             m_blnChunkingAudio = True
@@ -316,9 +316,9 @@ Partial Public Class clsFastDictationWebSocket
 
                     If aryIsBoundaryRequest(intCurrentChunkNumber) Then
                         m_clsMXLogging.UpdateActivityLog(922484, "Sending end segment boundary request", 5, 4)
-                        ' sngSendDelay holds only the sum of earlier delays. With delays 0, 100
+                        ' lngSendDelay holds only the sum of earlier delays. With delays 0, 100
                         ' and 250, a boundary on the third line is requested at 100 ms.
-                        SendEndSegmentRequest(CInt(sngSendDelay))
+                        SendEndSegmentRequest(CInt(lngSendDelay))
                     Else
                         intNumOfBytesToReadFromFile = aryChunkSizes(intCurrentChunkNumber)
 
@@ -342,7 +342,7 @@ Partial Public Class clsFastDictationWebSocket
                         m_wbsWebSocket.Send(fabytAudioChunk, 0, fabytAudioChunk.Length)
                     End If
 
-                    sngSendDelay = sngSendDelay + aryDelayMs(intCurrentChunkNumber)
+                    lngSendDelay = lngSendDelay + aryDelayMs(intCurrentChunkNumber)
                     intCurrentChunkNumber = intCurrentChunkNumber + 1
                 End While
 

@@ -78,7 +78,7 @@ Partial Public Class clsFastDictationWebSocket
                     ' Every error reason ends this thread through Exit Sub. That skips the timer
                     ' stops and the fallback final event after the loop.
                     If _clsWebSocketMessage.Error.reason <> "" Then
-                        m_clsMXLogging.UpdateActivityLog(921162, "Websocket Error: Reason:=" & CStr(_clsWebSocketMessage.Error.reason) & " Message:=" & CStr(_clsWebSocketMessage.Error.message), 1, 4)
+                        m_clsMXLogging.UpdateActivityLog(921162, "Websocket Error: Reason:=" & _clsWebSocketMessage.Error.reason & " Message:=" & _clsWebSocketMessage.Error.message, 1, 4)
                         If _clsWebSocketMessage.Error.reason = "AUTH_FAILED" Then
                             m_blnErrorFromJsonMessage = True
                             RaiseEvent FastDictationUnauthorizedExceptionInternal()
@@ -201,11 +201,11 @@ Partial Public Class clsFastDictationWebSocket
                                                 Dim blnDuplicateCommandId As Boolean = NO
                                                 For i As Int16 = 0 To CShort(m_lstMidDictationCommands.Count - 1)
                                                     Dim dblStartOfWordMarker As Double = Convert.ToDouble(m_lstMidDictationCommands.Item(i).AudioOffset)
-                                                    Dim legalEntities = From s In m_lstMidDictationCommands Where (dblStartOfWordMarker = Convert.ToDouble(s.AudioOffset)) Order By s.AudioLength Descending Select s
+                                                    Dim colSameOffsetCommands = From s In m_lstMidDictationCommands Where (dblStartOfWordMarker = Convert.ToDouble(s.AudioOffset)) Order By s.AudioLength Descending Select s
 
-                                                    If legalEntities.Count > 1 Then
-                                                        m_clsMXLogging.UpdateActivityLog(922420, "Multiple Mid Dictation Commands found with the same audio start position. Removing command with the shortest audio length:=" & legalEntities(1).ID, 2, 4)
-                                                        m_lstMidDictationCommands.Remove(legalEntities(1)) 'removed the command with the shorted length. Just a duplicate?
+                                                    If colSameOffsetCommands.Count > 1 Then
+                                                        m_clsMXLogging.UpdateActivityLog(922420, "Multiple Mid Dictation Commands found with the same audio start position. Removing command with the shortest audio length:=" & colSameOffsetCommands(1).ID, 2, 4)
+                                                        m_lstMidDictationCommands.Remove(colSameOffsetCommands(1)) 'removed the command with the shorted length. Just a duplicate?
                                                         blnDuplicateCommandId = YES
                                                         Exit For
                                                     End If
@@ -240,8 +240,8 @@ Partial Public Class clsFastDictationWebSocket
                                         intAddMarkerCount = CShort(intAddMarkerCount + 1)
                                         Dim continueFlag As Boolean = False
                                         SyncLock m_lstMidDictationCommands
-                                            Dim legalEntities = (From s In m_lstMidDictationCommands Where s.SegmentAndCommandID = _clsWebSocketMessage.SegmentAndCommandID Order By (s.AudioOffset) Select s).ToList
-                                            If legalEntities.Count > 0 Then
+                                            Dim lstSegmentCommands = (From s In m_lstMidDictationCommands Where s.SegmentAndCommandID = _clsWebSocketMessage.SegmentAndCommandID Order By (s.AudioOffset) Select s).ToList
+                                            If lstSegmentCommands.Count > 0 Then
                                                 ' No recognized words in this segment, so whatever
                                                 ' text came without markers is replaced by the
                                                 ' command ID.
@@ -249,10 +249,10 @@ Partial Public Class clsFastDictationWebSocket
 
                                                     'Inserting first marker which was a mid dictation command
                                                     Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                    objNewMarkerMidDictation.audioStart = legalEntities(0).AudioOffset
-                                                    objNewMarkerMidDictation.audioLength = legalEntities(0).AudioLength
-                                                    objNewMarkerMidDictation.text = legalEntities(0).ID
-                                                    objNewMarkerMidDictation.textLength = legalEntities(0).ID.Length
+                                                    objNewMarkerMidDictation.audioStart = lstSegmentCommands(0).AudioOffset
+                                                    objNewMarkerMidDictation.audioLength = lstSegmentCommands(0).AudioLength
+                                                    objNewMarkerMidDictation.text = lstSegmentCommands(0).ID
+                                                    objNewMarkerMidDictation.textLength = lstSegmentCommands(0).ID.Length
                                                     objNewMarkerMidDictation.isMidDictationCommand = YES
                                                     _clsWebSocketMessage.data.markers.Insert(0, objNewMarkerMidDictation)
 
@@ -270,7 +270,7 @@ Partial Public Class clsFastDictationWebSocket
 
                                                     End If
 
-                                                    m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                    m_lstMidDictationCommands.Remove(lstSegmentCommands(0))
 
                                                     continueFlag = YES
                                                     m_clsMXLogging.UpdateActivityLog(922393, "Mid Dictation Command added to word marker collection (CASE1)", 2, 4)
@@ -282,7 +282,7 @@ Partial Public Class clsFastDictationWebSocket
                                                     ' leave with Exit For. A command whose AudioOffset
                                                     ' equals a marker's audioStart matches no case, so
                                                     ' nothing is placed and the outer loop stops.
-                                                    For i As Int32 = 0 To CInt(_clsWebSocketMessage.data.markers.Count - 1)
+                                                    For i As Int32 = 0 To _clsWebSocketMessage.data.markers.Count - 1
 
                                                         If i = 0 Then
 
@@ -291,13 +291,13 @@ Partial Public Class clsFastDictationWebSocket
                                                             ' marker starts at 0. Otherwise " ID" goes in front
                                                             ' so a space separates it from earlier dropped text,
                                                             ' and the marker starts at 1.
-                                                            If legalEntities.Item(0).AudioOffset < _clsWebSocketMessage.data.markers(i).audioStart Then
+                                                            If lstSegmentCommands.Item(0).AudioOffset < _clsWebSocketMessage.data.markers(i).audioStart Then
                                                                 'Inserted first marker which was a dictation command 
                                                                 Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                                objNewMarkerMidDictation.audioStart = legalEntities.Item(0).AudioOffset
-                                                                objNewMarkerMidDictation.audioLength = legalEntities.Item(0).AudioLength
-                                                                objNewMarkerMidDictation.text = legalEntities.Item(0).ID
-                                                                objNewMarkerMidDictation.textLength = legalEntities.Item(0).ID.Length
+                                                                objNewMarkerMidDictation.audioStart = lstSegmentCommands.Item(0).AudioOffset
+                                                                objNewMarkerMidDictation.audioLength = lstSegmentCommands.Item(0).AudioLength
+                                                                objNewMarkerMidDictation.text = lstSegmentCommands.Item(0).ID
+                                                                objNewMarkerMidDictation.textLength = lstSegmentCommands.Item(0).ID.Length
                                                                 objNewMarkerMidDictation.isMidDictationCommand = YES
                                                                 _clsWebSocketMessage.data.markers.Insert(0, objNewMarkerMidDictation)
 
@@ -312,58 +312,58 @@ Partial Public Class clsFastDictationWebSocket
                                                                 ' Every marker after the new one moves right by the
                                                                 ' ID length plus the one added space. Example: a
                                                                 ' 6-character ID shifts them by 7.
-                                                                For k As Int32 = CInt(i + 1) To CInt(_clsWebSocketMessage.data.markers.Count - 1)
+                                                                For k As Int32 = i + 1 To _clsWebSocketMessage.data.markers.Count - 1
                                                                     _clsWebSocketMessage.data.markers.Item(k).textRelativeStart += objNewMarkerMidDictation.text.Length + 1
                                                                 Next
 
-                                                                m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                                m_lstMidDictationCommands.Remove(lstSegmentCommands(0))
                                                                 continueFlag = YES
                                                                 m_clsMXLogging.UpdateActivityLog(922394, "Mid Dictation Command added to word marker collection (CASE2A)", 2, 4)
                                                                 Exit For
 
-                                                            ElseIf _clsWebSocketMessage.data.markers.Count = 1 And (legalEntities.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(i).audioStart And legalEntities.Item(0).AudioOffset < _clsWebSocketMessage.data.includedTime) Then
+                                                            ElseIf _clsWebSocketMessage.data.markers.Count = 1 And (lstSegmentCommands.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(i).audioStart And lstSegmentCommands.Item(0).AudioOffset < _clsWebSocketMessage.data.includedTime) Then
                                                                 Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                                objNewMarkerMidDictation.audioStart = legalEntities.Item(0).AudioOffset
-                                                                objNewMarkerMidDictation.audioLength = legalEntities.Item(0).AudioLength
-                                                                objNewMarkerMidDictation.text = legalEntities.Item(0).ID
-                                                                objNewMarkerMidDictation.textLength = legalEntities.Item(0).ID.Length
+                                                                objNewMarkerMidDictation.audioStart = lstSegmentCommands.Item(0).AudioOffset
+                                                                objNewMarkerMidDictation.audioLength = lstSegmentCommands.Item(0).AudioLength
+                                                                objNewMarkerMidDictation.text = lstSegmentCommands.Item(0).ID
+                                                                objNewMarkerMidDictation.textLength = lstSegmentCommands.Item(0).ID.Length
                                                                 objNewMarkerMidDictation.isMidDictationCommand = YES
                                                                 _clsWebSocketMessage.data.markers.Insert(_clsWebSocketMessage.data.markers.Count, objNewMarkerMidDictation)
 
                                                                 _clsWebSocketMessage.data.markers.Item(_clsWebSocketMessage.data.markers.Count - 1).textRelativeStart = _clsWebSocketMessage.data.text.Length + 1
                                                                 _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.text.Length, " " & objNewMarkerMidDictation.text)
-                                                                m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                                m_lstMidDictationCommands.Remove(lstSegmentCommands(0))
                                                                 continueFlag = YES
                                                                 m_clsMXLogging.UpdateActivityLog(922395, "Mid Dictation Command added to word marker collection (CASE2B)", 2, 4)
                                                             End If
 
-                                                        ElseIf i = CInt(_clsWebSocketMessage.data.markers.Count - 1) Then
+                                                        ElseIf i = _clsWebSocketMessage.data.markers.Count - 1 Then
                                                             ' The command lies after the last word's start, so
                                                             ' it is appended to the end as in the single-word
                                                             ' case. includedTime is not compared here.
-                                                            If legalEntities.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(i).audioStart Then
+                                                            If lstSegmentCommands.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(i).audioStart Then
                                                                 'Inserted command after last marker 
                                                                 Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                                objNewMarkerMidDictation.audioStart = legalEntities.Item(0).AudioOffset
-                                                                objNewMarkerMidDictation.audioLength = legalEntities.Item(0).AudioLength
-                                                                objNewMarkerMidDictation.text = legalEntities.Item(0).ID
-                                                                objNewMarkerMidDictation.textLength = legalEntities.Item(0).ID.Length
+                                                                objNewMarkerMidDictation.audioStart = lstSegmentCommands.Item(0).AudioOffset
+                                                                objNewMarkerMidDictation.audioLength = lstSegmentCommands.Item(0).AudioLength
+                                                                objNewMarkerMidDictation.text = lstSegmentCommands.Item(0).ID
+                                                                objNewMarkerMidDictation.textLength = lstSegmentCommands.Item(0).ID.Length
                                                                 objNewMarkerMidDictation.isMidDictationCommand = YES
                                                                 _clsWebSocketMessage.data.markers.Insert(_clsWebSocketMessage.data.markers.Count, objNewMarkerMidDictation)
 
                                                                 _clsWebSocketMessage.data.markers.Item(_clsWebSocketMessage.data.markers.Count - 1).textRelativeStart = _clsWebSocketMessage.data.text.Length + 1
                                                                 _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.text.Length, " " & objNewMarkerMidDictation.text)
 
-                                                                m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                                m_lstMidDictationCommands.Remove(lstSegmentCommands(0))
                                                                 continueFlag = YES
                                                                 m_clsMXLogging.UpdateActivityLog(922396, "Mid Dictation Command added to word marker collection (CASE3A)", 2, 4)
                                                                 Exit For
-                                                            ElseIf legalEntities.Item(0).AudioOffset < _clsWebSocketMessage.data.markers(i).audioStart And legalEntities.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(CInt(i - 1)).audioStart Then
+                                                            ElseIf lstSegmentCommands.Item(0).AudioOffset < _clsWebSocketMessage.data.markers(i).audioStart And lstSegmentCommands.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(i - 1).audioStart Then
                                                                 Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                                objNewMarkerMidDictation.audioStart = legalEntities.Item(0).AudioOffset
-                                                                objNewMarkerMidDictation.audioLength = legalEntities.Item(0).AudioLength
-                                                                objNewMarkerMidDictation.text = legalEntities.Item(0).ID
-                                                                objNewMarkerMidDictation.textLength = legalEntities.Item(0).ID.Length
+                                                                objNewMarkerMidDictation.audioStart = lstSegmentCommands.Item(0).AudioOffset
+                                                                objNewMarkerMidDictation.audioLength = lstSegmentCommands.Item(0).AudioLength
+                                                                objNewMarkerMidDictation.text = lstSegmentCommands.Item(0).ID
+                                                                objNewMarkerMidDictation.textLength = lstSegmentCommands.Item(0).ID.Length
                                                                 objNewMarkerMidDictation.isMidDictationCommand = YES
                                                                 _clsWebSocketMessage.data.markers.Insert(i, objNewMarkerMidDictation)
 
@@ -374,14 +374,14 @@ Partial Public Class clsFastDictationWebSocket
                                                                 ' "hello" at 0, length 5, and ID "[bold]", the text
                                                                 ' becomes "hello [bold] world", the command marker
                                                                 ' starts at 6 and "world" moves from 6 to 13.
-                                                                _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textRelativeStart + _clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textLength, " " & objNewMarkerMidDictation.text)
-                                                                _clsWebSocketMessage.data.markers.Item(i).textRelativeStart = _clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textRelativeStart + _clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textLength + 1
+                                                                _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.markers.Item(i - 1).textRelativeStart + _clsWebSocketMessage.data.markers.Item(i - 1).textLength, " " & objNewMarkerMidDictation.text)
+                                                                _clsWebSocketMessage.data.markers.Item(i).textRelativeStart = _clsWebSocketMessage.data.markers.Item(i - 1).textRelativeStart + _clsWebSocketMessage.data.markers.Item(i - 1).textLength + 1
 
-                                                                For k As Int32 = CInt(i + 1) To CInt(_clsWebSocketMessage.data.markers.Count - 1)
+                                                                For k As Int32 = i + 1 To _clsWebSocketMessage.data.markers.Count - 1
                                                                     _clsWebSocketMessage.data.markers.Item(k).textRelativeStart += objNewMarkerMidDictation.text.Length + 1
                                                                 Next
 
-                                                                m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                                m_lstMidDictationCommands.Remove(lstSegmentCommands(0))
                                                                 continueFlag = YES
                                                                 m_clsMXLogging.UpdateActivityLog(922397, "Mid Dictation Command added to word marker collection (CASE3B)", 2, 4)
                                                                 Exit For
@@ -389,22 +389,22 @@ Partial Public Class clsFastDictationWebSocket
                                                         Else
                                                             ' Same placement as the last-marker case above, for
                                                             ' a command between two middle markers.
-                                                            If legalEntities.Item(0).AudioOffset < _clsWebSocketMessage.data.markers(i).audioStart And legalEntities.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(CInt(i - 1)).audioStart Then
+                                                            If lstSegmentCommands.Item(0).AudioOffset < _clsWebSocketMessage.data.markers(i).audioStart And lstSegmentCommands.Item(0).AudioOffset > _clsWebSocketMessage.data.markers(i - 1).audioStart Then
                                                                 Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                                objNewMarkerMidDictation.audioStart = legalEntities.Item(0).AudioOffset
-                                                                objNewMarkerMidDictation.audioLength = legalEntities.Item(0).AudioLength
-                                                                objNewMarkerMidDictation.text = legalEntities.Item(0).ID
-                                                                objNewMarkerMidDictation.textLength = legalEntities.Item(0).ID.Length
+                                                                objNewMarkerMidDictation.audioStart = lstSegmentCommands.Item(0).AudioOffset
+                                                                objNewMarkerMidDictation.audioLength = lstSegmentCommands.Item(0).AudioLength
+                                                                objNewMarkerMidDictation.text = lstSegmentCommands.Item(0).ID
+                                                                objNewMarkerMidDictation.textLength = lstSegmentCommands.Item(0).ID.Length
                                                                 objNewMarkerMidDictation.isMidDictationCommand = YES
                                                                 _clsWebSocketMessage.data.markers.Insert(i, objNewMarkerMidDictation)
-                                                                _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textRelativeStart + _clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textLength, " " & objNewMarkerMidDictation.text)
-                                                                _clsWebSocketMessage.data.markers.Item(i).textRelativeStart = _clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textRelativeStart + _clsWebSocketMessage.data.markers.Item(CInt(i - 1)).textLength + 1
+                                                                _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.markers.Item(i - 1).textRelativeStart + _clsWebSocketMessage.data.markers.Item(i - 1).textLength, " " & objNewMarkerMidDictation.text)
+                                                                _clsWebSocketMessage.data.markers.Item(i).textRelativeStart = _clsWebSocketMessage.data.markers.Item(i - 1).textRelativeStart + _clsWebSocketMessage.data.markers.Item(i - 1).textLength + 1
 
-                                                                For k As Int32 = CInt(i + 1) To CInt(_clsWebSocketMessage.data.markers.Count - 1)
+                                                                For k As Int32 = i + 1 To _clsWebSocketMessage.data.markers.Count - 1
                                                                     _clsWebSocketMessage.data.markers.Item(k).textRelativeStart += objNewMarkerMidDictation.text.Length + 1
                                                                 Next
 
-                                                                m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                                m_lstMidDictationCommands.Remove(lstSegmentCommands(0))
                                                                 continueFlag = YES
                                                                 m_clsMXLogging.UpdateActivityLog(922398, "Mid Dictation Command added to word marker collection (CASE4)", 2, 4)
                                                                 Exit For
@@ -438,9 +438,9 @@ Partial Public Class clsFastDictationWebSocket
                                         intAddMarkerCount = CShort(intAddMarkerCount + 1)
                                         Dim continueFlag As Boolean = False
                                         SyncLock m_lstMidDictationCommands
-                                            Dim legalEntities = (From s In m_lstMidDictationCommands Order By s.AudioOffset Select s).ToList
-                                            If legalEntities.Count > 0 Then
-                                                If legalEntities.Item(0).AudioOffset <= _clsWebSocketMessage.data.includedTime Then
+                                            Dim lstQueuedCommands = (From s In m_lstMidDictationCommands Order By s.AudioOffset Select s).ToList
+                                            If lstQueuedCommands.Count > 0 Then
+                                                If lstQueuedCommands.Item(0).AudioOffset <= _clsWebSocketMessage.data.includedTime Then
                                                     ' With no markers, the text becomes the ID alone,
                                                     ' spaced as in the first case above. Otherwise " ID"
                                                     ' is appended after the last word.
@@ -448,10 +448,10 @@ Partial Public Class clsFastDictationWebSocket
 
                                                         'Inserting first marker which was a mid dictation command
                                                         Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                        objNewMarkerMidDictation.audioStart = legalEntities(0).AudioOffset
-                                                        objNewMarkerMidDictation.audioLength = legalEntities(0).AudioLength
-                                                        objNewMarkerMidDictation.text = legalEntities(0).ID
-                                                        objNewMarkerMidDictation.textLength = legalEntities(0).ID.Length
+                                                        objNewMarkerMidDictation.audioStart = lstQueuedCommands(0).AudioOffset
+                                                        objNewMarkerMidDictation.audioLength = lstQueuedCommands(0).AudioLength
+                                                        objNewMarkerMidDictation.text = lstQueuedCommands(0).ID
+                                                        objNewMarkerMidDictation.textLength = lstQueuedCommands(0).ID.Length
                                                         objNewMarkerMidDictation.isMidDictationCommand = YES
                                                         _clsWebSocketMessage.data.markers.Insert(0, objNewMarkerMidDictation)
 
@@ -463,20 +463,20 @@ Partial Public Class clsFastDictationWebSocket
                                                             _clsWebSocketMessage.data.markers.Item(0).textRelativeStart = 1
 
                                                         End If
-                                                        m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                        m_lstMidDictationCommands.Remove(lstQueuedCommands(0))
                                                         continueFlag = YES
                                                         m_clsMXLogging.UpdateActivityLog(922400, "Mid Dictation Command added to word marker collection (CASE5)", 2, 4)
                                                     Else
                                                         Dim objNewMarkerMidDictation As New clsWebSocketMessage.clsMarkers
-                                                        objNewMarkerMidDictation.audioStart = legalEntities(0).AudioOffset
-                                                        objNewMarkerMidDictation.audioLength = legalEntities(0).AudioLength
-                                                        objNewMarkerMidDictation.text = legalEntities(0).ID
-                                                        objNewMarkerMidDictation.textLength = legalEntities(0).ID.Length
+                                                        objNewMarkerMidDictation.audioStart = lstQueuedCommands(0).AudioOffset
+                                                        objNewMarkerMidDictation.audioLength = lstQueuedCommands(0).AudioLength
+                                                        objNewMarkerMidDictation.text = lstQueuedCommands(0).ID
+                                                        objNewMarkerMidDictation.textLength = lstQueuedCommands(0).ID.Length
                                                         objNewMarkerMidDictation.isMidDictationCommand = YES
                                                         _clsWebSocketMessage.data.markers.Insert(_clsWebSocketMessage.data.markers.Count, objNewMarkerMidDictation)
                                                         _clsWebSocketMessage.data.markers.Item(_clsWebSocketMessage.data.markers.Count - 1).textRelativeStart = _clsWebSocketMessage.data.text.Length + 1
                                                         _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.text.Length, " " & objNewMarkerMidDictation.text)
-                                                        m_lstMidDictationCommands.Remove(legalEntities(0))
+                                                        m_lstMidDictationCommands.Remove(lstQueuedCommands(0))
                                                         continueFlag = YES
                                                         m_clsMXLogging.UpdateActivityLog(922401, "Mid Dictation Command added to word marker collection (CASE6)", 2, 4)
 
@@ -510,7 +510,7 @@ Partial Public Class clsFastDictationWebSocket
                                             _clsWebSocketMessage.data.markers.Item(0).textLength += 1
                                             _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.markers.Item(0).textRelativeStart, " ")
                                             If _clsWebSocketMessage.data.markers.Count > 1 Then
-                                                For intCount As Int32 = 1 To CInt(_clsWebSocketMessage.data.markers.Count - 1)
+                                                For intCount As Int32 = 1 To _clsWebSocketMessage.data.markers.Count - 1
                                                     _clsWebSocketMessage.data.markers.Item(intCount).textRelativeStart += 1
                                                 Next
                                             End If
@@ -539,7 +539,7 @@ Partial Public Class clsFastDictationWebSocket
                                                         _clsWebSocketMessage.data.markers.Item(intCount + 1).textLength += 1
                                                         _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Insert(_clsWebSocketMessage.data.markers.Item(intCount + 1).textRelativeStart, " ")
                                                         If intCount + 2 < _clsWebSocketMessage.data.markers.Count Then
-                                                            For intCount2 As Int32 = intCount + 2 To CInt(_clsWebSocketMessage.data.markers.Count - 1)
+                                                            For intCount2 As Int32 = intCount + 2 To _clsWebSocketMessage.data.markers.Count - 1
                                                                 _clsWebSocketMessage.data.markers.Item(intCount2).textRelativeStart += 1
                                                             Next
                                                         End If
@@ -634,7 +634,7 @@ Partial Public Class clsFastDictationWebSocket
                                     Dim strSSCommandID As String = ""
                                     Dim intSSVoiceCommandID As Integer = 0
 
-                                    Dim blnIsLastSegmentkommand As Boolean = NO
+                                    Dim blnIsLastSegmentCommand As Boolean = NO
                                     ' Held text is dropped when it is a command on its own and the
                                     ' final message brings no text.
                                     If CommandExists(m_strHoldSegmentText, NO, strSSCommandID, intSSVoiceCommandID) AndAlso _clsWebSocketMessage.data.text = "" AndAlso _clsWebSocketMessage.data.textDone Then
@@ -642,14 +642,14 @@ Partial Public Class clsFastDictationWebSocket
                                         'This only occurs if the Text Done flag is set to false for the last utterance and then the later set via a timeout. As a typical segment ending command does not
                                         'have text with it, the test for an empty text field is the best indicator.
                                         m_clsMXLogging.UpdateActivityLog(922239, "Discarding held text due to S&S command", 2, 4)
-                                        blnIsLastSegmentkommand = True
+                                        blnIsLastSegmentCommand = True
                                     End If
 
                                     ' "lower-case" at the end of the held text, followed by "
                                     ' that" at the start of this segment, becomes one
                                     ' "[lower_case_that]" token. The Replace calls run over all of
                                     ' the held text.
-                                    If blnIsLastSegmentkommand = NO Then
+                                    If blnIsLastSegmentCommand = NO Then
                                         'We have some text to add to the new segment which did not match any command
                                         If m_strHoldSegmentText.ToLower.EndsWith("lower-case") AndAlso _clsWebSocketMessage.data.text.ToLower.StartsWith(" that") Then
                                             'patch up test lower-case that
@@ -731,9 +731,9 @@ Partial Public Class clsFastDictationWebSocket
                                     ' flag. When it is set, the listed whole words are rewritten
                                     ' to "select" before commands are searched. The pattern is
                                     ' case-sensitive, so only the listed spellings change.
-                                    Dim blnTurnOffFixForVal5258 As Boolean = NO
-                                    RaiseEvent GetIndicatorsDisplayedEvent(blnTurnOffFixForVal5258)
-                                    If blnTurnOffFixForVal5258 Then
+                                    Dim blnIndicatorsDisplayed As Boolean = NO
+                                    RaiseEvent GetIndicatorsDisplayedEvent(blnIndicatorsDisplayed)
+                                    If blnIndicatorsDisplayed Then
                                         _clsWebSocketMessage.data.text = System.Text.RegularExpressions.Regex.Replace(_clsWebSocketMessage.data.text, "\b(selected|Selected|slept|Slept|slump|Slump|slick|Slick|Schlecht)\b", "select")
                                     End If
                                     'If the early signal says we interupted DLA, this causes the text overwrite issue and we need to hardcode select
@@ -816,7 +816,7 @@ Partial Public Class clsFastDictationWebSocket
                                     Dim strPlainText As String = String.Empty
                                     Dim strSelectThroughTextToRaise As String = String.Empty
                                     Dim intPastTextToRemoveTotal As Short = 0
-                                    Dim dblFullAudioLength As Decimal = 0
+                                    Dim decMarkerOverlapSecs As Decimal = 0
                                     dtLastUtterancePositionEndTime = Nothing
                                     Dim intCommandLengthInWords As Integer = 0
                                     Dim dtCommandAudioStartTime As DateTime = Nothing
@@ -892,7 +892,7 @@ Partial Public Class clsFastDictationWebSocket
                                                         ' Seconds of this marker that fall inside the
                                                         ' position's window. It stays 0 when the two do not
                                                         ' overlap.
-                                                        dblFullAudioLength = 0
+                                                        decMarkerOverlapSecs = 0
 
                                                         ' Worked overlap: with a window of 10.0 to 11.0 s, a
                                                         ' marker at 10.8 s lasting 0.5 s starts inside and
@@ -901,29 +901,29 @@ Partial Public Class clsFastDictationWebSocket
                                                         If dtWordMarkerStartTime >= commandposition.StartTime AndAlso dtWordMarkerStartTime < commandposition.EndTime Then
                                                             m_clsMXLogging.UpdateActivityLog(922491, "Reco text starts after start and before end", 5, 4)
                                                             If dtWordMarkerEndTime <= commandposition.EndTime Then
-                                                                dblFullAudioLength = marker.audioLength
+                                                                decMarkerOverlapSecs = marker.audioLength
                                                             Else
-                                                                dblFullAudioLength = CDec((commandposition.EndTime - dtWordMarkerStartTime).TotalMilliseconds) / 1000
+                                                                decMarkerOverlapSecs = CDec((commandposition.EndTime - dtWordMarkerStartTime).TotalMilliseconds) / 1000
                                                                 'We need to see if we can trick the resolution for commands starting before the start of the marker
-                                                                If marker.text.Trim().StartsWith("[") AndAlso dblFullAudioLength < 0.35D Then
+                                                                If marker.text.Trim().StartsWith("[") AndAlso decMarkerOverlapSecs < 0.35D Then
                                                                     ' A bracketed marker that starts inside the window
                                                                     ' is accepted however little it overlaps. An amount
                                                                     ' of 1 reaches the 0.35 ratio for any marker up to
                                                                     ' about 2.86 s long.
                                                                     m_clsMXLogging.UpdateActivityLog(922492, "Command start confirmed, override amount calculation", 5, 4)
-                                                                    dblFullAudioLength = 1
+                                                                    decMarkerOverlapSecs = 1
                                                                 End If
                                                             End If
                                                         ElseIf dtWordMarkerEndTime > commandposition.StartTime AndAlso dtWordMarkerEndTime <= commandposition.EndTime Then
                                                             m_clsMXLogging.UpdateActivityLog(921645, "Reco text ends after start and before end", 5, 4)
                                                             If dtWordMarkerStartTime >= commandposition.StartTime Then
-                                                                dblFullAudioLength = marker.audioLength
+                                                                decMarkerOverlapSecs = marker.audioLength
                                                             Else
-                                                                dblFullAudioLength = CDec((dtWordMarkerEndTime - commandposition.StartTime).TotalMilliseconds) / 1000
+                                                                decMarkerOverlapSecs = CDec((dtWordMarkerEndTime - commandposition.StartTime).TotalMilliseconds) / 1000
                                                             End If
                                                         ElseIf dtWordMarkerStartTime < commandposition.StartTime AndAlso dtWordMarkerEndTime > commandposition.StartTime Then
                                                             m_clsMXLogging.UpdateActivityLog(922490, "Reco text starts before command and ends after", 5, 4)
-                                                            dblFullAudioLength = CDec((dtWordMarkerEndTime - commandposition.StartTime).TotalMilliseconds) / 1000
+                                                            decMarkerOverlapSecs = CDec((dtWordMarkerEndTime - commandposition.StartTime).TotalMilliseconds) / 1000
                                                         ElseIf marker.text.Trim().StartsWith("[") AndAlso marker.text.Trim().Replace("[", "").Replace("]", "").Replace("_", "").ToLower = commandposition.Text.ToLower Then
                                                             'if we are within 500 milliseconds before the start of the command, let's pretend that the marker is all in the command
                                                             m_clsMXLogging.UpdateActivityLog(922495, "Command match, checking start again", 5, 4)
@@ -935,7 +935,7 @@ Partial Public Class clsFastDictationWebSocket
                                                             ' passes and one ending at 11.4 s does not.
                                                             If commandposition.StartTime.AddMilliseconds(-500) < dtWordMarkerEndTime Then
                                                                 m_clsMXLogging.UpdateActivityLog(922493, "Passing command", 5, 4)
-                                                                dblFullAudioLength = 1
+                                                                decMarkerOverlapSecs = 1
                                                             Else
                                                                 m_clsMXLogging.UpdateActivityLog(922494, "Not Passing command", 5, 4)
                                                             End If
@@ -945,7 +945,7 @@ Partial Public Class clsFastDictationWebSocket
                                                         'This code is to add to the total length where a command was raised half way
 
                                                         Dim strNewCommandText As String = commandposition.Text.ToLower & " "
-                                                        Dim dblFullMinRatio As Decimal
+                                                        Dim decMinOverlapRatio As Decimal
                                                         ' While the command is not yet raised, a marker
                                                         ' whose text starts its wording, or continues the
                                                         ' words matched so far in strAudioTextCalculator,
@@ -953,11 +953,11 @@ Partial Public Class clsFastDictationWebSocket
                                                         ' even with no time overlap. Any other marker needs
                                                         ' at least 35% of its length inside the window.
                                                         If (strNewCommandText.StartsWith(marker.text.ToLower.Trim(" ") & " ") OrElse (strAudioTextCalculator <> "" AndAlso strNewCommandText.StartsWith(strAudioTextCalculator & marker.text.ToLower.Trim(" ") & " "))) AndAlso Not commandposition.CommandRaised Then
-                                                            dblFullMinRatio = 0
+                                                            decMinOverlapRatio = 0
                                                             strAudioTextCalculator &= marker.text.ToLower & " "
                                                             m_clsMXLogging.UpdateActivityLog(921690, "In Command Based on Text: " & strAudioTextCalculator, 5, 4)
                                                         Else
-                                                            dblFullMinRatio = 0.35D
+                                                            decMinOverlapRatio = 0.35D
                                                         End If
 
 
@@ -978,13 +978,13 @@ Partial Public Class clsFastDictationWebSocket
                                                                 End If
                                                             End If
                                                         End If
-                                                        m_clsMXLogging.UpdateActivityLog(921646, "Marker Block Check: AmountOfMarkerInCommand:=" & dblFullAudioLength & ", AudioLength:=" & marker.audioLength & ", Ratio:=" & (dblFullAudioLength / marker.audioLength).ToString & ", MinRatio:=" & dblFullMinRatio.ToString & ", EndsWith:=" & blnCommandEndMarkerFound & ", Text:=" & marker.text, 5, 4)
+                                                        m_clsMXLogging.UpdateActivityLog(921646, "Marker Block Check: AmountOfMarkerInCommand:=" & decMarkerOverlapSecs & ", AudioLength:=" & marker.audioLength & ", Ratio:=" & (decMarkerOverlapSecs / marker.audioLength).ToString & ", MinRatio:=" & decMinOverlapRatio.ToString & ", EndsWith:=" & blnCommandEndMarkerFound & ", Text:=" & marker.text, 5, 4)
 
                                                         ' Taken when the marker is not listed yet and meets
                                                         ' the ratio, or whenever it ends the command. The
                                                         ' marker is listed once, and its position is added
                                                         ' to the raise list once.
-                                                        If Not (CollectionContainsMarker(objVoiceCommandList, marker) OrElse dblFullAudioLength / CDec(marker.audioLength) < dblFullMinRatio) OrElse blnCommandEndMarkerFound = YES Then
+                                                        If Not (CollectionContainsMarker(objVoiceCommandList, marker) OrElse decMarkerOverlapSecs / marker.audioLength < decMinOverlapRatio) OrElse blnCommandEndMarkerFound = YES Then
                                                             If Not CollectionContainsMarker(objVoiceCommandList, marker) Then
 
                                                                 objVoiceCommandList.Add(marker)

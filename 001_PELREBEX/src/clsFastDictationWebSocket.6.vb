@@ -291,7 +291,7 @@ Partial Public Class clsFastDictationWebSocket
     Private Function CheckIfNeedToRemovePastText(v_objCommand As VoiceCommandPosition) As Integer
         Dim datMarkerStart As Date
         Dim datMarkerEnd As Date
-        Dim decOverlapMS As Decimal = 0
+        Dim decOverlapSecs As Decimal = 0
         CheckIfNeedToRemovePastText = 0
         m_clsMXLogging.UpdateActivityLog(921672, "WordMarkers Current Count:" & WordMarkers.Count, LOG_ENTRY_LEVEL.Detailed, 4)
         For Each objMarker As clsWebSocketMessage.clsMarkers In WordMarkers
@@ -302,20 +302,20 @@ Partial Public Class clsFastDictationWebSocket
             ' The level check avoids building the long timing string when detailed logging is
             ' off.
             If m_clsMXLogging.LogLevel >= LOG_ENTRY_LEVEL.Detailed Then m_clsMXLogging.UpdateActivityLog(921673, "Marker:" & objMarker.text & ", MarkerStart:=" & datMarkerStart.ToString("HH:mm:ss.fff") & ", MarkerEnd:=" & datMarkerEnd.ToString("HH:mm:ss.fff") & ", CommandStart:=" & v_objCommand.StartTime.ToString("HH:mm:ss.fff") & ", ", LOG_ENTRY_LEVEL.Detailed, 4)
-            decOverlapMS = 0
+            decOverlapSecs = 0
             ' A word that starts after the command start counts as fully overlapped, giving a
             ' ratio of 1.
             If datMarkerStart > v_objCommand.StartTime Then
-                decOverlapMS = objMarker.audioLength
-                m_clsMXLogging.UpdateActivityLog(921674, "Marker start time after Command Start:=" & GetLogText(objMarker.text) & ", Ratio:=" & (decOverlapMS / objMarker.audioLength).ToString, LOG_ENTRY_LEVEL.Warning, 4)
+                decOverlapSecs = objMarker.audioLength
+                m_clsMXLogging.UpdateActivityLog(921674, "Marker start time after Command Start:=" & GetLogText(objMarker.text) & ", Ratio:=" & (decOverlapSecs / objMarker.audioLength).ToString, LOG_ENTRY_LEVEL.Warning, 4)
             ElseIf datMarkerEnd > v_objCommand.StartTime Then
                 ' The overlap is converted to seconds to match audioLength. For example, a 0.5
                 ' s word ending 0.2 s after the command start gives 0.2 / 0.5 = 0.4, which
                 ' reaches 0.35, so it is removed.
-                decOverlapMS = CDec((datMarkerEnd - v_objCommand.StartTime).TotalMilliseconds) / 1000
-                m_clsMXLogging.UpdateActivityLog(921675, "Marker end time after Command Start:=" & GetLogText(objMarker.text) & ", Ratio:=" & (decOverlapMS / objMarker.audioLength).ToString, LOG_ENTRY_LEVEL.Warning, 4)
+                decOverlapSecs = CDec((datMarkerEnd - v_objCommand.StartTime).TotalMilliseconds) / 1000
+                m_clsMXLogging.UpdateActivityLog(921675, "Marker end time after Command Start:=" & GetLogText(objMarker.text) & ", Ratio:=" & (decOverlapSecs / objMarker.audioLength).ToString, LOG_ENTRY_LEVEL.Warning, 4)
             End If
-            If decOverlapMS / objMarker.audioLength >= RECORDING_COMMAND_MIN Then
+            If decOverlapSecs / objMarker.audioLength >= RECORDING_COMMAND_MIN Then
                 m_clsMXLogging.UpdateActivityLog(921676, "Text to remove from target identified: " & GetLogText(objMarker.text), LOG_ENTRY_LEVEL.Warning, 4)
                 If CheckIfNeedToRemovePastText > 0 Then
                     CheckIfNeedToRemovePastText += 1 'Add 1 to text marking the presence of one word in between

@@ -232,7 +232,7 @@ Public Class clsFileEncryptorDecryptor
     End Function
 
     Public Function EncryptString(ByVal strInput As String) As String
-        Dim objRijndae1 As RijndaelManaged
+        Dim objRijndael As RijndaelManaged
         Dim objMD5 As MD5CryptoServiceProvider
         Dim arrbKey() As Byte
         Dim arrbHash() As Byte
@@ -245,7 +245,7 @@ Public Class clsFileEncryptorDecryptor
 
         m_clsMXLogging.UpdateActivityLog(921184, "Enter", 3, 4)
 
-        objRijndae1 = New RijndaelManaged
+        objRijndael = New RijndaelManaged
         objMD5 = New MD5CryptoServiceProvider
         strOutput = ""
 
@@ -256,10 +256,10 @@ Public Class clsFileEncryptorDecryptor
 
             Array.Copy(arrbHash, 0, arrbKey, 0, 16)
             Array.Copy(arrbHash, 0, arrbKey, 15, 16)
-            objRijndae1.Key = arrbKey
-            objRijndae1.Mode = Security.Cryptography.CipherMode.ECB
+            objRijndael.Key = arrbKey
+            objRijndael.Mode = Security.Cryptography.CipherMode.ECB
 
-            objICrypto = objRijndae1.CreateEncryptor()
+            objICrypto = objRijndael.CreateEncryptor()
 
             arrbInp = System.Text.Encoding.ASCII.GetBytes(strInput)
 
@@ -275,13 +275,13 @@ Public Class clsFileEncryptorDecryptor
             m_clsMXLogging.UpdateActivityLog(921187, "Exit", 3, 4)
             Return ""
         Finally
-            objRijndae1 = Nothing
+            objRijndael = Nothing
             objMD5 = Nothing
         End Try
     End Function
 
     Public Function DecryptString(ByVal strInput As String) As String
-        Dim objRijndae1 As RijndaelManaged
+        Dim objRijndael As RijndaelManaged
         Dim objMD5 As MD5CryptoServiceProvider
         Dim arrbKey() As Byte
         Dim arrbHash() As Byte
@@ -294,7 +294,7 @@ Public Class clsFileEncryptorDecryptor
 
         m_clsMXLogging.UpdateActivityLog(921188, "Enter", 3, 4)
 
-        objRijndae1 = New RijndaelManaged
+        objRijndael = New RijndaelManaged
         objMD5 = New MD5CryptoServiceProvider
         strOutput = ""
 
@@ -305,10 +305,10 @@ Public Class clsFileEncryptorDecryptor
 
             Array.Copy(arrbHash, 0, arrbKey, 0, 16)
             Array.Copy(arrbHash, 0, arrbKey, 15, 16)
-            objRijndae1.Key = arrbKey
-            objRijndae1.Mode = Security.Cryptography.CipherMode.ECB
+            objRijndael.Key = arrbKey
+            objRijndael.Mode = Security.Cryptography.CipherMode.ECB
 
-            objICrypto = objRijndae1.CreateDecryptor()
+            objICrypto = objRijndael.CreateDecryptor()
 
             arrbInp = System.Convert.FromBase64String(strInput)
 
@@ -324,7 +324,7 @@ Public Class clsFileEncryptorDecryptor
             m_clsMXLogging.UpdateActivityLog(921191, "Exit", 3, 4)
             Return ""
         Finally
-            objRijndae1 = Nothing
+            objRijndael = Nothing
             objMD5 = Nothing
         End Try
     End Function

@@ -277,7 +277,7 @@ ExitLine:
         ' Is workflow automation action type link
 
         Dim intCurrentStartIndex As Integer
-        Dim strWrittenForm As String
+        Dim strLinkedShortcutName As String
         Dim intShortcutIndex As Integer
 
         ' This branch runs only when the shortcut has no ITG action of its own, so a direct action
@@ -288,12 +288,12 @@ ExitLine:
         Do While intCurrentStartIndex > 0
           ' Reads the first <ShortcutName> at or after this link's action tag, so each link action
           ' must carry its name after its type.
-          strWrittenForm = GetXMLComponent(v_clsShortcut.WrittenForm, "<ShortcutName>", intCurrentStartIndex)
+          strLinkedShortcutName = GetXMLComponent(v_clsShortcut.WrittenForm, "<ShortcutName>", intCurrentStartIndex)
 
           For intShortcutIndex = 0 To m_colShortcuts.Count - 1
             ' Targets match on SpokenForm, ignoring case. Alternates are not matched, and a linked
             ' shortcut's own links are not followed.
-            If m_colShortcuts(intShortcutIndex).SpokenForm.ToLower = strWrittenForm.ToLower Then
+            If m_colShortcuts(intShortcutIndex).SpokenForm.ToLower = strLinkedShortcutName.ToLower Then
               If m_colShortcuts(intShortcutIndex).WrittenForm.Contains("<ActionType>" & ShortcutTypeShort.WORKFLOW_AUTOMATION_INSERT_TEXT_GRAMMAR.ToString) Then
                 ' Target shortcut contains insert text grammar action.
 
@@ -339,17 +339,17 @@ ExitLine:
       ElseIf v_clsShortcut.WrittenForm.Contains("<ActionType>" & ShortcutTypeShort.WORKFLOW_AUTOMATION_SHORTCUT_LINK.ToString) Then
         ' Is workflow automation action type link
         Dim intCurrentStartIndex As Integer
-        Dim strWrittenForm As String
+        Dim strLinkedShortcutName As String
         Dim intShortcutIndex As Integer
 
         ' This is the same link walk as in SetContainsInsertTextGrammar, but it looks for action
         ' 19 instead of 17 and stops at the first linked shortcut that has it.
         intCurrentStartIndex = v_clsShortcut.WrittenForm.IndexOf("<ActionType>" & ShortcutTypeShort.WORKFLOW_AUTOMATION_SHORTCUT_LINK.ToString)
         Do While intCurrentStartIndex > 0
-          strWrittenForm = GetXMLComponent(v_clsShortcut.WrittenForm, "<ShortcutName>", intCurrentStartIndex)
+          strLinkedShortcutName = GetXMLComponent(v_clsShortcut.WrittenForm, "<ShortcutName>", intCurrentStartIndex)
 
           For intShortcutIndex = 0 To m_colShortcuts.Count - 1
-            If m_colShortcuts(intShortcutIndex).SpokenForm.ToLower = strWrittenForm.ToLower Then
+            If m_colShortcuts(intShortcutIndex).SpokenForm.ToLower = strLinkedShortcutName.ToLower Then
               If m_colShortcuts(intShortcutIndex).WrittenForm.Contains("<ActionType>" & ShortcutTypeShort.WORKFLOW_AUTOMATION_GENERATIVE_AI.ToString) Then
                 ' Target shortcut contains AI Assist action.
 

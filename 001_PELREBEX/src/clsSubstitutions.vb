@@ -68,9 +68,9 @@ Public Class clsSubstitutions
 
             m_clsMXLogging.UpdateActivityLog(920063, "Enter", 3, 4)
 
-            Dim myGenericList = m_colSubstitutions.FindAll(Function(p) p.SpokenForm.ToUpper() = v_strSpokenForm.ToUpper())
+            Dim colFoundSubstitutions = m_colSubstitutions.FindAll(Function(p) p.SpokenForm.ToUpper() = v_strSpokenForm.ToUpper())
 
-            If myGenericList.Count > 0 Then
+            If colFoundSubstitutions.Count > 0 Then
                 Return True
             End If
 
@@ -94,9 +94,9 @@ Public Class clsSubstitutions
 
             m_clsMXLogging.UpdateActivityLog(920066, "Enter", 3, 4)
 
-            Dim myGenericList = m_colSubstitutions.FindAll(Function(p) p.WrittenForm.ToUpper() = v_strWrittenForm.ToUpper())
+            Dim colFoundSubstitutions = m_colSubstitutions.FindAll(Function(p) p.WrittenForm.ToUpper() = v_strWrittenForm.ToUpper())
 
-            If myGenericList.Count > 0 Then
+            If colFoundSubstitutions.Count > 0 Then
                 Return True
             End If
 

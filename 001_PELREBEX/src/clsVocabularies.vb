@@ -212,7 +212,7 @@ Public Class clsVocabularies
             m_clsMXLogging.UpdateActivityLog(920678, "Enter", MXLOGGING.clsLogging.LoggingLevel.FUNCTION_TO_FUNCTION_CALLS, MXLOGGING.clsLogging.Action.Diagnostic)
             ' ToUpper uses the current culture, so which forms count as equal can depend on the
             ' machine's culture setting.
-            Dim colSearchedList As List(Of clsVocabulary) = m_colVocabulary.FindAll(Function(WrittenForm) WrittenForm.WrittenForm.ToUpper = v_strWrittenForm.ToUpper)
+            Dim colSearchedList As List(Of clsVocabulary) = m_colVocabulary.FindAll(Function(vocabulary) vocabulary.WrittenForm.ToUpper = v_strWrittenForm.ToUpper)
             If colSearchedList.Count > 0 Then
                 Return True
             Else
@@ -234,9 +234,9 @@ Public Class clsVocabularies
         Try
             Dim blnRetval As Boolean = False
             m_clsMXLogging.UpdateActivityLog(922193, "Enter", MXLOGGING.clsLogging.LoggingLevel.FUNCTION_TO_FUNCTION_CALLS, MXLOGGING.clsLogging.Action.Diagnostic)
-            Dim colSearchedList1 As List(Of clsVocabulary) = m_colVocabulary.FindAll(Function(WrittenForm As clsVocabulary) WrittenForm.WrittenForm.ToUpper = v_strWrittenForm.ToUpper)
+            Dim colSearchedList1 As List(Of clsVocabulary) = m_colVocabulary.FindAll(Function(vocabulary As clsVocabulary) vocabulary.WrittenForm.ToUpper = v_strWrittenForm.ToUpper)
             If colSearchedList1.Count > 0 Then
-                Dim colSearchedList2 As List(Of clsVocabulary) = m_colVocabulary.FindAll(Function(WrittenForm2 As clsVocabulary) (WrittenForm2.SoundsLike.ToUpper = v_strSoundsLike.ToUpper) And WrittenForm2.WrittenForm.ToUpper = v_strWrittenForm.ToUpper)
+                Dim colSearchedList2 As List(Of clsVocabulary) = m_colVocabulary.FindAll(Function(vocabulary As clsVocabulary) (vocabulary.SoundsLike.ToUpper = v_strSoundsLike.ToUpper) And vocabulary.WrittenForm.ToUpper = v_strWrittenForm.ToUpper)
                 If colSearchedList2.Count > 0 Then
                     Return True
                 Else

@@ -66,7 +66,7 @@ Public Class clsWebSocketMessage
         Public textInserted As Integer = 0
         Public inOption As Integer = 0
         Public textRelativeStart As Integer
-        ''NRS-140014 new properties added for Command Recognition (Non MidDictaion)
+        '' new properties added for Command Recognition (Non MidDictaion)
         Public isMidDictationCommand As Boolean = False
 
     End Class
@@ -84,17 +84,14 @@ Public Class clsWebSocketMessage
         Public snsContext As New clsSnsContext
         Public returnSubscriptions As String()
         Public builtinSubstitutions As Boolean
-        ''NRS-140014 new properties added for Command Recognition (Non MidDictaion)
+        '' new properties added for Command Recognition (Non MidDictaion)
         Public handsFree As Boolean
         Public externalId As String
-        ''NRS-167803
         Public metadata As String
-        ''NRS-190326
         Public apikey As String
         Public requestedBoundaryTime As Decimal = 0.0
         Public additionalParams As New clsAdditionalParams
         Public microphone As String
-        'NRS-229811
         Public commandList As List(Of clsCommands)
 
         Public Class clsAudioFormat
@@ -107,7 +104,6 @@ Public Class clsWebSocketMessage
             Public selectionEndIndex As Integer
 
         End Class
-        ' ''NRS-144042
         Public Class clsAdditionalParams
             Public clientVendor As String
             Public clientProduct As String
@@ -115,7 +111,6 @@ Public Class clsWebSocketMessage
         End Class
     End Class
 
-    'NRS-229813
     Public Class clsCommands
         Public commandId As String
         Public commandPhrase As String

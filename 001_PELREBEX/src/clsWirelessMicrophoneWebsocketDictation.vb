@@ -82,9 +82,7 @@ Public Class clsWirelessMicrophoneWebsocketDictation
         m_queMessages.Clear()
         m_swStartTime.Restart()
 
-        Dim strReplaceServer As String
-        strReplaceServer = m_strServer.Replace("https://", "")
-        m_wbsWebSocket = New WebSocket4Net.WebSocket("wss://" & strReplaceServer & ":443/wsapi/v2/wsrouter/" & m_strObserverID, "", Nothing, Nothing, "", "", WebSocketVersion.Rfc6455, Nothing, Security.Authentication.SslProtocols.Tls12, 0)
+        m_wbsWebSocket = New WebSocket4Net.WebSocket("wss://" & m_strServer.Replace("https://", "") & ":443/wsapi/v2/wsrouter/" & m_strObserverID, "", Nothing, Nothing, "", "", WebSocketVersion.Rfc6455, Nothing, Security.Authentication.SslProtocols.Tls12, 0)
 
         ' Set up proxy if needed
         If m_strProxyAddress <> "" Then
@@ -139,24 +137,24 @@ Public Class clsWirelessMicrophoneWebsocketDictation
         Try
             m_clsMXLogging.UpdateActivityLog(922441, "Sending heartbeat message.", 4, )
             m_intHeartBeatSequenceNumber += 1
-            Dim client_send_time As New clsWebSocketMessage()
-            client_send_time.apiVersion = WEB_SOCKET_API_VERSION
-            client_send_time.method = "HEARTBEAT"
-            client_send_time.id = m_strDictationID
-            client_send_time.heartbeatData.sequenceNumber = m_intHeartBeatSequenceNumber
+            Dim clsHeartBeatMessage As New clsWebSocketMessage()
+            clsHeartBeatMessage.apiVersion = WEB_SOCKET_API_VERSION
+            clsHeartBeatMessage.method = "HEARTBEAT"
+            clsHeartBeatMessage.id = m_strDictationID
+            clsHeartBeatMessage.heartbeatData.sequenceNumber = m_intHeartBeatSequenceNumber
             ' Milliseconds since the Unix epoch in UTC; 1970-01-01 00:00:01.500 UTC gives 1500.
-            client_send_time.heartbeatData.clientSentMilliseconds = CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalMilliseconds)
+            clsHeartBeatMessage.heartbeatData.clientSentMilliseconds = CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalMilliseconds)
             ' Send times are keyed by sequence number so a HEARTBEAT reply can be matched to its
             ' send time. A repeated number makes Add throw, and the catch turns that into a logged
             ' send error.
-            m_dicHeartBeatTimestamps.Add(m_intHeartBeatSequenceNumber, client_send_time.heartbeatData.clientSentMilliseconds)
+            m_dicHeartBeatTimestamps.Add(m_intHeartBeatSequenceNumber, clsHeartBeatMessage.heartbeatData.clientSentMilliseconds)
 
-            Dim strJson As String = JsonConvert.SerializeObject(client_send_time)
+            Dim strJson As String = JsonConvert.SerializeObject(clsHeartBeatMessage)
             ' Restarted just before Send so the heartbeat time logged in onMessage measures from
             ' the latest send.
             m_swHeartBeatTime.Restart()
             m_wbsWebSocket.Send(strJson)
-            m_clsMXLogging.UpdateActivityLog(922442, "Heartbeat message sent. Sequence:=" & m_intHeartBeatSequenceNumber & " Timestamp:=" & client_send_time.heartbeatData.clientSentMilliseconds, 4, )
+            m_clsMXLogging.UpdateActivityLog(922442, "Heartbeat message sent. Sequence:=" & m_intHeartBeatSequenceNumber & " Timestamp:=" & clsHeartBeatMessage.heartbeatData.clientSentMilliseconds, 4, )
         Catch objException As Exception
             m_clsMXLogging.UpdateActivityLog(922443, "Error sending heartbeat message.", 1, )
         End Try
@@ -198,20 +196,20 @@ Public Class clsWirelessMicrophoneWebsocketDictation
                             ' Resource, silence and unintelligible-audio errors raise the error
                             ' event on a new thread while this handler thread returns at once; all
                             ' three pass True as the web-exception flag.
-                            Dim thrProcessAuthFailError As New Threading.Thread(Sub() ProcessFastDictationError(True, exResourceLimit))
-                            thrProcessAuthFailError.Start()
+                            Dim thrProcessError As New Threading.Thread(Sub() ProcessFastDictationError(True, exResourceLimit))
+                            thrProcessError.Start()
                             Exit Sub
                         Else
                             If _clsWebSocketMessage.[Error].reason = "TOO_MUCH_SILENCE" Then
                                 Dim exTooMuchSilence As New Exception("WebSocket too much silence", New Exception(_clsWebSocketMessage.[Error].reason))
-                                Dim thrProcessAuthFailError As New Threading.Thread(Sub() ProcessFastDictationError(True, exTooMuchSilence))
-                                thrProcessAuthFailError.Start()
+                                Dim thrProcessError As New Threading.Thread(Sub() ProcessFastDictationError(True, exTooMuchSilence))
+                                thrProcessError.Start()
                                 Exit Sub
                             Else
                                 If _clsWebSocketMessage.[Error].reason = "UNINTELLIGIBLE_AUDIO" Then
                                     Dim exUnintelligibleAudio As New Exception("WebSocket unintelligible audio", New Exception(_clsWebSocketMessage.[Error].reason))
-                                    Dim thrProcessAuthFailError As New Threading.Thread(Sub() ProcessFastDictationError(True, exUnintelligibleAudio))
-                                    thrProcessAuthFailError.Start()
+                                    Dim thrProcessError As New Threading.Thread(Sub() ProcessFastDictationError(True, exUnintelligibleAudio))
+                                    thrProcessError.Start()
                                     Exit Sub
                                 Else
                                     ' An unrecognised error reason is reported as an empty final

@@ -115,7 +115,7 @@ Public Class clsWirelessMicrophones
         Try
             Dim blnRetval As Boolean = False
             m_clsMXLogging.UpdateActivityLog(920853, "Enter", MXLOGGING.clsLogging.LoggingLevel.DETAILED_INFO, MXLOGGING.clsLogging.Action.Diagnostic)
-            Dim colSearchedList As List(Of clsMicrophone) = m_colAvailableMicrophones.FindAll(Function(DisplayName) DisplayName.DisplayName.ToUpper = v_strDisplayName.ToUpper)
+            Dim colSearchedList As List(Of clsMicrophone) = m_colAvailableMicrophones.FindAll(Function(microphone) microphone.DisplayName.ToUpper = v_strDisplayName.ToUpper)
             If colSearchedList.Count > 0 Then
                 Return True
             Else

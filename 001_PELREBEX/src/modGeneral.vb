@@ -20,16 +20,16 @@ Module modGeneral
         ' An empty old value would match at every position without advancing, looping forever.
         If String.IsNullOrEmpty(v_strOldValue) Then Return v_strSearch
         Dim SB As New StringBuilder
-        Dim intCount As Integer = 0
+        Dim intSearchStart As Integer = 0
         Do While True
-            Dim intPos As Integer = v_strSearch.IndexOf(v_strOldValue, intCount, StringComparison.OrdinalIgnoreCase)
+            Dim intPos As Integer = v_strSearch.IndexOf(v_strOldValue, intSearchStart, StringComparison.OrdinalIgnoreCase)
             If intPos < 0 Then Exit Do
-            SB.Append(v_strSearch, intCount, intPos - intCount)
+            SB.Append(v_strSearch, intSearchStart, intPos - intSearchStart)
             SB.Append(v_strNewValue)
-            intCount = intPos + v_strOldValue.Length
+            intSearchStart = intPos + v_strOldValue.Length
         Loop
         ' Mid is 1-based; a match ending the string leaves an empty tail.
-        SB.Append(Mid(v_strSearch, intCount + 1))
+        SB.Append(Mid(v_strSearch, intSearchStart + 1))
         Return SB.ToString
     End Function
 

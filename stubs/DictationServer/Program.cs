@@ -1,4 +1,4 @@
-// Stand-in for the dictation service (web API and WebSockets) that the PELREBEX client calls; see PROTOCOL.md.
+// Stand-in for the dictation service (web API and WebSockets) that the PELREBEX client calls.
 // Shared helpers for the endpoint files (DictationApi.cs included):
 //   Store        settings.json (users, organization tree, version, admin account) and all state, in memory:
 //                Store.S, Store.User(id), Store.Org(id), Store.OrgPath(orgId), Store.UserOrgs(user), Store.NextId(),

@@ -33,5 +33,15 @@ Module modGeneral
         Return SB.ToString
     End Function
 
+    ''' <summary>
+    ''' True where a web request failed on the TLS channel or was answered 401, told by the exception's
+    ''' status and the reply's status code, so it holds whatever language the framework's messages are in.
+    ''' </summary>
+    Public Function IsAccountIssue(ByVal v_exWebException As System.Net.WebException) As Boolean
+        Dim objResponse As System.Net.HttpWebResponse = TryCast(v_exWebException.Response, System.Net.HttpWebResponse)
+        Return v_exWebException.Status = System.Net.WebExceptionStatus.SecureChannelFailure OrElse (objResponse IsNot Nothing AndAlso objResponse.StatusCode = System.Net.HttpStatusCode.Unauthorized)
+    End Function
+
+
 
 End Module

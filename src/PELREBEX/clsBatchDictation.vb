@@ -64,10 +64,9 @@ Public Class clsBatchDictation
     ''' </summary>
     Public Event BatchDictationCompletedInternal(v_blnSuccess As Boolean, v_strTranscribedText As String, v_strJobID As String)
     ''' <summary>
-    ''' Raised when a WebException message contains the TLS secure-channel failure text or the 401
-    ''' text. Those cases return at once, with no retry and no error event. Matching is on the
-    ''' message text, so only those exact English texts are recognised; any other WebException goes
-    ''' down the retry path.
+    ''' Raised when a WebException is a TLS secure-channel failure or a 401 reply, told by its
+    ''' status and the reply's status code (IsAccountIssue). Those cases return at once, with no
+    ''' retry and no error event; any other WebException goes down the retry path.
     ''' </summary>
     Public Event BatchDictationUnauthorizedExceptionInternal()
 
@@ -257,11 +256,21 @@ Public Class clsBatchDictation
             If v_blnReturnTextOnEvent = True Or v_strPhoneticWrittenForm <> "" Then
 
                 'Start checking for dictation done
-                While BatchProcessIsDictationDone() = False
+                While BatchProcessIsDictationDone() = False AndAlso m_blnErrorOccuredProcessingJob = False
 
                     'Wait momentarily
                     Threading.Thread.Sleep(2000)
                 End While
+
+                'Stop when the done check failed
+                If m_blnErrorOccuredProcessingJob = True Then
+
+                    'Set processing job flag
+                    m_blnProcessingJob = False
+
+                    'Return no text on fail
+                    Return ""
+                End If
 
                 'Get transcribed text
                 strJobTranscribedText = BatchProcessGetDictationText()
@@ -404,7 +413,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920288, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
 
         'Setup processing loop variables
@@ -453,8 +462,11 @@ Public Class clsBatchDictation
                 m_clsMXLogging.UpdateActivityLog(922218, "Standard Dictation decrypted audio file byte length:=" & decryptedAudioFileBytes.Length, 2)
                 ' The full decrypted audio is sent. The server copy is later compared against this
                 ' same length.
-                myWriter.Write(decryptedAudioFileBytes, 0, decryptedAudioFileBytes.Length)
-                myWriter.Close()
+                Try
+                    myWriter.Write(decryptedAudioFileBytes, 0, decryptedAudioFileBytes.Length)
+                Finally
+                    myWriter.Close()
+                End Try
 
                 'Log executing POST
                 m_clsMXLogging.UpdateActivityLog(920409, "Executing POST for batch dictation audio file upload to nVoq", 3)
@@ -483,6 +495,9 @@ Public Class clsBatchDictation
 
                         'Write Event Log Comparing
                         m_clsMXLogging.UpdateActivityLog(922219, "Standard Dictation Job Bytes On Server Not Equal To Job Bytes Local. Server:=" & lngServerBytes & " Local:=" & decryptedAudioFileBytes.Length, 2)
+
+                        'Close Web Connections
+                        httpResponse.Close()
 
                         'Process Attempt Iterator
                         bytConnectionAttemptCounter += CType(1, Byte)
@@ -525,8 +540,10 @@ Public Class clsBatchDictation
                 Return decryptedAudioFileBytes.Length
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -577,6 +594,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 ' Finally runs on every pass, including passes that return. The next pass builds a
                 ' fresh request because an HttpWebRequest cannot be sent a second time.
@@ -600,7 +618,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(922221, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         ' This starts as a one-element array, and every failure path returns it unchanged, so a
         ' failed download has Length 1, not 0. Callers compare this length with the uploaded byte
@@ -678,6 +696,8 @@ Public Class clsBatchDictation
                 Return bytDataBuffer
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if extra retry needed
                 If bytConnectionAttemptCounter = m_bytInternetConnectionRetryAttempts Then
 
@@ -713,6 +733,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -734,7 +755,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920296, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim d_requestParameters As New Dictionary(Of String, String)
         Dim bytConnectionAttemptCounter As Byte = 0
 
@@ -814,8 +835,11 @@ Public Class clsBatchDictation
                 Dim myWriter As IO.Stream = httpRequest.GetRequestStream()
                 ' If the form-encoded string still holds non-ASCII characters, ASCII encoding
                 ' turns each of them into '?'.
-                myWriter.Write(bodyParameters, 0, bodyParameters.Length)
-                myWriter.Close()
+                Try
+                    myWriter.Write(bodyParameters, 0, bodyParameters.Length)
+                Finally
+                    myWriter.Close()
+                End Try
 
                 'Log executing POST
                 m_clsMXLogging.UpdateActivityLog(920412, "Executing POST for batch dictation start to nVoq", 3)
@@ -860,8 +884,10 @@ Public Class clsBatchDictation
                 Return True
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -912,6 +938,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
                 ' The body dictionary is cleared on every pass and rebuilt at the top of the next
@@ -937,7 +964,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920304, "Enter", 4)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         Dim blnDone As Boolean = False
 
@@ -998,15 +1025,20 @@ Public Class clsBatchDictation
                 httpResponse = Nothing
 
                 ' Returns the parsed value. False means either not yet finished or an error; the
-                ' error cases also raise an event.
+                ' error cases also raise an event and set the error flag.
                 Return blnDone
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
+
+                    'Set processing job error flag
+                    m_blnErrorOccuredProcessingJob = True
 
                     'Return dictation not done
                     Return False
@@ -1023,6 +1055,9 @@ Public Class clsBatchDictation
 
                         'Log exit method
                         m_clsMXLogging.UpdateActivityLog(920308, "Exit", 4)
+
+                        'Set processing job error flag
+                        m_blnErrorOccuredProcessingJob = True
 
                         'Return dictation not done
                         Return False
@@ -1049,11 +1084,15 @@ Public Class clsBatchDictation
                 'Log exit method
                 m_clsMXLogging.UpdateActivityLog(920311, "Exit", 4)
 
+                'Set processing job error flag
+                m_blnErrorOccuredProcessingJob = True
+
                 'Return dictation not done
                 Return False
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1073,7 +1112,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920312, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         Dim strStatus As String = ""
 
@@ -1130,8 +1169,10 @@ Public Class clsBatchDictation
                 Return strStatus
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -1182,6 +1223,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1201,7 +1243,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920320, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         Dim strDictationText As String = ""
 
@@ -1262,8 +1304,10 @@ Public Class clsBatchDictation
                 Return strDictationText
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -1314,6 +1358,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1335,7 +1380,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920328, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         Dim strObserverURL As String = ""
         Dim blnSuccessful As Boolean = False
@@ -1425,8 +1470,10 @@ Public Class clsBatchDictation
                 Return blnSuccessful
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -1477,6 +1524,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1495,8 +1543,8 @@ Public Class clsBatchDictation
         ' Fetches "/audio/stats" for the current dictation as raw text. It uses the same retry and
         ' event pattern as the other calls and always sends Basic credentials.
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
-        Dim sr As StreamReader
+        Dim httpResponse As HttpWebResponse = Nothing
+        Dim sr As StreamReader = Nothing
         Dim strAudioStats As String = ""
         Dim bytConnectionAttemptCounter As Byte = 0
 
@@ -1553,8 +1601,10 @@ Public Class clsBatchDictation
                 Return strAudioStats
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -1605,6 +1655,8 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If sr IsNot Nothing Then sr.Close()
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1624,8 +1676,8 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920592, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
-        Dim sr As StreamReader
+        Dim httpResponse As HttpWebResponse = Nothing
+        Dim sr As StreamReader = Nothing
         Dim strTextStats As String = ""
         Dim bytConnectionAttemptCounter As Byte = 0
 
@@ -1682,8 +1734,10 @@ Public Class clsBatchDictation
                 Return strTextStats
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -1734,6 +1788,8 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If sr IsNot Nothing Then sr.Close()
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1753,8 +1809,8 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(920602, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
-        Dim sr As StreamReader
+        Dim httpResponse As HttpWebResponse = Nothing
+        Dim sr As StreamReader = Nothing
         Dim strSubstitutedText As String = ""
         Dim bytConnectionAttemptCounter As Byte = 0
 
@@ -1811,8 +1867,10 @@ Public Class clsBatchDictation
                 Return strSubstitutedText
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if trust error
-                If webExcept.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or webExcept.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(webExcept) Then
 
                     'Raise event that an unauthorized exception occurred
                     RaiseEvent BatchDictationUnauthorizedExceptionInternal()
@@ -1863,6 +1921,8 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If sr IsNot Nothing Then sr.Close()
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -1908,7 +1968,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(921534, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         Dim strTransactions(0) As String
         ' Dates are sent as "MM-dd-yyyy HH:mm:ss" in 24-hour form, using the values as given, with
@@ -2018,6 +2078,8 @@ Public Class clsBatchDictation
                 Return strTransactions
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if extra retry needed
                 If bytConnectionAttemptCounter = m_bytInternetConnectionRetryAttempts Then
 
@@ -2053,6 +2115,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try
@@ -2073,7 +2136,7 @@ Public Class clsBatchDictation
         m_clsMXLogging.UpdateActivityLog(921544, "Enter", 3)
 
         Dim httpRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim bytConnectionAttemptCounter As Byte = 0
         Dim strResponse As String = ""
         Dim blnSuccessful As Boolean = False
@@ -2135,7 +2198,7 @@ Public Class clsBatchDictation
                         preBuffer = ms.ToArray()
 
                         'Save file
-                        Dim BinWriter As BinaryWriter = New BinaryWriter(New FileStream(Path.Combine(v_strFolder, v_strJobUUID & "." & v_strType), FileMode.OpenOrCreate, FileAccess.ReadWrite))
+                        Dim BinWriter As BinaryWriter = New BinaryWriter(New FileStream(Path.Combine(v_strFolder, v_strJobUUID & "." & v_strType), FileMode.Create, FileAccess.ReadWrite))
                         ' BinaryWriter.Write with a Byte array writes the raw bytes with no length
                         ' prefix.
                         BinWriter.Write(preBuffer)
@@ -2188,6 +2251,8 @@ Public Class clsBatchDictation
                 Return blnSuccessful
             Catch webExcept As WebException
 
+                If webExcept.Response IsNot Nothing Then webExcept.Response.Close()
+
                 'Check if extra retry needed
                 If bytConnectionAttemptCounter = m_bytInternetConnectionRetryAttempts Then
 
@@ -2229,6 +2294,7 @@ Public Class clsBatchDictation
             Finally
 
                 'Clean up objects
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 httpRequest = Nothing
             End Try

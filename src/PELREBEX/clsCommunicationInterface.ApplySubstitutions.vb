@@ -464,7 +464,9 @@ Partial Public Class clsCommunicationInterface
 
                                 strLiteralSubstutionText = strLiteralSubstutionText.TrimStart(" ")
 
-                                strLiteralSubstutionText = strLiteralSubstutionText.Substring(0, 1).ToUpper & strLiteralSubstutionText.Substring(1, strLiteralSubstutionText.Length - 1)
+                                If strLiteralSubstutionText <> "" Then
+                                    strLiteralSubstutionText = strLiteralSubstutionText.Substring(0, 1).ToUpper & strLiteralSubstutionText.Substring(1, strLiteralSubstutionText.Length - 1)
+                                End If
                             End If
                         End If
 

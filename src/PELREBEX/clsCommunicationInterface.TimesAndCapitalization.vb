@@ -136,14 +136,14 @@ Partial Public Class clsCommunicationInterface
 
                             If objMatch.Index > 0 Then
                                 Dim bAfterAbbreviation As Boolean = False
-                                If v_strTranscribedText.Substring(0, objMatch.Index - 1).Length > 3 Then
+                                If v_strTranscribedText.Substring(0, objMatch.Index).Length > 3 Then
                                     ' The four characters before the match are tested for a
                                     ' dotted abbreviation such as "p.m." so that its period is
                                     ' not read as a sentence end. For example, in "at 3 p.m.
                                     ' blood pressure" the match " blood pressure" starts at
                                     ' the space, the four characters before it are "p.m.", and
                                     ' nothing is capitalized. The length test above needs an
-                                    ' index of at least 5, so matches nearer the start skip
+                                    ' index of at least 4, so matches nearer the start skip
                                     ' this check.
                                     If Regex.IsMatch(v_strTranscribedText.Substring(objMatch.Index - 4, 4), "[a-zA-Z]\.[a-zA-Z]\.") Then
                                         bAfterAbbreviation = True

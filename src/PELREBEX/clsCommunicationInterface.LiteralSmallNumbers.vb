@@ -70,8 +70,8 @@ Partial Public Class clsCommunicationInterface
             ' Nothing context throws on ToLower, and the call ends in the error path returning
             ' False.
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" zero") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " zero", "0", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " zero", "0", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " zero", "0", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " zero", "0", 1, 1, CompareMethod.Text)
                 ' This overwrites the caller's count; it does not add to it.
                 r_shtCharactersToBackSpace = 7
             End If
@@ -86,15 +86,15 @@ Partial Public Class clsCommunicationInterface
                 ' and count are left exactly as received.
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 0") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
                     ' When the context ends with "literal 0", the word is always dropped and the
                     ' count reset to 0, whatever the caller asked for.
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -115,20 +115,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 0", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" zero") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " zero", "0", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " zero", "0", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " zero", "0", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " zero", "0", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 0") Or m_strLastDroppedTextContext.ToLower.EndsWith("0")) And r_strSubstitutedText.ToLower.StartsWith("zero") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 0") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "zero", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "zero", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -152,8 +152,8 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 1", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" one") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " one", "1", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " one", "1", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " one", "1", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " one", "1", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             ' EndsWith("1") is also true for contexts such as "11" or "21", so those contexts
@@ -161,13 +161,13 @@ Partial Public Class clsCommunicationInterface
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 1") Or m_strLastDroppedTextContext.ToLower.EndsWith("1")) And r_strSubstitutedText.ToLower.StartsWith("one") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 1") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -186,20 +186,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 1", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" one") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " one", "1", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " one", "1", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " one", "1", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " one", "1", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 1") Or m_strLastDroppedTextContext.ToLower.EndsWith("1")) And r_strSubstitutedText.ToLower.StartsWith("one") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 1") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "one", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "one", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -218,20 +218,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 2", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" two") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " two", "2", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " two", "2", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " two", "2", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " two", "2", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 2") Or m_strLastDroppedTextContext.ToLower.EndsWith("2")) And r_strSubstitutedText.ToLower.StartsWith("two") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 2") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -249,20 +249,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 2", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" two") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " two", "2", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " two", "2", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " two", "2", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " two", "2", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 2") Or m_strLastDroppedTextContext.ToLower.EndsWith("2")) And r_strSubstitutedText.ToLower.StartsWith("two") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 2") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "two", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "two", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -281,14 +281,14 @@ Partial Public Class clsCommunicationInterface
             ' As with the digit words, this erases the 7 characters of "numeric" and writes "2" in
             ' place of " to", overwriting the caller's count.
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" to") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " to", "2", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " to", "2", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " to", "2", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " to", "2", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             'if previous dropped text = numeric 2 and current dropped text starts with "to", remove it
-            If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 2") Or m_strLastDroppedTextContext.ToLower.EndsWith("2")) And r_strSubstitutedText.ToLower.StartsWith("to") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, "to", "", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "to", "", 1, 1)
+            If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 2") Or m_strLastDroppedTextContext.ToLower.EndsWith("2")) And Regex.IsMatch(r_strSubstitutedText, "^to\b", RegexOptions.IgnoreCase) = True Then
+                r_strSubstitutedText = Replace(r_strSubstitutedText, "to", "", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "to", "", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 0
             End If
 
@@ -305,20 +305,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 3", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" three") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " three", "3", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " three", "3", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " three", "3", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " three", "3", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 3") Or m_strLastDroppedTextContext.ToLower.EndsWith("3")) And r_strSubstitutedText.ToLower.StartsWith("three") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 3") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -337,20 +337,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 3", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" three") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " three", "3", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " three", "3", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " three", "3", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " three", "3", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 3") Or m_strLastDroppedTextContext.ToLower.EndsWith("3")) And r_strSubstitutedText.ToLower.StartsWith("three") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 3") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "three", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "three", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -370,20 +370,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 4", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" four") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " four", "4", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " four", "4", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " four", "4", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " four", "4", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 4") Or m_strLastDroppedTextContext.ToLower.EndsWith("4")) And r_strSubstitutedText.ToLower.StartsWith("four") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 4") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -402,20 +402,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 4", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" four") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " four", "4", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " four", "4", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " four", "4", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " four", "4", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 4") Or m_strLastDroppedTextContext.ToLower.EndsWith("4")) And r_strSubstitutedText.ToLower.StartsWith("four") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 4") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "four", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "four", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -432,14 +432,14 @@ Partial Public Class clsCommunicationInterface
             Next
             ' This erases the 7 characters of "numeric" and writes "4" in place of " for".
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" for") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " for", "4", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " for", "4", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " for", "4", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " for", "4", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             'if previous dropped text = numeric 4 and current dropped text starts with "for", remove it
-            If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 4") Or m_strLastDroppedTextContext.ToLower.EndsWith("4")) And r_strSubstitutedText.ToLower.StartsWith("for") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, "for", "", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "for", "", 1, 1)
+            If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 4") Or m_strLastDroppedTextContext.ToLower.EndsWith("4")) And Regex.IsMatch(r_strSubstitutedText, "^for\b", RegexOptions.IgnoreCase) = True Then
+                r_strSubstitutedText = Replace(r_strSubstitutedText, "for", "", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "for", "", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 0
             End If
 
@@ -456,20 +456,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 5", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" five") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " five", "5", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " five", "5", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " five", "5", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " five", "5", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 5") Or m_strLastDroppedTextContext.ToLower.EndsWith("5")) And r_strSubstitutedText.ToLower.StartsWith("five") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 5") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -488,20 +488,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 5", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" five") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " five", "5", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " five", "5", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " five", "5", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " five", "5", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 5") Or m_strLastDroppedTextContext.ToLower.EndsWith("5")) And r_strSubstitutedText.ToLower.StartsWith("five") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 5") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "five", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "five", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -520,20 +520,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 6", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" six") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " six", "6", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " six", "6", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " six", "6", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " six", "6", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 6") Or m_strLastDroppedTextContext.ToLower.EndsWith("6")) And r_strSubstitutedText.ToLower.StartsWith("six") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 6") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -552,20 +552,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 6", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" six") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " six", "6", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " six", "6", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " six", "6", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " six", "6", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 6") Or m_strLastDroppedTextContext.ToLower.EndsWith("6")) And r_strSubstitutedText.ToLower.StartsWith("six") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 6") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "six", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "six", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -584,20 +584,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 7", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" seven") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " seven", "7", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " seven", "7", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " seven", "7", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " seven", "7", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 7") Or m_strLastDroppedTextContext.ToLower.EndsWith("7")) And r_strSubstitutedText.ToLower.StartsWith("seven") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 7") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -616,20 +616,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 7", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" seven") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " seven", "7", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " seven", "7", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " seven", "7", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " seven", "7", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 7") Or m_strLastDroppedTextContext.ToLower.EndsWith("7")) And r_strSubstitutedText.ToLower.StartsWith("seven") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 7") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "seven", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "seven", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -647,20 +647,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 8", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" eight") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " eight", "8", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " eight", "8", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " eight", "8", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " eight", "8", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 8") Or m_strLastDroppedTextContext.ToLower.EndsWith("8")) And r_strSubstitutedText.ToLower.StartsWith("eight") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 8") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -679,20 +679,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 8", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" eight") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " eight", "8", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " eight", "8", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " eight", "8", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " eight", "8", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 8") Or m_strLastDroppedTextContext.ToLower.EndsWith("8")) And r_strSubstitutedText.ToLower.StartsWith("eight") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 8") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "eight", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "eight", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -711,20 +711,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "literal 9", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("literal") And r_strSubstitutedText.ToLower.StartsWith(" nine") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " nine", "9", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " nine", "9", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " nine", "9", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " nine", "9", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("literal 9") Or m_strLastDroppedTextContext.ToLower.EndsWith("9")) And r_strSubstitutedText.ToLower.StartsWith("nine") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("literal 9") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If
@@ -742,20 +742,20 @@ Partial Public Class clsCommunicationInterface
                 r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, NextMatch.Groups(0).Value, "numeric 9", 1, 1)
             Next
             If m_strLastDroppedTextContext.ToLower.EndsWith("numeric") And r_strSubstitutedText.ToLower.StartsWith(" nine") = True Then
-                r_strSubstitutedText = Replace(r_strSubstitutedText, " nine", "9", 1, 1)
-                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " nine", "9", 1, 1)
+                r_strSubstitutedText = Replace(r_strSubstitutedText, " nine", "9", 1, 1, CompareMethod.Text)
+                r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, " nine", "9", 1, 1, CompareMethod.Text)
                 r_shtCharactersToBackSpace = 7
             End If
             If (m_strLastDroppedTextContext.ToLower.EndsWith("numeric 9") Or m_strLastDroppedTextContext.ToLower.EndsWith("9")) And r_strSubstitutedText.ToLower.StartsWith("nine") = True Then
                 If m_strLastDroppedTextContext.ToLower.EndsWith("numeric 9") = False Then
                     If blnPerformSymbolAutopunctuationBackspace = False Then
-                        r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1)
-                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1)
+                        r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1, CompareMethod.Text)
+                        r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1, CompareMethod.Text)
                         r_shtCharactersToBackSpace = 0
                     End If
                 Else
-                    r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1)
-                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1)
+                    r_strSubstitutedText = Replace(r_strSubstitutedText, "nine", "", 1, 1, CompareMethod.Text)
+                    r_strSubstitutedTextLiteralSmallNumber = Replace(r_strSubstitutedTextLiteralSmallNumber, "nine", "", 1, 1, CompareMethod.Text)
                     r_shtCharactersToBackSpace = 0
                 End If
             End If

@@ -49,18 +49,21 @@ Partial Public Class clsCommunicationInterface
             ' are the last \s. For example "full stop" gives (\n|\r|\f|\s|\b)full\sstop(\s|\b).
             strRegExString = "(\n|\r|\f|\s|\b)" + strRegExString.Substring(0, strRegExString.Length - 2) + "(\s|\b)"
             Dim objRegEx As Regex = New Regex(strRegExString, RegexOptions.IgnoreCase)
-            ' The whitespace on either side is part of the match, so a space is put back around
-            ' WrittenForm only where the match had one. \b consumes nothing.
+            ' The whitespace on either side is part of the match, so a space, or a line break, is
+            ' put back around WrittenForm only where the match had one. \b consumes nothing.
+            Dim intOffset As Integer = 0
             For Each m As Match In Regex.Matches(v_strSubstitutedText, strRegExString, RegexOptions.IgnoreCase)
+                Dim intLengthBefore As Integer = v_strSubstitutedText.Length
                 If m.Value.ToString.StartsWith(" ") And m.Value.ToString.EndsWith(" ") Then
-                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, " " + objSubstitution.WrittenForm + " ")
+                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, " " + objSubstitution.WrittenForm + " ", 1, m.Index + intOffset)
                 ElseIf m.Value.ToString.EndsWith(" ") Then
-                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, objSubstitution.WrittenForm + " ")
+                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, "${1}" + objSubstitution.WrittenForm + " ", 1, m.Index + intOffset)
                 ElseIf m.Value.ToString.StartsWith(" ") Then
-                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, " " + objSubstitution.WrittenForm)
+                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, " " + objSubstitution.WrittenForm + m.Groups(2).Value, 1, m.Index + intOffset)
                 Else
-                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, objSubstitution.WrittenForm)
+                    v_strSubstitutedText = objRegEx.Replace(v_strSubstitutedText, "${1}" + objSubstitution.WrittenForm + m.Groups(2).Value, 1, m.Index + intOffset)
                 End If
+                intOffset += v_strSubstitutedText.Length - intLengthBefore
                 m_clsMXLogging.UpdateActivityLog(920221, "Match found. Applying literal substitution for SpokenForm:=" + objSubstitution.SpokenForm + "  WrittenForm:=" + objSubstitution.WrittenForm, 4)
 
             Next
@@ -90,8 +93,10 @@ Partial Public Class clsCommunicationInterface
                                         Where objSub.Type = "substitution_script")
                 Try
                     ' Matches come from the text as it was before this entry was applied. Each
-                    ' match builds its own replacement and then replaces every occurrence of the
-                    ' pattern.
+                    ' match builds its own replacement and then replaces only its own occurrence
+                    ' of the pattern.
+                    Dim objScriptRegEx As Regex = New Regex(objSubstitution.SpokenForm, RegexOptions.IgnoreCase)
+                    Dim intScriptOffset As Integer = 0
                     For Each m As Match In Regex.Matches(v_strSubstitutedText, objSubstitution.SpokenForm, RegexOptions.IgnoreCase)
                         Dim strProcessed As String = objSubstitution.WrittenForm
                         strPreviousSub = v_strSubstitutedText
@@ -114,7 +119,8 @@ Partial Public Class clsCommunicationInterface
                                 strProcessed = strProcessed.Replace("match.group(" & shtGroupPtr & ").toLowerCase()", m.Groups(shtGroupPtr).Value.ToLower)
                                 strProcessed = strProcessed.Replace("match.group(" & shtGroupPtr & ")", m.Groups(shtGroupPtr).Value)
                             Next
-                            v_strSubstitutedText = Regex.Replace(v_strSubstitutedText, objSubstitution.SpokenForm, strProcessed, RegexOptions.IgnoreCase)
+                            v_strSubstitutedText = objScriptRegEx.Replace(v_strSubstitutedText, strProcessed, 1, m.Index + intScriptOffset)
+                            intScriptOffset += v_strSubstitutedText.Length - strPreviousSub.Length
                         End If
                         If v_strSubstitutedText <> strPreviousSub Then
                             m_clsMXLogging.UpdateActivityLog(920478, "Match found. Applying RegEx Script substitution for SpokenForm:=" + objSubstitution.SpokenForm + "  WrittenForm:=" + objSubstitution.WrittenForm, 4)
@@ -167,12 +173,12 @@ Partial Public Class clsCommunicationInterface
         Try
             m_clsMXLogging.UpdateActivityLog(921583, "Enter", 3)
             Dim astrAlphabet() As String = {"A", "B", "C", "D", "E", "F", "G", "H", "I", "J", "K", "L", "M", "N", "O", "P", "Q", "R", "S", "T", "U", "V", "W", "X", "Y", "Z"}
-            Dim strMatchLetterNextString As String = "(\n|\s|\b)(A\.|letter next)"
+            Dim strMatchLetterNextString As String = "(\n|\s|\b)((?-i:A)\.|letter next)"
             Dim strMatchAllLettersString As String = "(\n|\s|\b)([A-Z]\.\s)(\s[a-zA-Z])"
             Dim shtNumberOfCharactersToBackspace As Short = 0
             If v_strTranscribedText.StartsWith("a.") Then
-                ' Replace changes every "a." in the text, not only the leading one.
-                v_strTranscribedText = v_strTranscribedText.Replace("a.", "A.")
+                ' Only the leading "a." is capitalized.
+                v_strTranscribedText = "A." + v_strTranscribedText.Substring(2)
             End If
             ' The previous fragment ended with the letter and this one starts with the spoken
             ' "period", so they join into "A.". The caller must remove the " a" (2 characters) or
@@ -186,15 +192,18 @@ Partial Public Class clsCommunicationInterface
                 End If
                 v_strTranscribedText = v_strTranscribedText.TrimStart(" "c)
                 ' This capitalizes the first character after "A. ", for example "period see" gives
-                ' "A. See". At least one character must follow "A. "; shorter text throws and the
-                ' Catch returns an empty result.
-                v_strTranscribedText = v_strTranscribedText.Substring(0, 3) + CStr(Char.ToUpper(v_strTranscribedText(3))) + v_strTranscribedText.Substring(4)
+                ' "A. See". Text with nothing after "A. " is left as it is.
+                If v_strTranscribedText.Length > 3 Then
+                    v_strTranscribedText = v_strTranscribedText.Substring(0, 3) + CStr(Char.ToUpper(v_strTranscribedText(3))) + v_strTranscribedText.Substring(4)
+                End If
                 ' The counter indexes astrAlphabet, so 1 means the next "letter next" produces B.
                 m_shtLetterEnumerationCounter = 1
             End If
             If m_strLastDroppedTextContext = "" And v_strTranscribedText.StartsWith("a period") Then
                 v_strTranscribedText = Replace(v_strTranscribedText, "a period", "A.", 1, 1, CompareMethod.Binary)
-                v_strTranscribedText = v_strTranscribedText.Substring(0, 3) + CStr(Char.ToUpper(v_strTranscribedText(3))) + v_strTranscribedText.Substring(4)
+                If v_strTranscribedText.Length > 3 Then
+                    v_strTranscribedText = v_strTranscribedText.Substring(0, 3) + CStr(Char.ToUpper(v_strTranscribedText(3))) + v_strTranscribedText.Substring(4)
+                End If
                 m_shtLetterEnumerationCounter = 1
             End If
             Dim strTextToProcess As String

@@ -175,8 +175,8 @@ Partial Public Class clsCommunicationInterface
                         strCassetteRegex(shtRestartsOrNexts + 6) = "first " & strCardinalNumbers(shtCardinalNumber)
                         strCassetteRegex(shtRestartsOrNexts + 7) = "first " & strCardinalNumbers(shtCardinalNumber) & " "
 
-                        strFindCassettesRegex(shtRestartsOrNexts + 4) = shtCardinalNumber + 1 & " cassette"
-                        strFindCassettesRegex(shtRestartsOrNexts + 5) = shtCardinalNumber + 1 & " cassette"
+                        strFindCassettesRegex(shtRestartsOrNexts + 4) = strCardinalNumbers(shtCardinalNumber) & " cassette"
+                        strFindCassettesRegex(shtRestartsOrNexts + 5) = strCardinalNumbers(shtCardinalNumber) & " cassette"
                         strFindCassettesRegex(shtRestartsOrNexts + 6) = "cassette"
                         strFindCassettesRegex(shtRestartsOrNexts + 7) = "cassette"
 
@@ -199,8 +199,8 @@ Partial Public Class clsCommunicationInterface
                         strCassetteRegex(shtRestartsOrNexts + 6) = "next " & strCardinalNumbers(shtSubNumber)
                         strCassetteRegex(shtRestartsOrNexts + 7) = "next " & strCardinalNumbers(shtSubNumber) & " "
 
-                        strFindCassettesRegex(shtRestartsOrNexts + 4) = shtSubNumber + 1 & " cassette"
-                        strFindCassettesRegex(shtRestartsOrNexts + 5) = shtSubNumber + 1 & " cassette"
+                        strFindCassettesRegex(shtRestartsOrNexts + 4) = strCardinalNumbers(shtSubNumber) & " cassette"
+                        strFindCassettesRegex(shtRestartsOrNexts + 5) = strCardinalNumbers(shtSubNumber) & " cassette"
                         strFindCassettesRegex(shtRestartsOrNexts + 6) = "cassette"
                         strFindCassettesRegex(shtRestartsOrNexts + 7) = "cassette"
 

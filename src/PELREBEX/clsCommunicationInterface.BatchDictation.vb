@@ -14,6 +14,11 @@ Partial Public Class clsCommunicationInterface
 
 #Region " Batch Dictation "
 
+    'Guards the batch job queue and the worker flag below.
+    Private ReadOnly m_objBatchQueueLock As New Object
+    'True from the moment a worker thread is started until that worker leaves its loop.
+    Private m_blnBatchWorkerActive As Boolean = False
+
     ''' <summary>
     ''' Only sets the flag; once it is set, new batch and real-time dictations are refused.
     ''' </summary>
@@ -30,9 +35,11 @@ Partial Public Class clsCommunicationInterface
     Private Sub BatchDictationCompletedEventInstance(ByVal v_blnSuccess As Boolean, ByVal v_strTranscribedText As String, ByVal v_strJobID As String)
         ' Clears the running flag when no jobs remain queued, before listeners hear of the
         ' completion.
-        If m_queBatchJobQueue.Count = 0 Then
-            m_blnBatchThreadRunning = False
-        End If
+        SyncLock m_objBatchQueueLock
+            If m_queBatchJobQueue.Count = 0 Then
+                m_blnBatchThreadRunning = False
+            End If
+        End SyncLock
         RaiseEvent BatchDictationCompleted(v_blnSuccess, v_strTranscribedText, v_strJobID)
     End Sub
 
@@ -79,16 +86,20 @@ Partial Public Class clsCommunicationInterface
             AddHandler l_clsBatchDictation.BatchDictationCompletedInternal, AddressOf BatchDictationCompletedEventInstance
             AddHandler l_clsBatchDictation.BatchDictationOnErrorInternal, AddressOf BatchDictationOnErrorEventInstance
             AddHandler l_clsBatchDictation.BatchDictationUnauthorizedExceptionInternal, AddressOf BatchDictationUnauthorizedException
-            m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
+            SyncLock m_objBatchQueueLock
+                m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
+                m_blnBatchThreadRunning = True
 
-            ' Only one worker is started; if one is already running, its loop picks up the new
-            ' job.
-            If m_blnBatchThreadRunning = False Then
-                'Start a new batch dictation thread.
-                Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
-                Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
-                l_thrStartBatchDictation.Start()
-            End If
+                ' Only one worker is started; if one is already running, its loop picks up the new
+                ' job.
+                If m_blnBatchWorkerActive = False Then
+                    'Start a new batch dictation thread.
+                    Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
+                    Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
+                    l_thrStartBatchDictation.Start()
+                    m_blnBatchWorkerActive = True
+                End If
+            End SyncLock
 
             m_clsMXLogging.UpdateActivityLog(920341, "Exit", 3, 4)
             Return True
@@ -110,13 +121,21 @@ Partial Public Class clsCommunicationInterface
         Dim l_clsBatchDictation As clsBatchDictation
 
         Try
-            ' The flag is set inside the worker, so callers see it running only once this thread
-            ' is executing.
+            ' The flag is set when a job is queued and again inside the worker, so callers see it
+            ' running from the moment a job is queued.
             m_blnBatchThreadRunning = True
             m_clsMXLogging.UpdateActivityLog(920344, "Enter", 3, 4)
 
-            While m_queBatchJobQueue.Count > 0
-                l_clsBatchDictation = m_queBatchJobQueue.Dequeue
+            While True
+                SyncLock m_objBatchQueueLock
+                    If m_queBatchJobQueue.Count = 0 Then
+                        'No jobs remain. Clear the flags together so the next queued job starts a new worker.
+                        m_blnBatchWorkerActive = False
+                        m_blnBatchThreadRunning = False
+                        Exit While
+                    End If
+                    l_clsBatchDictation = m_queBatchJobQueue.Dequeue
+                End SyncLock
                 l_clsBatchDictation.BatchDictationStart(l_clsBatchDictation.ReturnTextOnEvent, "")
                 ' There is no timeout; the worker waits as long as ProcessingJob stays True,
                 ' checking every 50 ms.
@@ -131,7 +150,10 @@ Partial Public Class clsCommunicationInterface
                     If l_blnRequeue Then
                         ' The job goes to the back of the queue and keeps its handlers, so it runs
                         ' again after the jobs already waiting.
-                        m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
+                        SyncLock m_objBatchQueueLock
+                            m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
+                            m_blnBatchThreadRunning = True
+                        End SyncLock
                     Else
                         'If re-queuing is specified, don't remove the event handlers.
                         RemoveHandler l_clsBatchDictation.BatchDictationCompletedInternal, AddressOf BatchDictationCompletedEventInstance
@@ -162,7 +184,6 @@ Partial Public Class clsCommunicationInterface
             End While
 
             m_clsMXLogging.UpdateActivityLog(920345, "Exit", 3, 4)
-            m_blnBatchThreadRunning = False
             Return True
         Catch l_ex As Exception
             m_clsMXLogging.UpdateActivityLog(920346, "Error occurred while starting batch dictation threads. " & l_ex.Message.ToString, 1, l_ex, 4)
@@ -170,7 +191,10 @@ Partial Public Class clsCommunicationInterface
             ' call finds the flag cleared and starts a new worker.
             RaiseEvent BatchDictationOnError(False, l_ex, "N/A")
             m_clsMXLogging.UpdateActivityLog(920347, "Exit", 3, 4)
-            m_blnBatchThreadRunning = False
+            SyncLock m_objBatchQueueLock
+                m_blnBatchWorkerActive = False
+                m_blnBatchThreadRunning = False
+            End SyncLock
             Return False
         End Try
 
@@ -281,13 +305,17 @@ Partial Public Class clsCommunicationInterface
                                 ' effect.
                                 AddHandler l_clsBatchDictation.BatchDictationCompletedInternal, AddressOf BatchDictationCompletedEventInstance
                                 AddHandler l_clsBatchDictation.BatchDictationOnErrorInternal, AddressOf BatchDictationOnErrorEventInstance
-                                m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
-                                If m_blnBatchThreadRunning = False Then
-                                    'Start a new batch dictation thread.
-                                    Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
-                                    Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
-                                    l_thrStartBatchDictation.Start()
-                                End If
+                                SyncLock m_objBatchQueueLock
+                                    m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
+                                    m_blnBatchThreadRunning = True
+                                    If m_blnBatchWorkerActive = False Then
+                                        'Start a new batch dictation thread.
+                                        Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
+                                        Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
+                                        l_thrStartBatchDictation.Start()
+                                        m_blnBatchWorkerActive = True
+                                    End If
+                                End SyncLock
                                 l_clsBatchDictation = Nothing
                             End If
                         End If
@@ -332,7 +360,7 @@ Partial Public Class clsCommunicationInterface
 
         Dim l_byteJobSubstitutedText() As Byte
         Dim l_objRetrievalRequest As HttpWebRequest
-        Dim l_objRetrievalResponse As HttpWebResponse
+        Dim l_objRetrievalResponse As HttpWebResponse = Nothing
         Dim l_objRequestStream As Stream
         Dim l_bytPostSubstitutedTextRetryCycle As Byte = 0
 
@@ -366,8 +394,11 @@ Partial Public Class clsCommunicationInterface
                 l_objRetrievalRequest.ContentType = "text/plain"
                 l_byteJobSubstitutedText = System.Text.Encoding.UTF8.GetBytes(v_strSubstitutedText)
                 l_objRequestStream = l_objRetrievalRequest.GetRequestStream
-                l_objRequestStream.Write(l_byteJobSubstitutedText, 0, l_byteJobSubstitutedText.Length)
-                l_objRequestStream.Close()
+                Try
+                    l_objRequestStream.Write(l_byteJobSubstitutedText, 0, l_byteJobSubstitutedText.Length)
+                Finally
+                    l_objRequestStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(921557, "Executing POST for job substituted text to nVoq. Job UUID:=" & v_strJobID, 2, 4)
                 l_objRetrievalResponse = l_objRetrievalRequest.GetResponse()
                 m_clsMXLogging.UpdateActivityLog(921558, "Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(l_objRetrievalResponse.StatusCode), 3, 4)
@@ -386,10 +417,11 @@ Partial Public Class clsCommunicationInterface
                 l_objRetrievalResponse = Nothing
                 Return True
             Catch l_exWebEx As WebException
+                If l_exWebEx.Response IsNot Nothing Then l_exWebEx.Response.Close()
                 ' A TLS channel failure or a 401 ends the post at once with no retry, because
                 ' repeating the same channel or credentials gives the same result. The test
-                ' matches the exception message text.
-                If (l_exWebEx.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.")) Or (l_exWebEx.Message.Contains("The remote server returned an error: (401) Unauthorized.")) Then
+                ' reads the exception status and the reply's status code.
+                If IsAccountIssue(l_exWebEx) Then
                     Return False
                 Else
                     ' The last cycle has been reached, so the post gives up.
@@ -411,6 +443,7 @@ Partial Public Class clsCommunicationInterface
                 End If
                 Return False
             Finally
+                If l_objRetrievalResponse IsNot Nothing Then l_objRetrievalResponse.Close()
                 l_objRetrievalResponse = Nothing
                 l_objRetrievalRequest = Nothing
             End Try
@@ -641,7 +674,7 @@ Partial Public Class clsCommunicationInterface
                         'This command index is the beginning of a word, check the end portion.
                         If l_strTranscribedTextToLower.Length <> l_lngCommandIndex + l_strCommand.Length AndAlso Not ",:.) ".Contains(l_strTranscribedTextToLower.Substring(l_lngCommandIndex + l_strCommand.Length, 1)) AndAlso l_strTranscribedTextToLower.Substring(l_lngCommandIndex + l_strCommand.Length, 1) <> vbCr AndAlso l_strTranscribedTextToLower.Substring(l_lngCommandIndex + l_strCommand.Length, 1) <> vbLf Then
                             'The end of this command is part of a word. Check again reversing the ends.
-                            Dim l_regExSearch As New Regex("\b" + l_strCommand.ToLower + "\b", RegexOptions.IgnoreCase)
+                            Dim l_regExSearch As New Regex("\b" + Regex.Escape(l_strCommand.ToLower) + "\b", RegexOptions.IgnoreCase)
                             ' The fallback takes the first whole-word match anywhere in the text,
                             ' which can lie after the IndexOf hit. With no whole-word match the
                             ' command is dropped for this text.
@@ -655,7 +688,7 @@ Partial Public Class clsCommunicationInterface
                         End If
                     Else
                         'This index is the end of a word.
-                        Dim l_regExSearch As New Regex("\b" + l_strCommand.ToLower + "\b", RegexOptions.IgnoreCase)
+                        Dim l_regExSearch As New Regex("\b" + Regex.Escape(l_strCommand.ToLower) + "\b", RegexOptions.IgnoreCase)
                         If l_regExSearch.IsMatch(l_strTranscribedTextToLower) Then
                             l_lngCommandIndex = l_regExSearch.Match(l_strTranscribedTextToLower).Index
                         Else

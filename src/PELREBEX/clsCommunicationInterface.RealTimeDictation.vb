@@ -311,7 +311,7 @@ Partial Public Class clsCommunicationInterface
                         ' starts with "on". The extra backspace is 9 for " all caps" and 8 for
                         ' "all caps". This case and the one above cannot both match, because a
                         ' context ending in "all caps" does not end in "all".
-                        If (m_strLastDroppedTextContext.ToLower.EndsWith("all caps") And strFinalText.Trim.ToLower.StartsWith("on")) Then
+                        If (m_strLastDroppedTextContext.ToLower.EndsWith("all caps") AndAlso strFinalText.Trim.ToLower.StartsWith("on") AndAlso (strFinalText.Trim.Length = 2 OrElse Not Char.IsLetterOrDigit(strFinalText.Trim.Chars(2)))) Then
                             strFinalText = Replace(strFinalText, "on", "all caps on", 1, 1, CompareMethod.Text)
                             If m_strLastDroppedTextContext.ToLower.EndsWith(" all caps") Then
                                 objSubstitutionReturnValues.shtCharactersToBackSpace += 9
@@ -618,12 +618,14 @@ Partial Public Class clsCommunicationInterface
             'get a reference to our stream.
             objRequestStream = objHTTPRequest.GetRequestStream
 
-            'write our data to the request
-            objRequestStream.Write(bytsAudioChunk, 0, bytsAudioChunk.Length)
-
-            ' The request stream must be closed before GetResponse, or the request is not
-            ' completed.
-            objRequestStream.Close()
+            Try
+                'write our data to the request
+                objRequestStream.Write(bytsAudioChunk, 0, bytsAudioChunk.Length)
+            Finally
+                ' The request stream must be closed before GetResponse, or the request is not
+                ' completed.
+                objRequestStream.Close()
+            End Try
 
             'log
             m_clsMXLogging.UpdateActivityLog(920404, "Executing POST for real time dictation audio chunk to nVoq", 3, 4)

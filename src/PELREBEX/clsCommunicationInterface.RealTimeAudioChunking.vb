@@ -85,6 +85,7 @@ Partial Public Class clsCommunicationInterface
                             ' This is checked before every attempt. After a 401 or TLS failure, no
                             ' further chunks are posted, and the event is not raised again.
                             If m_blnAccountIssueDetected = True Then
+                                m_blnAudioChunkingThreadExecuting = False
                                 Return False
                             End If
 
@@ -130,10 +131,13 @@ Partial Public Class clsCommunicationInterface
 
                             Dim l_strmRequestStream As Stream = l_objWebRequest.GetRequestStream()
 
-                            l_strmRequestStream.Write(l_bytAudioChunk, 0, l_bytAudioChunk.Length)
-                            ' The body must be closed before GetResponse, or the request is not
-                            ' complete.
-                            l_strmRequestStream.Close()
+                            Try
+                                l_strmRequestStream.Write(l_bytAudioChunk, 0, l_bytAudioChunk.Length)
+                            Finally
+                                ' The body must be closed before GetResponse, or the request is not
+                                ' complete.
+                                l_strmRequestStream.Close()
+                            End Try
 
                             m_clsMXLogging.UpdateActivityLog(920404, "Executing POST for real time dictation audio chunk to nVoq", 3)
 
@@ -157,11 +161,14 @@ Partial Public Class clsCommunicationInterface
 
                         Catch l_exWebException As System.Net.WebException
 
-                            ' These failures are matched by exact message text. They are treated
-                            ' as account problems and are never retried.
-                            If l_exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or l_exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                            If l_exWebException.Response IsNot Nothing Then l_exWebException.Response.Close()
+
+                            ' A TLS channel failure or a 401 reply is treated as an account
+                            ' problem and is never retried.
+                            If IsAccountIssue(l_exWebException) Then
                                 m_blnAccountIssueDetected = True
                                 RaiseEvent UnauthorizedException()
+                                m_blnAudioChunkingThreadExecuting = False
                                 Return False
                             End If
 
@@ -210,6 +217,7 @@ Partial Public Class clsCommunicationInterface
             m_blnAudioChunkingThreadExecuting = False
             Return False
         Finally
+            If l_objWebResponse IsNot Nothing Then l_objWebResponse.Close()
             l_objWebResponse = Nothing
             l_objWebRequest = Nothing
         End Try

@@ -21,7 +21,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(921020, "Enter", MXLOGGING.clsLogging.enumLevels.Detail, 4)
 
         Dim objGet As HttpWebRequest
-        Dim webResponseGet As HttpWebResponse
+        Dim webResponseGet As HttpWebResponse = Nothing
         Dim strRealTimeDictationTextPollPreliminary As String = ""
         Dim objTheseTranscripts As New TranscribedText
 
@@ -533,12 +533,12 @@ Partial Public Class clsCommunicationInterface
 
         Catch objWebException As WebException
 
-            ' Detection compares exception message text, so it depends on the framework producing
-            ' these exact English messages. Once the flag is set, every later poll returns an
-            ' empty transcript at the top of this function without sending a request.
-            If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-                Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+            ' Detection reads the exception status and the reply's status code (a TLS channel
+            ' failure or a 401). Once the flag is set, every later poll returns an empty
+            ' transcript at the top of this function without sending a request.
+            If IsAccountIssue(objWebException) Then
                 'Bad password or account hasn't been provisioned yet
+                If objWebException.Response IsNot Nothing Then objWebException.Response.Close()
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 ' Unlike the other exits, this returns Nothing, so callers must check for it. The
@@ -556,6 +556,7 @@ Partial Public Class clsCommunicationInterface
 
                     'Check if done flag has been set
                     blnDone = objWebException.Response.Headers.Get("X-nvoq-done")
+                    objWebException.Response.Close()
                     m_clsMXLogging.UpdateActivityLog(921026, "X-nvoq-done:=" & blnDone, MXLOGGING.clsLogging.enumLevels.Detail, 4)
 
                     'Check if instance must be wrapped up. Last transcript pulled.
@@ -589,6 +590,7 @@ Partial Public Class clsCommunicationInterface
                 Else
 
                     'Some other web error exception
+                    If objWebException.Response IsNot Nothing Then objWebException.Response.Close()
                     Throw objWebException
 
                 End If
@@ -598,11 +600,15 @@ Partial Public Class clsCommunicationInterface
         Catch ex As Exception
 
             'Unlock dictation and log error
-            m_clsMXLogging.UpdateActivityLog(921155, "Unlocking Dictation", MXLOGGING.clsLogging.enumLevels.Verbose, 4)
+            m_clsMXLogging.UpdateActivityLog(921155, "Unlocking Dictation", MXLOGGING.clsLogging.enumLevels.Err, ex, 4)
             ' Errors are logged and swallowed, and the dictation is unlocked. The partly filled
             ' object is returned. The dropped text is assigned only at the end of the OK path, so
             ' it keeps its initial value.
             m_blnRealTimeDictationLocked = False
+
+        Finally
+
+            If webResponseGet IsNot Nothing Then webResponseGet.Close()
 
         End Try
 

@@ -93,8 +93,8 @@ Partial Public Class clsCommunicationInterface
                     End If
                 End If
 
-                ' Closing the response releases its connection. The Finally block below only drops
-                ' references and closes nothing.
+                ' Closing the response releases its connection. The Finally block below closes it
+                ' too where an exception left it open.
                 clsHttpResponse.Close()
                 clsHttpResponse = Nothing
                 m_clsMXLogging.UpdateActivityLog(921844,
@@ -102,18 +102,17 @@ Partial Public Class clsCommunicationInterface
                                                  3, 4)
                 Return udtReturnCode
             Catch ex As Net.WebException
-                ' Account problems are recognised only by the exact English text of the framework
-                ' message, so a localized .NET Framework or a reworded message falls through to
-                ' the retry branch instead. A TLS handshake failure is handled the same way as a
-                ' 401.
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'Problem with account
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                ' Account problems are recognised by the exception status and the reply's status
+                ' code, whatever the language of the framework's messages. A TLS handshake failure
+                ' is handled the same way as a 401.
+                If IsAccountIssue(ex) Then 'Problem with account
                     m_blnAccountIssueDetected = True 'Don't seem to be able to reset it. appdomain must be set at runtime exec
 
-                    ' Handlers run synchronously before the return. The returned record still
-                    ' holds the values set before the loop, so the event is the signal of the
-                    ' account problem, not blnSuccess.
+                    ' Handlers run synchronously before the return. The returned record reports
+                    ' blnSuccess False, and the event signals the account problem.
                     RaiseEvent UnauthorizedException()
+                    udtReturnCode.blnSuccess = False
                     Return udtReturnCode
                 ElseIf ex.Message.ToString.Contains("(412)") Then
                     udtReturnCode.blnSuccess = False
@@ -171,6 +170,7 @@ Partial Public Class clsCommunicationInterface
                 Return udtReturnCode
             Finally
                 ' Also runs on every Return above.
+                If clsHttpResponse IsNot Nothing Then clsHttpResponse.Close()
                 clsHttpResponse = Nothing
                 clsHttpRequest = Nothing
             End Try
@@ -237,8 +237,11 @@ Partial Public Class clsCommunicationInterface
                 ' The body must be written and the stream closed before GetResponse sends the
                 ' request.
                 Dim objStream As Stream = clsHttpRequest.GetRequestStream()
-                objStream.Write(data, 0, data.Length)
-                objStream.Close()
+                Try
+                    objStream.Write(data, 0, data.Length)
+                Finally
+                    objStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(921829,
                                             "Executing PATCH for remove shortcut as favorite to nVoq",
                                              3, 4)
@@ -274,11 +277,12 @@ Partial Public Class clsCommunicationInterface
                                                  3, 4)
                 Return udtReturnCode
             Catch ex As Net.WebException
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'Problem with account
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                If IsAccountIssue(ex) Then 'Problem with account
                     m_blnAccountIssueDetected = True 'Don't seem to be able to reset it. appdomain must be set at runtime exec
 
                     RaiseEvent UnauthorizedException()
+                    udtReturnCode.blnSuccess = False
                     Return udtReturnCode
                 ElseIf ex.Message.ToString.Contains("(412)") Then
                     udtReturnCode.blnSuccess = False
@@ -330,6 +334,7 @@ Partial Public Class clsCommunicationInterface
 
                 Return udtReturnCode
             Finally
+                If clsHttpResponse IsNot Nothing Then clsHttpResponse.Close()
                 clsHttpResponse = Nothing
                 clsHttpRequest = Nothing
             End Try
@@ -389,8 +394,11 @@ Partial Public Class clsCommunicationInterface
                 Dim myShortcutPatchJSON As String = JsonConvert.SerializeObject(shortcutPatchJSON, jSetting)
                 Dim data As Byte() = Encoding.UTF8.GetBytes(myShortcutPatchJSON)
                 Dim objStream As Stream = clsHttpRequest.GetRequestStream()
-                objStream.Write(data, 0, data.Length)
-                objStream.Close()
+                Try
+                    objStream.Write(data, 0, data.Length)
+                Finally
+                    objStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(921817,
                                             "Executing PATCH for add shortcut as favorite to nVoq",
                                              3, 4)
@@ -425,11 +433,12 @@ Partial Public Class clsCommunicationInterface
                                                  3, 4)
                 Return udtReturnCode
             Catch ex As Net.WebException
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'Problem with account
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                If IsAccountIssue(ex) Then 'Problem with account
                     m_blnAccountIssueDetected = True 'Don't seem to be able to reset it. appdomain must be set at runtime exec
 
                     RaiseEvent UnauthorizedException()
+                    udtReturnCode.blnSuccess = False
                     Return udtReturnCode
                 ElseIf ex.Message.ToString.Contains("(412)") Then
                     udtReturnCode.blnSuccess = False
@@ -481,6 +490,7 @@ Partial Public Class clsCommunicationInterface
 
                 Return udtReturnCode
             Finally
+                If clsHttpResponse IsNot Nothing Then clsHttpResponse.Close()
                 clsHttpResponse = Nothing
                 clsHttpRequest = Nothing
             End Try
@@ -542,8 +552,11 @@ Partial Public Class clsCommunicationInterface
                 Dim myFolderJSON As String = JsonConvert.SerializeObject(folderJSON, jSetting)
                 Dim data As Byte() = Encoding.UTF8.GetBytes(myFolderJSON)
                 Dim objStream As Stream = clsHttpRequest.GetRequestStream()
-                objStream.Write(data, 0, data.Length)
-                objStream.Close()
+                Try
+                    objStream.Write(data, 0, data.Length)
+                Finally
+                    objStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921781,
                                             "Executing POST for add shortcut folder to nVoq",
@@ -592,11 +605,12 @@ Partial Public Class clsCommunicationInterface
                                                  3, 4)
                 Return udtReturnCode
             Catch ex As Net.WebException
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'Problem with account
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                If IsAccountIssue(ex) Then 'Problem with account
                     m_blnAccountIssueDetected = True 'Don't seem to be able to reset it. appdomain must be set at runtime exec
 
                     RaiseEvent UnauthorizedException()
+                    udtReturnCode.blnSuccess = False
                     Return udtReturnCode
                 ElseIf ex.Message.ToString.Contains("(412)") Then
                     udtReturnCode.blnSuccess = False
@@ -648,6 +662,7 @@ Partial Public Class clsCommunicationInterface
 
                 Return udtReturnCode
             Finally
+                If clsHttpResponse IsNot Nothing Then clsHttpResponse.Close()
                 clsHttpResponse = Nothing
                 clsHttpRequest = Nothing
             End Try

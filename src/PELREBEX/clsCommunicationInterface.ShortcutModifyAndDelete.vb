@@ -97,10 +97,12 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921769, "Exit", 3, 4)
                 Return objReturn
             Catch exWebException As System.Net.WebException
-                ' These cases are told apart by the framework's message text, not by status
-                ' code. Both count as account problems: there is no retry, the flag is set and
-                ' the caller learns of it through the event.
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                ' These cases are told apart by the exception status and the reply's status
+                ' code. Both count as account problems: there is no retry, the flag is set,
+                ' blnSuccess is False and the caller learns of it through the event.
+                If IsAccountIssue(exWebException) Then
+                    objReturn.blnSuccess = False
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return objReturn
@@ -136,8 +138,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921779, "Exit", 3, 4)
                 Return objReturn
             Finally
-                ' This only clears references. The response is closed on the success path
-                ' above.
+                ' The response is closed on the success path above, and here where an
+                ' exception left it open.
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -232,10 +235,13 @@ Partial Public Class clsCommunicationInterface
                 ' GetRequestStream is also bound by the timeout, so one PUT attempt can wait
                 ' on two calls.
                 Dim dataStream As Stream = httpWebRequest.GetRequestStream()
-                'Write the data bytes to the stream
-                dataStream.Write(bytByteArray, 0, bytByteArray.Length)
-                'Close the stream to prevent resource leak
-                dataStream.Close()
+                Try
+                    'Write the data bytes to the stream
+                    dataStream.Write(bytByteArray, 0, bytByteArray.Length)
+                Finally
+                    'Close the stream to prevent resource leak
+                    dataStream.Close()
+                End Try
 
                 'Make the call to the web server
                 'Wait for the web request to timeout if the server/network is unavailable so the app doesn't lock up
@@ -264,7 +270,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921760, "Exit", 3, 4)
                 Return objReturn
             Catch exWebException As System.Net.WebException
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                If IsAccountIssue(exWebException) Then
+                    objReturn.blnSuccess = False
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return objReturn
@@ -297,6 +305,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921767, "Exit", 3, 4)
                 Return objReturn
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -395,13 +404,14 @@ Partial Public Class clsCommunicationInterface
                         strTypeDescription = "Open Web"
                     Case ShortcutTypes.Workflow
                         strTypeDescription = "Workflow"
-                        ' Workflow-type written forms are wrapped before serializing. The
-                        ' wrapped text is also what the cache receives below.
-                        v_strWrittenForm = WrapWithComments(v_strWrittenForm)
+                        ' Workflow-type written forms are wrapped before serializing, once,
+                        ' on the first attempt. The wrapped text is also what the cache
+                        ' receives below.
+                        If bytConnectionRetryCounter = 0 Then v_strWrittenForm = WrapWithComments(v_strWrittenForm)
 
                     ' These codes give the same result as code 10.
                     Case 8, 9, 11, 12, 13, 15, 16, 17, 18, 19
-                        v_strWrittenForm = WrapWithComments(v_strWrittenForm)
+                        If bytConnectionRetryCounter = 0 Then v_strWrittenForm = WrapWithComments(v_strWrittenForm)
                         strTypeDescription = "Workflow"
 
                 End Select
@@ -427,10 +437,13 @@ Partial Public Class clsCommunicationInterface
                 Dim bytByteArray As Byte() = Encoding.UTF8.GetBytes(strRawJSONString)
 
                 Dim dataStream As Stream = httpWebRequest.GetRequestStream()
-                'Write the data bytes to the stream
-                dataStream.Write(bytByteArray, 0, bytByteArray.Length)
-                'Close the stream to prevent resource leak
-                dataStream.Close()
+                Try
+                    'Write the data bytes to the stream
+                    dataStream.Write(bytByteArray, 0, bytByteArray.Length)
+                Finally
+                    'Close the stream to prevent resource leak
+                    dataStream.Close()
+                End Try
 
                 'Make the call to the web server
                 'Wait for the web request to timeout if the server/network is unavailable so the app doesn't lock up
@@ -477,7 +490,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921796, "Exit", 3, 4)
                 Return objReturn
             Catch exWebException As System.Net.WebException
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                If IsAccountIssue(exWebException) Then
+                    objReturn.blnSuccess = False
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return objReturn
@@ -510,6 +525,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921803, "Exit", 3, 4)
                 Return objReturn
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -593,7 +609,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921808, "Exit", 3, 4)
                 Return objReturn
             Catch exWebException As System.Net.WebException
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                If IsAccountIssue(exWebException) Then
+                    objReturn.blnSuccess = False
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return objReturn
@@ -625,6 +643,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921815, "Exit", 3, 4)
                 Return objReturn
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try

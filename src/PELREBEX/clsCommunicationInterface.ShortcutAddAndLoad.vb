@@ -19,8 +19,8 @@ Partial Public Class clsCommunicationInterface
         Dim ShortcutFolder As clsShortcutsAndFolders.clsFolder
         Dim udtReturnCode As ShortcutAndFolderReturnCode
         Dim request As HttpWebRequest
-        Dim objResponse As HttpWebResponse
-        Dim reder As StreamReader
+        Dim objResponse As HttpWebResponse = Nothing
+        Dim reder As StreamReader = Nothing
         Dim jsonResponse As String
         Dim shortcutJSON As clsShortcutJSON
         Dim serializer As JsonSerializerSettings
@@ -28,6 +28,7 @@ Partial Public Class clsCommunicationInterface
         Dim strByteData() As Byte
         Dim strRequestStream As Stream
         Dim strQuickTypeName As String
+        Dim strOriginalWrittenForm As String = v_strWrittenForm
 
         udtReturnCode = New ShortcutAndFolderReturnCode
         udtReturnCode.blnSuccess = True
@@ -40,6 +41,7 @@ Partial Public Class clsCommunicationInterface
         ' retried.
         Do While lngRetryCount <= m_bytInternetConnectionRetryAttempts
             Try
+                v_strWrittenForm = strOriginalWrittenForm
                 'Prepare POST request
                 request = WebRequest.Create(m_strServerURL & "/SCVmcServices/rest/shortcuts")
                 request.Method = "POST"
@@ -107,8 +109,11 @@ Partial Public Class clsCommunicationInterface
                 serialized = JsonConvert.SerializeObject(shortcutJSON, serializer)
                 strByteData = Encoding.UTF8.GetBytes(serialized)
                 strRequestStream = request.GetRequestStream()
-                strRequestStream.Write(strByteData, 0, strByteData.Length)
-                strRequestStream.Close()
+                Try
+                    strRequestStream.Write(strByteData, 0, strByteData.Length)
+                Finally
+                    strRequestStream.Close()
+                End Try
 
                 'send the Create request
                 m_clsMXLogging.UpdateActivityLog(921745, "Executing POST for adding shortcut to nVoq", 3, 4)
@@ -166,13 +171,15 @@ Partial Public Class clsCommunicationInterface
                 Return udtReturnCode
 
             Catch excWebException As WebException
-                ' Account problems are detected by matching the English message text, not the
-                ' status code. Only the SSL and 401 messages set the flag. Once it is set, every
+                If excWebException.Response IsNot Nothing Then excWebException.Response.Close()
+                ' Account problems are detected by the exception status and the reply's status
+                ' code. Only a TLS channel failure and a 401 set the flag. Once it is set, every
                 ' method here returns early until the flag is cleared.
-                If excWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or excWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(excWebException) Then
                     'SSL issue OR need to login to nVoq account again... 
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    udtReturnCode.blnSuccess = False
                     Return udtReturnCode
                 ElseIf excWebException.Message.ToString.Contains("(412)") Then
                     'this implies a duplicate spoken/written form. Weetend like we did this and pass success back to the user so the client program can handle it the way its designed
@@ -211,6 +218,8 @@ Partial Public Class clsCommunicationInterface
                 Return udtReturnCode
             Finally
                 'cleanup
+                If reder IsNot Nothing Then reder.Close()
+                If objResponse IsNot Nothing Then objResponse.Close()
                 objResponse = Nothing
                 request = Nothing
             End Try
@@ -227,9 +236,9 @@ Partial Public Class clsCommunicationInterface
         If m_blnAccountIssueDetected Then Return New List(Of clsShortcutsAndFolders.clsShortcut)
 
         Dim request As HttpWebRequest
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim lngRetryCount As Byte
-        Dim reader As StreamReader
+        Dim reader As StreamReader = Nothing
         Dim jsonResponse As String = ""
 
 
@@ -292,7 +301,8 @@ Partial Public Class clsCommunicationInterface
                 Return shortcuts
 
             Catch excWebException As WebException
-                If excWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or excWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If excWebException.Response IsNot Nothing Then excWebException.Response.Close()
+                If IsAccountIssue(excWebException) Then
                     'SSL issue OR need to login to nVoq account again... 
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
@@ -312,6 +322,8 @@ Partial Public Class clsCommunicationInterface
                 Return shortcuts
             Finally
                 'cleanup
+                If reader IsNot Nothing Then reader.Close()
+                If objResponse IsNot Nothing Then objResponse.Close()
                 objResponse = Nothing
                 request = Nothing
             End Try
@@ -326,9 +338,9 @@ Partial Public Class clsCommunicationInterface
         If m_blnAccountIssueDetected Then Return False
 
         Dim request As HttpWebRequest
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim lngRetryCount As Byte
-        Dim reader As StreamReader
+        Dim reader As StreamReader = Nothing
         Dim jsonResponse As String = ""
 
 
@@ -511,7 +523,8 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch excWebException As WebException
-                If excWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or excWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If excWebException.Response IsNot Nothing Then excWebException.Response.Close()
+                If IsAccountIssue(excWebException) Then
                     'SSL issue OR need to login to nVoq account again... 
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
@@ -531,6 +544,8 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
                 'cleanup
+                If reader IsNot Nothing Then reader.Close()
+                If objResponse IsNot Nothing Then objResponse.Close()
                 objResponse = Nothing
                 request = Nothing
             End Try

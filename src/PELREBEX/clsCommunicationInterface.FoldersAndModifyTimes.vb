@@ -116,11 +116,12 @@ Partial Public Class clsCommunicationInterface
                 lobjResponse = Nothing
                 Return True
             Catch lobjException As System.Net.WebException
-                ' Authentication and TLS failures are recognised by the exception's message text,
-                ' so a different wording or language falls through to the retry path. A match sets
-                ' a flag that makes every later call return False without contacting the server,
-                ' and raises UnauthorizedException on the calling thread.
-                If lobjException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or lobjException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If lobjException.Response IsNot Nothing Then lobjException.Response.Close()
+                ' Authentication and TLS failures are recognised by the exception's status and the
+                ' reply's status code, whatever the language of the message. A match sets a flag
+                ' that makes every later call return False without contacting the server, and
+                ' raises UnauthorizedException on the calling thread.
+                If IsAccountIssue(lobjException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -143,6 +144,7 @@ Partial Public Class clsCommunicationInterface
                 ' without a retry.
                 m_clsMXLogging.UpdateActivityLog(921742, "Error occurred while loading shortcut folders from nVoq. " & lobjException.Message.ToString, MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Error_1, lobjException, MXLOGGING.clsLogging.LOG_TYPE.Technical)
                 m_clsMXLogging.UpdateActivityLog(921743, "Exit", MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Debug_3, MXLOGGING.clsLogging.LOG_TYPE.Technical)
+                If lobjResponse IsNot Nothing Then lobjResponse.Close()
                 lobjRequest = Nothing
                 Return False
             End Try
@@ -371,7 +373,8 @@ Partial Public Class clsCommunicationInterface
                     Return False
                 End If
             Catch lobjException As System.Net.WebException
-                If lobjException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or lobjException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If lobjException.Response IsNot Nothing Then lobjException.Response.Close()
+                If IsAccountIssue(lobjException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -388,6 +391,7 @@ Partial Public Class clsCommunicationInterface
                 End If
             Catch lobjException As Exception
                 m_clsMXLogging.UpdateActivityLog(922382, "Error occurred while loading settings. " & lobjException.Message.ToString, MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Error_1, lobjException, MXLOGGING.clsLogging.LOG_TYPE.Technical)
+                If lobjResponse IsNot Nothing Then lobjResponse.Close()
                 lobjRequest = Nothing
                 Return False
             End Try
@@ -445,11 +449,11 @@ Partial Public Class clsCommunicationInterface
 
                     Dim lstrServerURL As String = Me.m_strServerURL & "/SCVmcServices/rest/shortcuts?" & System.Uri.EscapeDataString("$filter") & "="
                     If v_blnPersonal = True Then
-                        ' The ID is appended as is, between single quotes, after a '+' that serves
-                        ' as the space following eq.
-                        lstrServerURL = lstrServerURL & System.Uri.EscapeDataString("((numberOfShortcuts ge 1 or numberOfChildFolders ge 1) and ((ownerType eq User and ownerId eq") & "+'" & v_strUserID & "'"
+                        ' The ID is escaped and appended between single quotes, after a '+' that
+                        ' serves as the space following eq.
+                        lstrServerURL = lstrServerURL & System.Uri.EscapeDataString("((numberOfShortcuts ge 1 or numberOfChildFolders ge 1) and ((ownerType eq User and ownerId eq") & "+'" & System.Uri.EscapeDataString(v_strUserID.Replace("'", "''")) & "'"
                     Else
-                        lstrServerURL = lstrServerURL & System.Uri.EscapeDataString("((numberOfShortcuts ge 1 or numberOfChildFolders ge 1) and ((ownerType eq Organization and ownerId eq") & "+'" & v_strGroupID & "'"
+                        lstrServerURL = lstrServerURL & System.Uri.EscapeDataString("((numberOfShortcuts ge 1 or numberOfChildFolders ge 1) and ((ownerType eq Organization and ownerId eq") & "+'" & System.Uri.EscapeDataString(v_strGroupID.Replace("'", "''")) & "'"
                     End If
 
                     ' The enum value decides which modify time property the filter compares
@@ -481,14 +485,17 @@ Partial Public Class clsCommunicationInterface
                     ' Any status that reaches here ends the loop, and the body is not read. Only a
                     ' WebException leads to a retry.
                     If lobjResponse.StatusCode = HttpStatusCode.OK Then
+                        lobjResponse.Close()
                         Exit Do
                     Else
                         m_clsMXLogging.UpdateActivityLog(MXLOGGING.clsLogging.UpdateLastShortcutModifyTime2_2, "Response not OK", MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Debug_3, MXLOGGING.clsLogging.LOG_TYPE.Technical)
+                        lobjResponse.Close()
                         Exit Do
                     End If
                 Catch lobjException As System.Net.WebException
+                    If lobjException.Response IsNot Nothing Then lobjException.Response.Close()
                     ' Exit Sub ends only the thread's lambda.
-                    If lobjException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or lobjException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                    If IsAccountIssue(lobjException) Then
                         m_blnAccountIssueDetected = True
                         RaiseEvent UnauthorizedException()
                         Exit Sub
@@ -504,6 +511,7 @@ Partial Public Class clsCommunicationInterface
                     End If
                 Catch lobjException As Exception
                     m_clsMXLogging.UpdateActivityLog(MXLOGGING.clsLogging.UpdateLastShortcutModifyTime6, "Error occurred while sending last shortcut modify time. " & lobjException.Message.ToString, MXLOGGING.clsLogging.MESSAGE_IMPORTANCE.Error_1, lobjException, MXLOGGING.clsLogging.LOG_TYPE.Technical)
+                    If lobjResponse IsNot Nothing Then lobjResponse.Close()
                     Exit Do
                 End Try
 

@@ -42,7 +42,7 @@ Partial Public Class clsCommunicationInterface
         ' Captured once so the local field and the value sent to the server are the same instant.
         Dim v_dtmNow As DateTime = Now()
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
         Dim bytRetryCount As Byte
         Dim v_dctSaveData As New Dictionary(Of String, String)
 
@@ -116,8 +116,11 @@ Partial Public Class clsCommunicationInterface
                 Dim v_strSerializeData As String = JsonConvert.SerializeObject(v_dctSaveData)
                 Dim v_bytRequestStream As Byte() = System.Text.Encoding.UTF8.GetBytes(v_strSerializeData)
                 Dim v_wrqStream As Stream = webrqRequest.GetRequestStream()
-                v_wrqStream.Write(v_bytRequestStream, 0, v_bytRequestStream.Length)
-                v_wrqStream.Close()
+                Try
+                    v_wrqStream.Write(v_bytRequestStream, 0, v_bytRequestStream.Length)
+                Finally
+                    v_wrqStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(922362, "Executing POST for saving settings to nVoq")
                 webrsResponse = DirectCast(webrqRequest.GetResponse(), HttpWebResponse)
@@ -159,9 +162,11 @@ Partial Public Class clsCommunicationInterface
 
             Catch web As WebException
 
-                ' Authorization problems are detected by these exact message texts. They are never
+                If web.Response IsNot Nothing Then web.Response.Close()
+
+                ' Authorization problems (a TLS channel failure or a 401 reply) are never
                 ' retried, and they set the flag that blocks later requests.
-                If web.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or web.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(web) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -184,6 +189,7 @@ Partial Public Class clsCommunicationInterface
                 Return False
 
             Finally
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try
@@ -260,7 +266,7 @@ Partial Public Class clsCommunicationInterface
 
         Dim bytRetryCount As Byte
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
         bytRetryCount = 0
 
         ' The same retry rules apply as for saving shortcut times: attempts plus one requests,
@@ -268,7 +274,7 @@ Partial Public Class clsCommunicationInterface
         Do While bytRetryCount <= m_bytInternetConnectionRetryAttempts
 
             Try
-                webrqRequest = DirectCast(WebRequest.Create(m_strServerURL & "/SCVmcServices/automationScript?username=" & m_strUserID), HttpWebRequest)
+                webrqRequest = DirectCast(WebRequest.Create(m_strServerURL & "/SCVmcServices/automationScript?username=" & Uri.EscapeDataString(m_strUserID)), HttpWebRequest)
                 webrqRequest.Method = "GET"
                 If m_strBearerToken <> "" Then
                     webrqRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
@@ -350,9 +356,11 @@ Partial Public Class clsCommunicationInterface
 
             Catch web As WebException
 
+                If web.Response IsNot Nothing Then web.Response.Close()
+
                 ' No LoadGroupTriggersCompleted event is raised on this path, only
                 ' UnauthorizedException.
-                If web.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or web.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(web) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -380,6 +388,7 @@ Partial Public Class clsCommunicationInterface
 
             Finally
 
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try
@@ -559,7 +568,7 @@ Partial Public Class clsCommunicationInterface
 
         Dim bytRetryCount As Byte
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
 
         bytRetryCount = 0
 
@@ -571,7 +580,7 @@ Partial Public Class clsCommunicationInterface
         Do While bytRetryCount <= m_bytInternetConnectionRetryAttempts
 
             Try
-                webrqRequest = DirectCast(WebRequest.Create(m_strServerURL & "/SCVmcServices/userNotification?username=" & m_strUserID & "&notificationid=" & v_strNotificationID), HttpWebRequest)
+                webrqRequest = DirectCast(WebRequest.Create(m_strServerURL & "/SCVmcServices/userNotification?username=" & Uri.EscapeDataString(m_strUserID) & "&notificationid=" & Uri.EscapeDataString(v_strNotificationID)), HttpWebRequest)
                 webrqRequest.Method = "GET"
                 If m_strBearerToken <> "" Then
                     webrqRequest.Headers.Add("Authorization", "Bearer " & m_strUserID & ":" & m_strBearerToken)
@@ -603,9 +612,11 @@ Partial Public Class clsCommunicationInterface
 
             Catch web As WebException
 
+                If web.Response IsNot Nothing Then web.Response.Close()
+
                 ' This path returns before any retry, and the flag it sets makes later calls
                 ' return False immediately.
-                If web.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or web.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(web) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -629,6 +640,7 @@ Partial Public Class clsCommunicationInterface
 
             Finally
 
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try

@@ -139,10 +139,10 @@ Partial Public Class clsCommunicationInterface
                 Return True
 
             Catch excWeb As System.Net.WebException
-                ' Only these two exact English message texts latch the account issue. Any
-                ' other WebException text, including a differently worded 401, falls through
-                ' to the retry path below.
-                If excWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or excWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If excWeb.Response IsNot Nothing Then excWeb.Response.Close()
+                ' A secure channel failure or a 401 reply latches the account issue. Any
+                ' other WebException falls through to the retry path below.
+                If IsAccountIssue(excWeb) Then
                     ' Once set, this latch makes all three request methods return False at
                     ' entry. Nothing here clears it.
                     m_blnAccountIssueDetected = True
@@ -168,6 +168,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922095, "Exit", MXLOGGING.clsLogging.LogLevel.Trace)
                 Return False
             Finally
+                If webResponse IsNot Nothing Then webResponse.Close()
                 webResponse = Nothing
                 request = Nothing
             End Try
@@ -213,9 +214,10 @@ Partial Public Class clsCommunicationInterface
 
                 ' The whole file is read into memory before the request stream is opened.
                 Dim content As Byte() = File.ReadAllBytes(v_strLogFileNameAndPath)
-                Dim Stream As Stream = request.GetRequestStream()
-                Stream.Write(content, 0, content.Length)
-                Stream.Close()
+                Using Stream As Stream = request.GetRequestStream()
+                    Stream.Write(content, 0, content.Length)
+                    Stream.Close()
+                End Using
 
                 m_clsMXLogging.UpdateActivityLog(920932, "Executing PUT for log file upload to nVoq", MXLOGGING.clsLogging.LogLevel.Trace)
                 webResponse = DirectCast(request.GetResponse(), HttpWebResponse)
@@ -238,7 +240,8 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920936, "Exit", MXLOGGING.clsLogging.LogLevel.Trace)
                 Return True
             Catch excWeb As System.Net.WebException
-                If excWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or excWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If excWeb.Response IsNot Nothing Then excWeb.Response.Close()
+                If IsAccountIssue(excWeb) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -258,6 +261,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920941, "Exit", MXLOGGING.clsLogging.LogLevel.Trace)
                 Return False
             Finally
+                If webResponse IsNot Nothing Then webResponse.Close()
                 webResponse = Nothing
                 request = Nothing
             End Try
@@ -387,8 +391,11 @@ Partial Public Class clsCommunicationInterface
 
                 'Pass the grammar as binary array in request stream
                 Dim Stream As Stream = request.GetRequestStream()
-                Stream.Write(bytGrammar, 0, bytGrammar.Length)
-                Stream.Close()
+                Try
+                    Stream.Write(bytGrammar, 0, bytGrammar.Length)
+                Finally
+                    Stream.Close()
+                End Try
 
 
                 m_clsMXLogging.UpdateActivityLog(920614, "Executing POST for matching service grammar to nVoq", MXLOGGING.clsLogging.LogLevel.Trace)
@@ -415,7 +422,8 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920618, "Exit", MXLOGGING.clsLogging.LogLevel.Trace)
                 Return True
             Catch excWeb As System.Net.WebException
-                If excWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or excWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If excWeb.Response IsNot Nothing Then excWeb.Response.Close()
+                If IsAccountIssue(excWeb) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -439,6 +447,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920623, "Exit", MXLOGGING.clsLogging.LogLevel.Trace)
                 Return False
             Finally
+                If webResponse IsNot Nothing Then webResponse.Close()
                 webResponse = Nothing
                 request = Nothing
             End Try
@@ -458,8 +467,8 @@ Partial Public Class clsCommunicationInterface
             intEndPos = v_strWrittenForm.IndexOf("</", intStartPos)
             ' Example: "<A>x</A>" with "<A>" gives start 0 and end 4, so Substring(3, 1)
             ' returns "x". The text stops at the first "</" after the tag, so nested elements
-            ' are cut short. A missing "</" makes the length negative and Substring throws.
-            strResult = v_strWrittenForm.Substring(intStartPos + v_strComponent.Length, intEndPos - intStartPos - v_strComponent.Length)
+            ' are cut short. A missing "</" leaves the result empty.
+            If intEndPos >= 0 Then strResult = v_strWrittenForm.Substring(intStartPos + v_strComponent.Length, intEndPos - intStartPos - v_strComponent.Length)
         End If
 
         Return strResult
@@ -553,9 +562,7 @@ Partial Public Class clsCommunicationInterface
                     If strarrCommandLine.Count > 1 Then
                         If strarrCommandLine(0).Trim <> String.Empty Then
                             Dim dctWords As New Dictionary(Of String, String)
-                            ' A word repeated on one line makes Dictionary.Add throw. The
-                            ' catch below then drops that line and every later line, returning
-                            ' only the rules already built.
+                            ' A word repeated on one line keeps the output of its last entry.
                             Dim strarrWords() As String = Split(strarrCommandLine(1), "|")
                             For Each strWord As String In strarrWords
                                 If strWord <> String.Empty Then
@@ -566,9 +573,9 @@ Partial Public Class clsCommunicationInterface
                                             ' aspirin to "aspirin" and tylenol to
                                             ' "acetaminophen". Keys are trimmed, but the output
                                             ' after "~" is kept exactly as written.
-                                            dctWords.Add(strarrWord(0).Trim, strarrWord(1))
+                                            dctWords(strarrWord(0).Trim) = strarrWord(1)
                                         Else
-                                            dctWords.Add(strarrWord(0).Trim, strarrWord(0).Trim)
+                                            dctWords(strarrWord(0).Trim) = strarrWord(0).Trim
 
                                         End If
                                     End If
@@ -576,7 +583,7 @@ Partial Public Class clsCommunicationInterface
                             Next
 
                             If dctWords.Count > 0 Then
-                                strbldItemXML.AppendLine(GetInsertTextGrammarWordList(strarrCommandLine(0).ToUpper & CStr(v_intShortcutIndex), dctWords))
+                                strbldItemXML.AppendLine(GetInsertTextGrammarWordList(strarrCommandLine(0).Trim.ToUpper & CStr(v_intShortcutIndex), dctWords))
                             End If
                         End If
                     End If
@@ -601,9 +608,9 @@ Partial Public Class clsCommunicationInterface
 
                 ' Dictionary Keys and Values enumerate in the same order, so item n pairs each
                 ' spoken word with its own output.
-                strbldListXML.AppendLine(v_dctWords.Keys.ElementAtOrDefault(n))
+                strbldListXML.AppendLine(System.Security.SecurityElement.Escape(v_dctWords.Keys.ElementAtOrDefault(n)))
 
-                strbldListXML.AppendLine("<tag>out=" & Chr(34) & v_dctWords.Values.ElementAtOrDefault(n) & Chr(34) & "</tag>")
+                strbldListXML.AppendLine("<tag>out=" & Chr(34) & System.Security.SecurityElement.Escape(v_dctWords.Values.ElementAtOrDefault(n)) & Chr(34) & "</tag>")
                 strbldListXML.AppendLine("</item>")
             Next
 

@@ -110,15 +110,17 @@ Partial Public Class clsCommunicationInterface
 
     Private Function GenerateOptionBoxGrammarForMatchingService(v_colComboBoxCommands As List(Of ComboBoxCommand)) As Boolean
         Dim objWebRequest As HttpWebRequest
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim bytRequestDataBuffer() As Byte
         Dim objPostStream As Stream
         Dim bytRetryCounter As Byte
 
         m_clsMXLogging.UpdateActivityLog(921615, "Enter", EventLogEntryType.Information, clsLogging.LOG_LEVEL_3)
 
-        ' Skips the network call entirely once an account problem has been recorded, so the
-        ' grammar URL is not updated.
+        ' The grammar URL is cleared first, so any failure below leaves it empty rather than
+        ' the previous utterance's. Skips the network call entirely once an account problem has
+        ' been recorded.
+        m_strGrammarURLLocation = ""
         If m_blnAccountIssueDetected Then
             Return False
         End If
@@ -179,8 +181,11 @@ Partial Public Class clsCommunicationInterface
 
                 bytRequestDataBuffer = System.Text.Encoding.UTF8.GetBytes(stbGrammar.ToString)
                 objPostStream = objWebRequest.GetRequestStream()
-                objPostStream.Write(bytRequestDataBuffer, 0, bytRequestDataBuffer.Length)
-                objPostStream.Close()
+                Try
+                    objPostStream.Write(bytRequestDataBuffer, 0, bytRequestDataBuffer.Length)
+                Finally
+                    objPostStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(921617, "Executing POST for matching service optionbox grammar to nVoq", EventLogEntryType.Information, clsLogging.LOG_LEVEL_3)
 
                 objWebResponse = CType(objWebRequest.GetResponse(), System.Net.HttpWebResponse)
@@ -211,12 +216,11 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921621, "Exit", EventLogEntryType.Information, clsLogging.LOG_LEVEL_3)
                 Return True
             Catch ex As System.Net.WebException
-                ' Matched on the English exception message text. A 401 or a TLS channel failure
-                ' counts as an account problem, not a network one, so it is not retried. Once the
-                ' flag is set, every later grammar or usage request in this instance returns False
-                ' at once.
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                ' A 401 or a TLS channel failure counts as an account problem, not a network one,
+                ' so it is not retried. Once the flag is set, every later grammar or usage request
+                ' in this instance returns False at once.
+                If IsAccountIssue(ex) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -240,6 +244,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921626, "Exit", EventLogEntryType.Information, clsLogging.LOG_LEVEL_3)
                 Return False
             Finally
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -376,7 +381,7 @@ Partial Public Class clsCommunicationInterface
                                 Optional v_shtKeywordAudioLength As Short = 0
                                 ) As Boolean
         Dim objWebRequest As HttpWebRequest
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim bytRequestDataBuffer() As Byte
         Dim objPostStream As Stream
         Dim bytRetryCounter As Byte
@@ -480,8 +485,11 @@ Partial Public Class clsCommunicationInterface
                 bytRequestDataBuffer = System.Text.Encoding.UTF8.GetBytes(strJSON)
 
                 objPostStream = objWebRequest.GetRequestStream()
-                objPostStream.Write(bytRequestDataBuffer, 0, bytRequestDataBuffer.Length)
-                objPostStream.Close()
+                Try
+                    objPostStream.Write(bytRequestDataBuffer, 0, bytRequestDataBuffer.Length)
+                Finally
+                    objPostStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(921252, "Executing POST for shortcut usage to nVoq", EventLogEntryType.Information, clsLogging.LOG_LEVEL_3)
 
                 objWebResponse = CType(objWebRequest.GetResponse(), System.Net.HttpWebResponse)
@@ -527,8 +535,8 @@ Partial Public Class clsCommunicationInterface
                 objWebResponse = Nothing
                 Return blnSuccess
             Catch ex As System.Net.WebException
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                If IsAccountIssue(ex) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -550,6 +558,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921261, "Exit", EventLogEntryType.Information, clsLogging.LOG_LEVEL_4)
                 Return False
             Finally
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try

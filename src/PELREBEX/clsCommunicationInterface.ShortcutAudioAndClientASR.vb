@@ -54,7 +54,7 @@ Partial Public Class clsCommunicationInterface
         ' Returns True when a chunk was posted, or when nothing was ready and the device is still
         ' on. Returns False when the device is off, the account is flagged or the post fails.
         Dim l_objHTTPWebrequest As HttpWebRequest
-        Dim l_objHTTPWebresponse As HttpWebResponse
+        Dim l_objHTTPWebresponse As HttpWebResponse = Nothing
         Dim l_bytShortcutDataToSend() As Byte
 
         m_clsMXLogging.UpdateActivityLog(920996, "Enter", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
@@ -117,9 +117,11 @@ Partial Public Class clsCommunicationInterface
                     l_objHTTPWebrequest.ContentLength = l_bytShortcutDataToSend.Length
                     Dim loStream As Stream = l_objHTTPWebrequest.GetRequestStream()
 
-                    loStream.Write(l_bytShortcutDataToSend, 0, l_bytShortcutDataToSend.Length)
-
-                    loStream.Close()
+                    Try
+                        loStream.Write(l_bytShortcutDataToSend, 0, l_bytShortcutDataToSend.Length)
+                    Finally
+                        loStream.Close()
+                    End Try
 
                     ' Get the response (no response body to return)            
 
@@ -143,11 +145,11 @@ Partial Public Class clsCommunicationInterface
 
                     Return True
                 Catch l_objException As System.Net.WebException
-                    ' Authorisation failures are recognised only by the exact English message text
-                    ' of the WebException. They are not retried: they set the account flag and
-                    ' raise UnauthorizedException. Any other wording, including other HTTP errors,
-                    ' takes the retry path.
-                    If l_objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or l_objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                    If l_objException.Response IsNot Nothing Then l_objException.Response.Close()
+                    ' Authorisation failures are a TLS channel failure or a 401 reply. They are not
+                    ' retried: they set the account flag and raise UnauthorizedException. Any other
+                    ' failure, including other HTTP errors, takes the retry path.
+                    If IsAccountIssue(l_objException) Then
                         m_blnAccountIssueDetected = True
                         RaiseEvent UnauthorizedException()
                         Return False
@@ -185,6 +187,7 @@ Partial Public Class clsCommunicationInterface
             m_clsMXLogging.UpdateActivityLog(921008, "Exit", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
             Return False
         Finally
+            If l_objHTTPWebresponse IsNot Nothing Then l_objHTTPWebresponse.Close()
             l_objHTTPWebresponse = Nothing
             l_objHTTPWebrequest = Nothing
         End Try
@@ -196,12 +199,12 @@ Partial Public Class clsCommunicationInterface
         ' location header. Returns "" when the status is unexpected, the retries are exhausted or
         ' another exception occurs.
         Dim l_objHTTPWebrequest As HttpWebRequest
-        Dim l_objHTTPWebresponse As HttpWebResponse
+        Dim l_objHTTPWebresponse As HttpWebResponse = Nothing
         Dim l_strShortcutStreamingAudioLocation As String = ""
 
         m_clsMXLogging.UpdateActivityLog(921009, "Enter", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
 
-        If m_blnAccountIssueDetected = True Then Return False
+        If m_blnAccountIssueDetected = True Then Return ""
 
         'try to establish network connection and if cannot reestablish within the retry period then quit
         Dim l_bytInternetConnectionRetryAttempts As Byte = 0
@@ -274,10 +277,11 @@ Partial Public Class clsCommunicationInterface
                 Return l_strShortcutStreamingAudioLocation
 
             Catch l_objException As System.Net.WebException
-                If l_objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or l_objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If l_objException.Response IsNot Nothing Then l_objException.Response.Close()
+                If IsAccountIssue(l_objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
-                    Return False
+                    Return ""
                 Else
                     If l_bytInternetConnectionRetryAttempts = m_bytInternetConnectionRetryAttempts Then
                         m_clsMXLogging.UpdateActivityLog(921015, "Network connection issues. All retries failed. " & l_objException.Message.ToString, 1, l_objException, MXLOGGING.clsLogging.DebugLevels.UIAPI)
@@ -295,6 +299,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921019, "Exit", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
                 Return ""
             Finally
+                If l_objHTTPWebresponse IsNot Nothing Then l_objHTTPWebresponse.Close()
                 l_objHTTPWebresponse = Nothing
                 l_objHTTPWebrequest = Nothing
             End Try
@@ -339,7 +344,7 @@ Partial Public Class clsCommunicationInterface
                                                           ByVal v_strGrammar As String, _
                                                           ByVal v_strMatch As String, _
                                                           ByVal v_shtKeywordAudioLength As Short) As Boolean
-        Dim v_HTTPWebresponse As HttpWebResponse
+        Dim v_HTTPWebresponse As HttpWebResponse = Nothing
         Dim v_HTTPWebrequest As HttpWebRequest
 
         m_clsMXLogging.UpdateActivityLog(921283, "Enter", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
@@ -373,8 +378,11 @@ Partial Public Class clsCommunicationInterface
                     ' The full buffer goes in a single post rather than in chunks.
                     v_HTTPWebrequest.ContentLength = v_bytAudio.Length
                     Dim loStream As Stream = v_HTTPWebrequest.GetRequestStream
-                    loStream.Write(v_bytAudio, 0, v_bytAudio.Length)
-                    loStream.Close()
+                    Try
+                        loStream.Write(v_bytAudio, 0, v_bytAudio.Length)
+                    Finally
+                        loStream.Close()
+                    End Try
 
                     m_clsMXLogging.UpdateActivityLog(921284, "Posting " & v_bytAudio.Length.ToString & " bytes of client side ASR Shortcut Audio to Server", 2, MXLOGGING.clsLogging.DebugLevels.UIAPI)
 
@@ -413,7 +421,8 @@ Partial Public Class clsCommunicationInterface
                     Return True
 
                 Catch l_objException As System.Net.WebException
-                    If l_objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or l_objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                    If l_objException.Response IsNot Nothing Then l_objException.Response.Close()
+                    If IsAccountIssue(l_objException) Then
                         m_blnAccountIssueDetected = True
                         RaiseEvent UnauthorizedException()
                         Return False
@@ -440,6 +449,7 @@ Partial Public Class clsCommunicationInterface
             m_clsMXLogging.UpdateActivityLog(921294, "Exit", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
             Return False
         Finally
+            If v_HTTPWebresponse IsNot Nothing Then v_HTTPWebresponse.Close()
             v_HTTPWebresponse = Nothing
             v_HTTPWebrequest = Nothing
         End Try
@@ -451,7 +461,7 @@ Partial Public Class clsCommunicationInterface
     ''' </summary>
     Private Function PostClientSideASRGrammar(ByVal v_strGrammar As String) As String
         Dim l_objHTTPWebrequest As HttpWebRequest
-        Dim l_objHTTPWebresponse As HttpWebResponse
+        Dim l_objHTTPWebresponse As HttpWebResponse = Nothing
         Dim l_strGrammarLocation As String = ""
 
         m_clsMXLogging.UpdateActivityLog(921295, "Enter", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
@@ -477,8 +487,11 @@ Partial Public Class clsCommunicationInterface
                 ' sent.
                 Dim l_bytGrammar() As Byte = System.Text.Encoding.UTF8.GetBytes(v_strGrammar)
                 Dim l_objStream As Stream = l_objHTTPWebrequest.GetRequestStream
-                l_objStream.Write(l_bytGrammar, 0, l_bytGrammar.Length)
-                l_objStream.Close()
+                Try
+                    l_objStream.Write(l_bytGrammar, 0, l_bytGrammar.Length)
+                Finally
+                    l_objStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921296, "Client Side ASR Shortcut Command Grammar Sent to Server", 2, MXLOGGING.clsLogging.DebugLevels.UIAPI)
 
@@ -505,9 +518,10 @@ Partial Public Class clsCommunicationInterface
                 Return l_strGrammarLocation
 
             Catch l_objException As System.Net.WebException
+                If l_objException.Response IsNot Nothing Then l_objException.Response.Close()
                 ' Here an authorisation failure returns "", matching this method's other failure
                 ' results.
-                If l_objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or l_objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(l_objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return ""
@@ -528,6 +542,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921305, "Exit", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
                 Return ""
             Finally
+                If l_objHTTPWebresponse IsNot Nothing Then l_objHTTPWebresponse.Close()
                 l_objHTTPWebresponse = Nothing
                 l_objHTTPWebrequest = Nothing
             End Try
@@ -550,7 +565,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(922426, "Enter", 3, MXLOGGING.clsLogging.DebugLevels.UIAPI)
 
         Dim l_colParameters As New Dictionary(Of String, String)
-        Dim l_objHTTPWebresponse As HttpWebResponse
+        Dim l_objHTTPWebresponse As HttpWebResponse = Nothing
         Dim l_objHTTPWebrequest As HttpWebRequest
 
         EnableAccount = False
@@ -574,8 +589,11 @@ Partial Public Class clsCommunicationInterface
             'send the request
             Dim bytParameters() As Byte = System.Text.Encoding.ASCII.GetBytes(m_clsUtility.ToXwwwFromUrlEncoded(l_colParameters))
             Dim loStream As Stream = l_objHTTPWebrequest.GetRequestStream
-            loStream.Write(bytParameters, 0, bytParameters.Length)
-            loStream.Close()
+            Try
+                loStream.Write(bytParameters, 0, bytParameters.Length)
+            Finally
+                loStream.Close()
+            End Try
 
             m_clsMXLogging.UpdateActivityLog(922427, "Enable account call", 2, MXLOGGING.clsLogging.DebugLevels.UIAPI)
 
@@ -591,10 +609,12 @@ Partial Public Class clsCommunicationInterface
             l_objHTTPWebresponse.Close()
 
         Catch l_objException As System.Net.WebException
+            If l_objException.Response IsNot Nothing Then l_objException.Response.Close()
             m_clsMXLogging.UpdateActivityLog(922429, "Error occurred checking the account. " & l_objException.Message.ToString, 1, l_objException, MXLOGGING.clsLogging.DebugLevels.UIAPI)
         Catch l_objException As Exception
             m_clsMXLogging.UpdateActivityLog(922430, "Error occurred checking the account. " & l_objException.Message.ToString, 1, l_objException, MXLOGGING.clsLogging.DebugLevels.UIAPI)
         Finally
+            If l_objHTTPWebresponse IsNot Nothing Then l_objHTTPWebresponse.Close()
             l_objHTTPWebresponse = Nothing
             l_objHTTPWebrequest = Nothing
         End Try

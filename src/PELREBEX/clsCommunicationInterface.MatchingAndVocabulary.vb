@@ -36,7 +36,7 @@ Partial Public Class clsCommunicationInterface
             Return False
         End If
         Dim tncWebRequest As HttpWebRequest
-        Dim tncWebResponse As HttpWebResponse
+        Dim tncWebResponse As HttpWebResponse = Nothing
         Dim dictParameters As New Dictionary(Of String, String)
         Dim bytAttempts As Byte = 0
         Dim bytConfidence As Byte = 0
@@ -81,8 +81,11 @@ Partial Public Class clsCommunicationInterface
                 dictParameters.Add("recognizerLocal", recognizerLocal)
                 Dim byteData() As Byte = ASCII.GetBytes(m_clsUtility.ToXwwwFromUrlEncoded(dictParameters))
                 Dim postStream As Stream = tncWebRequest.GetRequestStream
-                postStream.Write(byteData, 0, byteData.Length)
-                postStream.Close()
+                Try
+                    postStream.Write(byteData, 0, byteData.Length)
+                Finally
+                    postStream.Close()
+                End Try
 
                 Dim sw As New Stopwatch
 
@@ -254,9 +257,10 @@ Partial Public Class clsCommunicationInterface
                 Return True
 
             Catch exWebError As System.Net.WebException
-                ' Matched on the exception message text. A TLS channel failure or a 401 sets the
+                If exWebError.Response IsNot Nothing Then exWebError.Response.Close()
+                ' Matched on the exception status and HTTP status code. A TLS channel failure or a 401 sets the
                 ' account flag and returns at once without retrying, whatever attempt this is.
-                If exWebError.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebError.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exWebError) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -286,6 +290,9 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
                 ' Runs on every Return as well, so each retry starts with a fresh request object.
+                If tncWebResponse IsNot Nothing Then
+                    tncWebResponse.Close()
+                End If
                 tncWebResponse = Nothing
                 tncWebRequest = Nothing
                 dictParameters = Nothing
@@ -419,12 +426,10 @@ Partial Public Class clsCommunicationInterface
             If v_lstVocabulary.Count > 0 Then
                 resultInternal = PostVocabulary(New List(Of clsVocabularyJSON), v_lstVocabulary, New List(Of String))
 
-                ' Each item overwrites blnSuccess, so only the last item's local result is
-                ' returned.
+                ' Any failed local update makes the returned blnSuccess False.
+                resultInternal.blnSuccess = True
                 For Each vocabulary In v_lstVocabulary
-                    If m_clsVocabularies.ModifyVocabulary(vocabulary.id, vocabulary.written, vocabulary.soundsLike) Then
-                        resultInternal.blnSuccess = True
-                    Else
+                    If Not m_clsVocabularies.ModifyVocabulary(vocabulary.id, vocabulary.written, vocabulary.soundsLike) Then
                         resultInternal.blnSuccess = False
                     End If
                 Next
@@ -463,12 +468,10 @@ Partial Public Class clsCommunicationInterface
             If v_lstVocabularyID.Count > 0 Then
                 resultInternal = PostVocabulary(New List(Of clsVocabularyJSON), New List(Of clsVocabularyJSON), v_lstVocabularyID)
 
-                ' Each ID overwrites blnSuccess, so only the last deletion's local result is
-                ' returned.
+                ' Any failed local deletion makes the returned blnSuccess False.
+                resultInternal.blnSuccess = True
                 For Each vocabularyID In v_lstVocabularyID
-                    If m_clsVocabularies.DeleteVocabulary(vocabularyID) Then
-                        resultInternal.blnSuccess = True
-                    Else
+                    If Not m_clsVocabularies.DeleteVocabulary(vocabularyID) Then
                         resultInternal.blnSuccess = False
                     End If
                 Next
@@ -498,7 +501,7 @@ Partial Public Class clsCommunicationInterface
             Return Nothing
         End If
         Dim tncWebRequest As HttpWebRequest
-        Dim tncWebResponse As HttpWebResponse
+        Dim tncWebResponse As HttpWebResponse = Nothing
         Dim bytAttempts As Byte = 0
         Dim returnResult As New VocabularyReturnInternal
         ' Starts as success, so an OK-class response that is not 200 is still returned with
@@ -550,8 +553,11 @@ Partial Public Class clsCommunicationInterface
                 ' This body is sent as UTF-8, unlike the ASCII form body of the matching request.
                 Dim myContentBytes = Encoding.UTF8.GetBytes(myContent)
                 Dim outputStream As Stream = tncWebRequest.GetRequestStream()
-                outputStream.Write(myContentBytes, 0, myContentBytes.Length)
-                outputStream.Close()
+                Try
+                    outputStream.Write(myContentBytes, 0, myContentBytes.Length)
+                Finally
+                    outputStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(920695, "Executing POST for vocabulary add/modify/delete to nVoq", 3, 4)
 
@@ -577,12 +583,13 @@ Partial Public Class clsCommunicationInterface
                 Return returnResult
 
             Catch exWebError As System.Net.WebException
+                If exWebError.Response IsNot Nothing Then exWebError.Response.Close()
 
-                ' Returns without a retry and without changing the result fields, which still hold
-                ' their initial values.
-                If exWebError.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebError.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                ' Returns without a retry and with the result marked as failed.
+                If IsAccountIssue(exWebError) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    returnResult.blnSuccess = False
                     Return returnResult
                 End If
 
@@ -620,6 +627,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920705, "Exit", 3, 4)
                 Return returnResult
             Finally
+                If tncWebResponse IsNot Nothing Then tncWebResponse.Close()
                 tncWebResponse = Nothing
                 tncWebRequest = Nothing
 

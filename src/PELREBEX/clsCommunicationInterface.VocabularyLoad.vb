@@ -54,7 +54,7 @@ Partial Public Class clsCommunicationInterface
             Return False
         End If
         Dim objHTTPWebRequest As HttpWebRequest
-        Dim objHTTPWebResponse As HttpWebResponse
+        Dim objHTTPWebResponse As HttpWebResponse = Nothing
         ' The loop makes one first try plus the configured retries. For example, 3 retry attempts
         ' give 4 requests and at most 3 waits.
         For bytRetryCount As Byte = 0 To m_bytInternetConnectionRetryAttempts
@@ -122,10 +122,11 @@ Partial Public Class clsCommunicationInterface
                     Return False
                 End If
             Catch exWebException As WebException
-                ' The account check compares exception message text, not the status code. Both a
+                ' The account check uses the exception status and the HTTP status code. Both a
                 ' TLS channel failure and a 401 count as account issues: no retry, the flag is
                 ' set, and only UnauthorizedException is raised, even during a synchronous update.
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                If IsAccountIssue(exWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -152,6 +153,7 @@ Partial Public Class clsCommunicationInterface
                 Catch exException2 As Exception
                 End Try
             Finally
+                If objHTTPWebResponse IsNot Nothing Then objHTTPWebResponse.Close()
                 objHTTPWebResponse = Nothing
                 objHTTPWebRequest = Nothing
             End Try

@@ -21,6 +21,9 @@ Partial Public Class clsCommunicationInterface
 
         m_clsMXLogging.UpdateActivityLog(920816, "Enter", MXLOGGING.eTraceType.MethodStartEnd, eTracingLayers.Logic)
 
+        ' The grammar URL is cleared first, so any failure below leaves it empty rather than
+        ' the previous utterance's.
+        m_strGrammarURLLocation = ""
         ' This is set by the WebException handler below. While it stays True, every call returns
         ' False without building a grammar or contacting the server.
         If m_blnAccountIssueDetected = True Then
@@ -346,8 +349,8 @@ Partial Public Class clsCommunicationInterface
                     'multiple topics enabled for this user
                     If m_strSpeechTopicList.ToUpper.Contains("GASTROENTEROLOGY") Then strGrammarXML.AppendLine("<item>Topic Gastroenterology</item>")
                     ' These checks run only when the list contains a pipe, so a user with a single
-                    ' topic gets no Topic commands. Each check is a substring test against the
-                    ' upper-cased list.
+                    ' topic gets no Topic commands. Each check but Surgery's is a substring test
+                    ' against the upper-cased list.
                     If m_strSpeechTopicList.ToUpper.Contains("HOME HEALTHCARE AND HOSPICE") Then strGrammarXML.AppendLine("<item>Topic Home Healthcare and Hospice</item>")
                     If m_strSpeechTopicList.ToUpper.Contains("NEUROSURGERY") Then strGrammarXML.AppendLine("<item>Topic Neurosurgery</item>")
                     If m_strSpeechTopicList.ToUpper.Contains("ONCOLOGY") Then strGrammarXML.AppendLine("<item>Topic Oncology</item>")
@@ -360,9 +363,9 @@ Partial Public Class clsCommunicationInterface
                     If m_strSpeechTopicList.ToUpper.Contains("ORTHOPEDICS") Then strGrammarXML.AppendLine("<item>Topic Orthopedics</item>")
                     If m_strSpeechTopicList.ToUpper.Contains("PATHOLOGY") Then strGrammarXML.AppendLine("<item>Topic Pathology</item>")
                     If m_strSpeechTopicList.ToUpper.Contains("RADIOLOGY") Then strGrammarXML.AppendLine("<item>Topic Radiology</item>")
-                    ' Because this is a substring match, a list containing NEUROSURGERY also adds
-                    ' Topic Surgery.
-                    If m_strSpeechTopicList.ToUpper.Contains("SURGERY") Then strGrammarXML.AppendLine("<item>Topic Surgery</item>")
+                    ' Surgery is matched against whole list entries, so a list containing only
+                    ' NEUROSURGERY does not add Topic Surgery.
+                    If Array.Exists(m_strSpeechTopicList.ToUpper.Split("|"c), Function(strTopic) strTopic.Trim = "SURGERY") Then strGrammarXML.AppendLine("<item>Topic Surgery</item>")
                     If m_strSpeechTopicList.ToUpper.Contains("VETERINARY") Then strGrammarXML.AppendLine("<item>Topic Veterinary</item>")
                 End If
 
@@ -735,8 +738,11 @@ Partial Public Class clsCommunicationInterface
                 ' The body must be fully written and the stream closed before GetResponse is
                 ' called.
                 Dim streamGrammar As System.IO.Stream = request.GetRequestStream
-                streamGrammar.Write(byteArray, 0, byteArray.Length)
-                streamGrammar.Close()
+                Try
+                    streamGrammar.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    streamGrammar.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(920818, "Shortcut Command Grammar Sent to Server", MXLOGGING.eTraceType.Warning, eTracingLayers.Logic)
 
                 '---------------------------------
@@ -777,19 +783,19 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920822, "Exit", eTraceType.MethodStartEnd, eTracingLayers.Logic)
                 Return True
             Catch ex As WebException
-                ' A TLS channel failure or a 401 is treated as an account problem and is matched
-                ' by the exception message text. The flag stops all later calls at the top of this
-                ' method, the event tells the owner, and no retry is attempted.
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                ' A TLS channel failure or a 401 is treated as an account problem. The flag stops
+                ' all later calls at the top of this method, the event tells the owner, and no
+                ' retry is attempted.
+                If IsAccountIssue(ex) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
                 End If
                 ' On the final attempt the failure is reported with True as the first event
                 ' argument, which sets it apart from the non-network path below.
-                ' m_strGrammarURLLocation is not changed on any exception path, so it keeps the
-                ' URL from the last successful upload.
+                ' m_strGrammarURLLocation was cleared on entry, so it stays empty on every
+                ' exception path.
                 If bytSaveGrammarAttempt = m_bytInternetConnectionRetryAttempts Then
                     m_clsMXLogging.UpdateActivityLog(eventID:=920823,
                                                      entryDescription:=$"Network connection issues. All retries failed. {ex.Message.ToString}",
@@ -827,6 +833,7 @@ Partial Public Class clsCommunicationInterface
                                                  eventType:=MXLOGGING.eTraceType.MethodStartEnd)
                 Return False
             Finally
+                If responseGrammar IsNot Nothing Then responseGrammar.Close()
                 responseGrammar = Nothing
                 request = Nothing
             End Try

@@ -204,9 +204,9 @@ Partial Public Class clsCommunicationInterface
                 l_sbGrammarWordData.AppendLine("<item>")
                 If SelectAndSayIsGrammarWordPunctuation(strWord.ToString) Then
                     l_sbGrammarWordData.AppendLine(SelectAndSayGrammarPunctuationToLiteralFullString(strWord.ToString))
-                    ' The escape is applied to the tag word before that word is mapped to its
-                    ' literal character.
-                    l_sbGrammarWordData.AppendLine("<tag>out=""" & SelectAndSayGrammarPunctuationToLiteralCharacter(SecurityElement.Escape(strWord.ToString)) & """</tag>")
+                    ' The tag word is mapped to its literal character before the escape is
+                    ' applied.
+                    l_sbGrammarWordData.AppendLine("<tag>out=""" & SecurityElement.Escape(SelectAndSayGrammarPunctuationToLiteralCharacter(strWord.ToString)) & """</tag>")
                 Else
                     'dictation adds a space for word that is in all uppercase and the transcribed text only includes the individual uppercase letters like CFH for cash flow hedge.  When that happens nvoq returns results with spaces in between letters with the transcribed text as CFH.  To make select and say work for such scenario will generate the word in the grammar as CFH the grammar, but as an option it will also add "C F H" as an option if one chooses to say the word that way
                     If strWord.ToString.ToUpper() = strWord.ToString And IsNumericNonLanguageSpecific(strWord.ToString) = False Then
@@ -361,31 +361,34 @@ Partial Public Class clsCommunicationInterface
                     }
                     Dim l_objXMLReader = XmlReader.Create(l_srWirelessMicrophone, l_CustomSettings)
 
-                    m_clsMXLogging.UpdateActivityLog(920841, "Building wireless microphone class structure from xml.", eMessageType.TRACE, 4)
-                    ' The list is cleared before parsing, so it holds only this reply. A failure
-                    ' part-way through leaves it partly filled while the Completed event reports
-                    ' the error.
-                    m_clsWirelessMicrophones.ClearWirelessMicrophones()
-                    'Loop through the xml to populate the display name and id of each wireless microphone
-                    While (l_objXMLReader.Read())
-                        If l_objXMLReader.IsStartElement() Then
-                            ' The display name carries over between entries, so each "id" is
-                            ' paired with the latest "displayName" before it. An entry without one
-                            ' reuses the previous name, or "" for the first entry.
-                            If l_objXMLReader.Name = "displayName" Then
-                                strDisplayName = l_objXMLReader.ReadString
-                            ElseIf l_objXMLReader.Name = "id" Then
-                                strWirelessMicrophoneUniqueID = l_objXMLReader.ReadString
-                                m_clsWirelessMicrophones.LoadWirelessMicrophoneDestinations(strDisplayName, strWirelessMicrophoneUniqueID)
+                    Try
+                        m_clsMXLogging.UpdateActivityLog(920841, "Building wireless microphone class structure from xml.", eMessageType.TRACE, 4)
+                        ' The list is cleared before parsing, so it holds only this reply. A failure
+                        ' part-way through leaves it partly filled while the Completed event reports
+                        ' the error.
+                        m_clsWirelessMicrophones.ClearWirelessMicrophones()
+                        'Loop through the xml to populate the display name and id of each wireless microphone
+                        While (l_objXMLReader.Read())
+                            If l_objXMLReader.IsStartElement() Then
+                                ' The display name carries over between entries, so each "id" is
+                                ' paired with the latest "displayName" before it. An entry without one
+                                ' reuses the previous name, or "" for the first entry.
+                                If l_objXMLReader.Name = "displayName" Then
+                                    strDisplayName = l_objXMLReader.ReadString
+                                ElseIf l_objXMLReader.Name = "id" Then
+                                    strWirelessMicrophoneUniqueID = l_objXMLReader.ReadString
+                                    m_clsWirelessMicrophones.LoadWirelessMicrophoneDestinations(strDisplayName, strWirelessMicrophoneUniqueID)
+                                End If
                             End If
-                        End If
-                    End While
-                    l_srWirelessMicrophone.Close()
-                    l_srWirelessMicrophone = Nothing
-                    l_CustomSettings = Nothing
-                    l_objXMLReader.Close()
-                    l_objXMLReader = Nothing
-                    l_objHttpWebResponse.Close()
+                        End While
+                    Finally
+                        l_srWirelessMicrophone.Close()
+                        l_srWirelessMicrophone = Nothing
+                        l_CustomSettings = Nothing
+                        l_objXMLReader.Close()
+                        l_objXMLReader = Nothing
+                        l_objHttpWebResponse.Close()
+                    End Try
                 Else
                     l_objHttpWebResponse.Close()
                     l_objHttpWebResponse = Nothing
@@ -406,8 +409,9 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch exwcWebConnection As WebException
+                If exwcWebConnection.Response IsNot Nothing Then exwcWebConnection.Response.Close()
                 'Internet connectivity issue was detected
-                If exwcWebConnection.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exwcWebConnection.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exwcWebConnection) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -517,8 +521,11 @@ Partial Public Class clsCommunicationInterface
                 ' Opening the request stream connects to the server, so failures here also take
                 ' the retry path below.
                 Dim l_stmDataStream As Stream = l_httpwrHttpRequest.GetRequestStream()
-                l_stmDataStream.Write(l_arrPostData, 0, l_arrPostData.Length)
-                l_stmDataStream.Close()
+                Try
+                    l_stmDataStream.Write(l_arrPostData, 0, l_arrPostData.Length)
+                Finally
+                    l_stmDataStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(920862, "Executing POST for registering wireless microphone destination", eMessageType.TRACE, 4)
 
@@ -526,19 +533,23 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920863, "Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(l_httpwrHTTPResponse.StatusCode), eMessageType.TRACE, 4)
 
                 If l_httpwrHTTPResponse.StatusCode = HttpStatusCode.OK Then
-                    'Store the registration ID for later functionality and ultimately use when sending audio
-                    Dim l_srResponseStream As New StreamReader(l_httpwrHTTPResponse.GetResponseStream, System.Text.Encoding.UTF8)
-                    Dim l_strAddData As String = l_srResponseStream.ReadToEnd
-                    l_srResponseStream.Close()
-                    l_srResponseStream = Nothing
-                    ' The server has already accepted the registration at this point. A False from
-                    ' the local add still makes the method return False.
-                    If m_clsWirelessMicrophones.AddWirelessMicrophone(v_strWirelessMicrophoneDisplayName, strWirelessMicrophoneUniqueID) = False Then
-                        l_httpwrHTTPResponse.Close()
-                        l_httpwrHTTPResponse = Nothing
-                        m_clsMXLogging.UpdateActivityLog(920871, "Exit", eMessageType.TRACE, 4)
-                        Return False
-                    End If
+                    Try
+                        'Store the registration ID for later functionality and ultimately use when sending audio
+                        Dim l_srResponseStream As New StreamReader(l_httpwrHTTPResponse.GetResponseStream, System.Text.Encoding.UTF8)
+                        Dim l_strAddData As String = l_srResponseStream.ReadToEnd
+                        l_srResponseStream.Close()
+                        l_srResponseStream = Nothing
+                        ' The server has already accepted the registration at this point. A False from
+                        ' the local add still makes the method return False.
+                        If m_clsWirelessMicrophones.AddWirelessMicrophone(v_strWirelessMicrophoneDisplayName, strWirelessMicrophoneUniqueID) = False Then
+                            l_httpwrHTTPResponse.Close()
+                            l_httpwrHTTPResponse = Nothing
+                            m_clsMXLogging.UpdateActivityLog(920871, "Exit", eMessageType.TRACE, 4)
+                            Return False
+                        End If
+                    Finally
+                        If l_httpwrHTTPResponse IsNot Nothing Then l_httpwrHTTPResponse.Close()
+                    End Try
                 Else
                     l_httpwrHTTPResponse.Close()
                     l_httpwrHTTPResponse = Nothing
@@ -553,8 +564,9 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch exwcWebConnection As WebException
+                If exwcWebConnection.Response IsNot Nothing Then exwcWebConnection.Response.Close()
                 'Internet connectivity issue was detected
-                If exwcWebConnection.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exwcWebConnection.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exwcWebConnection) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False

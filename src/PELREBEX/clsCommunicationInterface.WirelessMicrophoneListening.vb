@@ -156,7 +156,7 @@ Partial Public Class clsCommunicationInterface
         End If
 
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
 
         Dim bytRetryCount As Byte
         bytRetryCount = 0
@@ -225,13 +225,13 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch excWebError As WebException
+                If excWebError.Response IsNot Nothing Then excWebError.Response.Close()
 
-                ' Only these two exact message texts count as an account issue. Setting the flag
+                ' Only a secure channel failure or a 401 response counts as an account issue. Setting the flag
                 ' makes every later call to these methods return at once, without a request, so
                 ' the event is not raised again while the flag stays set. Any other WebException
                 ' is retried.
-                If excWebError.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True _
-                    Or excWebError.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(excWebError) Then
 
                     m_blnAccountIssueDetected = True
 
@@ -261,6 +261,7 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
 
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try
@@ -285,7 +286,7 @@ Partial Public Class clsCommunicationInterface
         End If
 
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
 
         Dim bytRetryCount As Byte
         bytRetryCount = 0
@@ -388,6 +389,9 @@ Partial Public Class clsCommunicationInterface
 
                 ElseIf webrsResponse.StatusCode = HttpStatusCode.NoContent Then
 
+                    webrsResponse.Close()
+                    webrsResponse = Nothing
+
                     Return listEvents
                 Else
 
@@ -405,9 +409,9 @@ Partial Public Class clsCommunicationInterface
 
                 Return listEvents
             Catch excWebError As WebException
+                If excWebError.Response IsNot Nothing Then excWebError.Response.Close()
 
-                If excWebError.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True _
-                     Or excWebError.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(excWebError) Then
 
                     m_blnAccountIssueDetected = True
 
@@ -437,6 +441,7 @@ Partial Public Class clsCommunicationInterface
                 Return listEvents
             Finally
 
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try
@@ -460,7 +465,7 @@ Partial Public Class clsCommunicationInterface
         End If
 
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
 
         Dim bytRetryCount As Byte
         bytRetryCount = 0
@@ -505,9 +510,9 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch excWebError As WebException
+                If excWebError.Response IsNot Nothing Then excWebError.Response.Close()
 
-                If excWebError.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True _
-                     Or excWebError.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(excWebError) Then
 
                     m_blnAccountIssueDetected = True
 
@@ -537,6 +542,7 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
 
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try
@@ -560,7 +566,7 @@ Partial Public Class clsCommunicationInterface
         End If
 
         Dim webrqRequest As HttpWebRequest
-        Dim webrsResponse As HttpWebResponse
+        Dim webrsResponse As HttpWebResponse = Nothing
 
         Dim bytRetryCount As Byte
         bytRetryCount = 0
@@ -605,9 +611,9 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch excWebError As WebException
+                If excWebError.Response IsNot Nothing Then excWebError.Response.Close()
 
-                If excWebError.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True _
-                    Or excWebError.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(excWebError) Then
 
                     m_blnAccountIssueDetected = True
 
@@ -637,6 +643,7 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
 
+                If webrsResponse IsNot Nothing Then webrsResponse.Close()
                 webrsResponse = Nothing
                 webrqRequest = Nothing
             End Try
@@ -662,6 +669,10 @@ Partial Public Class clsCommunicationInterface
             ' thread entry point takes no arguments.
             m_strWirelessMicrophoneUniqueDestinationID = v_strWirelessMicrophoneUniqueDestinationID
 
+            ' The listening flag is set here, before the thread starts, so a second start sees it
+            ' at once and a stop made right after this call is not undone by the thread.
+            m_blnWirelessMicrophoneListening = True
+
             ' The polling runs on its own thread, so this call returns as soon as the thread has
             ' started.
             Dim skpThread As New Threading.Thread(AddressOf WirelessMicrophoneListenForEventsThreaded)
@@ -672,6 +683,7 @@ Partial Public Class clsCommunicationInterface
             Return True
         Catch excError As Exception
 
+            m_blnWirelessMicrophoneListening = False
             m_clsMXLogging.UpdateActivityLog(920919, "Error occurred while starting wireless microphone listening thread. " & excError.Message.ToString, 1, excError, 4)
             m_clsMXLogging.UpdateActivityLog(920920, "Exit", 3, 4)
 
@@ -708,9 +720,8 @@ Partial Public Class clsCommunicationInterface
 
             m_clsMXLogging.UpdateActivityLog(920925, "Enter", 3, 4)
 
-            ' The listening flag is set by this thread, not by the caller, so
-            ' WirelessMicrophoneStartListeningForEvents only sees True after this line has run.
-            m_blnWirelessMicrophoneListening = True
+            ' The listening flag is set by WirelessMicrophoneStartListeningForEvents before this
+            ' thread starts, so a stop request made before this point is kept.
 
             'start up process queue thread
             If m_blnProcessingWirelessMicrophoneEventsQueue = False Then

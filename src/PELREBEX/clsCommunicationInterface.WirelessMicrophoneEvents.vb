@@ -24,7 +24,7 @@ Partial Public Class clsCommunicationInterface
     Private Function WirelessMicrophoneUploadText(ByVal v_strTextToUpload As String, ByVal v_strDestinationID As String) As String
         m_clsMXLogging.UpdateActivityLog(921492, "Enter", MXLOGGING.enuLoglinePrefixes.DETL)
         'Do not complete this request if an account issue was detected
-        If m_blnAccountIssueDetected Then Return False
+        If m_blnAccountIssueDetected Then Return ""
         Dim objHTTPWebResponse As HttpWebResponse = Nothing
         Dim objHTTPWebRequest As HttpWebRequest = Nothing
         Dim objHTTPStreamWriter As Stream
@@ -63,8 +63,11 @@ Partial Public Class clsCommunicationInterface
                 ' ASCII.GetBytes turns any non-ASCII character left in the encoded body into '?'.
                 Dim byteData() As Byte = System.Text.Encoding.ASCII.GetBytes(m_clsUtility.ToXwwwFromUrlEncoded(objJSONData))
                 objHTTPStreamWriter = objHTTPWebRequest.GetRequestStream()
-                objHTTPStreamWriter.Write(byteData, 0, byteData.Length)
-                objHTTPStreamWriter.Close()
+                Try
+                    objHTTPStreamWriter.Write(byteData, 0, byteData.Length)
+                Finally
+                    objHTTPStreamWriter.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(921494, "Executing POST for wireless microphone text upload", MXLOGGING.enuLoglinePrefixes.DETL)
 
                 'get response from HTTP WebRequest
@@ -95,13 +98,14 @@ Partial Public Class clsCommunicationInterface
                 objHTTPWebResponse = Nothing
                 Return strLocation
             Catch ex As WebException
+                If Not ex.Response Is Nothing Then ex.Response.Close()
                 ' A TLS failure or a 401 is treated as an account problem and is not retried. The
                 ' flag set here makes every later upload return at the top of this function.
-                If (ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or (ex.Message.Contains("The remote server returned an error: (401) Unauthorized."))) Then
+                If IsAccountIssue(ex) Then
                     m_blnAccountIssueDetected = True
                     'raise unauthorized exception event
                     RaiseEvent UnauthorizedException()
-                    Return False
+                    Return ""
                 End If
                 ' Only the last allowed attempt reports the failure, with True marking it as a
                 ' network error.
@@ -128,7 +132,7 @@ Partial Public Class clsCommunicationInterface
             Finally
                 ' Finally runs on every return and also between retries. That is why objJSONData
                 ' is created again inside the loop.
-                If Not objHTTPWebResponse Is Nothing Then objHTTPWebResponse = Nothing
+                If Not objHTTPWebResponse Is Nothing Then objHTTPWebResponse.Close() : objHTTPWebResponse = Nothing
                 If Not objHTTPWebRequest Is Nothing Then objHTTPWebRequest = Nothing
                 If Not objJSONData Is Nothing Then objJSONData = Nothing
             End Try
@@ -217,7 +221,8 @@ Partial Public Class clsCommunicationInterface
                             m_strWirelessMicrophoneCurrentDictationLocation = ""
                             ' The location was cleared above only after the previous dictation had
                             ' finished. The waits below and in audio-complete therefore block
-                            ' until the new dictation supplies its own location.
+                            ' until the new dictation supplies its own location or ends without
+                            ' one.
                             m_clsMXLogging.UpdateActivityLog(920952, "Wireless microphone dictation key pressed event received.", MXLOGGING.enuLoglinePrefixes.INFO)
                             RaiseEvent WirelessMicrophoneKeyEvent(WirelessMicrophoneKeyEvents.DICTATION_KEY_PRESSED)
 
@@ -230,7 +235,7 @@ Partial Public Class clsCommunicationInterface
                                 ' The lambda reads objWirelessMicrophoneEvent only when the new
                                 ' thread runs. This wait ensures it has been read before the
                                 ' variable is set to Nothing further down.
-                                While m_strWirelessMicrophoneCurrentDictationLocation = ""
+                                While m_strWirelessMicrophoneCurrentDictationLocation = "" AndAlso thrDictateExecute.IsAlive
                                     'wait here until we receive a dictation location (this meeans we have started the dictation and can send the release event)
                                     Thread.Sleep(50)
                                 End While
@@ -245,7 +250,7 @@ Partial Public Class clsCommunicationInterface
                             thrDictateExecuteObserver.Start()
                             ' This wait also keeps the captured event alive until the thread has
                             ' read its fields.
-                            While m_strWirelessMicrophoneCurrentDictationLocation = ""
+                            While m_strWirelessMicrophoneCurrentDictationLocation = "" AndAlso thrDictateExecuteObserver.IsAlive
                                 'wait here until we receive a dictation location (this meeans we have started the dictation and can send the release event)
                                 Thread.Sleep(50)
                             End While
@@ -259,14 +264,15 @@ Partial Public Class clsCommunicationInterface
                             'wait here until we have received the dictation location from the dictation
                             'this should only happen if the user activates the release event before the thread 
                             'has had time to start the dictation request and assign the dictation location
-                            While m_strWirelessMicrophoneCurrentDictationLocation = ""
+                            While m_strWirelessMicrophoneCurrentDictationLocation = "" AndAlso m_blnWirelessMicrophoneCurrentlyProcessingDictation
                                 'wait here until we receive a dictation location (this meeans we have started the dictation and can send the release event)
                                 Thread.Sleep(50)
                             End While
                             ' On the websocket path the location holds the marker
                             ' "WebsocketDictation" rather than a server location, and that marker
-                            ' is what gets passed here.
-                            WirelessDictationMarkAudioDone(m_strWirelessMicrophoneCurrentDictationLocation)
+                            ' is what gets passed here. A dictation that failed to start left no
+                            ' location, so there is nothing to mark done.
+                            If m_strWirelessMicrophoneCurrentDictationLocation <> "" Then WirelessDictationMarkAudioDone(m_strWirelessMicrophoneCurrentDictationLocation)
                         ElseIf objWirelessMicrophoneEvent.strEventData = "ogg" Or objWirelessMicrophoneEvent.strEventData = "ulaw" Then
                             'these are events we do not need to handle
                         ElseIf objWirelessMicrophoneEvent.strEventData = "next-field-action" Then
@@ -370,7 +376,7 @@ Partial Public Class clsCommunicationInterface
                 ' The same split after "all caps": 9 characters for " all caps", 8 for "all caps".
                 ' The first "on" is the leading one, because trimmed whitespace before it cannot
                 ' contain "on".
-                If m_strLastDroppedTextContext.ToLower().EndsWith("all caps") And strTranscribedTextPortion.Trim().ToLower().StartsWith("on") Then
+                If m_strLastDroppedTextContext.ToLower().EndsWith("all caps") And strTranscribedTextPortion.Trim().ToLower().StartsWith("on") AndAlso (strTranscribedTextPortion.Trim().Length = 2 OrElse Not Char.IsLetterOrDigit(strTranscribedTextPortion.Trim().Chars(2))) Then
                     strTranscribedTextPortion = Replace(strTranscribedTextPortion, "on", "all caps on", 1, 1, CompareMethod.Text)
                     If m_strLastDroppedTextContext.ToLower().EndsWith(" all caps") Then
                         objSubstitutionReturnValues.shtCharactersToBackSpace += 9
@@ -437,7 +443,7 @@ Partial Public Class clsCommunicationInterface
 
     ''' <summary>
     ''' Runs on its own thread for each dictation. The queue loop waits until this sets
-    ''' m_strWirelessMicrophoneCurrentDictationLocation.
+    ''' m_strWirelessMicrophoneCurrentDictationLocation or ends.
     ''' </summary>
     Private Sub WirelessMicrophoneDictationExecute(ByVal v_strReference As String, ByVal v_strID As String, ByVal v_strObserverKey As String)
         Try

@@ -381,6 +381,7 @@ Partial Public Class clsCommunicationInterface
 
 
             Catch exWebException As System.Net.WebException
+                Try
 
                 ' A 401 ends immediately without retrying, since repeating the same credentials
                 ' gives the same answer. Only web exceptions other than 401 and 403 are retried.
@@ -442,6 +443,9 @@ Partial Public Class clsCommunicationInterface
                     End If
 
                 End If
+                Finally
+                    If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                End Try
             Catch exError As System.Exception
                 ' An unexpected exception ends the loop at once instead of retrying. The nested
                 ' Try ensures a logging failure still falls through to return False.

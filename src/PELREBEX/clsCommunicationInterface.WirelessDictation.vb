@@ -27,9 +27,9 @@ Partial Public Class clsCommunicationInterface
     '*******************************************************************
     Private Function StartWirelessDictation(ByVal v_strAudioURL As String, ByVal v_blnDirectText As Boolean, ByVal v_strClientObserverID As String) As String
         Dim objWebRequest As HttpWebRequest
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim strWirelessMicrophoneLoc As String
-        Dim objResponseStream As StreamReader
+        Dim objResponseStream As StreamReader = Nothing
         Dim strResponse As String
         Dim strPostData As Dictionary(Of String, String)
         Dim bytRetryAttempt As Byte
@@ -37,10 +37,9 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(920962, "Enter", 3, 4)
 
         ' Once a TLS or 401 failure has set this flag, every later start returns here without
-        ' sending a request. Under Option Strict Off the False converts to the string "False", not
-        ' to an empty string.
+        ' sending a request. An empty string is returned, signalling that no dictation was created.
         If Me.m_blnAccountIssueDetected Then
-            Return False
+            Return ""
         End If
 
         strWirelessMicrophoneLoc = ""
@@ -109,8 +108,11 @@ Partial Public Class clsCommunicationInterface
                 ' The form body must be fully written and the request stream closed before
                 ' GetResponse is called.
                 Dim dataStream As Stream = objWebRequest.GetRequestStream()
-                dataStream.Write(byteArray, 0, byteArray.Length)
-                dataStream.Close()
+                Try
+                    dataStream.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    dataStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(920963, "Executing POST for wireless microphone dictation start to nVoq", 3, 4)
 
@@ -148,10 +150,13 @@ Partial Public Class clsCommunicationInterface
             Catch ex As WebException
                 ' TLS channel failures and 401 responses are treated as account problems. They are
                 ' not retried, and the flag blocks all later starts.
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
+                If IsAccountIssue(ex) Then
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
-                    Return False
+                    Return ""
                 ElseIf bytRetryAttempt = Me.m_bytInternetConnectionRetryAttempts Then
                     m_clsMXLogging.UpdateActivityLog(920968, "Network connection issues. All retries failed. " & ex.Message.ToString(), 1, ex, 4)
                     RaiseEvent WirelessMicrophoneDictationOnError(True, ex, False)
@@ -171,6 +176,9 @@ Partial Public Class clsCommunicationInterface
             Finally
                 ' This runs on every Return as well, clearing the request references for the next
                 ' attempt.
+                If objResponseStream IsNot Nothing Then objResponseStream.Close()
+                objResponseStream = Nothing
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
                 strPostData = Nothing
@@ -282,7 +290,7 @@ Partial Public Class clsCommunicationInterface
                         End If
                         ' This handles the same split with "all caps" already sent. " all caps" is
                         ' 9 characters, and "all caps" without a leading space is 8.
-                        If ((Me.m_strLastDroppedTextContext.ToLower.EndsWith("all caps")) And (strText.Trim.ToLower.StartsWith("on"))) Then
+                        If ((Me.m_strLastDroppedTextContext.ToLower.EndsWith("all caps")) And (strText.Trim.ToLower.StartsWith("on")) AndAlso (strText.Trim.Length = 2 OrElse Not Char.IsLetterOrDigit(strText.Trim.Chars(2)))) Then
                             strText = Replace(strText, "on", "all caps on", 1, 1, CompareMethod.Text)
                             If ((Me.m_strLastDroppedTextContext.ToLower.EndsWith(" all caps"))) Then
                                 objSubstitutionReturnValues.shtCharactersToBackSpace += 9

@@ -34,7 +34,7 @@ Partial Public Class clsCommunicationInterface
         ' fails before a successful parse, and otherwise the parsed list without HTML quick
         ' types.
         Dim clsHTTPRequest As HttpWebRequest
-        Dim clsHTTPResponse As HttpWebResponse
+        Dim clsHTTPResponse As HttpWebResponse = Nothing
         Dim strResult As String = ""
         Dim lstOrganizationShortcuts As List(Of clsShortcutsAndFolders.clsShortcut) = Nothing
         Dim strShowParameter As String = ""
@@ -74,7 +74,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' These fields go into the query string together with the show parameter. The
                 ' "&" prefix relies on "?show=" being placed first in the URL.
-                strWebRequestFields = "&fields=id,spokenForm,ownerId,ownerName,description,internalNotes,alternatives,name,active,ownerType,quickTypeName,visible,voiceEnabled,writtenForm"
+                strWebRequestFields = "&fields=id,spokenForm,ownerId,ownerName,description,internalNotes,alternatives,name,active,ownerType,quickTypeName,visible,voiceEnabled"
                 If v_blnIncludeWrittenForm Then
                     strWebRequestFields = strWebRequestFields & ",writtenForm"
                 End If
@@ -121,11 +121,11 @@ Partial Public Class clsCommunicationInterface
                         ' DeserializeObject returns Nothing for a body of "null" or an empty
                         ' body, so the filter is skipped and Nothing is returned.
                         For intCounter = lstOrganizationShortcuts.Count - 1 To 0 Step -1
-                            ' ToLower makes the match case-insensitive, so "HTML", "Html" and
+                            ' The comparison ignores case, so "HTML", "Html" and
                             ' "html" entries are all dropped. Type 0 in
                             ' SaveOrganizationShortcut posts "HTML", so such shortcuts never
                             ' appear in these loads.
-                            If lstOrganizationShortcuts(intCounter).QuickTypeName.ToLower = "html" Then
+                            If String.Equals(lstOrganizationShortcuts(intCounter).QuickTypeName, "html", StringComparison.OrdinalIgnoreCase) Then
                                 lstOrganizationShortcuts.RemoveAt(intCounter)
                             End If
                         Next
@@ -152,11 +152,14 @@ Partial Public Class clsCommunicationInterface
 
 
             Catch clsWebException As WebException
+                If clsWebException.Response IsNot Nothing Then
+                    clsWebException.Response.Close()
+                End If
 
-                ' Only these two exact WebException messages count as an account problem. Any
+                ' Only a TLS channel failure or a 401 reply counts as an account problem. Any
                 ' other WebException, including other HTTP error statuses such as 404 or 500,
                 ' falls through to the retry path below.
-                If clsWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or clsWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(clsWebException) Then
                     ' Once this flag is set, every method in this class returns its empty
                     ' value before building a request, so one rejection stops all later server
                     ' calls from this instance.
@@ -192,6 +195,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921911, "Exit", 3, 4)
                 Return lstOrganizationShortcuts
             Finally
+                If clsHTTPResponse IsNot Nothing Then
+                    clsHTTPResponse.Close()
+                End If
                 clsHTTPResponse = Nothing
                 clsHTTPRequest = Nothing
             End Try
@@ -214,7 +220,7 @@ Partial Public Class clsCommunicationInterface
         ' Like SearchOrganizationShortcuts but without a field list, and r_blnFailure reports
         ' whether the load failed.
         Dim clsHTTPRequest As HttpWebRequest
-        Dim clsHTTPResponse As HttpWebResponse
+        Dim clsHTTPResponse As HttpWebResponse = Nothing
         Dim strResult As String = ""
         Dim lstOrganizationShortcuts As List(Of clsOrganizationShortcut) = Nothing
         Dim strShowParameter As String = ""
@@ -290,7 +296,7 @@ Partial Public Class clsCommunicationInterface
                             ' The same case-insensitive "html" filter as in the search method,
                             ' so HTML quick types saved through SaveOrganizationShortcut are
                             ' filtered out here too.
-                            If lstOrganizationShortcuts(intCounter).quickTypeName.ToLower = "html" Then
+                            If String.Equals(lstOrganizationShortcuts(intCounter).quickTypeName, "html", StringComparison.OrdinalIgnoreCase) Then
                                 lstOrganizationShortcuts.RemoveAt(intCounter)
                             End If
                         Next
@@ -316,10 +322,13 @@ Partial Public Class clsCommunicationInterface
                 Return lstOrganizationShortcuts
 
             Catch clsWebException As WebException
+                If clsWebException.Response IsNot Nothing Then
+                    clsWebException.Response.Close()
+                End If
 
-                ' The same two message texts as in the search method decide between an account
+                ' The same account-issue test as in the search method decides between an account
                 ' problem and a retryable network failure.
-                If clsWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or clsWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(clsWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     ' An account rejection also counts as a failure for the caller, as well as
@@ -354,6 +363,9 @@ Partial Public Class clsCommunicationInterface
                 r_blnFailure = True
                 Return lstOrganizationShortcuts
             Finally
+                If clsHTTPResponse IsNot Nothing Then
+                    clsHTTPResponse.Close()
+                End If
                 clsHTTPResponse = Nothing
                 clsHTTPRequest = Nothing
             End Try
@@ -374,7 +386,7 @@ Partial Public Class clsCommunicationInterface
         ' One GET by shortcut ID with the base timeout. It returns Nothing on network, status
         ' or parse failure.
         Dim clsHTTPRequest As HttpWebRequest
-        Dim clsHTTPResponse As HttpWebResponse
+        Dim clsHTTPResponse As HttpWebResponse = Nothing
         Dim strResult As String = ""
         Dim clsOrganizationShortcut As clsOrganizationShortcut = Nothing
         Dim bytInternetConnectionRetryCounter As Byte = 0
@@ -437,10 +449,13 @@ Partial Public Class clsCommunicationInterface
                 Return clsOrganizationShortcut
 
             Catch clsWebException As WebException
+                If clsWebException.Response IsNot Nothing Then
+                    clsWebException.Response.Close()
+                End If
 
-                ' The same message match as the list methods. A 401 here also blocks the list
+                ' The same account-issue test as the list methods. A 401 here also blocks the list
                 ' and save calls that follow.
-                If clsWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or clsWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(clsWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return clsOrganizationShortcut
@@ -468,6 +483,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921391, "Exit", 3, 4)
                 Return clsOrganizationShortcut
             Finally
+                If clsHTTPResponse IsNot Nothing Then
+                    clsHTTPResponse.Close()
+                End If
                 clsHTTPResponse = Nothing
                 clsHTTPRequest = Nothing
             End Try
@@ -495,7 +513,7 @@ Partial Public Class clsCommunicationInterface
         ' One POST that creates the shortcut. It returns the new ID from the 201 response, or
         ' 0 on any failure or a blocked account.
         Dim clsHTTPRequest As HttpWebRequest
-        Dim clsHTTPResponse As HttpWebResponse
+        Dim clsHTTPResponse As HttpWebResponse = Nothing
         Dim strResult As String = ""
         Dim clsOrganizationShortcut As clsOrganizationShortcut = Nothing
         Dim clsOrganizationShortcutResult As clsOrganizationShortcutReturnData = Nothing
@@ -536,6 +554,7 @@ Partial Public Class clsCommunicationInterface
 
                 'Set the shortcut parameters
                 'Set the shortcut quick type
+                Dim strPostWrittenForm As String = v_strWrittenForm
                 Select Case v_shtType
                     ' This maps the caller's numeric type onto the service's quick type names.
                     ' Types 3–5 share "Keyboard" and the listed 8–19 share "Workflow". 14 and
@@ -558,11 +577,11 @@ Partial Public Class clsCommunicationInterface
                         ' WrapWithComments before it is placed in the request body.
                         clsPostShortcut.quickTypeName = "Workflow"
                         'Add code for saving written form as code for a function call
-                        v_strWrittenForm = WrapWithComments(v_strWrittenForm)
+                        strPostWrittenForm = WrapWithComments(v_strWrittenForm)
                 End Select
                 'Resume setting shortcut parameters
                 clsPostShortcut.spokenForm = v_strSpokenForm
-                clsPostShortcut.writtenForm = v_strWrittenForm
+                clsPostShortcut.writtenForm = strPostWrittenForm
                 clsPostShortcut.description = v_strDescription
                 clsPostShortcut.applicationParameters = v_strArguments
                 clsPostShortcut.ownerName = v_strOrganizationName
@@ -583,10 +602,13 @@ Partial Public Class clsCommunicationInterface
 
                 'Write the request data
                 Dim clsRequestStream As Stream = clsHTTPRequest.GetRequestStream()
-                clsRequestStream.Write(bytPostData, 0, bytPostData.Length)
-                ' The request stream must be closed to finish the body before GetResponse
-                ' sends the POST.
-                clsRequestStream.Close()
+                Try
+                    clsRequestStream.Write(bytPostData, 0, bytPostData.Length)
+                Finally
+                    ' The request stream must be closed to finish the body before GetResponse
+                    ' sends the POST.
+                    clsRequestStream.Close()
+                End Try
 
                 'Get the web response
                 m_clsMXLogging.UpdateActivityLog(921393, "Executing POST for organization shortcut to nVoq", 3, 4)
@@ -622,10 +644,13 @@ Partial Public Class clsCommunicationInterface
                 Return intShortcutID
 
             Catch clsWebException As WebException
+                If clsWebException.Response IsNot Nothing Then
+                    clsWebException.Response.Close()
+                End If
 
                 ' A rejected save sets the same flag, so later loads from this instance return
                 ' empty values without contacting the server.
-                If clsWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or clsWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If IsAccountIssue(clsWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return intShortcutID
@@ -652,6 +677,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921401, "Exit", 3, 4)
                 Return intShortcutID
             Finally
+                If clsHTTPResponse IsNot Nothing Then
+                    clsHTTPResponse.Close()
+                End If
                 clsHTTPResponse = Nothing
                 clsHTTPRequest = Nothing
             End Try

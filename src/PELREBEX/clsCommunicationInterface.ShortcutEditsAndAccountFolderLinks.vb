@@ -101,7 +101,7 @@ Partial Public Class clsCommunicationInterface
                         objOrganizationShortcut.quickTypeName = "Open Web"
                     Case 8, 9, 10, 11, 12, 13, 15, 16, 17, 18, 19
                         objOrganizationShortcut.quickTypeName = "Workflow"
-                        v_strWrittenForm = WrapWithComments(v_strWrittenForm)
+                        If bytWebRequestRetryCounter = 0 Then v_strWrittenForm = WrapWithComments(v_strWrittenForm)
                 End Select
 
                 objOrganizationShortcut.id = v_intShortcutID
@@ -126,10 +126,13 @@ Partial Public Class clsCommunicationInterface
                 byteJSONBuffer = Encoding.UTF8.GetBytes(strJSON)
                 ' Get request stream
                 objRequestStream = objHTTPRequest.GetRequestStream()
-                ' Write JSON buffer contents to output stream for upoad to nVoq
-                objRequestStream.Write(byteJSONBuffer, 0, byteJSONBuffer.Length)
-                ' Close the request stream object
-                objRequestStream.Close()
+                Try
+                    ' Write JSON buffer contents to output stream for upoad to nVoq
+                    objRequestStream.Write(byteJSONBuffer, 0, byteJSONBuffer.Length)
+                Finally
+                    ' Close the request stream object
+                    objRequestStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921403, "Executing PUT for organization shortcut update to nVoq", 3, 4)
                 'send PUT request to update resource 
@@ -153,10 +156,11 @@ Partial Public Class clsCommunicationInterface
                 objHTTPResponse = Nothing
                 Return blnReturnValue
             Catch objException As WebException
-                ' The authorization check matches the exception message text, not a status code. A
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                ' The authorization check uses the exception status and the reply's status code. A
                 ' TLS channel failure is handled the same way as a 401: it is not retried, the
                 ' account flag is set so later calls here return at once, and the event is raised.
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -181,8 +185,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921411, "Exit", 3, 4)
                 Return blnReturnValue
             Finally
-                ' This only drops the references. On the normal paths the response has already
-                ' been closed above.
+                ' On the normal paths the response has already been closed above. Closing it
+                ' again here releases it on the exception paths.
+                If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
                 objHTTPResponse = Nothing
                 objHTTPRequest = Nothing
             End Try
@@ -251,7 +256,8 @@ Partial Public Class clsCommunicationInterface
                 objHTTPResponse = Nothing
                 Return blnReturnValue
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -270,6 +276,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921421, "Exit", 3, 4)
                 Return blnReturnValue
             Finally
+                If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
                 objHTTPResponse = Nothing
                 objHTTPRequest = Nothing
             End Try
@@ -292,7 +299,7 @@ Partial Public Class clsCommunicationInterface
         Dim objHTTPResponse As HttpWebResponse = Nothing
         Dim objHTTPRequest As HttpWebRequest = Nothing
         Dim objHTTPStatusCode As HttpStatusCode
-        Dim objStreamReader As StreamReader
+        Dim objStreamReader As StreamReader = Nothing
         Dim strResponseString As String
         Dim objOrganizationShortcuts As List(Of clsOrganizationShortcutVersion)
         Dim bytWebRequestRetryCounter As Byte
@@ -350,7 +357,8 @@ Partial Public Class clsCommunicationInterface
                 objHTTPResponse = Nothing
                 Return objOrganizationShortcuts
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return objOrganizationShortcuts
@@ -369,6 +377,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921431, "Exit", 3, 4)
                 Return objOrganizationShortcuts
             Finally
+                If objStreamReader IsNot Nothing Then objStreamReader.Close()
+                objStreamReader = Nothing
+                If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
                 objHTTPResponse = Nothing
                 objHTTPRequest = Nothing
             End Try
@@ -452,10 +463,13 @@ Partial Public Class clsCommunicationInterface
                 bytJSONBuffer = Encoding.UTF8.GetBytes(strArrayID)
                 ' Get request stream
                 objRequestStream = objHTTPRequest.GetRequestStream()
-                ' Write JSON buffer contents to output stream for upoad to nVoq
-                objRequestStream.Write(bytJSONBuffer, 0, bytJSONBuffer.Length)
-                ' Close the request stream object
-                objRequestStream.Close()
+                Try
+                    ' Write JSON buffer contents to output stream for upoad to nVoq
+                    objRequestStream.Write(bytJSONBuffer, 0, bytJSONBuffer.Length)
+                Finally
+                    ' Close the request stream object
+                    objRequestStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(922009, "Executing POST for add shortcut to an account folder nVoq", 3, 4)
 
@@ -477,9 +491,11 @@ Partial Public Class clsCommunicationInterface
                 Return objReturnCode
 
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 Else
                     ' A 412 is detected by "(412)" in the message text. It is returned at once and
@@ -521,6 +537,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922018, "Exit", 3, 4)
                 Return objReturnCode
             Finally
+                If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
                 objHTTPResponse = Nothing
                 objHTTPRequest = Nothing
             End Try
@@ -593,9 +610,11 @@ Partial Public Class clsCommunicationInterface
                 Return objReturnCode
 
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 Else
                     ' As with the copy, a 412 is returned at once without a retry and without an
@@ -633,6 +652,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922030, "Exit", 3, 4)
                 Return objReturnCode
             Finally
+                If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
                 objHTTPResponse = Nothing
                 objHTTPRequest = Nothing
             End Try

@@ -97,8 +97,11 @@ Partial Public Class clsCommunicationInterface
                 ' HttpWebRequest rejects header changes once the body stream is opened. The stream
                 ' is closed before GetResponse so the body is complete when the request is sent.
                 dstRequest = objHTTPWebRequest.GetRequestStream
-                dstRequest.Write(bytRequestData, 0, bytRequestData.Length)
-                dstRequest.Close()
+                Try
+                    dstRequest.Write(bytRequestData, 0, bytRequestData.Length)
+                Finally
+                    dstRequest.Close()
+                End Try
 
                 'Get the response
                 m_clsMXLogging.UpdateActivityLog(922032, "Executing PUT for modify shortcut account folder to nVoq", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
@@ -122,39 +125,30 @@ Partial Public Class clsCommunicationInterface
                 ' A 401 reply or a failed TLS handshake marks the account unusable for this
                 ' instance. The flag is set, UnauthorizedException is raised on the calling
                 ' thread, and nothing is retried.
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-                    Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exWebException) Then
+                    If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
                     'Account issue detected, we quit
                     m_blnAccountIssueDetected = True
                     'RaiseEvent to indicate issue with password
                     RaiseEvent UnauthorizedException()
 
-                    ' The value returned here still holds blnSuccess = True from the initial
-                    ' assumption. Callers must rely on the UnauthorizedException event, not
-                    ' blnSuccess, to detect a rejected account.
+                    structReturnCode.blnSuccess = False
+                    structReturnCode.blnWebException = True
+                    structReturnCode.exException = exWebException
+                    ' The value returned here reports the rejected account as a failure, and
+                    ' the UnauthorizedException event is raised as well.
                     Return structReturnCode
                 End If
                 ' A 412 reply is not retried. The caller sees blnSuccess False, blnWebException
                 ' False and no exception, which tells it apart from network and unexpected
                 ' failures.
                 If exWebException.Message.ToString().Contains("(412)") Then
+                    If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
                     structReturnCode.blnSuccess = False
                     structReturnCode.blnWebException = False
                     structReturnCode.exException = Nothing
                     m_clsMXLogging.UpdateActivityLog(922036, "Error occurred while modifying account folder. " & exWebException.Message.ToString, MXLOGGING.clsLogging.enmActivityLogLevel.Minimal, exWebException, MXLOGGING.clsLogging.enmMessageImportance.Minimum)
                     m_clsMXLogging.UpdateActivityLog(922037, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
-                    Return structReturnCode
-                End If
-                ' This check runs before the reply body is read. On the final attempt a
-                ' duplicate-name reply is therefore reported as a network failure with
-                ' blnNameAlreadyExist unset. With zero retry attempts configured, the
-                ' duplicate-name check below is never reached.
-                If bytRetryIndex = m_bytInternetConnectionRetryAttempts Then
-                    structReturnCode.blnSuccess = False
-                    structReturnCode.blnWebException = True
-                    structReturnCode.exException = exWebException
-                    m_clsMXLogging.UpdateActivityLog(922038, "Network connection issues. All retries failed. " & exWebException.Message.ToString, MXLOGGING.clsLogging.enmActivityLogLevel.Minimal, exWebException, MXLOGGING.clsLogging.enmMessageImportance.Minimum)
-                    m_clsMXLogging.UpdateActivityLog(922039, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                     Return structReturnCode
                 End If
                 ' Response is Nothing when no reply arrived, as on a timeout or name-lookup
@@ -164,6 +158,8 @@ Partial Public Class clsCommunicationInterface
                 If objHTTPWebResponse IsNot Nothing Then
                     Dim objStreamreader As New StreamReader(objHTTPWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
                     Dim strResponse As String = objStreamreader.ReadToEnd
+                    objStreamreader.Close()
+                    objHTTPWebResponse.Close()
                     ' The body text is the only signal used. Modify matches "already exist", which
                     ' also covers "already exists", while Add matches "not unique".
                     If strResponse.ToLower.Contains("already exist") Then 'we use ToLower because of the uncertain cases
@@ -175,6 +171,16 @@ Partial Public Class clsCommunicationInterface
                         m_clsMXLogging.UpdateActivityLog(922041, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                         Return structReturnCode
                     End If
+                End If
+                ' This check runs after the reply body is read, so a duplicate-name reply is
+                ' reported as such on every attempt.
+                If bytRetryIndex = m_bytInternetConnectionRetryAttempts Then
+                    structReturnCode.blnSuccess = False
+                    structReturnCode.blnWebException = True
+                    structReturnCode.exException = exWebException
+                    m_clsMXLogging.UpdateActivityLog(922038, "Network connection issues. All retries failed. " & exWebException.Message.ToString, MXLOGGING.clsLogging.enmActivityLogLevel.Minimal, exWebException, MXLOGGING.clsLogging.enmMessageImportance.Minimum)
+                    m_clsMXLogging.UpdateActivityLog(922039, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
+                    Return structReturnCode
                 End If
                 'Sleep before next try
                 bytRetryIndex += CByte(1)
@@ -192,8 +198,9 @@ Partial Public Class clsCommunicationInterface
 
                 Return structReturnCode
             Finally
-                ' Finally also runs after each Return. It only drops the references and closes
-                ' nothing.
+                ' Finally also runs after each Return. It closes the response if one is still
+                ' held and drops the references.
+                If objHTTPWebResponse IsNot Nothing Then objHTTPWebResponse.Close()
                 objHTTPWebResponse = Nothing
                 objHTTPWebRequest = Nothing
             End Try
@@ -255,13 +262,16 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922049, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                 Return structReturnCode
             Catch exWebException As WebException
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-                    Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                If IsAccountIssue(exWebException) Then
                     'Account issue detected, we quit
                     m_blnAccountIssueDetected = True
                     'RaiseEvent to indicate issue with password
                     RaiseEvent UnauthorizedException()
 
+                    structReturnCode.blnSuccess = False
+                    structReturnCode.blnWebException = True
+                    structReturnCode.exException = exWebException
                     Return structReturnCode
                 End If
                 ' As in Modify, 412 ends the call without retry. Delete has no duplicate-name
@@ -295,6 +305,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922056, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                 Return structReturnCode
             Finally
+                If objHTTPWebResponse IsNot Nothing Then objHTTPWebResponse.Close()
                 objHTTPWebResponse = Nothing
                 objHTTPWebRequest = Nothing
             End Try
@@ -356,8 +367,11 @@ Partial Public Class clsCommunicationInterface
                 'Write the request data 
                 bytRequestData = Encoding.UTF8.GetBytes(strRequestData)
                 dstRequest = objHTTPWebRequest.GetRequestStream
-                dstRequest.Write(bytRequestData, 0, bytRequestData.Length)
-                dstRequest.Close()
+                Try
+                    dstRequest.Write(bytRequestData, 0, bytRequestData.Length)
+                Finally
+                    dstRequest.Close()
+                End Try
 
                 'Get the response
                 m_clsMXLogging.UpdateActivityLog(922058, "Executing POST for add shortcut account folder to nVoq", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
@@ -389,16 +403,20 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922061, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                 Return structReturnCode
             Catch exWebException As WebException
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-                    Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exWebException) Then
+                    If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
                     'Account issue detected, we quit
                     m_blnAccountIssueDetected = True
                     'RaiseEvent to indicate issue with password
                     RaiseEvent UnauthorizedException()
 
+                    structReturnCode.blnSuccess = False
+                    structReturnCode.blnWebException = True
+                    structReturnCode.exException = exWebException
                     Return structReturnCode
                 End If
                 If exWebException.Message.ToString().Contains("(412)") Then
+                    If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
                     structReturnCode.blnSuccess = False
                     structReturnCode.blnWebException = False
                     structReturnCode.exException = Nothing
@@ -406,21 +424,15 @@ Partial Public Class clsCommunicationInterface
                     m_clsMXLogging.UpdateActivityLog(922063, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                     Return structReturnCode
                 End If
-                If bytRetryIndex = m_bytInternetConnectionRetryAttempts Then
-                    structReturnCode.blnSuccess = False
-                    structReturnCode.blnWebException = True
-                    structReturnCode.exException = exWebException
-                    m_clsMXLogging.UpdateActivityLog(922064, "Network connection issues. All retries failed. " & exWebException.Message.ToString, MXLOGGING.clsLogging.enmActivityLogLevel.Minimal, exWebException, MXLOGGING.clsLogging.enmMessageImportance.Minimum)
-                    m_clsMXLogging.UpdateActivityLog(922065, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
-                    Return structReturnCode
-                End If
                 objHTTPWebResponse = CType(exWebException.Response, HttpWebResponse)
                 If objHTTPWebResponse IsNot Nothing Then
                     Dim objStreamreader As New StreamReader(objHTTPWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
                     Dim strResponse As String = objStreamreader.ReadToEnd
+                    objStreamreader.Close()
+                    objHTTPWebResponse.Close()
                     ' The create endpoint reports a duplicate name as "not unique". This is
-                    ' returned as blnNameAlreadyExist with blnWebException True, and only on
-                    ' attempts before the last.
+                    ' returned as blnNameAlreadyExist with blnWebException True, on every
+                    ' attempt.
                     If strResponse.ToLower.Contains("not unique") Then 'we use ToLower because of the uncertain cases
                         structReturnCode.blnSuccess = False
                         structReturnCode.blnWebException = True
@@ -430,6 +442,14 @@ Partial Public Class clsCommunicationInterface
                         m_clsMXLogging.UpdateActivityLog(922067, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                         Return structReturnCode
                     End If
+                End If
+                If bytRetryIndex = m_bytInternetConnectionRetryAttempts Then
+                    structReturnCode.blnSuccess = False
+                    structReturnCode.blnWebException = True
+                    structReturnCode.exException = exWebException
+                    m_clsMXLogging.UpdateActivityLog(922064, "Network connection issues. All retries failed. " & exWebException.Message.ToString, MXLOGGING.clsLogging.enmActivityLogLevel.Minimal, exWebException, MXLOGGING.clsLogging.enmMessageImportance.Minimum)
+                    m_clsMXLogging.UpdateActivityLog(922065, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
+                    Return structReturnCode
                 End If
                 'Sleep before next try
                 bytRetryIndex += CByte(1)
@@ -443,6 +463,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922070, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                 Return structReturnCode
             Finally
+                If objHTTPWebResponse IsNot Nothing Then objHTTPWebResponse.Close()
                 objHTTPWebResponse = Nothing
                 objHTTPWebRequest = Nothing
             End Try
@@ -511,8 +532,8 @@ Partial Public Class clsCommunicationInterface
                 Return lstfolderJSONReturn
 
             Catch exWebException As WebException
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-                    Or exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                If IsAccountIssue(exWebException) Then
                     'Account issue detected, we quit
                     m_blnAccountIssueDetected = True
                     'RaiseEvent to indicate issue with password
@@ -536,6 +557,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922082, "Exit", MXLOGGING.clsLogging.enmActivityLogLevel.DebugInfo)
                 Return New List(Of clsFolderJSON)
             Finally
+                If objHTTPWebResponse IsNot Nothing Then objHTTPWebResponse.Close()
                 objHTTPWebResponse = Nothing
                 objHTTPWebRequest = Nothing
             End Try

@@ -38,7 +38,7 @@ Partial Public Class clsCommunicationInterface
 
         'declare web request and response objects
         Dim WebRequestNQConnect As HttpWebRequest
-        Dim WebResponseNQConnect As HttpWebResponse
+        Dim WebResponseNQConnect As HttpWebResponse = Nothing
 
         'declare and initialize other needed variables
         Dim bytWebRequestIteration As Byte = 0
@@ -99,10 +99,10 @@ Partial Public Class clsCommunicationInterface
                     'In the list of shortcuts remove all that are the type html
                     If (arrShortcutList IsNot Nothing) Then
                         ' The loop runs backwards so RemoveAt does not shift items not yet
-                        ' checked. ToLower makes the match case-insensitive, so "HTML" and "Html"
+                        ' checked. The comparison ignores case, so "HTML" and "Html"
                         ' are removed too.
                         For i = arrShortcutList.Count - 1 To 0 Step -1
-                            If arrShortcutList(i).QuickTypeName.ToLower = "html" Then
+                            If String.Equals(arrShortcutList(i).QuickTypeName, "html", StringComparison.OrdinalIgnoreCase) Then
                                 arrShortcutList.RemoveAt(i)
                             End If
                         Next
@@ -129,11 +129,12 @@ Partial Public Class clsCommunicationInterface
                 Return arrShortcutList
 
             Catch e As WebException
-                ' Only these two exact message texts count as an account issue, and the match is
-                ' on the text, not the status code. Every other WebException goes on to the retry
+                If e.Response IsNot Nothing Then e.Response.Close()
+                ' Only a TLS channel failure or a 401 reply counts as an account issue, and the match is
+                ' on the status, not the message text. Every other WebException goes on to the retry
                 ' path below. That includes HTTP errors such as 404 or 500, which GetResponse
                 ' throws rather than returns.
-                If e.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or e.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(e) Then
                     ' The flag is set before the event is raised, so a handler already sees the
                     ' account as failed. From here on every shortcut method returns its empty
                     ' result without sending a request.
@@ -160,6 +161,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921922, "Exit", 3)
                 Return arrShortcutList
             Finally
+                If WebResponseNQConnect IsNot Nothing Then WebResponseNQConnect.Close()
                 WebResponseNQConnect = Nothing
                 WebRequestNQConnect = Nothing
             End Try
@@ -182,7 +184,7 @@ Partial Public Class clsCommunicationInterface
 
         'declare web request and response objects
         Dim WebRequestNQConnect As HttpWebRequest
-        Dim WebResponseNQConnect As HttpWebResponse
+        Dim WebResponseNQConnect As HttpWebResponse = Nothing
 
         'declare and initialize other needed variables
         Dim bytWebRequestIteration As Byte = 0
@@ -233,7 +235,7 @@ Partial Public Class clsCommunicationInterface
                     'In the list of shortcuts remove all that are the type html
                     If (arrShortcutList IsNot Nothing) Then
                         For i = arrShortcutList.Count - 1 To 0 Step -1
-                            If arrShortcutList(i).quickTypeName.ToLower = "html" Then
+                            If String.Equals(arrShortcutList(i).quickTypeName, "html", StringComparison.OrdinalIgnoreCase) Then
                                 arrShortcutList.RemoveAt(i)
                             End If
                         Next
@@ -260,9 +262,10 @@ Partial Public Class clsCommunicationInterface
                 Return arrShortcutList
 
             Catch e As WebException
-                ' Same rule as in SearchAccountShortcuts: on these two messages the flag is set
-                ' and the empty list is returned without retrying.
-                If e.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or e.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If e.Response IsNot Nothing Then e.Response.Close()
+                ' Same rule as in SearchAccountShortcuts: on a TLS channel failure or a 401 the flag
+                ' is set and the empty list is returned without retrying.
+                If IsAccountIssue(e) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return arrShortcutList
@@ -286,6 +289,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921442, "Exit", 3)
                 Return arrShortcutList
             Finally
+                If WebResponseNQConnect IsNot Nothing Then WebResponseNQConnect.Close()
                 WebResponseNQConnect = Nothing
                 WebRequestNQConnect = Nothing
             End Try
@@ -307,7 +311,7 @@ Partial Public Class clsCommunicationInterface
 
         'declare web request and response objects
         Dim WebRequestNQConnect As HttpWebRequest
-        Dim WebResponseNQConnect As HttpWebResponse
+        Dim WebResponseNQConnect As HttpWebResponse = Nothing
 
         'declare and initialize other needed variables
         Dim bytWebRequestIteration As Byte = 0
@@ -369,9 +373,10 @@ Partial Public Class clsCommunicationInterface
                 Return shtShortcut
 
             Catch e As WebException
-                ' On these two messages the new, unfilled shortcut is returned and no retry is
-                ' made.
-                If e.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or e.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If e.Response IsNot Nothing Then e.Response.Close()
+                ' On a TLS channel failure or a 401 the new, unfilled shortcut is returned and no
+                ' retry is made.
+                If IsAccountIssue(e) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return shtShortcut
@@ -395,6 +400,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921451, "Exit", 3)
                 Return shtShortcut
             Finally
+                If WebResponseNQConnect IsNot Nothing Then WebResponseNQConnect.Close()
                 WebResponseNQConnect = Nothing
                 WebRequestNQConnect = Nothing
             End Try
@@ -429,7 +435,7 @@ Partial Public Class clsCommunicationInterface
 
         'declare web request and response objects
         Dim WebRequestNQConnect As HttpWebRequest
-        Dim WebResponseNQConnect As HttpWebResponse
+        Dim WebResponseNQConnect As HttpWebResponse = Nothing
 
         'declare and initialize other needed variables
         Dim strJSONData As String = ""
@@ -484,7 +490,7 @@ Partial Public Class clsCommunicationInterface
                     ' other Workflow types are sent as given.
                     Case 10
                         strQuickTypeName = "Workflow"
-                        v_strWrittenForm = WrapWithComments(v_strWrittenForm)
+                        If bytWebRequestIteration = 0 Then v_strWrittenForm = WrapWithComments(v_strWrittenForm)
                     Case 8, 9, 11, 12, 13, 15, 16, 17, 18, 19
                         strQuickTypeName = "Workflow"
                 End Select
@@ -514,8 +520,11 @@ Partial Public Class clsCommunicationInterface
                 ' is awaited.
                 Dim byteArray() As Byte = Encoding.UTF8.GetBytes(strJSONData)
                 Dim dataStream As Stream = WebRequestNQConnect.GetRequestStream()
-                dataStream.Write(byteArray, 0, byteArray.Length)
-                dataStream.Close()
+                Try
+                    dataStream.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    dataStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921453, "Executing POST for organization shortcut to nVoq", 3)
                 WebResponseNQConnect = DirectCast(WebRequestNQConnect.GetResponse, HttpWebResponse)
@@ -550,8 +559,9 @@ Partial Public Class clsCommunicationInterface
                 Return intNewID
 
             Catch e As WebException
-                ' On these two messages the method returns 0 at once, with no retry.
-                If e.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or e.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If e.Response IsNot Nothing Then e.Response.Close()
+                ' On a TLS channel failure or a 401 the method returns 0 at once, with no retry.
+                If IsAccountIssue(e) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return intNewID
@@ -575,6 +585,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921461, "Exit", 3)
                 Return intNewID
             Finally
+                If WebResponseNQConnect IsNot Nothing Then WebResponseNQConnect.Close()
                 WebResponseNQConnect = Nothing
                 WebRequestNQConnect = Nothing
             End Try
@@ -608,7 +619,7 @@ Partial Public Class clsCommunicationInterface
 
         'declare web request and response objects
         Dim WebRequestNQConnect As HttpWebRequest
-        Dim WebResponseNQConnect As HttpWebResponse
+        Dim WebResponseNQConnect As HttpWebResponse = Nothing
 
         'declare and initialize other needed variables
         Dim bytWebRequestIteration As Byte = 0
@@ -660,7 +671,7 @@ Partial Public Class clsCommunicationInterface
                     ' through WrapWithComments before upload.
                     Case 8, 9, 10, 11, 12, 13, 15, 16, 17, 18, 19
                         shtShortcut.quickTypeName = "Workflow"
-                        v_strWrittenForm = WrapWithComments(v_strWrittenForm)
+                        If bytWebRequestIteration = 0 Then v_strWrittenForm = WrapWithComments(v_strWrittenForm)
                 End Select
 
                 ' The ID in the body repeats the one in the URL. ownerName is set from
@@ -684,8 +695,11 @@ Partial Public Class clsCommunicationInterface
 
                 Dim byteArray() As Byte = Encoding.UTF8.GetBytes(strJSONData)
                 Dim dataStream As Stream = WebRequestNQConnect.GetRequestStream()
-                dataStream.Write(byteArray, 0, byteArray.Length)
-                dataStream.Close()
+                Try
+                    dataStream.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    dataStream.Close()
+                End Try
 
                 'get response from nVoq
                 m_clsMXLogging.UpdateActivityLog(921463, "Executing PUT Update User shortcut to nVoq", 3)
@@ -711,8 +725,9 @@ Partial Public Class clsCommunicationInterface
                 Return blnPutSuccessful
 
             Catch e As WebException
-                ' On these two messages the method returns False at once, with no retry.
-                If e.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or e.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If e.Response IsNot Nothing Then e.Response.Close()
+                ' On a TLS channel failure or a 401 the method returns False at once, with no retry.
+                If IsAccountIssue(e) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -736,6 +751,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921411, "Exit", 3)
                 Return blnPutSuccessful
             Finally
+                If WebResponseNQConnect IsNot Nothing Then WebResponseNQConnect.Close()
                 WebResponseNQConnect = Nothing
                 WebRequestNQConnect = Nothing
             End Try

@@ -27,7 +27,7 @@ Partial Public Class clsCommunicationInterface
         End If
 
         'make single Web request
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim objWebRequest As HttpWebRequest
 
         'variable for the number of web request attempts for failed web requests due to internet connection issues
@@ -100,10 +100,12 @@ Partial Public Class clsCommunicationInterface
                 ' requests.
                 Return blnReturnValue
             Catch ex As WebException
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
                 ' A TLS channel failure or a 401 is treated as an account problem rather than a
-                ' network one, since retrying would fail the same way. The match is on the
-                ' exception message text, so both strings must stay exactly as written.
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                ' network one, since retrying would fail the same way.
+                If IsAccountIssue(ex) Then
                     'key exception indicating account is disabled or some other account issue detected that is not likely related to internet connection issues in that retries would not succeed
 
                     m_blnAccountIssueDetected = True
@@ -137,8 +139,11 @@ Partial Public Class clsCommunicationInterface
                 ' at once.
                 Return blnReturnValue
             Finally
-                ' Clearing the references here does not close the response; only the explicit
-                ' Close calls in the Try block release it.
+                ' The response is closed here too, so it is released on the exception paths as
+                ' well.
+                If objWebResponse IsNot Nothing Then
+                    objWebResponse.Close()
+                End If
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -165,7 +170,7 @@ Partial Public Class clsCommunicationInterface
             Return New List(Of clsOrganizationShortcutVersion)
         End If
 
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim objWebRequest As HttpWebRequest
         Dim strResponseText As String = ""          'variable for return text from Web transaction call
         ' Stays Nothing on every failure path after the account check. Callers must test for
@@ -228,7 +233,10 @@ Partial Public Class clsCommunicationInterface
                 objWebResponse = Nothing
                 Return lstResponse
             Catch ex As WebException
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
+                If IsAccountIssue(ex) Then
                     'key exception indicating account is disabled or some other account issue detected that is not likely related to internet connection issues in that retries would not succeed
 
                     m_blnAccountIssueDetected = True
@@ -259,6 +267,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921486, "Exit", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
                 Return lstResponse
             Finally
+                If objWebResponse IsNot Nothing Then
+                    objWebResponse.Close()
+                End If
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -287,7 +298,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(922111, "Enter", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
 
         'make single Web request
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim objWebRequest As HttpWebRequest
 
         'variable for the number of web request attempts for failed web requests
@@ -423,6 +434,9 @@ Partial Public Class clsCommunicationInterface
                 objWebResponse.Close()  'end the response
                 Return aobjGetDictationResponse
             Catch ex As System.Net.WebException
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
                 'WebException error occurred so test to see if should retry web request
 
                 If bytNumOfWebRequestAttempts = m_bytInternetConnectionRetryAttempts Then
@@ -442,6 +456,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922110, "Exit", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
                 Return aobjGetDictationResponse
             Finally
+                If objWebResponse IsNot Nothing Then
+                    objWebResponse.Close()
+                End If
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -462,7 +479,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(922112, "Enter", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
 
         'make single Web request
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim objWebRequest As HttpWebRequest
 
         'variable for the number of web request attempts for failed web requests
@@ -540,6 +557,9 @@ Partial Public Class clsCommunicationInterface
                 objWebResponse.Close()  'end the response
                 Return byteReturnValue
             Catch ex As System.Net.WebException
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
                 'WebException error occurred so test to see if should retry web request
 
                 If bytNumOfWebRequestAttempts = m_bytInternetConnectionRetryAttempts Then
@@ -559,6 +579,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922121, "Exit", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
                 Return byteReturnValue
             Finally
+                If objWebResponse IsNot Nothing Then
+                    objWebResponse.Close()
+                End If
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -579,7 +602,7 @@ Partial Public Class clsCommunicationInterface
         m_clsMXLogging.UpdateActivityLog(922122, "Enter", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
 
         'make single Web request
-        Dim objWebResponse As HttpWebResponse
+        Dim objWebResponse As HttpWebResponse = Nothing
         Dim objWebRequest As HttpWebRequest
 
         'variable for the number of web request attempts for failed web requests
@@ -638,6 +661,9 @@ Partial Public Class clsCommunicationInterface
                 objWebResponse.Close()  'end the response
                 Return strReturnValue
             Catch ex As System.Net.WebException
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
                 'WebException error occurred so test to see if should retry web request
 
                 If bytNumOfWebRequestAttempts = m_bytInternetConnectionRetryAttempts Then
@@ -656,8 +682,11 @@ Partial Public Class clsCommunicationInterface
                 'exit
                 m_clsMXLogging.UpdateActivityLog(922130, "Error occurred while getting dictation substituted text from nVoq. " & ex.Message.ToString, LoggingLevel.Exceptions, ex, SimpleDCServiceComponent.ClientInteractive)
                 m_clsMXLogging.UpdateActivityLog(922131, "Exit", LoggingLevel.Low_Activity, SimpleDCServiceComponent.ClientInteractive)
-                Return CStr(False)
+                Return ""
             Finally
+                If objWebResponse IsNot Nothing Then
+                    objWebResponse.Close()
+                End If
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try

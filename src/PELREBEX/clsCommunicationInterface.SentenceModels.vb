@@ -64,8 +64,11 @@ Partial Public Class clsCommunicationInterface
 				' encoder becomes "?".
 				Dim arrRequestData() As Byte = Encoding.ASCII.GetBytes(m_clsUtility.ToXwwwFromUrlEncoded(objKeyValue))
 				Dim objRequestStream As Stream = objHTTPRequest.GetRequestStream()
-				objRequestStream.Write(arrRequestData, 0, arrRequestData.Length)
-				objRequestStream.Close()
+				Try
+					objRequestStream.Write(arrRequestData, 0, arrRequestData.Length)
+				Finally
+					objRequestStream.Close()
+				End Try
 
 				m_clsMXLogging.UpdateActivityLog(922133, "Executing POST for dictation corrected text to nVoq", 3, 4)
 				objHTTPResponse = CType(objHTTPRequest.GetResponse(), HttpWebResponse)
@@ -85,6 +88,7 @@ Partial Public Class clsCommunicationInterface
 				objHTTPResponse.Close()
 				Return True
 			Catch ex As WebException
+				If ex.Response IsNot Nothing Then ex.Response.Close()
 				If bytCount = m_bytInternetConnectionRetryAttempts Then
 					m_clsMXLogging.UpdateActivityLog(922139, "Network connection issues. All retries failed. " & ex.Message.ToString(), 1, ex, 4)
 					m_clsMXLogging.UpdateActivityLog(922140, "Exit", 3, 4)
@@ -100,8 +104,9 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(922143, "Exit", 3, 4)
 				Return False
 			Finally
-				' This block runs after every Return too. It only drops the references, and a
-				' response that is still open on an exception path is not closed here.
+				' This block runs after every Return too. It closes a response that is still open
+				' on an exception path and drops the references.
+				If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
 				objHTTPResponse = Nothing
 				objHTTPRequest = Nothing
 				objKeyValue = Nothing
@@ -175,10 +180,11 @@ Partial Public Class clsCommunicationInterface
 				objHTTPResponse = Nothing
 				Return objDocuments
 			Catch ex As System.Net.WebException
-				' An account problem is recognised only by matching the exception message text. A
-				' TLS channel failure or a 401 sets the flag, raises UnauthorizedException and
-				' returns at once without retrying.
-				If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+				If ex.Response IsNot Nothing Then ex.Response.Close()
+				' An account problem is recognised by the exception's status and the reply's status
+				' code. A TLS channel failure or a 401 sets the flag, raises UnauthorizedException
+				' and returns at once without retrying.
+				If IsAccountIssue(ex) Then
 					m_blnAccountIssueDetected = True
 					RaiseEvent UnauthorizedException()
 					Return New List(Of clsSentenceModels)
@@ -197,6 +203,7 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(922313, "Exit", 3, 4)
 				Return New List(Of clsSentenceModels)
 			Finally
+				If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
 				objHTTPResponse = Nothing
 				objHTTPRequest = Nothing
 			End Try
@@ -252,7 +259,8 @@ Partial Public Class clsCommunicationInterface
 				objHTTPResponse.Close()
 				Return strResponse
 			Catch ex As System.Net.WebException
-				If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+				If ex.Response IsNot Nothing Then ex.Response.Close()
+				If IsAccountIssue(ex) Then
 					m_blnAccountIssueDetected = True
 					RaiseEvent UnauthorizedException()
 					Return ""
@@ -271,6 +279,7 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(922323, "Exit", 3, 4)
 				Return ""
 			Finally
+				If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
 				objHTTPResponse = Nothing
 				objHTTPRequest = Nothing
 			End Try
@@ -314,8 +323,11 @@ Partial Public Class clsCommunicationInterface
 				Dim strSentenceModelAddDelete As String = JsonConvert.SerializeObject(objSentenceModelAddDelete, objJsonSerializeSettings)
 				Dim arrRequestData() As Byte = System.Text.Encoding.UTF8.GetBytes(strSentenceModelAddDelete)
 				Dim objRequestStream As Stream = objHTTPRequest.GetRequestStream()
-				objRequestStream.Write(arrRequestData, 0, arrRequestData.Length)
-				objRequestStream.Close()
+				Try
+					objRequestStream.Write(arrRequestData, 0, arrRequestData.Length)
+				Finally
+					objRequestStream.Close()
+				End Try
 
 				m_clsMXLogging.UpdateActivityLog(922325, "Executing POST for deleting sentence model from nVoq", 3, 4)
 				objHTTPResponse = CType(objHTTPRequest.GetResponse, HttpWebResponse)
@@ -334,7 +346,8 @@ Partial Public Class clsCommunicationInterface
 				objHTTPResponse = Nothing
 				Return True
 			Catch ex As WebException
-				If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+				If ex.Response IsNot Nothing Then ex.Response.Close()
+				If IsAccountIssue(ex) Then
 					m_blnAccountIssueDetected = True
 					RaiseEvent UnauthorizedException()
 					Return False
@@ -353,6 +366,7 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(922333, "Exit", 3, 4)
 				Return False
 			Finally
+				If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
 				objHTTPResponse = Nothing
 				objHTTPRequest = Nothing
 			End Try
@@ -386,11 +400,14 @@ Partial Public Class clsCommunicationInterface
 				' and the Location header are used.
 				objHTTPRequest.Accept = "text/html, image/gif, image/jpeg, *; q=.2, */*; q=.2"
 
-				' The body is encoded as ASCII, so any character outside ASCII is sent as "?".
-				Dim arrRequestData() As Byte = Encoding.ASCII.GetBytes(v_strDocumentText)
+				' The body is encoded as UTF-8, matching how document text is read back.
+				Dim arrRequestData() As Byte = Encoding.UTF8.GetBytes(v_strDocumentText)
 				Dim objRequestStream As Stream = objHTTPRequest.GetRequestStream()
-				objRequestStream.Write(arrRequestData, 0, arrRequestData.Length)
-				objRequestStream.Close()
+				Try
+					objRequestStream.Write(arrRequestData, 0, arrRequestData.Length)
+				Finally
+					objRequestStream.Close()
+				End Try
 
 				m_clsMXLogging.UpdateActivityLog(922335, "Executing POST for uploading sentence model document to nVoq", 3, 4)
 				objHTTPResponse = CType(objHTTPRequest.GetResponse(), HttpWebResponse)
@@ -411,7 +428,8 @@ Partial Public Class clsCommunicationInterface
 				objHTTPResponse.Close()
 				Return strSentenceModelDocumentURL
 			Catch ex As WebException
-				If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+				If ex.Response IsNot Nothing Then ex.Response.Close()
+				If IsAccountIssue(ex) Then
 					m_blnAccountIssueDetected = True
 					RaiseEvent UnauthorizedException()
 					Return ""
@@ -430,6 +448,7 @@ Partial Public Class clsCommunicationInterface
 				m_clsMXLogging.UpdateActivityLog(922344, "Exit", 3, 4)
 				Return ""
 			Finally
+				If objHTTPResponse IsNot Nothing Then objHTTPResponse.Close()
 				objHTTPResponse = Nothing
 				objHTTPRequest = Nothing
 			End Try

@@ -728,10 +728,12 @@ Partial Public Class clsCommunicationInterface
                 Dim dataStream As Stream = httpSentenceModelsRequest.GetRequestStream()
 
                 'Use the Stream object to write out the data
-                dataStream.Write(byteArray, 0, byteArray.Length)
-
-                'Close the stream
-                dataStream.Close()
+                Try
+                    dataStream.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    'Close the stream
+                    dataStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(922346, "Executing POST for adding sentence model to nVoq", 3, 4)
                 ' The request body must be fully written and its stream closed before this call.
@@ -761,10 +763,11 @@ Partial Public Class clsCommunicationInterface
                 Dim strErrorResponse As String
 
 
-                ' The error is recognised by matching the exception message text. Both cases are
-                ' treated as account problems: the flag is set, the event is raised, and no retry
-                ' is made.
-                If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                ' The error is recognised by the exception's status and the reply's status code.
+                ' Both cases are treated as account problems: the flag is set, the event is raised,
+                ' and no retry is made.
+                If IsAccountIssue(ex) Then
+                    If ex.Response IsNot Nothing Then ex.Response.Close()
                     m_blnAccountIssueDetected = True
 
                     RaiseEvent UnauthorizedException()
@@ -778,6 +781,8 @@ Partial Public Class clsCommunicationInterface
                 If httpSentenceModelsResponse IsNot Nothing Then
                     strtReader = New StreamReader(httpSentenceModelsResponse.GetResponseStream(), System.Text.Encoding.UTF8)
                     strErrorResponse = strtReader.ReadToEnd()
+                    strtReader.Close()
+                    httpSentenceModelsResponse.Close()
 
                     ' The server reports an oversized document only in the body text. This case
                     ' returns at once, because retrying the same payload cannot succeed.
@@ -805,8 +810,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922354, "Exit", 3, 4)
                 Return False
             Finally
-                ' Finally also runs on each Return inside the Try, so these references are cleared
-                ' on every exit path.
+                ' Finally also runs on each Return inside the Try, so a response still open is
+                ' closed and these references are cleared on every exit path.
+                If httpSentenceModelsResponse IsNot Nothing Then httpSentenceModelsResponse.Close()
                 httpSentenceModelsResponse = Nothing
                 httpSentenceModelsRequest = Nothing
             End Try

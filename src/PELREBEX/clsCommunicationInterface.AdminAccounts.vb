@@ -62,8 +62,11 @@ Partial Public Class clsCommunicationInterface
             ' The method and headers must all be set before the request stream is opened, because
             ' HttpWebRequest refuses header changes after that.
             Dim stream As Stream = clsAuthenticationWebRequest.GetRequestStream()
-            stream.Write(data, 0, data.Length)
-            stream.Close()
+            Try
+               stream.Write(data, 0, data.Length)
+            Finally
+               stream.Close()
+            End Try
 
             m_clsMXLogging.UpdateActivityLog(920363, "Executing PUT for password change to nVoq", 3, 4)
             ' GetResponse throws WebException for any non-success status, so the check below only
@@ -91,6 +94,7 @@ Partial Public Class clsCommunicationInterface
          Catch objException As WebException
             'Unauthorized
             If objException.Message.Contains("(401)") = True Then
+               If objException.Response IsNot Nothing Then objException.Response.Close()
                udtPasswordChangeStatus.blnPasswordChangeSuccessful = False
                udtPasswordChangeStatus.exException = objException
                RaiseEvent ChangePasswordCompleted(udtPasswordChangeStatus)
@@ -109,6 +113,7 @@ Partial Public Class clsCommunicationInterface
                   'All done with the reader
                   clsWebResponseStreamReader.Close()
                   clsWebResponseStreamReader = Nothing
+                  If objException.Response IsNot Nothing Then objException.Response.Close()
 
                   'Check to see if it's the password used previously error
                   If strPasswordResponse.Contains("password used previously") = True Then
@@ -127,6 +132,7 @@ Partial Public Class clsCommunicationInterface
                   m_clsMXLogging.UpdateActivityLog(920121, "Exit", 3, 4)
                   Exit Sub
                Catch objException2 As Exception
+                  If objException.Response IsNot Nothing Then objException.Response.Close()
                   m_clsMXLogging.UpdateActivityLog(920013, "Password change error " & objException2.Message.ToString, 1, objException2, 4) 'log the exception
                   ' The reason the body could not be read is reported here, not the (400) itself.
                   udtPasswordChangeStatus.exException = objException2 'needs to be actual exception not objException
@@ -137,6 +143,7 @@ Partial Public Class clsCommunicationInterface
                End Try
             ElseIf bytRetryAttemptCount = m_bytInternetConnectionRetryAttempts Then
                'We are out of retry attempts
+               If objException.Response IsNot Nothing Then objException.Response.Close()
                udtPasswordChangeStatus.blnConnectionToHostFailed = True
                udtPasswordChangeStatus.exException = objException
                udtPasswordChangeStatus.blnPasswordChangeSuccessful = False 'define our flag for password changed to false. If we are unable to contact the server we know the password was NOT changed
@@ -146,6 +153,7 @@ Partial Public Class clsCommunicationInterface
                Exit Sub
             Else
                'Network connection. Wait X seconds and then try again
+               If objException.Response IsNot Nothing Then objException.Response.Close()
                bytRetryAttemptCount += 1
                ' This blocks the calling thread. The worst case is (attempts + 1) request timeouts
                ' plus one wait per retry. For example, 3 attempts, a 30 s timeout and a 2000 ms
@@ -210,8 +218,11 @@ Partial Public Class clsCommunicationInterface
             ' ASCII characters.
             Dim data = System.Text.Encoding.ASCII.GetBytes(m_clsUtility.ToXwwwFromUrlEncoded(dicParameters))
             Dim stream As Stream = clsResetUsernameRequest.GetRequestStream()
-            stream.Write(data, 0, data.Length)
-            stream.Close()
+            Try
+               stream.Write(data, 0, data.Length)
+            Finally
+               stream.Close()
+            End Try
 
 
             m_clsMXLogging.UpdateActivityLog(922210, "Executing POST for for username/password reset", 3, 4)
@@ -229,6 +240,7 @@ Partial Public Class clsCommunicationInterface
             clsHttpWebRespose = Nothing
             Return blnResetSuccessful
          Catch objException As WebException
+            If objException.Response IsNot Nothing Then objException.Response.Close()
             ' (401) and (403) return False immediately without retrying. Any other WebException is
             ' treated as a network problem.
             If objException.Message.Contains("(401)") = True Then
@@ -313,10 +325,11 @@ Partial Public Class clsCommunicationInterface
 
          clsHttpWebRequest = Nothing
       Catch ex As WebException
+         If ex.Response IsNot Nothing Then ex.Response.Close()
          ' A TLS channel failure is handled like a (401): the flag is set for good and
-         ' UnauthorizedException is raised instead of throwing. Both messages are matched as whole
-         ' strings, so any other wording falls through to the rethrow.
-         If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then 'Unauthorized.
+         ' UnauthorizedException is raised instead of throwing. Both are told by the exception's
+         ' status and the reply's status code; any other error falls through to the rethrow.
+         If IsAccountIssue(ex) Then 'Unauthorized.
             m_blnAccountIssueDetected = True
             RaiseEvent UnauthorizedException()
             Return Nothing
@@ -388,7 +401,8 @@ Partial Public Class clsCommunicationInterface
 
          clsHttpWebRequest = Nothing
       Catch ex As WebException
-         If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then 'Unauthorized.
+         If ex.Response IsNot Nothing Then ex.Response.Close()
+         If IsAccountIssue(ex) Then 'Unauthorized.
             m_blnAccountIssueDetected = True
             RaiseEvent UnauthorizedException()
             Return False
@@ -486,7 +500,8 @@ Partial Public Class clsCommunicationInterface
          m_clsMXLogging.UpdateActivityLog(921681, "Exit", 3, 4)
 
       Catch ex As WebException
-         If ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then 'Unauthorized.
+         If ex.Response IsNot Nothing Then ex.Response.Close()
+         If IsAccountIssue(ex) Then 'Unauthorized.
             m_blnAccountIssueDetected = True
             RaiseEvent UnauthorizedException()
             Return New List(Of clsAccountInformation)
@@ -560,15 +575,18 @@ Partial Public Class clsCommunicationInterface
 
          clsHttpWebRequest = Nothing
       Catch ex As WebException
+         If ex.Response IsNot Nothing Then ex.Response.Close()
          ' A (400) is logged and not rethrown. The method falls through and returns
-         ' m_dicAdminSettings as the previous call left it.
+         ' m_dicAdminSettings, reset to an empty dictionary.
          If ex.Message.Contains("(400)") Then
             'This happens when the admin hasn't created an account for dictation (created by one of the mobile devices.)
             'At this point, the admin account "settings" aren't available
             clsHttpWebRespose = CType(ex.Response, HttpWebResponse)
             m_clsMXLogging.UpdateActivityLog(921192, "Account properties not accessible  - (400) " & clsHttpWebRespose.StatusDescription, 3, 4)
+            m_dicAdminSettings = New SortedDictionary(Of String, String)
+            m_dicAdminSettingsOriginal = New SortedDictionary(Of String, String)
 
-         ElseIf ex.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or ex.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then 'Unauthorized.
+         ElseIf IsAccountIssue(ex) Then 'Unauthorized.
             m_blnAccountIssueDetected = True
             RaiseEvent UnauthorizedException()
             Return New SortedDictionary(Of String, String)

@@ -76,8 +76,8 @@ Public Class AdminTests
         Assert.Equal(strNote, clsClient.GetAdminAccountProperties(Member)("adminMulti"))
         Assert.Equal("5 &lt; 6 &amp; R&D", clsClient.GetAdminSetting("adminText", ""))
         Assert.Equal(strNote, clsClient.GetAdminSetting("adminMulti", ""))
-        ' An unknown account: the service answers 400; reading keeps what was read before, saving fails.
-        Assert.Equal(strNote, clsClient.GetAdminAccountProperties("nosuchuser")("adminMulti"))
+        ' An unknown account: the service answers 400; reading gives no settings (not the last account's), saving fails.
+        Assert.Empty(clsClient.GetAdminAccountProperties("nosuchuser"))
         Assert.False(clsClient.SaveAdminMultipleAccountProperties("nosuchuser", New Dictionary(Of String, String) From {{"a", "b"}}))
         ' A read-only admin may read but not change.
         Dim clsReadOnly = SignIn("readonlyadmin", "ReadOnly#2024")

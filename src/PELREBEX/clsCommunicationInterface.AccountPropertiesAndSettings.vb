@@ -30,6 +30,7 @@ Partial Public Class clsCommunicationInterface
 
         Dim byteRetries As Byte = 0
         Dim dicData As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim dicSent As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim objWebResponse As HttpWebResponse = Nothing
         Dim objWebRequest As HttpWebRequest = Nothing
 
@@ -73,13 +74,11 @@ Partial Public Class clsCommunicationInterface
                     If Not m_dicAdminSettingsOriginal.ContainsKey(objItem.Key) Or ((m_dicAdminSettingsOriginal.ContainsKey(objItem.Key) AndAlso Not m_dicAdminSettingsOriginal(objItem.Key) = objItem.Value) Or m_dicSettingsUpdated.ContainsKey(objItem.Key)) Then
                         ' Keys and values are XML-escaped before JSON serialization, so the server
                         ' receives the escaped text. For example, a&b is sent as a&amp;b.
-                        dicData.Add(SecurityElement.Escape(objItem.Key), SecurityElement.Escape(objItem.Value))
-                        ' The original value is recorded as soon as a key is queued, before the
-                        ' POST runs. On a retry the filter therefore finds nothing new, and the
-                        ' request resends the dicData built on the first pass. That is why dicData
-                        ' is declared outside the loop.
-                        UpdateAdminSettingOriginalDictionary(objItem.Key, objItem.Value)
-                        If m_dicSettingsUpdated.ContainsKey(objItem.Key) Then m_dicSettingsUpdated.Remove(objItem.Key)
+                        dicData(SecurityElement.Escape(objItem.Key)) = SecurityElement.Escape(objItem.Value)
+                        ' The original value is recorded only after the server reports success,
+                        ' so a failed save keeps the key pending. On a retry the filter finds the
+                        ' same keys again and overwrites their entries in dicData.
+                        dicSent(objItem.Key) = objItem.Value
                     End If
                 Next
 
@@ -94,8 +93,11 @@ Partial Public Class clsCommunicationInterface
 
                 Dim byteArray As Byte() = Encoding.UTF8.GetBytes(jsonData)
                 Dim stream As Stream = objWebRequest.GetRequestStream()
-                stream.Write(byteArray, 0, byteArray.Length)
-                stream.Close()
+                Try
+                    stream.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    stream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921069, "Executing POST for saving settings to nVoq", 3, 4)
                 objWebResponse = objWebRequest.GetResponse()
@@ -119,6 +121,10 @@ Partial Public Class clsCommunicationInterface
                     ' "Success". Otherwise the server's text is passed to SaveSettingsCompleted as
                     ' an error.
                     If stringResult.Contains("Success") Then
+                        For Each objSent In dicSent
+                            UpdateAdminSettingOriginalDictionary(objSent.Key, objSent.Value)
+                            If m_dicSettingsUpdated.ContainsKey(objSent.Key) Then m_dicSettingsUpdated.Remove(objSent.Key)
+                        Next
                         m_clsMXLogging.UpdateActivityLog(921071, "Settings saved.", 3, 4)
                         RaiseEvent SaveSettingsCompleted(True, False, Nothing, stringResult)
                         m_clsMXLogging.UpdateActivityLog(921072, "Exit", 3, 4)
@@ -132,11 +138,13 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebResponse.Close()
                     objWebResponse = Nothing
+                    byteRetries = byteRetries + 1
                 End If
             Catch objWebException As WebException
+                If objWebException.Response IsNot Nothing Then objWebException.Response.Close()
                 'Capture web exceptions caused by the 401 Unauthorized error and other authentication
                 'issues. These issues exist outside the ordinary retry attempts for connectivity issues and should not be retried.
-                If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(objWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -169,6 +177,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921079, "Exit", 3, 4)
                 Return False
             Finally
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -223,8 +232,11 @@ Partial Public Class clsCommunicationInterface
 
                 Dim byteArray As Byte() = Encoding.UTF8.GetBytes(jsonData)
                 Dim stream As Stream = objWebRequest.GetRequestStream()
-                stream.Write(byteArray, 0, byteArray.Length)
-                stream.Close()
+                Try
+                    stream.Write(byteArray, 0, byteArray.Length)
+                Finally
+                    stream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921059, "Executing POST for saving settings to nVoq", 3, 4)
                 objWebResponse = objWebRequest.GetResponse()
@@ -257,11 +269,13 @@ Partial Public Class clsCommunicationInterface
                 Else
                     objWebResponse.Close()
                     objWebResponse = Nothing
+                    byteRetries = byteRetries + 1
                 End If
             Catch objWebException As WebException
+                If objWebException.Response IsNot Nothing Then objWebException.Response.Close()
                 'Capture web exceptions caused by the 401 Unauthorized error and other authentication
                 'issues. These issues exist outside the ordinary retry attempts for connectivity issues and should not be retried.
-                If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(objWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -289,6 +303,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(920809, "Exit", 3, 4)
                 Return False
             Finally
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -453,9 +468,10 @@ Partial Public Class clsCommunicationInterface
                 End If
 
             Catch objWebException As WebException
+                If objWebException.Response IsNot Nothing Then objWebException.Response.Close()
                 'Capture web exceptions caused by the 401 Unauthorized error and other authentication
                 'issues. These issues exist outside the ordinary retry attempts for connectivity issues and should not be retried.
-                If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(objWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -481,6 +497,9 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922175, "Exit", 3, 4)
                 Return False
             Finally
+                If objStreamReader IsNot Nothing Then objStreamReader.Close()
+                objStreamReader = Nothing
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try

@@ -45,15 +45,15 @@ Partial Public Class clsCommunicationInterface
     Private Function SaveSettingsThreaded() As Boolean
 
         Dim objHttpWebRequest As HttpWebRequest
-        Dim httpResponse As HttpWebResponse
+        Dim httpResponse As HttpWebResponse = Nothing
         Dim byteFormedSettings() As Byte
         Dim requestDataStream As Stream
         Dim sjsnSetting As KeyValuePair(Of String, String)
         Dim bytRetryCount As Byte
         Dim jsonSettings As String
         ' This is declared outside the retry loop, so entries collected on the first attempt stay
-        ' for later attempts. Later passes add nothing, because the originals are already updated
-        ' by then. Each retry therefore posts the same body.
+        ' for later attempts. Later passes set the same entries again, because the originals are
+        ' only updated after a successful save. Each retry therefore posts the same settings.
         Dim dicSettings As New Dictionary(Of String, String)
         Dim dicConvertedSettings As Dictionary(Of String, String)
 
@@ -104,23 +104,15 @@ Partial Public Class clsCommunicationInterface
                     ' A setting is sent when it has no original value, when its value differs from
                     ' the original, or when UpdateSetting flagged it, even if the value is
                     ' unchanged. For example, with original {A=1} and current {A=2, B=x}, both A
-                    ' and B are sent. Once a setting is picked, its original is overwritten and
-                    ' its flag removed before the POST is made. A failed POST does not restore
-                    ' either, so a later save will not resend that value unless it changes again.
+                    ' and B are sent. A sent setting has its original overwritten and its flag
+                    ' removed only after the server answers "Success", so a failed save sends it
+                    ' again next time.
                     If m_dicSettingsOriginal.ContainsKey(sjsnSetting.Key) = False Or _
                         m_dicSettingsOriginal.ContainsKey(sjsnSetting.Key) = True AndAlso m_dicSettingsOriginal(sjsnSetting.Key) <> sjsnSetting.Value Or _
                         m_dicSettingsUpdated.ContainsKey(sjsnSetting.Key) Then
 
                         'add settings that need to be saved to dics
-                        dicSettings.Add(System.Security.SecurityElement.Escape(sjsnSetting.Key), System.Security.SecurityElement.Escape(sjsnSetting.Value))
-
-                        'update dictionary holding original setting values
-                        UpdateSettingOriginalDictionary(sjsnSetting.Key, sjsnSetting.Value)
-
-                        'remove the setting from the dictionary holding the updated setting values.  Updated setting values are only settings that have changed this session
-                        If m_dicSettingsUpdated.ContainsKey(sjsnSetting.Key) = True Then
-                            m_dicSettingsUpdated.Remove(sjsnSetting.Key)
-                        End If
+                        dicSettings(sjsnSetting.Key) = sjsnSetting.Value
                     End If
 
                 Next
@@ -132,14 +124,19 @@ Partial Public Class clsCommunicationInterface
                     Return True
                 End If
 
-                jsonSettings = JsonConvert.SerializeObject(dicSettings)
+                ' Keys and values are XML-escaped in the posted body only, so a&b is sent as
+                ' a&amp;b while dicSettings keeps the plain text for the originals.
+                jsonSettings = JsonConvert.SerializeObject(dicSettings.ToDictionary(Function(k) System.Security.SecurityElement.Escape(k.Key), Function(v) System.Security.SecurityElement.Escape(v.Value)))
 
                 'Serialize to the json string that we will transport
                 byteFormedSettings = Encoding.UTF8.GetBytes(jsonSettings)
 
                 requestDataStream = objHttpWebRequest.GetRequestStream()
-                requestDataStream.Write(byteFormedSettings, 0, byteFormedSettings.Length)
-                requestDataStream.Close()
+                Try
+                    requestDataStream.Write(byteFormedSettings, 0, byteFormedSettings.Length)
+                Finally
+                    requestDataStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(922153, "Executing POST for saving settings to nVoq", MXLOGGING.enumLogLevel.DiagnosticInfo)
                 httpResponse = objHttpWebRequest.GetResponse
@@ -160,6 +157,15 @@ Partial Public Class clsCommunicationInterface
                     ' Only an exact, case-sensitive body of "Success" counts as saved. The delete
                     ' methods accept any body containing "success" in any case.
                     If responseText = "Success" Then
+                        For Each sjsnSetting In dicSettings
+                            'update dictionary holding original setting values
+                            UpdateSettingOriginalDictionary(sjsnSetting.Key, sjsnSetting.Value)
+
+                            'remove the setting from the dictionary holding the updated setting values.  Updated setting values are only settings that have changed this session
+                            If m_dicSettingsUpdated.ContainsKey(sjsnSetting.Key) = True Then
+                                m_dicSettingsUpdated.Remove(sjsnSetting.Key)
+                            End If
+                        Next
                         m_clsMXLogging.UpdateActivityLog(922155, "Settings saved.", MXLOGGING.enumLogLevel.DiagnosticInfo) ''Settings Saved.
                         RaiseEvent SaveSettingsCompleted(True, False, Nothing, responseText)
                         m_clsMXLogging.UpdateActivityLog(922156, "Exit", MXLOGGING.enumLogLevel.DiagnosticInfo) 'Exit
@@ -183,11 +189,15 @@ Partial Public Class clsCommunicationInterface
 
             Catch objWebEx As WebException
 
+                If objWebEx.Response IsNot Nothing Then
+                    objWebEx.Response.Close()
+                End If
+
                 ' Either of these failures sets m_blnAccountIssueDetected and returns without
                 ' retrying. After that, every request method in this file returns at once without
                 ' contacting the server. Nothing in this file clears the flag. The match is on the
-                ' exception message text, not on the status code.
-                If objWebEx.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebEx.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'authentication error, repeating the request will not help
+                ' exception's status and the reply's status code.
+                If IsAccountIssue(objWebEx) Then 'authentication error, repeating the request will not help
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -219,6 +229,7 @@ Partial Public Class clsCommunicationInterface
 
                 ' This runs on every exit from the Try, including the early returns, and before
                 ' each retry.
+                If httpResponse IsNot Nothing Then httpResponse.Close()
                 httpResponse = Nothing
                 objHttpWebRequest = Nothing
 
@@ -235,9 +246,9 @@ Partial Public Class clsCommunicationInterface
 #Region "Public methods"
 
     ''' <summary>
-    ''' This deletes one user setting on the server and removes it from m_dicSettings. It returns
-    ''' True only if the OK response body contains "success". Handled 400/401/404 errors return
-    ''' False, and other web errors are rethrown.
+    ''' This deletes one user setting on the server and, on success, removes it from m_dicSettings.
+    ''' It returns True only if the OK response body contains "success". Handled 400/401/404
+    ''' errors return False, and other web errors are rethrown.
     ''' </summary>
     Public Function DeleteSetting(ByVal v_strSettingName As String) As Boolean
 
@@ -290,12 +301,17 @@ Partial Public Class clsCommunicationInterface
             objHttpWebRequest = Nothing
 
             'Update the dicSettings dictionary
-            m_dicSettings.Remove(v_strSettingName)
+            If blnResult Then
+                m_dicSettings.Remove(v_strSettingName)
+            End If
 
             Return blnResult
 
         Catch objWebException As WebException
-            If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'authentication error, repeating the request will not help
+            If objWebException.Response IsNot Nothing Then
+                objWebException.Response.Close()
+            End If
+            If IsAccountIssue(objWebException) Then 'authentication error, repeating the request will not help
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 Return False
@@ -527,7 +543,10 @@ Partial Public Class clsCommunicationInterface
             Return blnResult
 
         Catch objWebException As WebException
-            If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'authentication error, repeating the request will not help
+            If objWebException.Response IsNot Nothing Then
+                objWebException.Response.Close()
+            End If
+            If IsAccountIssue(objWebException) Then 'authentication error, repeating the request will not help
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 Return False
@@ -598,16 +617,16 @@ Partial Public Class clsCommunicationInterface
                 Dim objStreamReader As New StreamReader(httpResponse.GetResponseStream, System.Text.Encoding.UTF8)
                 strResponseText = objStreamReader.ReadToEnd()
 
-                ' Clearing empties the old instances before they are replaced. Any dictionary a
-                ' caller received from an earlier call becomes empty at this point.
-                m_dicOrganizationProperties.Clear()
-                m_dicOrganizationPropertiesOriginal.Clear()
+                ' The old instances are replaced, not emptied. Any dictionary a caller received
+                ' from an earlier call keeps its contents.
 
                 ' Two separate deserializations give two independent instances, so later edits to
                 ' one do not show in the other. The body must be a JSON object of string values. A
                 ' JSON null body leaves both fields Nothing.
-                m_dicOrganizationProperties = JsonConvert.DeserializeObject(Of ConcurrentDictionary(Of String, String))(strResponseText)
-                m_dicOrganizationPropertiesOriginal = JsonConvert.DeserializeObject(Of ConcurrentDictionary(Of String, String))(strResponseText)
+                Dim dicNewProperties As ConcurrentDictionary(Of String, String) = JsonConvert.DeserializeObject(Of ConcurrentDictionary(Of String, String))(strResponseText)
+                Dim dicNewPropertiesOriginal As ConcurrentDictionary(Of String, String) = JsonConvert.DeserializeObject(Of ConcurrentDictionary(Of String, String))(strResponseText)
+                m_dicOrganizationProperties = dicNewProperties
+                m_dicOrganizationPropertiesOriginal = dicNewPropertiesOriginal
 
                 objStreamReader.Close()
                 objStreamReader = Nothing
@@ -620,7 +639,10 @@ Partial Public Class clsCommunicationInterface
 
         Catch objWebException As WebException
 
-            If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'authentication error, repeating the request will not help
+            If objWebException.Response IsNot Nothing Then
+                objWebException.Response.Close()
+            End If
+            If IsAccountIssue(objWebException) Then 'authentication error, repeating the request will not help
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 Return New ConcurrentDictionary(Of String, String)
@@ -706,7 +728,10 @@ Partial Public Class clsCommunicationInterface
 
         Catch objWebException As WebException
 
-            If objWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then 'authentication error, repeating the request will not help
+            If objWebException.Response IsNot Nothing Then
+                objWebException.Response.Close()
+            End If
+            If IsAccountIssue(objWebException) Then 'authentication error, repeating the request will not help
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 Return Nothing

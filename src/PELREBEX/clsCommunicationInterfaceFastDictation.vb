@@ -30,11 +30,11 @@ Partial Public Class clsCommunicationInterface
         For intIndexS = 0 To m_lstTranscribedTextSegments.Count - 1
             v_strTranscribedText = m_lstTranscribedTextSegments(intIndexS)
             If blnWordExpectedNext Then
-                If v_strTranscribedText.Trim.ToLower.StartsWith("know") Then
-                    ' Replace with start 1 and count 1 changes only the first match of each
-                    ' casing. For example, "know thanks" becomes "no thanks".
-                    v_strTranscribedText = Replace(v_strTranscribedText, "know", "no", 1, 1)
-                    v_strTranscribedText = Replace(v_strTranscribedText, "Know", "No", 1, 1)
+                Dim strLeading As String = v_strTranscribedText.TrimStart()
+                If strLeading.ToLower.StartsWith("know") AndAlso (strLeading.Length = 4 OrElse Not Char.IsLetterOrDigit(strLeading(4))) Then
+                    ' Only the leading whole word is changed, keeping its initial casing. For
+                    ' example, "know thanks" becomes "no thanks".
+                    v_strTranscribedText = v_strTranscribedText.Substring(0, v_strTranscribedText.Length - strLeading.Length) & If(Char.IsUpper(strLeading(0)), "No", "no") & strLeading.Substring(4)
                 End If
                 ' Cleared after one segment, whether or not the word matched.
                 blnWordExpectedNext = False
@@ -73,7 +73,7 @@ Partial Public Class clsCommunicationInterface
             If m_blnPerformLocalFormatting And Not blnFoundEmbeddedCommand AndAlso Not TranscribeEventArgs.strDroppedText.StartsWith(" {{") Then
                 args = ApplySubstitutions(TranscribeEventArgs.strDroppedText, v_blnFinalText, False, False)
                 strSubstitutedText = args.strText
-            ElseIf m_blnPerformLocalFormatting And blnFoundEmbeddedCommand Or TranscribeEventArgs.strDroppedText.StartsWith(" {{") Then
+            ElseIf m_blnPerformLocalFormatting And (blnFoundEmbeddedCommand Or TranscribeEventArgs.strDroppedText.StartsWith(" {{")) Then
                 Dim blnStrLastDroppedTextContextReset As Boolean = False
                 If m_strLastDroppedTextContext = "" Then
                     blnStrLastDroppedTextContextReset = True
@@ -91,7 +91,7 @@ Partial Public Class clsCommunicationInterface
                         args.shtCharactersToBackSpace += 3
                     End If
                 End If
-                If m_strLastDroppedTextContext.ToLower.EndsWith("all caps") And strSubstitutedText.Trim.ToLower.StartsWith("on") Then
+                If m_strLastDroppedTextContext.ToLower.EndsWith("all caps") And strSubstitutedText.Trim.ToLower.StartsWith("on") AndAlso (strSubstitutedText.Trim.Length = 2 OrElse Not Char.IsLetterOrDigit(strSubstitutedText.Trim.Chars(2))) Then
                     strSubstitutedText = Replace(strSubstitutedText, "on", "all caps on", 1, 1, CompareMethod.Text)
                     If m_strLastDroppedTextContext.ToLower.EndsWith(" all caps") Then
                         ' " all caps" is nine characters, and "all caps" without a leading space

@@ -235,9 +235,13 @@ Partial Public Class clsFastDictationWebSocket
                 Dim lstPlaybackLines As New List(Of String)
                 ' Peek returns -1 at end of stream, so every line is read, including a last line
                 ' without a newline.
-                While Not srPlaybackFile.Peek = -1
-                    lstPlaybackLines.Add(srPlaybackFile.ReadLine())
-                End While
+                Try
+                    While Not srPlaybackFile.Peek = -1
+                        lstPlaybackLines.Add(srPlaybackFile.ReadLine())
+                    End While
+                Finally
+                    srPlaybackFile.Close()
+                End Try
 
                 ' These three arrays run parallel to the log lines: one delay, one chunk size and
                 ' one boundary flag per line.
@@ -298,7 +302,7 @@ Partial Public Class clsFastDictationWebSocket
 
                 m_clsMXLogging.UpdateActivityLog(922488, "Starting the submission of sequence data from parsed playback file", 5, 4)
 
-                While blnAudioSendComplete = False And m_blnStopThreadProcessing = False
+                While blnAudioSendComplete = False And m_blnStopThreadProcessing = False AndAlso intCurrentChunkNumber < aryDelayMs.Length
 
                     If m_blnClosed = True Then
                         m_clsMXLogging.UpdateActivityLog(922481, "Websocket was closed, exiting audio chunking thread.", 1, 4)

@@ -693,10 +693,10 @@ Partial Public Class clsFastDictationWebSocket
                                 ' "[caps_lock_off] off" and then "[caps_lock_off]".
                                 If _clsWebSocketMessage.data.text <> "" Then
                                     'Replace all caps back to normal
-                                    _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Replace("[caps_lock_on] on", "[caps_lock_on]")
-                                    _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Replace("[caps_lock_on] off", "[caps_lock_off]")
-                                    _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Replace("[caps_lock_off] on", "[caps_lock_on]")
-                                    _clsWebSocketMessage.data.text = _clsWebSocketMessage.data.text.Replace("[caps_lock_off] off", "[caps_lock_off]")
+                                    _clsWebSocketMessage.data.text = System.Text.RegularExpressions.Regex.Replace(_clsWebSocketMessage.data.text, "\[caps_lock_on\] on\b", "[caps_lock_on]")
+                                    _clsWebSocketMessage.data.text = System.Text.RegularExpressions.Regex.Replace(_clsWebSocketMessage.data.text, "\[caps_lock_on\] off\b", "[caps_lock_off]")
+                                    _clsWebSocketMessage.data.text = System.Text.RegularExpressions.Regex.Replace(_clsWebSocketMessage.data.text, "\[caps_lock_off\] on\b", "[caps_lock_on]")
+                                    _clsWebSocketMessage.data.text = System.Text.RegularExpressions.Regex.Replace(_clsWebSocketMessage.data.text, "\[caps_lock_off\] off\b", "[caps_lock_off]")
                                 End If
 
                                 If blnSSCommand Then
@@ -954,7 +954,7 @@ Partial Public Class clsFastDictationWebSocket
                                                         ' at least 35% of its length inside the window.
                                                         If (strNewCommandText.StartsWith(marker.text.ToLower.Trim(" ") & " ") OrElse (strAudioTextCalculator <> "" AndAlso strNewCommandText.StartsWith(strAudioTextCalculator & marker.text.ToLower.Trim(" ") & " "))) AndAlso Not commandposition.CommandRaised Then
                                                             decMinOverlapRatio = 0
-                                                            strAudioTextCalculator &= marker.text.ToLower & " "
+                                                            strAudioTextCalculator &= marker.text.ToLower.Trim(" ") & " "
                                                             m_clsMXLogging.UpdateActivityLog(921690, "In Command Based on Text: " & strAudioTextCalculator, 5, 4)
                                                         Else
                                                             decMinOverlapRatio = 0.35D

@@ -112,6 +112,8 @@ Public Class clsFileEncryptorDecryptor
     End Function
 
     Public Function EncryptOrDecryptFile(ByVal v_strInputFile As String, ByVal cpaDirection As CryptoAction) As Boolean
+        Dim frmInput As FileStream = Nothing
+        Dim frmOutput As FileStream = Nothing
         Try
             m_clsMXLogging.UpdateActivityLog(921172, "Enter", 3, 4)
 
@@ -127,12 +129,15 @@ Public Class clsFileEncryptorDecryptor
             If cpaDirection = CryptoAction.ActionEncrypt Then
                 strOutputFile = v_strInputFile & ".encrypted"
             Else
-                strOutputFile = v_strInputFile.Replace(".encrypted", "")
+                strOutputFile = v_strInputFile
+                If v_strInputFile.EndsWith(".encrypted") Then
+                    strOutputFile = v_strInputFile.Substring(0, v_strInputFile.Length - ".encrypted".Length)
+                End If
             End If
 
-            Dim frmInput As FileStream = New FileStream(v_strInputFile, FileMode.Open, FileAccess.Read)
+            frmInput = New FileStream(v_strInputFile, FileMode.Open, FileAccess.Read)
 
-            Dim frmOutput As FileStream = New FileStream(strOutputFile, FileMode.OpenOrCreate, FileAccess.Write)
+            frmOutput = New FileStream(strOutputFile, FileMode.OpenOrCreate, FileAccess.Write)
             frmOutput.SetLength(0)
 
             Dim bytBuffer(4096) As Byte
@@ -177,10 +182,14 @@ Public Class clsFileEncryptorDecryptor
             m_clsMXLogging.UpdateActivityLog(921174, "Error occurred while encrypting/decryption file:=" & v_strInputFile & " " & ex.Message.ToString, 1, ex, 4)
             m_clsMXLogging.UpdateActivityLog(921175, "Exit", 3, 4)
             Return False
+        Finally
+            If frmInput IsNot Nothing Then frmInput.Close()
+            If frmOutput IsNot Nothing Then frmOutput.Close()
         End Try
     End Function
 
     Public Function DecryptToByteArray(ByVal v_strInputFile As String, ByVal v_blnDeleteFile As Boolean) As Byte()
+        Dim frmInput As FileStream = Nothing
         Try
             m_clsMXLogging.UpdateActivityLog(921176, "Enter", 3, 4)
 
@@ -190,7 +199,7 @@ Public Class clsFileEncryptorDecryptor
             Dim lngFileLength As Long = 0
 
             Dim objMemoryStream As MemoryStream = New MemoryStream()
-            Dim frmInput As FileStream = New FileStream(v_strInputFile, FileMode.Open, FileAccess.Read)
+            frmInput = New FileStream(v_strInputFile, FileMode.Open, FileAccess.Read)
 
             lngFileLength = frmInput.Length
 
@@ -228,6 +237,8 @@ Public Class clsFileEncryptorDecryptor
             m_clsMXLogging.UpdateActivityLog(921178, "Error occurred while encrypting/decryption file to byte array:=" & v_strInputFile & " " & ex.Message.ToString, 1, ex, 4)
             m_clsMXLogging.UpdateActivityLog(921179, "Exit", 3, 4)
             Return New Byte() {0}
+        Finally
+            If frmInput IsNot Nothing Then frmInput.Close()
         End Try
     End Function
 
@@ -261,7 +272,7 @@ Public Class clsFileEncryptorDecryptor
 
             objICrypto = objRijndael.CreateEncryptor()
 
-            arrbInp = System.Text.Encoding.ASCII.GetBytes(strInput)
+            arrbInp = System.Text.Encoding.UTF8.GetBytes(strInput)
 
             arrbOutp = objICrypto.TransformFinalBlock(arrbInp, 0, arrbInp.Length)
 
@@ -314,7 +325,7 @@ Public Class clsFileEncryptorDecryptor
 
             arrbOutp = objICrypto.TransformFinalBlock(arrbInp, 0, arrbInp.Length)
 
-            strOutput = System.Text.Encoding.ASCII.GetString(arrbOutp)
+            strOutput = System.Text.Encoding.UTF8.GetString(arrbOutp)
 
             m_clsMXLogging.UpdateActivityLog(921189, "Exit", 3, 4)
 

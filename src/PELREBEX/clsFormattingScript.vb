@@ -177,49 +177,49 @@ Public Class clsFormattingScript
             If m_strLastDroppedText.EndsWith(v_objMatch.Value) Then
                 If v_objMatch.Value.EndsWith("1") Then
                     If v_strCurrentText.ToLower.StartsWith("one") Or v_strCurrentText.ToLower.StartsWith(" one") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "one", "1", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "one", "1", 1, 1, CompareMethod.Text)
                         ' The previous text already ends in this digit. A count of 1 is the length
                         ' of that one trailing character, so this chunk's digit takes its place.
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("2") Then
                     If v_strCurrentText.ToLower.StartsWith("two") Or v_strCurrentText.ToLower.StartsWith(" two") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "two", "2", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "two", "2", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("3") Then
                     If v_strCurrentText.ToLower.StartsWith("three") Or v_strCurrentText.ToLower.StartsWith(" three") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "three", "3", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "three", "3", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("4") Then
                     If v_strCurrentText.ToLower.StartsWith("four") Or v_strCurrentText.ToLower.StartsWith(" four") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "four", "4", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "four", "4", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("5") Then
                     If v_strCurrentText.ToLower.StartsWith("five") Or v_strCurrentText.ToLower.StartsWith(" five") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "five", "5", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "five", "5", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("6") Then
                     If v_strCurrentText.ToLower.StartsWith("six") Or v_strCurrentText.ToLower.StartsWith(" six") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "six", "6", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "six", "6", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("7") Then
                     If v_strCurrentText.ToLower.StartsWith("seven") Or v_strCurrentText.ToLower.StartsWith(" seven") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "seven", "7", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "seven", "7", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("8") Then
                     If v_strCurrentText.ToLower.StartsWith("eight") Or v_strCurrentText.ToLower.StartsWith(" eight") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "eight", "8", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "eight", "8", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 ElseIf v_objMatch.Value.EndsWith("9") Then
                     If v_strCurrentText.ToLower.StartsWith("nine") Or v_strCurrentText.ToLower.StartsWith(" nine") Then
-                        v_strCurrentText = Replace(v_strCurrentText, "nine", "9", 1, 1, CompareMethod.Binary)
+                        v_strCurrentText = Replace(v_strCurrentText, "nine", "9", 1, 1, CompareMethod.Text)
                         m_shtCharactersToBackSpace = 1
                     End If
                 End If
@@ -236,47 +236,47 @@ Public Class clsFormattingScript
         ElseIf (m_strLastDroppedText.EndsWith("1.")) And (v_strCurrentText.ToLower.StartsWith("one.")) Then
             ' Example: "one. No tumor" becomes " No tumor". These branches reset the backspace
             ' count to 0, while the exact-match branches leave it as it was.
-            v_strCurrentText = Replace(v_strCurrentText, "one.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "one.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("2.")) And (v_strCurrentText.ToLower = "two.") Then
             v_strCurrentText = "2."
         ElseIf (m_strLastDroppedText.EndsWith("2.")) And (v_strCurrentText.ToLower.StartsWith("two.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "two.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "two.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("3.")) And (v_strCurrentText.ToLower = "three.") Then
             v_strCurrentText = "3."
         ElseIf (m_strLastDroppedText.EndsWith("3.")) And (v_strCurrentText.ToLower.StartsWith("three.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "three.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "three.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("4.")) And (v_strCurrentText.ToLower = "four.") Then
             v_strCurrentText = "4."
         ElseIf (m_strLastDroppedText.EndsWith("4.")) And (v_strCurrentText.ToLower.StartsWith("four.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "four.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "four.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("5.")) And (v_strCurrentText.ToLower = "five.") Then
             v_strCurrentText = "5."
         ElseIf (m_strLastDroppedText.EndsWith("5.")) And (v_strCurrentText.ToLower.StartsWith("five.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "five.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "five.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("6.")) And (v_strCurrentText.ToLower = "six.") Then
             v_strCurrentText = "6."
         ElseIf (m_strLastDroppedText.EndsWith("6.")) And (v_strCurrentText.ToLower.StartsWith("six.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "six.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "six.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("7.")) And (v_strCurrentText.ToLower = "seven.") Then
             v_strCurrentText = "7."
         ElseIf (m_strLastDroppedText.EndsWith("7.")) And (v_strCurrentText.ToLower.StartsWith("seven.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "seven.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "seven.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("8.")) And (v_strCurrentText.ToLower = "eight.") Then
             v_strCurrentText = "8."
         ElseIf (m_strLastDroppedText.EndsWith("8.")) And (v_strCurrentText.ToLower.StartsWith("eight.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "eight.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "eight.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         ElseIf (m_strLastDroppedText.EndsWith("9.")) And (v_strCurrentText.ToLower = "nine.") Then
             v_strCurrentText = "9."
         ElseIf (m_strLastDroppedText.EndsWith("9.")) And (v_strCurrentText.ToLower.StartsWith("nine.")) Then
-            v_strCurrentText = Replace(v_strCurrentText, "nine.", "", 1, 1, CompareMethod.Binary)
+            v_strCurrentText = Replace(v_strCurrentText, "nine.", "", 1, 1, CompareMethod.Text)
             m_shtCharactersToBackSpace = 0
         End If
 
@@ -506,11 +506,13 @@ Public Class clsFormattingScript
         v_strReturnText = Replace(v_strReturnText, "benign and canine", "B9 and K9", 1, 1, CompareMethod.Text)
         v_strReturnText = Replace(v_strReturnText, "benign and before", "B9 and B4", 1, 1, CompareMethod.Text)
         v_strReturnText = Replace(v_strReturnText, "benign and benign", "B9 and B9", 1, 1, CompareMethod.Text)
+        ' Replace returns Nothing for an empty chunk, so an empty chunk is kept as it is.
+        If v_strReturnText IsNot Nothing Then v_strCurrentText = v_strReturnText
 
         'BEFORE TO
         If (m_strLastDroppedText.ToLower.EndsWith("before")) And (v_strCurrentText.StartsWith(" to canine")) Then
-            ' From here on the conditions test the original v_strCurrentText, not v_strReturnText,
-            ' so they ignore the rewrites above. StartsWith is case-sensitive while the Replace
+            ' From here on v_strCurrentText holds the text after the rewrites above, so a span
+            ' already rewritten is not matched again. StartsWith is case-sensitive while the Replace
             ' calls are not. Only the form with a leading space is checked. At most one of the
             ' following blocks can fire per call, because LastDroppedText cannot end with two of
             ' the tested words and the chunk cannot start with two of the tested prefixes.

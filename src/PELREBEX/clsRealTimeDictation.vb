@@ -216,7 +216,7 @@ Public Class clsRealTimeDictation
 
     Private Function RealTimeDictationCreateRequest() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -288,10 +288,13 @@ Public Class clsRealTimeDictation
                 ' GetRequestStream opens the connection, so a network failure can surface here as
                 ' a WebException. It is retried the same way as one raised by GetResponse.
                 newStream = httpWebRequest.GetRequestStream()
-                newStream.Write(request, 0, request.Length)
-                ' The body must be complete and its stream closed before GetResponse sends the
-                ' request.
-                newStream.Close()
+                Try
+                    newStream.Write(request, 0, request.Length)
+                Finally
+                    ' The body must be complete and its stream closed before GetResponse sends the
+                    ' request.
+                    newStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.PERFORM_POST_REQUEST_CREATE_REALTIME_DICTATION, "Executing POST for creating real time dictation to nVoq", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 httpWebResponse = httpWebRequest.GetResponse()
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.POST_REQUEST_WEB_RESPONSE_STATUS_CODE, "Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(httpWebResponse.StatusCode), NuanceMXActivityLogSeverityLevels.Detail, 4)
@@ -316,11 +319,12 @@ Public Class clsRealTimeDictation
                 Return strLocation
 
             Catch exweException As WebException
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
                 ' HttpWebRequest raises WebException for HTTP error statuses (400 and above) as
-                ' well as for connection failures. Only these two exact message texts count as an
-                ' authorization failure: the handler is told, and nothing is logged or retried.
+                ' well as for connection failures. Only a TLS channel failure or a 401 reply counts
+                ' as an authorization failure: the handler is told, and nothing is logged or retried.
                 ' Every other WebException, including a 404 or a 500, takes the retry path.
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -342,6 +346,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
                 postVars = Nothing
@@ -352,7 +357,7 @@ Public Class clsRealTimeDictation
 
     Private Function RealTimeDictationCreateObserver() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -386,8 +391,11 @@ Public Class clsRealTimeDictation
                 Dim request As Byte() = System.Text.Encoding.ASCII.GetBytes(m_clsUtility.ToXwwwFromUrlEncoded(postVars))
                 Dim newStream As Stream
                 newStream = httpWebRequest.GetRequestStream()
-                newStream.Write(request, 0, request.Length)
-                newStream.Close()
+                Try
+                    newStream.Write(request, 0, request.Length)
+                Finally
+                    newStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.PERFORM_POST_REQUEST_CREATE_REALTIME_DICTATION_OBSERVER, "Executing POST for creating real time dictation observer to nVoq", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 httpWebResponse = httpWebRequest.GetResponse()
@@ -406,7 +414,8 @@ Public Class clsRealTimeDictation
                 Return strLocation
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -424,6 +433,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
                 postVars = Nothing
@@ -434,7 +444,7 @@ Public Class clsRealTimeDictation
 
     Private Function RealTimeDictationDeregisterObserver() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -480,7 +490,8 @@ Public Class clsRealTimeDictation
                 Return strResult
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -498,6 +509,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -506,7 +518,7 @@ Public Class clsRealTimeDictation
     End Function
     Private Function RealTimeDictationGetSubstitutedText() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -543,7 +555,8 @@ Public Class clsRealTimeDictation
                 Return strResult
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -561,6 +574,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -569,7 +583,7 @@ Public Class clsRealTimeDictation
     End Function
     Private Function RealTimeDictationAudioStats() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -603,7 +617,8 @@ Public Class clsRealTimeDictation
                 Return strResult
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -621,6 +636,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -629,7 +645,7 @@ Public Class clsRealTimeDictation
     End Function
     Private Function RealTimeDictationTextStats() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -664,7 +680,8 @@ Public Class clsRealTimeDictation
                 Return strResult
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -682,6 +699,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -690,7 +708,7 @@ Public Class clsRealTimeDictation
     End Function
     Private Function RealTimeDictationMarkChunkingDone() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -721,8 +739,11 @@ Public Class clsRealTimeDictation
                 Dim newStream As Stream
 
                 newStream = httpWebRequest.GetRequestStream()
-                newStream.Write(request, 0, request.Length)
-                newStream.Close()
+                Try
+                    newStream.Write(request, 0, request.Length)
+                Finally
+                    newStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.PERFORM_POST_REQUEST_REALTIME_DICTATION_MARK_AUDIO_CHUNK_DONE, "Executing POST for real time dictation marking audio chunking done to nVoq", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 httpWebResponse = httpWebRequest.GetResponse()
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.POST_REQUEST_WEB_RESPONSE_STATUS_CODE, "Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(httpWebResponse.StatusCode), NuanceMXActivityLogSeverityLevels.Detail, 4)
@@ -748,7 +769,8 @@ Public Class clsRealTimeDictation
                 Return strResult
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -766,6 +788,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
                 postVars = Nothing
@@ -775,7 +798,7 @@ Public Class clsRealTimeDictation
     End Function
     Private Function RealTimeDictationCheckStatus() As String
         m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.ENTER, "Enter", NuanceMXActivityLogSeverityLevels.Detail, 4)
-        Dim httpWebResponse As HttpWebResponse
+        Dim httpWebResponse As HttpWebResponse = Nothing
         Dim httpWebRequest As HttpWebRequest
 
         Dim strResult As String = ""
@@ -817,7 +840,8 @@ Public Class clsRealTimeDictation
                 Return strResult
 
             Catch exweException As WebException
-                If exweException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or exweException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exweException.Response IsNot Nothing Then exweException.Response.Close()
+                If IsAccountIssue(exweException) Then
                     RaiseEvent RealTimeDictationUnauthorizedExceptionInternal()
                     Return ""
                 ElseIf bytRetryIteration = m_bytInternetConnectionRetryAttempts Then
@@ -835,6 +859,7 @@ Public Class clsRealTimeDictation
                 m_clsMXLogging.UpdateActivityLog(CommunicationActivityLogMessageCodes.EXIT, "Exit", NuanceMXActivityLogSeverityLevels.Detail, 4)
                 Return ""
             Finally
+                If httpWebResponse IsNot Nothing Then httpWebResponse.Close()
                 httpWebResponse = Nothing
                 httpWebRequest = Nothing
             End Try
@@ -849,8 +874,8 @@ Public Class clsRealTimeDictation
     ''' </summary>
     Public Event RealTimeDictationOnErrorInternal(ByVal v_blnWebException As Boolean, ByVal v_exException As Exception)
     ''' <summary>
-    ''' Raised without a retry or a log entry when a WebException message matches the TLS-channel
-    ''' failure text or the 401 Unauthorized text.
+    ''' Raised without a retry or a log entry when a WebException is a TLS-channel failure or a 401
+    ''' Unauthorized reply.
     ''' </summary>
     Public Event RealTimeDictationUnauthorizedExceptionInternal()
 

@@ -79,7 +79,11 @@ Public Class clsWirelessMicrophoneWebsocketDictation
     Private Sub StartDictationObserverThreaded()
         ' Clears messages left from an earlier session and restarts the timer used by the
         ' performance logs.
-        m_queMessages.Clear()
+        SyncLock m_queMessages
+            m_queMessages.Clear()
+        End SyncLock
+        m_blnClosed = False
+        m_blnStopThreadProcessing = False
         m_swStartTime.Restart()
 
         m_wbsWebSocket = New WebSocket4Net.WebSocket("wss://" & m_strServer.Replace("https://", "") & ":443/wsapi/v2/wsrouter/" & m_strObserverID, "", Nothing, Nothing, "", "", WebSocketVersion.Rfc6455, Nothing, Security.Authentication.SslProtocols.Tls12, 0)
@@ -179,8 +183,12 @@ Public Class clsWirelessMicrophoneWebsocketDictation
         ' check below.
         While blnWebSocketClosed = False And Not m_blnStopThreadProcessing
             ' Process messages queued from websocket
-            If m_queMessages.Count > 0 Then
-                _clsWebSocketMessage = JsonConvert.DeserializeObject(m_queMessages.Dequeue, GetType(clsWebSocketMessage))
+            Dim strQueuedMessage As String = Nothing
+            SyncLock m_queMessages
+                If m_queMessages.Count > 0 Then strQueuedMessage = m_queMessages.Dequeue
+            End SyncLock
+            If strQueuedMessage IsNot Nothing Then
+                _clsWebSocketMessage = JsonConvert.DeserializeObject(strQueuedMessage, GetType(clsWebSocketMessage))
                 ' SNS Indexing Server is being a bit overly sensitive on this checking additional reason and switching on that then assuming an error for now
                 If _clsWebSocketMessage.[Error].reason <> "" Then
                     m_clsMXLogging.UpdateActivityLog(922444, "Websocket Error: Reason:=" & _clsWebSocketMessage.[Error].reason & " Message:=" & _clsWebSocketMessage.[Error].message, 1)
@@ -241,11 +249,11 @@ Public Class clsWirelessMicrophoneWebsocketDictation
                             ' then every 5000 ms. The dictation ID is taken only from that first
                             ' TEXT message.
                             If m_timHeartBeatTimer.Enabled = False Then
+                                m_strDictationID = _clsWebSocketMessage.id
                                 HeartBeatTimer()
                                 m_timHeartBeatTimer.Interval = 5000
                                 m_timHeartBeatTimer.Enabled = True
                                 m_timHeartBeatTimer.Start()
-                                m_strDictationID = _clsWebSocketMessage.id
                             End If
                             If _clsWebSocketMessage.data.text <> "" Then
                                 ' Two line feeds before "]" become "paragraph]", so "[new"
@@ -353,7 +361,9 @@ Public Class clsWirelessMicrophoneWebsocketDictation
                 m_clsMXLogging.UpdateActivityLog(922457, "Performance Check: Heartbeat response: " & m_swHeartBeatTime.ElapsedMilliseconds & " ms", 2, )
             End If
 
-            m_queMessages.Enqueue(msgReceived.Message)
+            SyncLock m_queMessages
+                m_queMessages.Enqueue(msgReceived.Message)
+            End SyncLock
 
         Catch objException As Exception
             m_clsMXLogging.UpdateActivityLog(922458, "Error processing Wireless Microphone WebSocket message" & objException.Message.ToString, 1, objException, )
@@ -362,7 +372,12 @@ Public Class clsWirelessMicrophoneWebsocketDictation
     End Sub
 
     Private Sub onError(ByVal sender As Object, ByVal e As SuperSocket.ClientEngine.ErrorEventArgs) Handles m_wbsWebSocket.Error
-
+        ' Only a socket that never opened is reported, as no handler thread runs to end the
+        ' dictation. Once open, the handler thread ends it with a final text, and WebSocket4Net
+        ' also raises errors on a normal close and on heartbeats sent after it.
+        If m_wbsWebSocket.State = WebSocketState.Connecting Then
+            ProcessFastDictationError(True, e.Exception)
+        End If
     End Sub
 
     Private Sub onClose(ByVal sender As Object, ByVal e As EventArgs) Handles m_wbsWebSocket.Closed

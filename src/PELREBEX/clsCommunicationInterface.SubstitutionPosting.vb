@@ -39,7 +39,7 @@ Partial Public Class clsCommunicationInterface
 
 		Dim strResponse As String
 		Dim h_webRequest As HttpWebRequest
-		Dim h_responseData As HttpWebResponse
+		Dim h_responseData As HttpWebResponse = Nothing
 		Dim bytLoopCount As Byte = 0
 		Dim rData As SubstitutionReturnInternal
 		Dim clsSubstitutionJSONPost As clsSubstitutionModifyJSON
@@ -98,8 +98,11 @@ Partial Public Class clsCommunicationInterface
 				Dim byteArray As Byte() = Encoding.UTF8.GetBytes(jsonPost)
 				Dim dataStream As Stream = h_webRequest.GetRequestStream()
 
-				dataStream.Write(byteArray, 0, byteArray.Length)
-				dataStream.Close()
+				Try
+					dataStream.Write(byteArray, 0, byteArray.Length)
+				Finally
+					dataStream.Close()
+				End Try
 
 				m_clsMXLogging.UpdateActivityLog(922182, "Executing POST for substitution add/modify/delete to nVoq", 3, 4)
 
@@ -133,15 +136,15 @@ Partial Public Class clsCommunicationInterface
 				Return rData
 
 			Catch webException As WebException
+				If webException.Response IsNot Nothing Then webException.Response.Close()
 
-				' Errors are recognised by matching the exception message text. A TLS channel
-				' failure is treated like a 401: the account flag is set, the interface is
-				' notified, and no retry is made.
-				If webException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-				 Or webException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+				' A TLS channel failure is treated like a 401: the account flag is set, the
+				' interface is notified, the result is marked as failed, and no retry is made.
+				If IsAccountIssue(webException) Then
 					'Check for account issue. Don't need to try again until account is fixed.
 					m_blnAccountIssueDetected = True
 					RaiseEvent UnauthorizedException()
+					rData.blnSuccess = False
 					Return rData
 				ElseIf webException.Message.ToString.Contains("(412)") Then
 					'Most likely a duplicate substitution.
@@ -184,6 +187,7 @@ Partial Public Class clsCommunicationInterface
 
 
 			Finally
+				If h_responseData IsNot Nothing Then h_responseData.Close()
 				h_responseData = Nothing
 				h_webRequest = Nothing
 			End Try
@@ -216,7 +220,7 @@ Partial Public Class clsCommunicationInterface
 
 		Dim strResponse As String
 		Dim h_webRequest As HttpWebRequest
-		Dim h_responseData As HttpWebResponse
+		Dim h_responseData As HttpWebResponse = Nothing
 		Dim bytLoopCount As Byte = 0
 		Dim rData As SubstitutionReturnInternal
 
@@ -246,8 +250,11 @@ Partial Public Class clsCommunicationInterface
 				Dim byteArray As Byte() = Encoding.UTF8.GetBytes(v_strXMLPost)
 				Dim dataStream As Stream = h_webRequest.GetRequestStream()
 
-				dataStream.Write(byteArray, 0, byteArray.Length)
-				dataStream.Close()
+				Try
+					dataStream.Write(byteArray, 0, byteArray.Length)
+				Finally
+					dataStream.Close()
+				End Try
 
 				m_clsMXLogging.UpdateActivityLog(920385, "Executing POST for substitutions add/modify/delete to nVoq", 3, 4)
 
@@ -278,12 +285,13 @@ Partial Public Class clsCommunicationInterface
 				Return rData
 
 			Catch webException As WebException
+				If webException.Response IsNot Nothing Then webException.Response.Close()
 
-				If webException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") _
-				 Or webException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+				If IsAccountIssue(webException) Then
 					'Check for account issue. Don't need to try again until account is fixed.
 					m_blnAccountIssueDetected = True
 					RaiseEvent UnauthorizedException()
+					rData.blnSuccess = False
 					Return rData
 				ElseIf webException.Message.ToString.Contains("(412)") Then
 					'Most likely a duplicate substitution.
@@ -319,6 +327,7 @@ Partial Public Class clsCommunicationInterface
 
 
 			Finally
+				If h_responseData IsNot Nothing Then h_responseData.Close()
 				h_responseData = Nothing
 				h_webRequest = Nothing
 			End Try

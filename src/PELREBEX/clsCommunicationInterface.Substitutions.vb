@@ -41,7 +41,7 @@ Partial Public Class clsCommunicationInterface
         ' False without a network call. Nothing in this class resets the flag.
         If m_blnAccountIssueDetected Then Return False
 
-        Dim objWebResponse As System.Net.HttpWebResponse
+        Dim objWebResponse As System.Net.HttpWebResponse = Nothing
         Dim objWebRequest As System.Net.HttpWebRequest
         Dim bytRetryCounter As Byte
         Dim dicOrgProperties As New Dictionary(Of String, String)
@@ -49,8 +49,9 @@ Partial Public Class clsCommunicationInterface
         'Try the call, retry if a network issue occurs
         bytRetryCounter = 0
         ' Runs at most m_bytInternetConnectionRetryAttempts + 1 times. For example, 3 retry
-        ' attempts with a 2000 ms interval allows 4 tries and up to 6 seconds of sleeping. Only a
-        ' WebException that is not an account error or a handled HTTP error advances the counter.
+        ' attempts with a 2000 ms interval allows 4 tries and up to 6 seconds of sleeping. A
+        ' success status other than 200, or a WebException that is not an account error or a
+        ' handled HTTP error, advances the counter.
         Do While bytRetryCounter <= m_bytInternetConnectionRetryAttempts
             Try
                 'Create the web request
@@ -77,8 +78,7 @@ Partial Public Class clsCommunicationInterface
                     ' differs from it.
                     If (Not m_dicOrganizationPropertiesOriginal.ContainsKey(kvp.Key)) Or
                        (m_dicOrganizationPropertiesOriginal.ContainsKey(kvp.Key) AndAlso m_dicOrganizationPropertiesOriginal(kvp.Key) <> kvp.Value) Then
-                        dicOrgProperties.Add(kvp.Key, kvp.Value)
-                        m_dicOrganizationPropertiesOriginal(kvp.Key) = kvp.Value
+                        dicOrgProperties(kvp.Key) = kvp.Value
                     End If
                 Next
 
@@ -95,8 +95,11 @@ Partial Public Class clsCommunicationInterface
                 ' The body must be written and the request stream closed before GetResponse sends
                 ' the POST.
                 Dim objStream As Stream = objWebRequest.GetRequestStream
-                objStream.Write(buffer, 0, buffer.Length)
-                objStream.Close()
+                Try
+                    objStream.Write(buffer, 0, buffer.Length)
+                Finally
+                    objStream.Close()
+                End Try
 
                 'Execute the POST
                 m_clsMXLogging.UpdateActivityLog(921326, "Executing POST for saving settings to nVoq", 3)
@@ -119,6 +122,11 @@ Partial Public Class clsCommunicationInterface
                     ' A 200 status alone is not success; the body must contain "Success".
                     ' Otherwise the failure event carries the server text.
                     If strResponse.Contains("Success") Then
+                        ' The originals are updated only once the server has saved, so a failed
+                        ' save sends the same properties again next time.
+                        For Each kvp As KeyValuePair(Of String, String) In dicOrgProperties
+                            m_dicOrganizationPropertiesOriginal(kvp.Key) = kvp.Value
+                        Next
                         'Raise event
                         m_clsMXLogging.UpdateActivityLog(921328, "Settings saved for the organization.", 3)
                         RaiseEvent SaveSettingsCompleted(True, False, Nothing, strResponse)
@@ -138,11 +146,13 @@ Partial Public Class clsCommunicationInterface
                 'Release object references
                 objWebResponse.Close()
                 objWebResponse = Nothing
+                bytRetryCounter += 1
             Catch exWebException As WebException
-                ' Account errors are recognised by the exact framework message text. TLS failures
-                ' and 401 are treated as credential problems, and neither is retried.
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
+                ' Account errors are recognised by the exception status and the reply's status
+                ' code. TLS failures and 401 are treated as credential problems, and neither is
+                ' retried.
+                If IsAccountIssue(exWebException) Then
                     ' The flag is set before the event is raised, so a handler that calls back
                     ' into this class gets False straight away.
                     m_blnAccountIssueDetected = True
@@ -194,6 +204,7 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
                 'Release object references
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try
@@ -297,10 +308,10 @@ Partial Public Class clsCommunicationInterface
                 objReturnCodeInternal = PostSubstitution(New List(Of clsSubstitutionsJSON), New List(Of clsSubstitutionsJSON), v_lstSubstitutionID)
 
                 'Update the substitutions
+                ' Any failed local deletion makes the returned blnSuccess False.
+                objReturnCodeInternal.blnSuccess = True
                 For Each strSelectedSubstitutionID In v_lstSubstitutionID
-                    If m_clsSubstitutions.DeleteSubstitution(strSelectedSubstitutionID) Then
-                        objReturnCodeInternal.blnSuccess = True
-                    Else
+                    If Not m_clsSubstitutions.DeleteSubstitution(strSelectedSubstitutionID) Then
                         objReturnCodeInternal.blnSuccess = False
                     End If
                 Next
@@ -346,10 +357,10 @@ Partial Public Class clsCommunicationInterface
                 objReturnCodeInternal = PostSubstitution(New List(Of clsSubstitutionsJSON), v_lstSubstitution, New List(Of String))
 
                 'Update the substitutions
+                ' Any failed local update makes the returned blnSuccess False.
+                objReturnCodeInternal.blnSuccess = True
                 For Each objSelectedSubstitution In v_lstSubstitution
-                    If m_clsSubstitutions.ModifySubstitution(objSelectedSubstitution.id, objSelectedSubstitution.written, objSelectedSubstitution.spoken, objSelectedSubstitution.description, objSelectedSubstitution.type) Then
-                        objReturnCodeInternal.blnSuccess = True
-                    Else
+                    If Not m_clsSubstitutions.ModifySubstitution(objSelectedSubstitution.id, objSelectedSubstitution.written, objSelectedSubstitution.spoken, objSelectedSubstitution.description, objSelectedSubstitution.type) Then
                         objReturnCodeInternal.blnSuccess = False
                     End If
                 Next
@@ -428,7 +439,7 @@ Partial Public Class clsCommunicationInterface
     ''' <returns>True if loaded successfully</returns>
     Private Function LoadUserAndOrganizationSubstitutions() As Boolean
         m_clsMXLogging.UpdateActivityLog(921878, "Enter", 3)
-        Dim objWebResponse As System.Net.HttpWebResponse
+        Dim objWebResponse As System.Net.HttpWebResponse = Nothing
         Dim objWebRequest As System.Net.HttpWebRequest
         Dim bytRetryCounter As Byte
 
@@ -522,10 +533,10 @@ Partial Public Class clsCommunicationInterface
                 End If
 
             Catch exWebException As WebException
+                If exWebException.Response IsNot Nothing Then exWebException.Response.Close()
                 ' These are the same credential checks as in the save. They stop further loads
                 ' until the flag is cleared.
-                If exWebException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                exWebException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(exWebException) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return False
@@ -556,6 +567,7 @@ Partial Public Class clsCommunicationInterface
                 Return False
             Finally
                 'Release object references
+                If objWebResponse IsNot Nothing Then objWebResponse.Close()
                 objWebResponse = Nothing
                 objWebRequest = Nothing
             End Try

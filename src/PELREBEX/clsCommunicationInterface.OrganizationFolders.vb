@@ -85,9 +85,11 @@ Partial Public Class clsCommunicationInterface
                 ' obtained. Closing the stream completes the body before GetResponse sends the
                 ' request.
                 Dim postStream As Stream = objHttpWebRequest.GetRequestStream()
-                postStream.Write(byteData, 0, byteData.Length)
-
-                postStream.Close()
+                Try
+                    postStream.Write(byteData, 0, byteData.Length)
+                Finally
+                    postStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921959, "Executing PUT for modify shortcut organization folder to nVoq", eLogLevel.medium, eTraceLayer.DataAccess)
 
@@ -114,15 +116,17 @@ Partial Public Class clsCommunicationInterface
 
             Catch objException As WebException
 
-                ' Detection depends on the exact text of the framework's exception message. Either
-                ' match sets the account flag, so every later call on this instance returns
-                ' without contacting the server.
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or _
-                    objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                ' Detection uses the exception's status and the reply's status code. Either match
+                ' sets the account flag, so every later call on this instance returns without
+                ' contacting the server.
+                If IsAccountIssue(objException) Then
+                    If objException.Response IsNot Nothing Then objException.Response.Close()
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
+                    If objException.Response IsNot Nothing Then objException.Response.Close()
                     objReturnCode.blnSuccess = False
                     objReturnCode.blnWebException = False
                     objReturnCode.exException = Nothing
@@ -130,26 +134,17 @@ Partial Public Class clsCommunicationInterface
                     m_clsMXLogging.UpdateActivityLog(921963, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                     Return objReturnCode
                 Else
-                    ' This check runs before the response body is read. On the last allowed
-                    ' attempt every remaining web error, including a name clash, is therefore
-                    ' reported as a network failure with blnWebException True.
-                    If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
-                        objReturnCode.blnSuccess = False
-                        objReturnCode.blnWebException = True
-                        objReturnCode.exException = objException
-                        m_clsMXLogging.UpdateActivityLog(921964, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
-                        m_clsMXLogging.UpdateActivityLog(921965, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return objReturnCode
-                    End If
                     ' The error body is read only to tell a name clash from a connection problem.
-                    ' A clash is returned at once and not retried. Any other body, or no response
-                    ' at all, leads to a retry.
+                    ' A clash is returned at once and not retried, on every attempt. Any other
+                    ' body, or no response at all, leads to a retry, or on the last allowed
+                    ' attempt to a network failure with blnWebException True.
                     objHttpWebResponse = CType(objException.Response, HttpWebResponse)
                     Dim v_strReadData As String = ""
                     If objHttpWebResponse IsNot Nothing Then
                         Dim v_objStreamReaderData = New StreamReader(objHttpWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
                         v_strReadData = v_objStreamReaderData.ReadToEnd()
                     End If
+                    If objException.Response IsNot Nothing Then objException.Response.Close()
 
                     ' The server's wording is matched case-insensitively. A rename clash is
                     ' recognized by "already exist", while the add method looks for "not unique".
@@ -162,6 +157,14 @@ Partial Public Class clsCommunicationInterface
                         m_clsMXLogging.UpdateActivityLog(921967, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                         Return objReturnCode
                     Else
+                        If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
+                            objReturnCode.blnSuccess = False
+                            objReturnCode.blnWebException = True
+                            objReturnCode.exException = objException
+                            m_clsMXLogging.UpdateActivityLog(921964, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
+                            m_clsMXLogging.UpdateActivityLog(921965, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
+                            Return objReturnCode
+                        End If
                         bytNumberOfRetriesAttempted += CByte(1)
                         ' Each retry blocks the calling thread for the full interval. For example,
                         ' 3 retries at 2000 ms add up to 6 seconds of sleep on top of the request
@@ -181,7 +184,8 @@ Partial Public Class clsCommunicationInterface
                 Return objReturnCode
             Finally
                 ' This runs on every Return as well, so no request or response reference outlives
-                ' an attempt.
+                ' an attempt, and a response an exception left open is closed.
+                If objHttpWebResponse IsNot Nothing Then objHttpWebResponse.Close()
                 objHttpWebResponse = Nothing
                 objHttpWebRequest = Nothing
             End Try
@@ -240,9 +244,11 @@ Partial Public Class clsCommunicationInterface
                 Dim byteData As Byte() = Encoding.UTF8.GetBytes(v_jsonString)
 
                 Dim postStream As Stream = objHttpWebRequest.GetRequestStream()
-                postStream.Write(byteData, 0, byteData.Length)
-
-                postStream.Close()
+                Try
+                    postStream.Write(byteData, 0, byteData.Length)
+                Finally
+                    postStream.Close()
+                End Try
 
                 m_clsMXLogging.UpdateActivityLog(921972, "Executing POST for add shortcut organization folder to nVoq", eLogLevel.medium, eTraceLayer.DataAccess)
 
@@ -277,12 +283,14 @@ Partial Public Class clsCommunicationInterface
 
             Catch objException As WebException
 
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or _
-                    objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(objException) Then
+                    If objException.Response IsNot Nothing Then objException.Response.Close()
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
+                    If objException.Response IsNot Nothing Then objException.Response.Close()
                     objReturnCode.blnSuccess = False
                     objReturnCode.blnWebException = False
                     objReturnCode.exException = Nothing
@@ -290,23 +298,16 @@ Partial Public Class clsCommunicationInterface
                     m_clsMXLogging.UpdateActivityLog(921976, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                     Return objReturnCode
                 Else
-                    If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
-                        objReturnCode.blnSuccess = False
-                        objReturnCode.blnWebException = True
-                        objReturnCode.exException = objException
-                        m_clsMXLogging.UpdateActivityLog(921977, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
-                        m_clsMXLogging.UpdateActivityLog(921978, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
-                        Return objReturnCode
-                    End If
                     objHttpWebResponse = CType(objException.Response, HttpWebResponse)
                     Dim v_strReadData As String = ""
                     If objHttpWebResponse IsNot Nothing Then
                         Dim v_objStreamReaderData = New StreamReader(objHttpWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
                         v_strReadData = v_objStreamReaderData.ReadToEnd()
                     End If
+                    If objException.Response IsNot Nothing Then objException.Response.Close()
 
                     ' An add clash is recognized by "not unique" in the error body and is reported
-                    ' with blnNameAlreadyExist set.
+                    ' with blnNameAlreadyExist set, on every attempt.
                     If v_strReadData.ToLower.Contains("not unique") Then
                         objReturnCode.blnSuccess = False
                         objReturnCode.blnWebException = True
@@ -316,6 +317,14 @@ Partial Public Class clsCommunicationInterface
                         m_clsMXLogging.UpdateActivityLog(921980, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                         Return objReturnCode
                     Else
+                        If bytNumberOfRetriesAttempted = m_bytInternetConnectionRetryAttempts Then
+                            objReturnCode.blnSuccess = False
+                            objReturnCode.blnWebException = True
+                            objReturnCode.exException = objException
+                            m_clsMXLogging.UpdateActivityLog(921977, "Network connection issues. All retries failed. " & objException.Message.ToString, eLogLevel.high, objException, eTraceLayer.DataAccess)
+                            m_clsMXLogging.UpdateActivityLog(921978, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
+                            Return objReturnCode
+                        End If
                         bytNumberOfRetriesAttempted += CByte(1)
                         Thread.Sleep(m_intInternetConnectionRetryIntervalMilliseconds)
                         m_clsMXLogging.UpdateActivityLog(921981, "Network connection issue. Starting retry attempt " & bytNumberOfRetriesAttempted & " of " & m_bytInternetConnectionRetryAttempts, eLogLevel.medium, eTraceLayer.DataAccess)
@@ -329,6 +338,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921983, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                 Return objReturnCode
             Finally
+                If objHttpWebResponse IsNot Nothing Then objHttpWebResponse.Close()
                 objHttpWebResponse = Nothing
                 objHttpWebRequest = Nothing
             End Try
@@ -389,10 +399,11 @@ Partial Public Class clsCommunicationInterface
                 Return objReturnCode
 
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or _
-                    objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
                     objReturnCode.blnSuccess = False
@@ -423,6 +434,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921995, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                 Return objReturnCode
             Finally
+                If objHttpWebResponse IsNot Nothing Then objHttpWebResponse.Close()
                 objHttpWebResponse = Nothing
                 objHttpWebRequest = Nothing
             End Try
@@ -501,11 +513,11 @@ Partial Public Class clsCommunicationInterface
                 Return v_lstData
 
             Catch objException As WebException
+                If objException.Response IsNot Nothing Then objException.Response.Close()
 
                 ' Listing has no 412 or body check, so every other web error is retried until the
                 ' attempts run out.
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or _
-                    objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(objException) Then
                     Me.m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
                     Return New List(Of clsFolderJSON)
@@ -526,6 +538,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(922007, "Exit", eLogLevel.medium, eTraceLayer.DataAccess)
                 Return New List(Of clsFolderJSON)
             Finally
+                If objHttpWebResponse IsNot Nothing Then objHttpWebResponse.Close()
                 objHttpWebResponse = Nothing
                 objHttpWebRequest = Nothing
             End Try

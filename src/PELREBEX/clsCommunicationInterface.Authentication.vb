@@ -34,7 +34,7 @@ Partial Public Class clsCommunicationInterface
 
 #Region "Variable Declarations"
         Dim v_AuthenticationResponse As New AuthenticationResponse
-        Dim v_resWebResponse As HttpWebResponse
+        Dim v_resWebResponse As HttpWebResponse = Nothing
         Dim v_reqWebRequest As HttpWebRequest
         Dim v_bytConnectionRetryAttemptCounter As Byte = 0
 #End Region
@@ -271,6 +271,7 @@ Partial Public Class clsCommunicationInterface
                     v_resWebResponse = DirectCast(ex.Response, HttpWebResponse)
                     Dim returnCode As Byte
                     returnCode = Log401Details(v_resWebResponse, v_strUserID, v_strPassword, m_strBearerToken, ex.Message)
+                    If ex.Response IsNot Nothing Then ex.Response.Close()
 
                     If Not (BearerToken = String.Empty) Then
                         m_clsMXLogging.UpdateActivityLog(921310, "Login unauthorized. APIKey may be invalid.", LoggingLevelEnum.WARNING_MSGS, 4)
@@ -301,6 +302,7 @@ Partial Public Class clsCommunicationInterface
                         strResponseData = srsrResponseStream.ReadToEnd()
                         srsrResponseStream.Close()
                         srsrResponseStream = Nothing
+                        If ex.Response IsNot Nothing Then ex.Response.Close()
 
                         Dim clsAccountInformation As clsAccountLoginInformation
                         clsAccountInformation = JsonConvert.DeserializeObject(strResponseData, GetType(clsAccountLoginInformation))
@@ -363,6 +365,7 @@ Partial Public Class clsCommunicationInterface
                     Catch inner_ex As Exception
                         ' Any failure while reading or parsing the 403 body is reported as a
                         ' failed connection with the exception attached.
+                        If ex.Response IsNot Nothing Then ex.Response.Close()
                         v_AuthenticationResponse.blnConnectionToHostFailed = True
                         v_AuthenticationResponse.blnLoginSuccessful = False
                         v_AuthenticationResponse.exException = inner_ex
@@ -372,6 +375,7 @@ Partial Public Class clsCommunicationInterface
                         Exit Sub
                     End Try
                 Else
+                    If ex.Response IsNot Nothing Then ex.Response.Close()
                     If v_bytConnectionRetryAttemptCounter = m_bytInternetConnectionRetryAttempts Then
                         v_AuthenticationResponse.blnConnectionToHostFailed = True
                         v_AuthenticationResponse.exException = ex
@@ -391,6 +395,7 @@ Partial Public Class clsCommunicationInterface
             Catch ex As Exception
                 ' Parse, missing-field, overflow and header errors from the success branch
                 ' also land here, and all are reported as a failed connection.
+                If v_resWebResponse IsNot Nothing Then v_resWebResponse.Close()
                 v_AuthenticationResponse.blnConnectionToHostFailed = True
                 v_AuthenticationResponse.blnLoginSuccessful = False
                 m_clsMXLogging.UpdateActivityLog(920008, "Authentication Error " & ex.Message.ToString(), LoggingLevelEnum.ERROR_MSGS, ex, 4)
@@ -559,6 +564,7 @@ Partial Public Class clsCommunicationInterface
                 ' The return value is ignored, so an expired API key is reported as
                 ' INVALID_USERNAME_PASSWORD.
                 Log401Details(v_resWebResponse, m_strUserID, m_strPassword, m_strBearerToken, ex.Message)
+                If ex.Response IsNot Nothing Then ex.Response.Close()
 
                 Return AccountStatus.INVALID_USERNAME_PASSWORD
 
@@ -574,6 +580,7 @@ Partial Public Class clsCommunicationInterface
 
                     srsrResponseStream.Close()
                     srsrResponseStream = Nothing
+                    If ex.Response IsNot Nothing Then ex.Response.Close()
 
                     If strResponseData.Contains("AccountDisabledException") Then
                         m_clsMXLogging.UpdateActivityLog(921519, "Exit", LoggingLevelEnum.DETAILED_INFO_MSGS, 4)
@@ -597,11 +604,13 @@ Partial Public Class clsCommunicationInterface
                     End If
 
                 Catch inner_ex As Exception
+                    If ex.Response IsNot Nothing Then ex.Response.Close()
                     m_clsMXLogging.UpdateActivityLog(921524, "Check Account Status Error " & inner_ex.Message.ToString(), LoggingLevelEnum.ERROR_MSGS, inner_ex, 4)
                     m_clsMXLogging.UpdateActivityLog(921525, "Exit", LoggingLevelEnum.DETAILED_INFO_MSGS, 4)
                     Return AccountStatus.UNKNOWN
                 End Try
             Else
+                If ex.Response IsNot Nothing Then ex.Response.Close()
                 m_clsMXLogging.UpdateActivityLog(921526, "Exit", LoggingLevelEnum.DETAILED_INFO_MSGS, 4)
                 Return AccountStatus.UNKNOWN
             End If

@@ -64,7 +64,7 @@ Partial Public Class clsCommunicationInterface
         'Purpose:           To issue a GET to the server to get transcribed text.
         'Module:            REST Wireless Microphone Real Time Dictation
         Dim blnDone As Boolean = False
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim objRequest As HttpWebRequest
         Dim objTranscribedText As New TranscribedText
         objTranscribedText.strPreliminaryText = ""
@@ -95,17 +95,21 @@ Partial Public Class clsCommunicationInterface
             m_blnWirelessMicrophoneRealTimeDictationTranscriptionCompleted = blnDone
             objResponse.Close()
         Catch objException As WebException
-            If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+            If IsAccountIssue(objException) Then
                 m_blnAccountIssueDetected = True        'stop further activity until user is re-validated
                 RaiseEvent UnauthorizedException()
             ElseIf objException.Message.Contains("416") Then
                 'No text recognized yet; the done flag still comes with the response.
                 m_blnWirelessMicrophoneRealTimeDictationTranscriptionCompleted = CBool(objException.Response.Headers.Get("X-nvoq-done"))
             Else
+                If objException.Response IsNot Nothing Then objException.Response.Close()
                 Throw
             End If
+            If objException.Response IsNot Nothing Then objException.Response.Close()
         Catch objException As Exception
             m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921275, astrEventDescription:="Error reading incremental text for wireless dictation. " & objException.Message, ashtLevel:=1, aexException:=objException, ashtHistoryDisplayID:=4)
+        Finally
+            If objResponse IsNot Nothing Then objResponse.Close()
         End Try
         Return objTranscribedText
     End Function

@@ -173,7 +173,7 @@ Partial Public Class clsCommunicationInterface
 
         m_clsMXLogging.UpdateActivityLog(921081, "Enter", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
-        Dim wreTextResponse As HttpWebResponse
+        Dim wreTextResponse As HttpWebResponse = Nothing
         Dim wreTextRequest As HttpWebRequest
         Dim strDroppedText As String = ""
         Dim ttTranscribedText As New TranscribedText
@@ -294,11 +294,12 @@ Partial Public Class clsCommunicationInterface
             m_clsMXLogging.UpdateActivityLog(921089, "Exit from OK", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
         Catch exWeb As WebException
-            ' Account rejection is recognised only by these exact message phrases: a TLS channel
-            ' failure or a 401. The flag set here makes the network methods in this file return
-            ' early from then on.
-            If exWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or exWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+            ' Account rejection is recognised by the exception status and the reply's status
+            ' code: a TLS channel failure or a 401. The flag set here makes the network methods in
+            ' this file return early from then on.
+            If IsAccountIssue(exWeb) Then
                 'unauthorized account issue detected
+                If exWeb.Response IsNot Nothing Then exWeb.Response.Close()
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 Return Nothing
@@ -308,6 +309,7 @@ Partial Public Class clsCommunicationInterface
             If exWeb.Message.Contains("416") Then
                 'no new text available
                 blnFinalText = CBool(exWeb.Response.Headers.Get("X-nvoq-done"))
+                exWeb.Response.Close()
                 ttTranscribedText.blnFinalText = blnFinalText
                 m_clsMXLogging.UpdateActivityLog(921090, "X-nvoq-done:=" & blnFinalText, Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
@@ -329,12 +331,15 @@ Partial Public Class clsCommunicationInterface
             End If
             ' A Throw inside a Catch block is not caught by the sibling Catch below, so other web
             ' errors reach the caller with the lock still set.
+            If exWeb.Response IsNot Nothing Then exWeb.Response.Close()
             Throw exWeb
         Catch ex As Exception
             ' Any other error unlocks and returns whatever was filled in so far, which is usually
             ' only the preview.
-            m_clsMXLogging.UpdateActivityLog(921161, "Unlocking Dictation", Enums.MessageLogTypes.DEBUG_MESSAGE, Enums.Severity.Medium)
+            m_clsMXLogging.UpdateActivityLog(921161, "Unlocking Dictation", Enums.MessageLogTypes.ERROR_MESSAGE, ex, Enums.Severity.Medium)
             m_blnRealTimeDictationLocked = False
+        Finally
+            If wreTextResponse IsNot Nothing Then wreTextResponse.Close()
         End Try
 
         Return ttTranscribedText
@@ -347,7 +352,7 @@ Partial Public Class clsCommunicationInterface
     ''' <returns>String - Preview text.</returns>
     Private Function RealTimeDictationPullStablePreviewTranscript() As String
 
-        Dim wreTextResponse As HttpWebResponse
+        Dim wreTextResponse As HttpWebResponse = Nothing
         Dim wreTextRequest As HttpWebRequest
         Dim strPreviewText As String = ""
         Dim strURL As String = ""
@@ -402,13 +407,16 @@ Partial Public Class clsCommunicationInterface
             wreTextResponse = Nothing
 
         Catch exWeb As WebException
-            If exWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or exWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+            If exWeb.Response IsNot Nothing Then exWeb.Response.Close()
+            If IsAccountIssue(exWeb) Then
                 'unauthorized account issue detected
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
                 Return ""
             End If
         Catch ex As Exception
+        Finally
+            If wreTextResponse IsNot Nothing Then wreTextResponse.Close()
         End Try
 
         ' Any failure other than account rejection, a 416 included, ends here with an empty
@@ -671,7 +679,7 @@ Partial Public Class clsCommunicationInterface
 
         m_clsMXLogging.UpdateActivityLog(921852, "Enter", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
-        Dim wreShortcutResponse As HttpWebResponse
+        Dim wreShortcutResponse As HttpWebResponse = Nothing
         Dim wreShortcutRequest As HttpWebRequest
         Dim bytRetryCounter As Byte = 0
         Dim sfrcToFolderResults As New ShortcutAndFolderReturnCode
@@ -719,8 +727,11 @@ Partial Public Class clsCommunicationInterface
 
                 'write stream to web request
                 Dim requestStream As Stream = wreShortcutRequest.GetRequestStream
-                requestStream.Write(bytData, 0, bytData.Length)
-                requestStream.Close()
+                Try
+                    requestStream.Write(bytData, 0, bytData.Length)
+                Finally
+                    requestStream.Close()
+                End Try
 
                 'get shortcut request
                 m_clsMXLogging.UpdateActivityLog(921853, "Executing POST for add shortcut to a folder nVoq", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
@@ -753,10 +764,12 @@ Partial Public Class clsCommunicationInterface
                 Return sfrcToFolderResults
 
             Catch exWeb As WebException
-                If exWeb.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") = True Or exWeb.Message.Contains("The remote server returned an error: (401) Unauthorized.") = True Then
+                If exWeb.Response IsNot Nothing Then exWeb.Response.Close()
+                If IsAccountIssue(exWeb) Then
                     'unauthorized account issue detected
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
+                    sfrcToFolderResults.blnSuccess = False
                     Return sfrcToFolderResults
                 End If
                 ' A 412 is not retried and is not flagged as a web exception, which lets callers
@@ -800,6 +813,7 @@ Partial Public Class clsCommunicationInterface
                 Return sfrcToFolderResults
             Finally
                 'release resources
+                If wreShortcutResponse IsNot Nothing Then wreShortcutResponse.Close()
                 wreShortcutResponse = Nothing
                 wreShortcutRequest = Nothing
             End Try

@@ -27,7 +27,7 @@ Partial Public Class clsCommunicationInterface
         'Module:            REST Wireless Microphone Real Time Dictation
         Dim blnDone As Boolean
         Dim strRecognizedText As String = ""    'text perform recognized by nVoq
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim objRequest As HttpWebRequest
         blnDone = False
         Dim objTranscribedText As New TranscribedText
@@ -83,8 +83,10 @@ Partial Public Class clsCommunicationInterface
             objResponse = Nothing
             objRequest = Nothing
         Catch objException As WebException
-            ' Both cases are recognised only by the exact wording of the exception message.
-            If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then        'This error happens when service account is not enabled.
+            ' The account case is recognised by the exception status and the reply's status code,
+            ' the 416 case by the wording of the exception message.
+            If IsAccountIssue(objException) Then        'This error happens when service account is not enabled.
+                If objException.Response IsNot Nothing Then objException.Response.Close()
                 ' Every request method in this file returns early while this flag is set, so one
                 ' rejection stops all later calls.
                 m_blnAccountIssueDetected = True        'stop further activity until user is re-validated
@@ -94,6 +96,7 @@ Partial Public Class clsCommunicationInterface
                 'Returned when attempting to pull text but server does not have any transcribed text.  This happens when server has not yet recognize any text then app will be in a loop where it requests the transcribed text again but gets 416 error back.
                 'Call error to write to eventviewer until nuance fixes this problem, no need to display internal error.  This is harmlss.
                 blnDone = CBool(objException.Response.Headers.Get("X-nvoq-done"))
+                objException.Response.Close()
                 ' The completion flag is also taken from the 416 response, so polling can end even
                 ' when the server never had text to return.
                 m_blnWirelessMicrophoneRealTimeDictationTranscriptionCompleted = blnDone
@@ -103,9 +106,12 @@ Partial Public Class clsCommunicationInterface
             Else
                 ' This Throw runs inside a Catch, so the empty general handler below does not see
                 ' it. Any WebException other than the account and 416 cases reaches the caller.
+                If objException.Response IsNot Nothing Then objException.Response.Close()
                 Throw objException
             End If
         Catch Ex As Exception
+        Finally
+            If objResponse IsNot Nothing Then objResponse.Close()
         End Try
         Return objTranscribedText
     End Function
@@ -117,7 +123,7 @@ Partial Public Class clsCommunicationInterface
     Private Function WirelessMicrophoneRealTimeDictationPullStablePreviewTranscript(v_strDictationLocation As String) As String
         'Purpose:           To issue a GET to the  nVoq server to get transcribed text.
         'Module:            REST Wireless Microphone Real Time Dictation
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim objRequest As HttpWebRequest
         Dim strText As String = ""
         Dim strRecognizedText As String = ""
@@ -151,7 +157,8 @@ Partial Public Class clsCommunicationInterface
             objResponse.Close()
             objResponse = Nothing
         Catch objException As WebException
-            If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then        'This error happens when service account is not enabled.
+            If objException.Response IsNot Nothing Then objException.Response.Close()
+            If IsAccountIssue(objException) Then        'This error happens when service account is not enabled.
                 m_blnAccountIssueDetected = True        'stop further activity until user is re-validated
                 RaiseEvent UnauthorizedException()
                 Return ""
@@ -160,6 +167,8 @@ Partial Public Class clsCommunicationInterface
                 'Call error to write to eventviewer until nuance fixes this problem, no need to display internal error.  This is harmlss.
             End If
         Catch Ex As Exception
+        Finally
+            If objResponse IsNot Nothing Then objResponse.Close()
         End Try
         Return strRecognizedText
     End Function
@@ -246,7 +255,7 @@ Partial Public Class clsCommunicationInterface
         '                   v_strOrganizationIdentifier         The identifier for the DM Organization
         'Return:            ShortcutAndFolderReturnCode
         'Called By:         clsDM.CreateShortcut
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim objRequest As HttpWebRequest
         Dim bytRetryCounter As Byte
         Dim objReturnCode As ShortcutAndFolderReturnCode
@@ -290,8 +299,11 @@ Partial Public Class clsCommunicationInterface
                 ' The body must be written and the stream closed before GetResponse sends the
                 ' request.
                 Dim reqStream As Stream = objRequest.GetRequestStream
-                reqStream.Write(bytRequestBodyBytes, 0, bytRequestBodyBytes.Length)
-                reqStream.Close()
+                Try
+                    reqStream.Write(bytRequestBodyBytes, 0, bytRequestBodyBytes.Length)
+                Finally
+                    reqStream.Close()
+                End Try
                 m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921935, astrEventDescription:="Executing POST for add shortcut to an organization folder nVoq", ashtLevel:=3, ashtHistoryDisplayID:=4)
                 objResponse = DirectCast(objRequest.GetResponse(), HttpWebResponse)
                 m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921936, astrEventDescription:="Web response status code:=" & m_clsUtility.WebResponseStatusCodeToString(objResponse.StatusCode), ashtLevel:=3, ashtHistoryDisplayID:=4)
@@ -307,12 +319,13 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921938, astrEventDescription:="Exit", ashtLevel:=3, ashtHistoryDisplayID:=4)
                 Return objReturnCode
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then        'This error happens when service account is not enabled.
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then        'This error happens when service account is not enabled.
                     m_blnAccountIssueDetected = True        'stop further activity until user is re-validated
                     RaiseEvent UnauthorizedException()
-                    ' The code returned here still holds the defaults set above, so blnSuccess is
-                    ' True. The account problem is signalled only through the event and
-                    ' m_blnAccountIssueDetected.
+                    ' The code returned here reports blnSuccess False. The account problem itself
+                    ' is signalled only through the event and m_blnAccountIssueDetected.
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
                     ' A 412 is not retried and is not reported as a web exception.
@@ -351,6 +364,7 @@ Partial Public Class clsCommunicationInterface
                 Return objReturnCode
             Finally
                 ' Also runs on every Return inside the Try.
+                If objResponse IsNot Nothing Then objResponse.Close()
                 objResponse = Nothing
                 objRequest = Nothing
             End Try
@@ -369,7 +383,7 @@ Partial Public Class clsCommunicationInterface
         '                   v_strOrganizationIdentifier         The identifier for the DM Organization
         'Return:            ShortcutAndFolderReturnCode
         'Called By:         clsDM.DeleteShortcut
-        Dim objResponse As HttpWebResponse
+        Dim objResponse As HttpWebResponse = Nothing
         Dim objRequest As HttpWebRequest
         Dim bytRetryCounter As Byte
         Dim objReturnCode As ShortcutAndFolderReturnCode
@@ -412,10 +426,12 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921950, astrEventDescription:="Exit", ashtLevel:=3, ashtHistoryDisplayID:=4)
                 Return objReturnCode
             Catch objException As WebException
-                If objException.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or objException.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then        'This error happens when service account is not enabled.
+                If objException.Response IsNot Nothing Then objException.Response.Close()
+                If IsAccountIssue(objException) Then        'This error happens when service account is not enabled.
                     m_blnAccountIssueDetected = True        'stop further activity until user is re-validated
                     RaiseEvent UnauthorizedException()
-                    ' As in the copy method, the returned code still reports blnSuccess True.
+                    ' As in the copy method, the returned code reports blnSuccess False.
+                    objReturnCode.blnSuccess = False
                     Return objReturnCode
                 ElseIf objException.Message.ToString.Contains("(412)") Then
                     objReturnCode.blnSuccess = False
@@ -449,6 +465,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(alngErrorNumber:=921957, astrEventDescription:="Exit", ashtLevel:=3, ashtHistoryDisplayID:=4)
                 Return objReturnCode
             Finally
+                If objResponse IsNot Nothing Then objResponse.Close()
                 objResponse = Nothing
                 objRequest = Nothing
             End Try

@@ -15,7 +15,7 @@ Partial Public Class clsCommunicationInterface
     ''' </summary>
     Private Function WirelessDictationMarkAudioDone(ByVal v_strDictationLocation As String) As String
         Dim hwrRequest As HttpWebRequest
-        Dim hwrResponse As HttpWebResponse
+        Dim hwrResponse As HttpWebResponse = Nothing
         Dim bytRetryCount As Byte
         Dim blnChunkingWasDoneSuccessfully As Boolean
         Dim strDictationMarkDoneStatus As String
@@ -25,7 +25,7 @@ Partial Public Class clsCommunicationInterface
         ' without contacting the server.
         m_clsMXLogging.UpdateActivityLog(921220, "Enter", 4, 4)
 
-        If m_blnAccountIssueDetected = True Then Return False
+        If m_blnAccountIssueDetected = True Then Return ""
 
         bytRetryCount = 0
         blnChunkingWasDoneSuccessfully = False
@@ -63,8 +63,11 @@ Partial Public Class clsCommunicationInterface
 
                 ' The body must be written and the stream closed before GetResponse is called.
                 With hwrRequest.GetRequestStream
-                    .Write(byteArray, 0, byteArray.Length)
-                    .Close()
+                    Try
+                        .Write(byteArray, 0, byteArray.Length)
+                    Finally
+                        .Close()
+                    End Try
                 End With
 
                 m_clsMXLogging.UpdateActivityLog(921221, "Sending Wireless Dictation Complete Event to Server", 2, 4)
@@ -95,14 +98,14 @@ Partial Public Class clsCommunicationInterface
 
                 Return strDictationMarkDoneStatus
             Catch weExc As WebException
-                ' Account problems are recognised by exact message text. Any other wording,
+                If weExc.Response IsNot Nothing Then weExc.Response.Close()
+                ' Account problems are a TLS channel failure or a 401 reply. Any other failure,
                 ' including other status codes, falls through to the retry path.
-                If weExc.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    weExc.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(weExc) Then
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
 
-                    Return False
+                    Return ""
                 End If
 
                 ' The final attempt reports and returns before the Byte counter is incremented, so
@@ -126,6 +129,7 @@ Partial Public Class clsCommunicationInterface
                 m_clsMXLogging.UpdateActivityLog(921230, "Exit", 3, 4)
                 Return ""
             Finally
+                If hwrResponse IsNot Nothing Then hwrResponse.Close()
                 hwrResponse = Nothing
                 hwrRequest = Nothing
                 dicHeaders = Nothing
@@ -143,7 +147,7 @@ Partial Public Class clsCommunicationInterface
     ''' </summary>
     Private Function WirelessMicrophoneRealTimeDictationClientObserverUrl(ByVal v_strDictationLocation As String) As String
         Dim hwrRequest As HttpWebRequest
-        Dim hwrResponse As HttpWebResponse
+        Dim hwrResponse As HttpWebResponse = Nothing
 
         m_clsMXLogging.UpdateActivityLog(921231, "Enter", 3, 4)
 
@@ -219,8 +223,8 @@ Partial Public Class clsCommunicationInterface
             m_clsMXLogging.UpdateActivityLog(921232, "Exit", 3, 4)
             Return strClientObserverURL
         Catch weExc As WebException
-            If weExc.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                weExc.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+            If weExc.Response IsNot Nothing Then weExc.Response.Close()
+            If IsAccountIssue(weExc) Then
                 m_blnAccountIssueDetected = True
                 RaiseEvent UnauthorizedException()
 
@@ -232,6 +236,7 @@ Partial Public Class clsCommunicationInterface
 
             Return ""
         Catch exError As Exception
+            If hwrResponse IsNot Nothing Then hwrResponse.Close()
             m_clsMXLogging.UpdateActivityLog(921235, "Error occurred while getting wireless microphone dictation client observer URL. " & exError.Message.ToString, 1, exError, 4)
             m_clsMXLogging.UpdateActivityLog(921236, "Exit", 3, 4)
 
@@ -247,7 +252,7 @@ Partial Public Class clsCommunicationInterface
     ''' </summary>
     Private Function WirelessMicrophoneGetNextEvent() As Boolean
         Dim hwrRequest As HttpWebRequest
-        Dim hwrResponse As HttpWebResponse
+        Dim hwrResponse As HttpWebResponse = Nothing
         Dim bytRetryCount As Byte
         Dim strEvent As String
         Dim strEventClass As String
@@ -537,8 +542,8 @@ Partial Public Class clsCommunicationInterface
 
                 Return True
             Catch weExc As WebException
-                If weExc.Message.Contains("The request was aborted: Could not create SSL/TLS secure channel.") Or
-                    weExc.Message.Contains("The remote server returned an error: (401) Unauthorized.") Then
+                If IsAccountIssue(weExc) Then
+                    If weExc.Response IsNot Nothing Then weExc.Response.Close()
                     m_blnAccountIssueDetected = True
                     RaiseEvent UnauthorizedException()
 
@@ -552,6 +557,7 @@ Partial Public Class clsCommunicationInterface
 
                     Dim srdErrorResponse As New StreamReader(hwrResponse.GetResponseStream, Encoding.UTF8)
                     Dim strErrorResponse As String = srdErrorResponse.ReadToEnd
+                    hwrResponse.Close()
 
                     ' A "destination ... not found" body means the registration is gone. Listening
                     ' stops, and after a one second wait LoadWirelessMicrophonesThreaded is
@@ -601,6 +607,7 @@ Partial Public Class clsCommunicationInterface
 
                 Return False
             Finally
+                If hwrResponse IsNot Nothing Then hwrResponse.Close()
                 hwrResponse = Nothing
                 hwrRequest = Nothing
             End Try

@@ -169,12 +169,12 @@ Partial Public Class clsCommunicationInterface
 
             If m_strLastDroppedTextContext = "" Then
 
-                If strDroppedTextWithSeparator.StartsWith("know") Then
+                If Regex.IsMatch(strDroppedTextWithSeparator, "^know\b") Then
 
                     strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "know", "no", , 1, CompareMethod.Text)
                     v_strTranscribedText = Replace(v_strTranscribedText, "know", "no", , 1, CompareMethod.Text)
 
-                ElseIf strDroppedTextWithSeparator.StartsWith("Know") Then
+                ElseIf Regex.IsMatch(strDroppedTextWithSeparator, "^Know\b") Then
 
                     strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "Know", "No", , 1, CompareMethod.Text)
                     v_strTranscribedText = Replace(v_strTranscribedText, "Know", "No", , 1, CompareMethod.Text)

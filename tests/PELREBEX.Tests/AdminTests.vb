@@ -79,6 +79,11 @@ Public Class AdminTests
         ' An unknown account: the service answers 400; reading gives no settings (not the last account's), saving fails.
         Assert.Empty(clsClient.GetAdminAccountProperties("nosuchuser"))
         Assert.False(clsClient.SaveAdminMultipleAccountProperties("nosuchuser", New Dictionary(Of String, String) From {{"a", "b"}}))
+        ' A save the service refuses keeps the change for the next save.
+        Assert.True(clsClient.UpdateAdminSetting("adminRetry", strNote))
+        Assert.False(clsClient.SaveAdminAccountProperties("nosuchuser"))
+        Assert.True(clsClient.SaveAdminAccountProperties(Member))
+        Assert.Equal(strNote, clsClient.GetAdminAccountProperties(Member)("adminRetry"))
         ' A read-only admin may read but not change.
         Dim clsReadOnly = SignIn("readonlyadmin", "ReadOnly#2024")
         Assert.Equal(strNote, clsReadOnly.GetAdminAccountProperties(Member)("adminMulti"))

@@ -15,6 +15,14 @@ Public Class FileEncryptorDecryptorTests
 
         Assert.True(clsCrypto.EncryptOrDecryptFile(strFile & ".encrypted", clsFileEncryptorDecryptor.CryptoAction.ActionDecrypt))
         Assert.Equal(bytData, File.ReadAllBytes(strFile))
+
+        ' Only the file's own marker goes: a folder whose name holds it stays where it is.
+        Dim strFolderFile As String = Path.Combine(Directory, Guid.NewGuid().ToString() & ".encrypted", "audio.ogg")
+        System.IO.Directory.CreateDirectory(Path.GetDirectoryName(strFolderFile))
+        File.WriteAllBytes(strFolderFile, bytData)
+        Assert.True(clsCrypto.EncryptOrDecryptFile(strFolderFile, clsFileEncryptorDecryptor.CryptoAction.ActionEncrypt))
+        Assert.True(clsCrypto.EncryptOrDecryptFile(strFolderFile & ".encrypted", clsFileEncryptorDecryptor.CryptoAction.ActionDecrypt))
+        Assert.Equal(bytData, File.ReadAllBytes(strFolderFile))
     End Sub
 
     <Fact>
@@ -23,6 +31,7 @@ Public Class FileEncryptorDecryptorTests
         Dim strSecret As String = clsCrypto.EncryptString("password1")
         Assert.NotEqual("password1", strSecret)
         Assert.Equal("password1", clsCrypto.DecryptString(strSecret))
+        Assert.Equal("pässwörd", clsCrypto.DecryptString(clsCrypto.EncryptString("pässwörd")))
         Assert.Equal(New Byte() {0}, clsCrypto.DecryptToByteArray(Path.Combine(Directory, "missing.encrypted"), False))
     End Sub
 End Class

@@ -7,6 +7,16 @@ Public Class FormattingScriptHelperTests
         Assert.Equal("9 8 1", clsScript.ReplaceTextNumberWithNumeric("nine eight one"))
         Assert.Equal("seven", clsScript.SmallNumberSpelledOut("7", "LD1"))
         Assert.Equal("a\.b", clsScript.EscapeStringForRegularExpressionPattern("a.b"))
+        ' The number word that repeats the digit the last text ended in is replaced whatever its case.
+        clsScript.LastDroppedText = "seen March 1"
+        Assert.Equal("1 more", clsScript.SmallNumberProcessDates("One more"))
+        clsScript.LastDroppedText = "item 1."
+        Assert.Equal(" None.", clsScript.SmallNumberProcessDates("One. None."))
+        ' A span the first pass rewrote is not joined again to the word before it.
+        clsScript.LastDroppedText = "specimen before"
+        clsScript.CharactersToBackSpace = 0
+        clsScript.PathLetterNumberMissRecognitions(" to canine to benign")
+        Assert.Equal(0S, clsScript.CharactersToBackSpace)
     End Sub
 
     <Fact>

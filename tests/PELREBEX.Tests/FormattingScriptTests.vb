@@ -75,6 +75,22 @@ Public Class FormattingScriptTests
         clsClient.ResetDroppedText()
         Assert.Equal("say STOP then X and 5mg of Item ABC", Process(clsClient, "say script full stop then script full and script 5 mg of script item abc", True))
         Assert.Equal("say script full", Process(clsClient, "say script full"))
+        ' Each match is replaced on its own: a Regex Plus pattern with its own groups, a literal one with its own spacing.
+        Assert.Equal("Item ABC and Item DE, STOP b STOP", Process(clsClient, "script item abc and script item de, script full stop b script full stop", True))
+    End Sub
+
+    ' The built-in steps join a keyword that ended the last piece to a word the next piece starts with, whole words
+    ' only and whatever their case.
+    <Fact>
+    Public Sub BuiltInStepsJoinWholeWordsAcrossPieces()
+        Dim clsClient = SubstitutionTests.SignInFresh("scriptuser", "Formatting#2024")
+        clsClient.ResetDroppedText()
+        Process(clsClient, "see page 2")
+        Assert.Equal("today", Process(clsClient, "today"))
+        Process(clsClient, " and literal")
+        Assert.Equal("0", Process(clsClient, " Zero"))
+        clsClient.ResetDroppedText()
+        Assert.Equal("knowledge is key", Process(clsClient, "knowledge is key"))
     End Sub
 
     ' The group triggers from the service's automation scripts, and the same keys from the account's settings.

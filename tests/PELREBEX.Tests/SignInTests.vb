@@ -156,4 +156,19 @@ Public Class SignInTests
         Assert.Empty(clsClient.GetAdminAccountProperties(PwUser))
         Assert.True(SignIn(PwUser, PwOriginal).MarkNotificationAsRead("1"))
     End Sub
+
+    ' A call that meets the 401 reports failure, not the success it assumed before asking.
+    <Fact>
+    Public Sub UnauthorizedCallsReportFailure()
+        Assert.True(NewClient().RequestUserPasswordReset(PwUser, ""))
+        Dim lstClients = Enumerable.Range(0, 6).Select(Function(i) SignIn(PwUser, PwOriginal)).ToList()
+        Assert.True(ChangePassword(SignIn(PwUser, PwOriginal), PwOriginal, "Pw#" & Guid.NewGuid().ToString("N").Substring(0, 10)).blnPasswordChangeSuccessful)
+        Assert.False(lstClients(0).ShortcutFolderAdd("unauthorized folder", "").blnSuccess)
+        Assert.False(lstClients(1).ShortcutFolderDelete("1").blnSuccess)
+        Assert.False(lstClients(2).ShortcutDelete("1").blnSuccess)
+        Assert.False(lstClients(3).AccountFolderAdd("unauthorized folder", "", PwUser).blnSuccess)
+        Assert.False(lstClients(4).AccountShortcutCopyToFolder("1", "1", PwUser).blnSuccess)
+        Assert.False(lstClients(5).VocabularyAdd("Unauthorized", "unauthorized").blnSuccess)
+        Assert.True(NewClient().RequestUserPasswordReset(PwUser, ""))
+    End Sub
 End Class

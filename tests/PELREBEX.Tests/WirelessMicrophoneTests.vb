@@ -333,6 +333,17 @@ Public Class WirelessMicrophoneTests
                 Device(strDest, "dictation/start", Speech(Dictation, "kal16"), "audio/wav")
                 Device(strDest, "dictation/end")
                 Assert.Contains("cough", String.Concat(objHeard.WaitFor("key 1", 2)))
+                ' A WebSocket that cannot open (its proxy refuses the connection) ends in an error too, not in a wait.
+                Dim objListener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+                objListener.Start()
+                Dim intClosedPort = CType(objListener.LocalEndpoint, IPEndPoint).Port
+                objListener.Stop()
+                clsClient.SetFastDictationProxyServer("localhost", intClosedPort)
+                Device(strDest, "dictation/start", Speech(Dictation, "kal16"), "audio/wav")
+                Device(strDest, "dictation/end")
+                objHeard.WaitFor("key 1", 3)
+                Assert.True(SpinWait.SpinUntil(Function() objHeard.WaitFor("key 1", 3).LongCount(Function(s) s.StartsWith("error")) = 2, 10000))
+                clsClient.SetFastDictationProxyServer("", 0)
                 Assert.True(clsClient.WirelessMicrophoneDeregisterDestination(strDest))
                 objHeard.WaitFor("error Wireless Microphone Destination Registration Lost")
                 Assert.False(clsClient.IsWirelessMicrophoneListeningForEvents)

@@ -216,7 +216,6 @@ Partial Public Class clsCommunicationInterface
                 Dim content As Byte() = File.ReadAllBytes(v_strLogFileNameAndPath)
                 Using Stream As Stream = request.GetRequestStream()
                     Stream.Write(content, 0, content.Length)
-                    Stream.Close()
                 End Using
 
                 m_clsMXLogging.UpdateActivityLog(920932, "Executing PUT for log file upload to nVoq", MXLOGGING.clsLogging.LogLevel.Trace)

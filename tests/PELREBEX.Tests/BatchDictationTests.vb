@@ -59,9 +59,9 @@ Friend Module Dictation
 End Module
 
 Public Class BatchDictationTests
-    ' Two files queued one after the other both run (two starts in the same instant may each start a worker, as the
-    ' running flag is set by the worker itself, so the order is not fixed); the first asks for its text and gets what was
-    ' said, the second does not and completes with no text; the sent files are deleted and the queue is idle after both.
+    ' Two files queued one after the other both run, in turn on the one worker the first start began; the first asks for
+    ' its text and gets what was said, the second does not and completes with no text; the sent files are deleted and the
+    ' queue is idle after both.
     <Fact>
     Public Sub QueuedDictationsRunInTurnAndReturnTheTextWhenAsked()
         Dim clsClient = BatchClient()

@@ -20,6 +20,24 @@ Partial Public Class clsCommunicationInterface
     Private m_blnBatchWorkerActive As Boolean = False
 
     ''' <summary>
+    ''' Queues a job and marks the queue running, under the lock, and starts a worker when none
+    ''' runs; if one is already running, its loop picks up the new job.
+    ''' </summary>
+    Private Sub QueueBatchDictationJob(ByVal v_clsBatchDictation As clsBatchDictation)
+        SyncLock m_objBatchQueueLock
+            m_queBatchJobQueue.Enqueue(v_clsBatchDictation)
+            m_blnBatchThreadRunning = True
+            If m_blnBatchWorkerActive = False Then
+                'Start a new batch dictation thread.
+                Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
+                Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
+                l_thrStartBatchDictation.Start()
+                m_blnBatchWorkerActive = True
+            End If
+        End SyncLock
+    End Sub
+
+    ''' <summary>
     ''' Only sets the flag; once it is set, new batch and real-time dictations are refused.
     ''' </summary>
     Private Sub BatchDictationUnauthorizedException()
@@ -86,20 +104,7 @@ Partial Public Class clsCommunicationInterface
             AddHandler l_clsBatchDictation.BatchDictationCompletedInternal, AddressOf BatchDictationCompletedEventInstance
             AddHandler l_clsBatchDictation.BatchDictationOnErrorInternal, AddressOf BatchDictationOnErrorEventInstance
             AddHandler l_clsBatchDictation.BatchDictationUnauthorizedExceptionInternal, AddressOf BatchDictationUnauthorizedException
-            SyncLock m_objBatchQueueLock
-                m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
-                m_blnBatchThreadRunning = True
-
-                ' Only one worker is started; if one is already running, its loop picks up the new
-                ' job.
-                If m_blnBatchWorkerActive = False Then
-                    'Start a new batch dictation thread.
-                    Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
-                    Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
-                    l_thrStartBatchDictation.Start()
-                    m_blnBatchWorkerActive = True
-                End If
-            End SyncLock
+            QueueBatchDictationJob(l_clsBatchDictation)
 
             m_clsMXLogging.UpdateActivityLog(920341, "Exit", 3, 4)
             Return True
@@ -305,17 +310,7 @@ Partial Public Class clsCommunicationInterface
                                 ' effect.
                                 AddHandler l_clsBatchDictation.BatchDictationCompletedInternal, AddressOf BatchDictationCompletedEventInstance
                                 AddHandler l_clsBatchDictation.BatchDictationOnErrorInternal, AddressOf BatchDictationOnErrorEventInstance
-                                SyncLock m_objBatchQueueLock
-                                    m_queBatchJobQueue.Enqueue(l_clsBatchDictation)
-                                    m_blnBatchThreadRunning = True
-                                    If m_blnBatchWorkerActive = False Then
-                                        'Start a new batch dictation thread.
-                                        Dim l_StartBatchDictationThreadedDelegate As New ThreadStart(Function() StartBatchDictationThreaded())
-                                        Dim l_thrStartBatchDictation As New System.Threading.Thread(l_StartBatchDictationThreadedDelegate)
-                                        l_thrStartBatchDictation.Start()
-                                        m_blnBatchWorkerActive = True
-                                    End If
-                                End SyncLock
+                                QueueBatchDictationJob(l_clsBatchDictation)
                                 l_clsBatchDictation = Nothing
                             End If
                         End If

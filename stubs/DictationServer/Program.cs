@@ -37,6 +37,15 @@ app.Use(async (c, next) =>
 {
     c.Response.Headers["X-nVoq-Version"] = Store.S.Version;
     Console.WriteLine($"{DateTime.UtcNow:HH:mm:ss.fff} {c.Request.Method} {c.Request.Path}{c.Request.QueryString}");
+    // A body is read in whole and answered some milliseconds later, as by a service across a network: Mono's
+    // HttpWebRequest can report a request whose reply arrives before its body write returns as canceled.
+    if (c.Request.ContentLength > 0)
+    {
+        c.Request.EnableBuffering();
+        await c.Request.Body.CopyToAsync(Stream.Null);
+        c.Request.Body.Position = 0;
+        await Task.Delay(20);
+    }
     await next();
     Console.WriteLine($"{DateTime.UtcNow:HH:mm:ss.fff}   -> {c.Response.StatusCode}");
 });

@@ -88,12 +88,15 @@ public class DictationJob
         {
             AudioSeconds = seconds;
             // An utterance is over once the audio runs on a second past it (or the audio is complete); a boundary the client
-            // asked for, once the audio is past it, commits the words up to it at once. Words are committed by time, as each
-            // pass recognizes the whole audio again.
+            // asked for, once the audio is past it, commits the words up to it at once, as a piece of their own also where the
+            // same pass finds the utterance over. Words are committed by time, as each pass recognizes the whole audio again.
             var boundary = seconds > Boundary + 0.5 ? Boundary : 0;
             foreach (var u in utterances)
+            {
+                if (boundary > upTo && u.End > boundary) Commit(u, boundary);
                 if (complete || u.End < seconds - 1.0 || u.End <= boundary) Commit(u);
-                else { if (boundary > upTo) Commit(u, boundary); break; }
+                else break;
+            }
             Pending = string.Join(" ", utterances.SelectMany(u => u.Words).Where(After).Select(w => w.Word));
         }
     }

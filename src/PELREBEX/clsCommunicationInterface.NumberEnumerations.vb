@@ -632,42 +632,42 @@ Partial Public Class clsCommunicationInterface
 
             End If
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new line number for", "new line number four", , 1, CompareMethod.Text)
 
             ' A line break followed by the homophone is rewritten as the spoken "new line number
             ' two" or "... four". The line-break pattern then handles both forms in the same way.
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "number for", "new line number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "Number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & vbLf & "Number for", "new line number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "number for", "new line number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "Number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbLf & "Number for", "new line number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new paragraph number to", "new paragraph number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new paragraph number too", "new paragraph number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new paragraph number to", "new paragraph number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "new paragraph number for", "new paragraph number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "paragraph number to", "paragraph number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "paragraph number too", "paragraph number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "paragraph number to", "paragraph number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "paragraph number for", "paragraph number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "number for", "new line number four", , 1, CompareMethod.Text)
 
-            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "Number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "Number too", "new line number two", , 1, CompareMethod.Text)
+            strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "Number to", "new line number two", , 1, CompareMethod.Text)
             strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, vbCr & "Number for", "new line number four", , 1, CompareMethod.Text)
 
             v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "# ", vbCr & "number ", , 1, CompareMethod.Text)
@@ -702,40 +702,40 @@ Partial Public Class clsCommunicationInterface
 
             End If
 
-            v_strTranscribedText = Replace(v_strTranscribedText, "new line number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, "new line number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, "new line number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, "new line number for", "new line number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "number for", "new line number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "Number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & vbLf & "Number for", "new line number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "number for", "new line number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "Number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "Number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbLf & "Number for", "new line number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, "new paragraph number to", "new paragraph number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, "new paragraph number too", "new paragraph number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, "new paragraph number to", "new paragraph number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, "new paragraph number for", "new paragraph number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, "paragraph number to", "paragraph number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, "paragraph number too", "paragraph number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, "paragraph number to", "paragraph number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, "paragraph number for", "paragraph number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "number for", "new line number four", , 1, CompareMethod.Text)
 
-            v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "Number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "Number too", "new line number two", , 1, CompareMethod.Text)
+            v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "Number to", "new line number two", , 1, CompareMethod.Text)
             v_strTranscribedText = Replace(v_strTranscribedText, vbCr & "Number for", "new line number four", , 1, CompareMethod.Text)
 
             Dim blnIsNewParagraph As Boolean = False
@@ -853,7 +853,8 @@ Partial Public Class clsCommunicationInterface
 
             If m_strLastDroppedTextContext.EndsWith(vbCr) Or m_strLastDroppedTextContext.EndsWith(vbLf) Or m_strLastDroppedTextContext.EndsWith(vbCrLf) Then
 
-                For shtCount = 0 To strNumbers.Count - 1
+                ' Longest numbers first, so "#12" is read as 12 and not as 1 followed by 2.
+                For shtCount = strNumbers.Count - 1 To 0 Step -1
 
                     If strDroppedTextWithSeparator.StartsWith("#" & strNumbers(shtCount)) Then
 

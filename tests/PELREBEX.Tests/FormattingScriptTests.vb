@@ -93,6 +93,18 @@ Public Class FormattingScriptTests
         Assert.Equal("knowledge is key", Process(clsClient, "knowledge is key"))
     End Sub
 
+    ' After a line break, a spoken list cue or a "#" and its number becomes that numbered item.
+    <Fact>
+    Public Sub ListCuesAfterALineBreakBecomeNumberedItems()
+        Dim clsClient = SubstitutionTests.SignInFresh("scriptuser", "Formatting#2024")
+        clsClient.ResetDroppedText()
+        Process(clsClient, "the patient is doing well")
+        Assert.Equal(" " & vbCrLf & "2. Normal chest exam", Process(clsClient, " new line number too normal chest exam"))
+        clsClient.ResetDroppedText()
+        Process(clsClient, "the patient is doing well" & vbLf)
+        Assert.Equal("12. Normal chest exam", Process(clsClient, "#12 normal chest exam"))
+    End Sub
+
     ' The group triggers from the service's automation scripts, and the same keys from the account's settings.
     <Fact>
     Public Sub GroupTriggersComeFromAutomationScriptsAndSettings()

@@ -415,9 +415,9 @@ Partial Public Class clsCommunicationInterface
             vocabularies.Add(modifiedVocab)
 
             resultInternal = PostVocabulary(New List(Of clsVocabularyJSON), vocabularies, New List(Of String))
-            ' The local update result replaces blnSuccess from the server post. A server failure
-            ' is still visible through blnWebException and exException.
-            If m_clsVocabularies.ModifyVocabulary(v_strID, v_strWrittenForm, v_strSoundsLike) Then
+            ' The local copy is updated whether or not the server post succeeded; either failure
+            ' makes blnSuccess False.
+            If m_clsVocabularies.ModifyVocabulary(v_strID, v_strWrittenForm, v_strSoundsLike) AndAlso resultInternal.blnSuccess Then
                 resultInternal.blnSuccess = True
             Else
                 resultInternal.blnSuccess = False
@@ -426,8 +426,8 @@ Partial Public Class clsCommunicationInterface
             If v_lstVocabulary.Count > 0 Then
                 resultInternal = PostVocabulary(New List(Of clsVocabularyJSON), v_lstVocabulary, New List(Of String))
 
-                ' Any failed local update makes the returned blnSuccess False.
-                resultInternal.blnSuccess = True
+                ' The server's result stands, and any failed local update makes the returned
+                ' blnSuccess False.
                 For Each vocabulary In v_lstVocabulary
                     If Not m_clsVocabularies.ModifyVocabulary(vocabulary.id, vocabulary.written, vocabulary.soundsLike) Then
                         resultInternal.blnSuccess = False
@@ -458,8 +458,9 @@ Partial Public Class clsCommunicationInterface
             vocabularies.Add(v_strID)
 
             resultInternal = PostVocabulary(New List(Of clsVocabularyJSON), New List(Of clsVocabularyJSON), vocabularies)
-            ' The local copy is deleted whether or not the server post succeeded.
-            If m_clsVocabularies.DeleteVocabulary(v_strID) Then
+            ' The local copy is deleted whether or not the server post succeeded; either failure
+            ' makes blnSuccess False.
+            If m_clsVocabularies.DeleteVocabulary(v_strID) AndAlso resultInternal.blnSuccess Then
                 resultInternal.blnSuccess = True
             Else
                 resultInternal.blnSuccess = False
@@ -468,8 +469,8 @@ Partial Public Class clsCommunicationInterface
             If v_lstVocabularyID.Count > 0 Then
                 resultInternal = PostVocabulary(New List(Of clsVocabularyJSON), New List(Of clsVocabularyJSON), v_lstVocabularyID)
 
-                ' Any failed local deletion makes the returned blnSuccess False.
-                resultInternal.blnSuccess = True
+                ' The server's result stands, and any failed local deletion makes the returned
+                ' blnSuccess False.
                 For Each vocabularyID In v_lstVocabularyID
                     If Not m_clsVocabularies.DeleteVocabulary(vocabularyID) Then
                         resultInternal.blnSuccess = False

@@ -297,7 +297,7 @@ Partial Public Class clsCommunicationInterface
             objReturnCodeInternal = PostSubstitution(New List(Of clsSubstitutionsJSON), New List(Of clsSubstitutionsJSON), lstSubstitutionIDUpdated)
 
             'Update the substitutions
-            If m_clsSubstitutions.DeleteSubstitution(v_strID) Then
+            If m_clsSubstitutions.DeleteSubstitution(v_strID) AndAlso objReturnCodeInternal.blnSuccess Then
                 objReturnCodeInternal.blnSuccess = True
             Else
                 objReturnCodeInternal.blnSuccess = False
@@ -308,8 +308,8 @@ Partial Public Class clsCommunicationInterface
                 objReturnCodeInternal = PostSubstitution(New List(Of clsSubstitutionsJSON), New List(Of clsSubstitutionsJSON), v_lstSubstitutionID)
 
                 'Update the substitutions
-                ' Any failed local deletion makes the returned blnSuccess False.
-                objReturnCodeInternal.blnSuccess = True
+                ' The server's result stands, and any failed local deletion makes the returned
+                ' blnSuccess False.
                 For Each strSelectedSubstitutionID In v_lstSubstitutionID
                     If Not m_clsSubstitutions.DeleteSubstitution(strSelectedSubstitutionID) Then
                         objReturnCodeInternal.blnSuccess = False
@@ -347,7 +347,7 @@ Partial Public Class clsCommunicationInterface
             objReturnCodeInternal = PostSubstitution(New List(Of clsSubstitutionsJSON), lstSubstitutions, New List(Of String))
 
             'Update the substitutions
-            If m_clsSubstitutions.ModifySubstitution(v_strID, v_strWrittenForm, v_strSpokenForm, v_strDescription, "substitution") Then
+            If m_clsSubstitutions.ModifySubstitution(v_strID, v_strWrittenForm, v_strSpokenForm, v_strDescription, "substitution") AndAlso objReturnCodeInternal.blnSuccess Then
                 objReturnCodeInternal.blnSuccess = True
             Else
                 objReturnCodeInternal.blnSuccess = False
@@ -357,8 +357,8 @@ Partial Public Class clsCommunicationInterface
                 objReturnCodeInternal = PostSubstitution(New List(Of clsSubstitutionsJSON), v_lstSubstitution, New List(Of String))
 
                 'Update the substitutions
-                ' Any failed local update makes the returned blnSuccess False.
-                objReturnCodeInternal.blnSuccess = True
+                ' The server's result stands, and any failed local update makes the returned
+                ' blnSuccess False.
                 For Each objSelectedSubstitution In v_lstSubstitution
                     If Not m_clsSubstitutions.ModifySubstitution(objSelectedSubstitution.id, objSelectedSubstitution.written, objSelectedSubstitution.spoken, objSelectedSubstitution.description, objSelectedSubstitution.type) Then
                         objReturnCodeInternal.blnSuccess = False

@@ -84,5 +84,9 @@ Public Class SubstitutionTests
         Assert.False(objResult.blnSuccess)
         Assert.False(objResult.blnWebException)
         Assert.Equal("first", clsClient.SubstitutionsGet.Single(Function(s) s.SpokenForm.ToLower = "subst twice").WrittenForm)
+        ' A change or delete the service refuses (a duplicate spoken form, an organization entry) is a failure.
+        Assert.True(clsClient.SubstitutionAdd("third", "subst other", "", "Literal").blnSuccess)
+        Assert.False(clsClient.SubstitutionModify(clsClient.SubstitutionsGet.Single(Function(s) s.SpokenForm = "subst other").ID, "third", "subst twice", "", "Literal").blnSuccess)
+        Assert.False(clsClient.SubstitutionDelete(clsClient.SubstitutionsGet.Single(Function(s) s.WrittenForm = "SUBST-ORG").ID).blnSuccess)
     End Sub
 End Class

@@ -49,6 +49,10 @@ Public Class VocabularyTests
         Dim objDuplicate = clsClient.VocabularyAdd("vocabword", "again")
         Assert.False(objDuplicate.blnSuccess)
         Assert.False(objDuplicate.blnWebException)
+        ' A change or delete of the organization's entry is refused by the service: a failure.
+        Dim strOrgId = clsClient.VocabulariesGet.Single(Function(v) v.WrittenForm = "VocabOrgword").ID
+        Assert.False(clsClient.VocabularyModify(strOrgId, "VocabOrgword", "vocab org changed").blnSuccess)
+        Assert.False(clsClient.VocabularyDelete(strOrgId).blnSuccess)
 
         Dim strId = clsClient.VocabulariesGet.Single(Function(v) v.WrittenForm = "VocabWord").ID
         Assert.True(clsClient.VocabularyModify(strId, "VocabWord", "vocab changed").blnSuccess)

@@ -330,8 +330,9 @@ Partial Public Class clsCommunicationInterface
                 Return ttTranscribedText
             End If
             ' A Throw inside a Catch block is not caught by the sibling Catch below, so other web
-            ' errors reach the caller with the lock still set.
+            ' errors are unlocked here before they reach the caller.
             If exWeb.Response IsNot Nothing Then exWeb.Response.Close()
+            m_blnRealTimeDictationLocked = False
             Throw exWeb
         Catch ex As Exception
             ' Any other error unlocks and returns whatever was filled in so far, which is usually
@@ -643,8 +644,8 @@ Partial Public Class clsCommunicationInterface
     End Function
 
     ''' <summary>
-    ''' The copy runs before the delete, each regardless of the other's result. The returned code
-    ''' always reports success with an empty ID.
+    ''' The copy runs before the delete, and the delete runs only when the copy succeeded. The
+    ''' returned code is the failed copy's, or else the delete's.
     ''' </summary>
     Public Function ShortcutMoveFromFolderToFolder(ByVal v_strID As String, ByVal v_strFromFolderID As String, ByVal v_strToFolderID As String) As ShortcutAndFolderReturnCode
 
@@ -656,8 +657,8 @@ Partial Public Class clsCommunicationInterface
         sfrcToFolderResults.exException = Nothing
         sfrcToFolderResults.strID = ""
 
-        ShortcutCopyToFolder(v_strID, v_strToFolderID)
-        ShortcutDeleteFromFolder(v_strID, v_strFromFolderID)
+        sfrcToFolderResults = ShortcutCopyToFolder(v_strID, v_strToFolderID)
+        If sfrcToFolderResults.blnSuccess Then sfrcToFolderResults = ShortcutDeleteFromFolder(v_strID, v_strFromFolderID)
 
         m_clsMXLogging.UpdateActivityLog(921865, "Exit", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 

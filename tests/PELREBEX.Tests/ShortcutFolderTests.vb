@@ -31,6 +31,9 @@ Public Class ShortcutFolderTests
         clsFresh = ShortcutTests.Reloaded()
         Assert.Contains(strB, clsFresh.ShortcutsGetByID(strID).FolderIn)
         Assert.DoesNotContain(strA, clsFresh.ShortcutsGetByID(strID).FolderIn)
+        ' A move whose copy fails (no such folder) leaves the shortcut where it was.
+        Assert.False(clsClient.ShortcutMoveFromFolderToFolder(strID, strB, "999999").blnSuccess)
+        Assert.Contains(strB, ShortcutTests.Reloaded().ShortcutsGetByID(strID).FolderIn)
 
         Assert.True(clsClient.ShortcutDeleteFromFolder(strID, strB).blnSuccess)
         Assert.True(clsClient.ShortcutFolderDelete(strA).blnSuccess)

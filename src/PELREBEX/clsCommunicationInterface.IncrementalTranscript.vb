@@ -549,8 +549,8 @@ Partial Public Class clsCommunicationInterface
 
                 ' Other web errors are rethrown out of this function. An exception raised inside a
                 ' Catch block is not handled by the sibling Catch clauses of the same Try, so the
-                ' general handler below does not run for them, and the lock keeps the True value
-                ' set at the start of the poll.
+                ' general handler below does not run for them; the dictation is unlocked before
+                ' the rethrow instead.
                 If objWebException.Message.Contains("416") Then
                     'Webrequest is out of range; new text is not available.
 
@@ -591,6 +591,7 @@ Partial Public Class clsCommunicationInterface
 
                     'Some other web error exception
                     If objWebException.Response IsNot Nothing Then objWebException.Response.Close()
+                    m_blnRealTimeDictationLocked = False
                     Throw objWebException
 
                 End If

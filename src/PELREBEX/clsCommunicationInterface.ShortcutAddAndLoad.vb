@@ -370,10 +370,6 @@ Partial Public Class clsCommunicationInterface
                 ' Only 200 OK loads the library. Any other success status returns False without
                 ' clearing it.
                 If objResponse.StatusCode = HttpStatusCode.OK Then
-                    ' The local library is cleared before the body is read. Any exception after
-                    ' this point returns False and leaves the library empty or partly loaded. A
-                    ' body of JSON null also returns True with the library empty.
-                    m_clsShortcutsAndFolders.ClearShortcutsAndFolders()
                     'read the response
                     reader = New StreamReader(objResponse.GetResponseStream(), Encoding.UTF8)
                     m_clsMXLogging.UpdateActivityLog(921722, "Reading data stream", 4, 4) 'for verbose logging
@@ -382,6 +378,11 @@ Partial Public Class clsCommunicationInterface
 
                     'deserialize the list of shortcuts
                     shortcutList = JsonConvert.DeserializeObject(Of List(Of clsShortcutJSON))(jsonResponse)
+                    ' The local library is cleared only once the whole body has been read and
+                    ' parsed, so a failed read or parse returns False with the library kept. An
+                    ' exception while loading the entries below leaves it partly loaded. A body of
+                    ' JSON null returns True with the library empty.
+                    m_clsShortcutsAndFolders.ClearShortcutsAndFolders()
                     'find user shortcuts before adding shortcuts
                     Dim owner As String = ""
                     Dim strQuickType As String = ""

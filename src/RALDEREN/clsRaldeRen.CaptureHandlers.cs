@@ -27,7 +27,7 @@ namespace RALDEREN
         #region Private Methods
 
         /// <summary>
-        /// Computes the RMS of the whole m_memWavStream buffer and stores it in m_dblRMSTotals,
+        /// Computes the RMS of the audio written to m_memWavStream and stores it in m_dblRMSTotals,
         /// replacing the previous value. It also appends the value to m_lstRMS, creating the list
         /// on first use. Returns false if any step throws. For example, samples 3 and -4 give (9 +
         /// 16) / 2 = 12.5, so the RMS is about 3.54.
@@ -37,7 +37,7 @@ namespace RALDEREN
             short[] shtSamples;
             try
             {
-                byte[] arrbytBuffer = m_memWavStream.GetBuffer();
+                byte[] arrbytBuffer = m_memWavStream.ToArray();
                 shtSamples  = new Int16[arrbytBuffer.Length / 2];
                 // Byte pairs are read as shorts in machine byte order. An odd byte count makes the
                 // copy throw, because only Length / 2 shorts are allocated; the catch then returns
@@ -431,7 +431,7 @@ namespace RALDEREN
                             // are written, and the queue is left untouched.
                             if (!m_WebmOpusOut.IsFinalized)
                             {
-                                m_WebmOpusOut.WriteSamples(shortedBuffer, 0, shortedBuffer.Length);
+                                m_WebmOpusOut.WriteSamples(shortedBuffer, 0, e.BytesRecorded);
                                 // Queued command sounds are appended right after the current audio
                                 // buffer, so each marker follows the audio received before it was
                                 // queued. The queue is drained completely on every buffer. Any
@@ -547,12 +547,12 @@ namespace RALDEREN
                             // the input bytes. For example, 3,200 input bytes become about 1,600
                             // at 8 kHz and about 800 after u-law.
                             AcmStream converter = new AcmStream(new WaveFormat(16000, 16, 1), new WaveFormat(8000, 16, 1));
-                            // The whole buffer is copied in, so it must fit in
+                            // The recorded part of the buffer is copied in, so it must fit in
                             // converter.SourceBuffer.
-                            Buffer.BlockCopy(BufferWithBoost, 0, converter.SourceBuffer, 0, BufferWithBoost.Length);
+                            Buffer.BlockCopy(BufferWithBoost, 0, converter.SourceBuffer, 0, e.BytesRecorded);
                             // The returned count is the number of converted bytes in DestBuffer,
                             // and only that many are copied out.
-                            int nrConverted = converter.Convert(BufferWithBoost.Length, out outputBytes);
+                            int nrConverted = converter.Convert(e.BytesRecorded, out outputBytes);
                             byte[] convertedBytes = new byte[nrConverted];
                             Buffer.BlockCopy(converter.DestBuffer, 0, convertedBytes, 0, nrConverted);
                             // A new converter is created and disposed for every buffer, so no
@@ -589,7 +589,7 @@ namespace RALDEREN
                                 byte[] shortedBuffer = e.Buffer;
                                 if (!m_OggOpusOut.IsFinalized)
                                 {
-                                    m_OggOpusOut.WriteSamples(shortedBuffer, 0, shortedBuffer.Length);
+                                    m_OggOpusOut.WriteSamples(shortedBuffer, 0, e.BytesRecorded);
 
                                     while (qNonVocalQueue.Count > 0)
                                     {
@@ -620,7 +620,7 @@ namespace RALDEREN
                                 byte[] shortedBuffer = e.Buffer;
                                 if (!m_WebmOpusOut.IsFinalized)
                                 {
-                                    m_WebmOpusOut.WriteSamples(shortedBuffer, 0, shortedBuffer.Length);
+                                    m_WebmOpusOut.WriteSamples(shortedBuffer, 0, e.BytesRecorded);
                                     while (qNonVocalQueue.Count > 0)
                                     {
                                         int intCommandType = qNonVocalQueue.Dequeue();
@@ -785,7 +785,7 @@ namespace RALDEREN
                     }
                     if (m_memWavStream != null)
                     {
-                        CalcTotalRMS(m_memWavStream.GetBuffer());
+                        CalcTotalRMS(m_memWavStream.ToArray());
                         // dblAmtSeconds holds seconds, since TotalSeconds is used. For
                         // example, a stream twice the format's byte rate gives 2.
                         dblAmtSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
@@ -883,7 +883,7 @@ namespace RALDEREN
                     if (m_memWavStream != null)
                     {
                         // The RMS must be taken before the stream is emptied and released below.
-                        CalcTotalRMS(m_memWavStream.GetBuffer());
+                        CalcTotalRMS(m_memWavStream.ToArray());
                         // Dispose of the passthrough mem streams
                         if (m_memWavStream != null && m_memWavStream.Length > 0)
                         {
@@ -919,7 +919,7 @@ namespace RALDEREN
                     //CalculateRMS
                     if (m_memWavStream != null)
                     {
-                        CalcTotalRMS(m_memWavStream.GetBuffer());
+                        CalcTotalRMS(m_memWavStream.ToArray());
                         dblAmtSeconds = TimeSpan.FromSeconds((double)m_memWavStream.Length / (double)new WaveFormat(16000, 16, 1).AverageBytesPerSecond).TotalSeconds;
 
                         // Same AGC counting as the Standard stop: the first length seeds both

@@ -706,7 +706,7 @@ namespace RALDEREN
                     ProcessPositionInformation(true);
                     if (m_memWavStream != null)
                     {
-                        CalcTotalRMS(m_memWavStream.GetBuffer());
+                        CalcTotalRMS(m_memWavStream.ToArray());
                         // Recorded seconds equal byte length divided by AverageBytesPerSecond. For
                         // example, 480000 bytes at 32000 bytes per second is 15 seconds.
                         total = TimeSpan.FromSeconds((double)m_memWavStream.Length /
@@ -758,7 +758,7 @@ namespace RALDEREN
                             {
                                 if (m_memWavStream != null)
                                 {
-                                    CalcTotalRMS(m_memWavStream.GetBuffer());
+                                    CalcTotalRMS(m_memWavStream.ToArray());
                                     total = TimeSpan.FromSeconds((double)m_memWavStream.Length /
                                         (double)(new WaveFormat(16000, 16, 1)).AverageBytesPerSecond).TotalSeconds;
                                     if (m_dblPrvAGCcounter == 0)

@@ -651,13 +651,7 @@ Partial Public Class clsCommunicationInterface
 
         m_clsMXLogging.UpdateActivityLog(921864, "Enter", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)
 
-        Dim sfrcToFolderResults As New ShortcutAndFolderReturnCode
-        sfrcToFolderResults.blnSuccess = True
-        sfrcToFolderResults.blnWebException = False
-        sfrcToFolderResults.exException = Nothing
-        sfrcToFolderResults.strID = ""
-
-        sfrcToFolderResults = ShortcutCopyToFolder(v_strID, v_strToFolderID)
+        Dim sfrcToFolderResults As ShortcutAndFolderReturnCode = ShortcutCopyToFolder(v_strID, v_strToFolderID)
         If sfrcToFolderResults.blnSuccess Then sfrcToFolderResults = ShortcutDeleteFromFolder(v_strID, v_strFromFolderID)
 
         m_clsMXLogging.UpdateActivityLog(921865, "Exit", Enums.MessageLogTypes.DETAIL, Enums.Severity.Medium)

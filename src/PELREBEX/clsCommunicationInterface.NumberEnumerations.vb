@@ -70,11 +70,11 @@ Partial Public Class clsCommunicationInterface
                 ' rules below treat it as a list cue.
                 If strDroppedTextWithSeparator.StartsWith(vbLf + "1. ") Or strDroppedTextWithSeparator.StartsWith("1. ") Then
 
-                    strDroppedTextWithSeparator = strDroppedTextWithSeparator.Replace("1.", "#1")
-                    v_strTranscribedText = v_strTranscribedText.Replace("1.", "#1")
+                    strDroppedTextWithSeparator = Replace(strDroppedTextWithSeparator, "1.", "#1", , 1)
+                    v_strTranscribedText = Replace(v_strTranscribedText, "1.", "#1", , 1)
 
-                    ' If the text already read "#1.", the replacement above produced "##1", so the
-                    ' doubled mark is collapsed.
+                    ' Only that leading "1." is replaced, so "11." or "21." later in the text stays.
+                    ' A doubled mark "##1" is collapsed.
                     strDroppedTextWithSeparator = strDroppedTextWithSeparator.Replace("##1", "#1")
                     v_strTranscribedText = v_strTranscribedText.Replace("##1", "#1")
 

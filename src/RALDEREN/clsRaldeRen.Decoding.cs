@@ -577,20 +577,19 @@ namespace RALDEREN
 			{
 				clsMxLogging.UpdateActivityLog((int)MessageCode.AudioInfoMessage, "Enter", (short)MessageLevel.Trace_Lowest, (int)DetailLevel.AudioInfo);
 
-				//We want to return from start to the position
-				byte[] bFullList = new byte[m_memWavStream.Length];
+				//We want to return from start to the position, header included
+				byte[] bFullList = m_memWavStream.ToArray();
 				//Get the array out
 				WaveFormat myformat = new WaveFormat(16000, 16, 1);
-				int numbytes = (int)((intAudioPosition / 1000.0) * myformat.AverageBytesPerSecond);
+				int numbytes = (int)Math.Min(bFullList.Length, (intAudioPosition / 1000.0) * myformat.AverageBytesPerSecond);
 				byte[] byReturnList = new byte[numbytes];
 
-				System.Array.Copy(m_memWavStream.ToArray(), 0, byReturnList, 0, Math.Min(m_memWavStream.Position, numbytes));
+				System.Array.Copy(bFullList, 0, byReturnList, 0, numbytes);
 
-				//Preserve the original header
-				byte[] origHeader = new byte[m_memWavStream.Position];
-				long origpos = m_memWavStream.Position;
-				m_memWavStream.Position = 0;
-				m_memWavStream.Read(origHeader, 0, origHeader.Length);
+				//Preserve what follows the section
+				int intSectionEnd = (int)Math.Min(bFullList.Length, numbytes + (intAudioLength / 1000.0) * myformat.AverageBytesPerSecond);
+				byte[] byRemainder = new byte[bFullList.Length - intSectionEnd];
+				System.Array.Copy(bFullList, intSectionEnd, byRemainder, 0, byRemainder.Length);
 
 
 				byte[] buff = m_memWavStream.GetBuffer();
@@ -599,11 +598,8 @@ namespace RALDEREN
 				m_memWavStream.SetLength(0);
 
 
-				MemoryStream stm = new MemoryStream();
-				stm.Write(origHeader, 0, origHeader.Length);
-				stm.Position = 512;
-				stm.CopyTo(m_memWriter);
-				stm.Flush();
+				m_memWavStream.Write(byReturnList, 0, byReturnList.Length);
+				m_memWavStream.Write(byRemainder, 0, byRemainder.Length);
 				m_memWavStream.SetLength(m_memWavStream.Position);
 				m_rawSource.SetPosition(m_memWavStream.Length);
 

@@ -103,6 +103,9 @@ Public Class FormattingScriptTests
         clsClient.ResetDroppedText()
         Process(clsClient, "the patient is doing well" & vbLf)
         Assert.Equal("12. Normal chest exam", Process(clsClient, "#12 normal chest exam"))
+        clsClient.ResetDroppedText()
+        Process(clsClient, "the patient is doing well" & vbLf)
+        Assert.Equal("1. Dose was 11.5 mg", Process(clsClient, "1. Dose was 11.5 mg"))
     End Sub
 
     ' The group triggers from the service's automation scripts, and the same keys from the account's settings.

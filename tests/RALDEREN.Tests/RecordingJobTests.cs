@@ -389,16 +389,27 @@ namespace RALDEREN.Tests
         }
 
         [Fact]
-        public void Delete_From_To_Keeps_The_Audio_Before_The_Position()
+        public void Delete_From_To_Takes_Out_The_Section_And_Keeps_The_Rest()
         {
             Open("delete");
-            Record(Globals.DictationType.Standard, "delete.wav", 2000, final: false);
+            Record(Globals.DictationType.Standard, "delete.wav", 3000, final: false);
+            int first = m_audio.Length;
+            // a section in the middle: 500 ms from 1 s on
+            Assert.True(m_audio.DeleteFromTo(1000, 500));
+            Assert.InRange(m_audio.Length, first - 550, first - 450);
+            // the rest from the position to the end
             Assert.True(m_audio.Rewind(1));
             int at = m_audio.Position;
             Assert.True(m_audio.DeleteFromTo(at, m_audio.Length - at));
             Assert.InRange(m_audio.Length, at - 50, at + 50);
             Assert.True(m_audio.StopRecording(true));
-            Assert.InRange(Audio.Duration(Path.Combine(m_strDir, "delete.wav")), (at - 50) / 1000.0, (at + 50) / 1000.0);
+            string wav = Path.Combine(m_strDir, "delete.wav");
+            Assert.InRange(Audio.Duration(wav), (at - 50) / 1000.0, (at + 50) / 1000.0);
+            // before the section the microphone's audio is where it was; after it, 500 ms (8000 samples) further on
+            short[] speech = Mic.Samples(Mic.Speech());
+            short[] rec = Mic.Samples(wav);
+            Assert.Equal(0, Mic.Offset(speech, rec, 12000));
+            Assert.Equal(8000, Mic.Offset(speech, rec, 18000));
         }
     }
 }

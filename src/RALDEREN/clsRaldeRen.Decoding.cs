@@ -577,19 +577,14 @@ namespace RALDEREN
 			{
 				clsMxLogging.UpdateActivityLog((int)MessageCode.AudioInfoMessage, "Enter", (short)MessageLevel.Trace_Lowest, (int)DetailLevel.AudioInfo);
 
-				//We want to return from start to the position, header included
-				byte[] bFullList = m_memWavStream.ToArray();
 				//Get the array out
+				byte[] bFullList = m_memWavStream.ToArray();
 				WaveFormat myformat = new WaveFormat(16000, 16, 1);
+				//We want to return from start to the position, header included
 				int numbytes = (int)Math.Min(bFullList.Length, (intAudioPosition / 1000.0) * myformat.AverageBytesPerSecond);
-				byte[] byReturnList = new byte[numbytes];
-
-				System.Array.Copy(bFullList, 0, byReturnList, 0, numbytes);
 
 				//Preserve what follows the section
 				int intSectionEnd = (int)Math.Min(bFullList.Length, numbytes + (intAudioLength / 1000.0) * myformat.AverageBytesPerSecond);
-				byte[] byRemainder = new byte[bFullList.Length - intSectionEnd];
-				System.Array.Copy(bFullList, intSectionEnd, byRemainder, 0, byRemainder.Length);
 
 
 				byte[] buff = m_memWavStream.GetBuffer();
@@ -598,8 +593,8 @@ namespace RALDEREN
 				m_memWavStream.SetLength(0);
 
 
-				m_memWavStream.Write(byReturnList, 0, byReturnList.Length);
-				m_memWavStream.Write(byRemainder, 0, byRemainder.Length);
+				m_memWavStream.Write(bFullList, 0, numbytes);
+				m_memWavStream.Write(bFullList, intSectionEnd, bFullList.Length - intSectionEnd);
 				m_memWavStream.SetLength(m_memWavStream.Position);
 				m_rawSource.SetPosition(m_memWavStream.Length);
 
